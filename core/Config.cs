@@ -1,0 +1,67 @@
+using System;
+using System.Collections.Generic;
+using System.Configuration;
+using System.Data;
+using System.Data.Common;
+
+namespace OBRIVIA
+{
+    /// <summary>
+    /// The application's settings, connection strings and data providers, read once from its config
+    /// file (Web.config or App.config). Read before any HTTP context exists: under Mono, System.Web
+    /// outside a hosted application replaces the config system with one that can't read App.config.
+    /// </summary>
+    public static class Config
+    {
+        public static AppSettingCollection AppSettings { get; } = new AppSettingCollection();
+
+        private static readonly Dictionary<string, ConnectionStringSettings> connectionStrings = new Dictionary<string, ConnectionStringSettings>(StringComparer.OrdinalIgnoreCase);
+        private static readonly DataTable providers;
+
+        static Config()
+        {
+            foreach (string key in ConfigurationManager.AppSettings.AllKeys)
+            {
+                AppSettings[key] = new KeyValueConfigurationElement(key, ConfigurationManager.AppSettings[key]);
+            }
+            foreach (ConnectionStringSettings settings in ConfigurationManager.ConnectionStrings)
+            {
+                connectionStrings[settings.Name] = settings;
+            }
+            providers = DbProviderFactories.GetFactoryClasses();
+        }
+
+        /// <summary>The connection string of that name, or null.</summary>
+        public static ConnectionStringSettings ConnectionString(string name)
+        {
+            return name != null && connectionStrings.TryGetValue(name, out var settings) ? settings : null;
+        }
+
+        /// <summary>The data provider registered under that invariant name.</summary>
+        public static DbProviderFactory GetFactory(string providerName)
+        {
+            foreach (DataRow provider in providers.Rows)
+            {
+                if (string.Equals((string)provider["InvariantName"], providerName, StringComparison.OrdinalIgnoreCase))
+                {
+                    return DbProviderFactories.GetFactory(provider);
+                }
+            }
+            return DbProviderFactories.GetFactory(providerName);
+        }
+    }
+
+    /// <summary>Settings by name; a name that is not set reads as an empty value.</summary>
+    public class AppSettingCollection : Dictionary<string, KeyValueConfigurationElement>
+    {
+        public AppSettingCollection() : base(StringComparer.OrdinalIgnoreCase) { }
+
+        public new KeyValueConfigurationElement this[string key]
+        {
+            get { return TryGetValue(key, out var value) ? value : new KeyValueConfigurationElement(key, null); }
+            set { base[key] = value; }
+        }
+
+        public bool Contains(string key) => ContainsKey(key);
+    }
+}

@@ -1,0 +1,47 @@
+using System;
+using System.Data;
+using OBRIVIA.Data;
+using OBRIVIA.Utilities.General;
+
+namespace OBRIVIA.Configuration.Tokens
+{
+    /// <summary>
+    /// A user's session on the application: the configuration database, the user's security
+    /// (loaded by user name) and the connections the user works with.
+    /// </summary>
+    [Serializable]
+    public class ConfToken
+    {
+        public const string ConfConnStringIdDefault = "ConfConnectionString";
+
+        public UserSecurity UserSecurity { get; private set; }
+        public string ConnStringId { get; private set; }
+        public string ConfConnString => UserSecurity.ConnectionStrings[ConnStringId].ConnString;
+        public eDBType ConfDBType => UserSecurity.ConnectionStrings[ConnStringId].DBType;
+
+        /// <summary>Opens the configuration database (the first connection given) and loads the user.</summary>
+        public ConfToken(UserConnectionCollection connections, string userName)
+        {
+            ConnStringId = ConfConnStringIdDefault;
+            foreach (string name in connections.Keys)
+            {
+                ConnStringId = name;
+                break;
+            }
+
+            var dm = new DataManager(connections[ConnStringId]);
+            DataTable user = dm.DataTable(
+                "select UserId, UserName, Email, Reference, IsAdministrator, IsDesigner, RoleId, RoleName, InterfaceName from sysUser where UserName = @UserName",
+                new BaseCollection { { "@UserName", userName } });
+            if (user == null)
+            {
+                throw dm.LastException;
+            }
+            if (user.Rows.Count == 0)
+            {
+                throw new UnauthorizedAccessException("Unknown user " + userName + ".");
+            }
+            UserSecurity = new UserSecurity(user.Rows[0], connections);
+        }
+    }
+}

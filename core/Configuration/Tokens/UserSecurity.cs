@@ -1,0 +1,56 @@
+using System;
+using System.Data;
+using OBRIVIA.Data;
+
+namespace OBRIVIA.Configuration.Tokens
+{
+    /// <summary>Who the user is and what the user may do, from the user's row of sysUser.</summary>
+    [Serializable]
+    public class UserSecurity
+    {
+        public int UserId { get; }
+        public string UserName { get; }
+        public string Email { get; }
+        public string Reference { get; }
+        public bool IsAdministrator { get; }
+        public bool IsDesigner { get; }
+        public int RoleId { get; }
+        public string RoleName { get; }
+        public UserProfile Profile { get; }
+        public UserConnectionCollection ConnectionStrings { get; }
+
+        public UserSecurity(DataRow user, UserConnectionCollection connections)
+        {
+            UserId = Convert.ToInt32(user["UserId"]);
+            UserName = Convert.ToString(user["UserName"]);
+            Email = Convert.ToString(user["Email"]);
+            Reference = Convert.ToString(user["Reference"]);
+            IsAdministrator = Convert.ToBoolean(user["IsAdministrator"]);
+            IsDesigner = Convert.ToBoolean(user["IsDesigner"]);
+            RoleId = user["RoleId"] == DBNull.Value ? 0 : Convert.ToInt32(user["RoleId"]);
+            RoleName = Convert.ToString(user["RoleName"]);
+            Profile = new UserProfile(Convert.ToString(user["InterfaceName"]));
+            ConnectionStrings = connections;
+        }
+    }
+
+    /// <summary>The user's profile: the interface (device layout) the user works in.</summary>
+    [Serializable]
+    public class UserProfile
+    {
+        private readonly UserInterface activeInterface;
+
+        public UserProfile(string interfaceName)
+        {
+            activeInterface = new UserInterface { InterfaceName = interfaceName };
+        }
+
+        public UserInterface ActiveInterface() => activeInterface;
+    }
+
+    [Serializable]
+    public class UserInterface
+    {
+        public string InterfaceName { get; set; }
+    }
+}

@@ -1,0 +1,231 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Data;
+using System.Data.Common;
+using OBRIVIA.Utilities.General;
+using OBRIVIA.Web;
+
+namespace OBRIVIA.Data
+{
+    /// <summary>
+    /// Runs SQL and stored procedures on one connection, opened through DbProviderFactories by the
+    /// connection's providerName. A failure is kept in LastException and the call returns false or null.
+    /// </summary>
+    public class DataManager
+    {
+        public Exception LastException { get; set; }
+        public UserConnection Connection { get; private set; }
+        public bool KeepOpen { get; set; }
+        public int Timeout { get; set; } = 30;
+        public eDBType Type => Connection.DBType;
+        public string ConnectString => Connection.ConnString;
+        public bool InTrans => transaction != null;
+
+        private readonly bool useContext;
+        private DbProviderFactory factory;
+        private DbConnection connection;
+        private DbTransaction transaction;
+
+        /// <summary>A data manager on the configuration database.</summary>
+        public DataManager() : this(GlobalVars.ConnStringConfig) { }
+
+        /// <summary>A data manager on a connection given by name (the user's or the config file's) or by its string.</summary>
+        public DataManager(string connStringId, bool useContext = false, string SQLContext = null, string PreSQLContext = null, string PostSQLContext = null)
+            : this(Resolve(connStringId), useContext, SQLContext, PreSQLContext, PostSQLContext) { }
+
+        public DataManager(string connString, eDBType dbType, bool useContext = false, string SQLContext = null, string PreSQLContext = null, string PostSQLContext = null)
+            : this(new UserConnection { ConnString = connString, DBType = dbType, ProviderName = Resolve(GlobalVars.ConnStringConfig).ProviderName }, useContext, SQLContext, PreSQLContext, PostSQLContext) { }
+
+        public DataManager(UserConnection userConnection, bool useContext = false, string SQLContext = null, string PreSQLContext = null, string PostSQLContext = null)
+        {
+            Connection = new UserConnection
+            {
+                ConnStringId = userConnection.ConnStringId,
+                ConnString = userConnection.ConnString,
+                ProviderName = userConnection.ProviderName,
+                DBType = userConnection.DBType,
+                SQLContext = SQLContext ?? userConnection.SQLContext,
+                PreSQLContext = PreSQLContext ?? userConnection.PreSQLContext,
+                PostSQLContext = PostSQLContext ?? userConnection.PostSQLContext
+            };
+            this.useContext = useContext;
+        }
+
+        private static UserConnection Resolve(string connStringId)
+        {
+            UserConnection found = null;
+            var userConnections = GlobalVars.ConfToken?.UserSecurity?.ConnectionStrings;
+            if (connStringId != null && userConnections != null)
+            {
+                userConnections.TryGetValue(connStringId, out found);
+            }
+            found = found ?? UserConnection.FromConfig(connStringId);
+            if (found == null)
+            {
+                // Not a name: a connection string, opened with the configuration database's provider.
+                found = new UserConnection { ConnString = connStringId, ProviderName = UserConnection.FromConfig(GlobalVars.ConnStringConfig)?.ProviderName };
+            }
+            return found;
+        }
+
+        private DbConnection Open()
+        {
+            if (connection == null)
+            {
+                factory = Config.GetFactory(Connection.ProviderName);
+                connection = factory.CreateConnection();
+                connection.ConnectionString = Connection.ConnString;
+                connection.Open();
+                if (useContext && !Util.IsBlank(Connection.SQLContext))
+                {
+                    Run(Connection.SQLContext, null, CommandType.Text, cmd => cmd.ExecuteNonQuery());
+                }
+            }
+            return connection;
+        }
+
+        private T Run<T>(string sql, object parameters, CommandType type, Func<DbCommand, T> action)
+        {
+            using (DbCommand command = Open().CreateCommand())
+            {
+                command.CommandText = sql;
+                command.CommandType = type;
+                command.CommandTimeout = Timeout;
+                command.Transaction = transaction;
+                AddParameters(command, parameters);
+                return action(command);
+            }
+        }
+
+        /// <summary>Copies name, value and type of each given parameter into the provider's own.</summary>
+        private void AddParameters(DbCommand command, object parameters)
+        {
+            if (parameters is IDictionary<string, object> named)
+            {
+                foreach (var pair in named)
+                {
+                    DbParameter parameter = command.CreateParameter();
+                    parameter.ParameterName = pair.Key;
+                    parameter.Value = pair.Value ?? DBNull.Value;
+                    command.Parameters.Add(parameter);
+                }
+            }
+            else if (parameters is IEnumerable list)
+            {
+                foreach (DbParameter given in list)
+                {
+                    DbParameter parameter = command.CreateParameter();
+                    parameter.ParameterName = given.ParameterName;
+                    parameter.Value = given.Value ?? DBNull.Value;
+                    parameter.Direction = given.Direction;
+                    if (given.Value != null && given.Value != DBNull.Value && !(given.Value is DataTable))
+                    {
+                        parameter.DbType = given.DbType;
+                    }
+                    command.Parameters.Add(parameter);
+                }
+            }
+        }
+
+        private T Try<T>(Func<T> action, T failed)
+        {
+            try
+            {
+                LastException = null;
+                return action();
+            }
+            catch (Exception e)
+            {
+                LastException = e;
+                return failed;
+            }
+            finally
+            {
+                if (!KeepOpen && transaction == null)
+                {
+                    Close();
+                }
+            }
+        }
+
+        private DataTable Fill(DbCommand command)
+        {
+            var table = new DataTable();
+            using (DbDataReader reader = command.ExecuteReader())
+            {
+                table.Load(reader);
+            }
+            return table;
+        }
+
+        public bool ExecuteSql(string sql, object parameters = null)
+        {
+            return Try(() => { Run(sql, parameters, CommandType.Text, cmd => cmd.ExecuteNonQuery()); return true; }, false);
+        }
+
+        public object GetValue(string sql, object parameters = null)
+        {
+            return Try(() => Run(sql, parameters, CommandType.Text, cmd => cmd.ExecuteScalar()), null);
+        }
+
+        public DataTable DataTable(string sql, object parameters = null)
+        {
+            return Try(() => Run(sql, parameters, CommandType.Text, Fill), null);
+        }
+
+        public DataSet DataSet(string sql, object parameters = null)
+        {
+            return Try(() =>
+            {
+                var set = new DataSet();
+                set.Tables.Add(Run(sql, parameters, CommandType.Text, Fill));
+                return set;
+            }, null);
+        }
+
+        public bool ExecuteStored(string procedureName, object parameters = null)
+        {
+            return Try(() => { Run(procedureName, parameters, CommandType.StoredProcedure, cmd => cmd.ExecuteNonQuery()); return true; }, false);
+        }
+
+        public bool ExecuteStoredResult(string procedureName, object parameters, ref DataTable result)
+        {
+            DataTable table = Try(() => Run(procedureName, parameters, CommandType.StoredProcedure, Fill), null);
+            if (table == null)
+            {
+                return false;
+            }
+            result = table;
+            return true;
+        }
+
+        public void BeginTrans()
+        {
+            transaction = Open().BeginTransaction();
+        }
+
+        public void CommitTrans()
+        {
+            transaction?.Commit();
+            transaction = null;
+        }
+
+        public void RollbackTrans()
+        {
+            transaction?.Rollback();
+            transaction = null;
+        }
+
+        public void Close()
+        {
+            if (connection != null)
+            {
+                transaction?.Rollback();
+                transaction = null;
+                connection.Dispose();
+                connection = null;
+            }
+        }
+    }
+}

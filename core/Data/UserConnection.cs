@@ -1,0 +1,45 @@
+using System;
+using System.Collections.Generic;
+using System.Configuration;
+
+namespace OBRIVIA.Data
+{
+    public enum eDBType { MSSQLServer, SQLServer = MSSQLServer, MSSQL = MSSQLServer, postgre }
+
+    /// <summary>A connection a user works with: its string, provider and the SQL run around each session.</summary>
+    public class UserConnection
+    {
+        public string ConnStringId { get; set; }
+        public string ConnString { get; set; }
+        public string ProviderName { get; set; }
+        public eDBType DBType { get; set; } = eDBType.MSSQLServer;
+        public string SQLContext { get; set; }
+        public string PreSQLContext { get; set; }
+        public string PostSQLContext { get; set; }
+
+        /// <summary>The connection of that name in the application's config file, or null.</summary>
+        public static UserConnection FromConfig(string name)
+        {
+            ConnectionStringSettings settings = Config.ConnectionString(name);
+            if (settings == null)
+            {
+                return null;
+            }
+            return new UserConnection { ConnStringId = name, ConnString = settings.ConnectionString, ProviderName = settings.ProviderName };
+        }
+    }
+
+    /// <summary>Connections by name, as the config file names them.</summary>
+    public class UserConnectionCollection : Dictionary<string, UserConnection>
+    {
+        public UserConnectionCollection() : base(StringComparer.OrdinalIgnoreCase) { }
+
+        public UserConnectionCollection(params string[] connectionNames) : this()
+        {
+            foreach (string name in connectionNames)
+            {
+                this[name] = UserConnection.FromConfig(name) ?? throw new ConfigurationErrorsException("Connection string " + name + " is not configured.");
+            }
+        }
+    }
+}

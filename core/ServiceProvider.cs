@@ -1,0 +1,33 @@
+using System;
+using System.Collections.Generic;
+
+namespace OBRIVIA
+{
+    /// <summary>The services the host registers at start (ICurrent, ISignalRProvider, ...).</summary>
+    public class ServiceProvider : IServiceProvider
+    {
+        public static ServiceProvider Provider { get; } = new ServiceProvider();
+
+        private readonly Dictionary<Type, object> services = new Dictionary<Type, object>();
+
+        public void AddService(Type serviceType, object service)
+        {
+            lock (services) { services[serviceType] = service; }
+        }
+
+        public object GetService(Type serviceType)
+        {
+            lock (services) { return services.TryGetValue(serviceType, out var service) ? service : null; }
+        }
+    }
+
+    /// <summary>The current request as the processes see it.</summary>
+    public interface ICurrent
+    {
+        string MapPath(string path);
+        string BaseUrl { get; }
+        string FullUrl { get; }
+        bool IsMockContext { get; }
+        object LGetValue(string key);
+    }
+}

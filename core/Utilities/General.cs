@@ -1,0 +1,45 @@
+using System;
+using System.Collections.Generic;
+
+namespace OBRIVIA.Utilities.General
+{
+    /// <summary>Named values (parameters, a row): names are compared without case.</summary>
+    [Serializable]
+    public class BaseCollection : Dictionary<string, object>
+    {
+        public BaseCollection() : base(StringComparer.OrdinalIgnoreCase) { }
+
+        protected BaseCollection(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) { }
+    }
+
+    /// <summary>A name and its value, as the UI and processes pass them.</summary>
+    [Serializable]
+    public class KeyValuePairs
+    {
+        public string Key { get; set; }
+        public object Value { get; set; }
+
+        public KeyValuePairs() { }
+
+        public KeyValuePairs(string key, object value)
+        {
+            Key = key;
+            Value = value;
+        }
+    }
+
+    public static class Util
+    {
+        /// <summary>True for null, DBNull and a string of white space only.</summary>
+        public static bool IsBlank(object value)
+        {
+            return value == null || value == DBNull.Value || (value is string text && text.Trim().Length == 0);
+        }
+    }
+
+    public static class TypeExtensions
+    {
+        /// <summary>The namespace and name of a class, as error logs name their source.</summary>
+        public static string NameSpace(this Type type) => type.FullName;
+    }
+}

@@ -1,0 +1,51 @@
+using System.Security.Principal;
+using System.Web;
+using OBRIVIA.Configuration.Tokens;
+
+namespace OBRIVIA.Web
+{
+    /// <summary>The values of the current session.</summary>
+    public static class GlobalVars
+    {
+        /// <summary>The name of the configuration database's connection.</summary>
+        public static string ConnStringConfig => ConfToken?.ConnStringId ?? ConfToken.ConfConnStringIdDefault;
+
+        /// <summary>The token of the current session, or null when no one is logged in.</summary>
+        public static ConfToken ConfToken => MySession.Contains("ConfToken") ? (ConfToken)MySession.Get("ConfToken") : null;
+
+        public static void SetConfToken(ConfToken confToken)
+        {
+            MySession.Set("ConfToken", confToken);
+        }
+    }
+
+    /// <summary>The ASP.NET session of HttpContext.Current.</summary>
+    public static class MySession
+    {
+        public static bool Contains(string key) => HttpContext.Current?.Session?[key] != null;
+
+        public static object Get(string key) => HttpContext.Current?.Session?[key];
+
+        public static void Set(string key, object value)
+        {
+            HttpContext.Current.Session[key] = value;
+        }
+
+        public static void Clear()
+        {
+            HttpContext.Current?.Session?.Clear();
+        }
+    }
+
+    /// <summary>Puts a context in place of HttpContext.Current outside a request.</summary>
+    public static class HttpContextManager
+    {
+        public static HttpContext Current => HttpContext.Current;
+
+        public static void SetCurrentContext(HttpContext context, string userName)
+        {
+            context.User = new GenericPrincipal(new GenericIdentity(userName ?? string.Empty), new string[0]);
+            HttpContext.Current = context;
+        }
+    }
+}

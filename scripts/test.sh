@@ -1,0 +1,23 @@
+#!/bin/bash
+# Installs what a new machine lacks (Debian's Mono, PostgreSQL), brings the database up, builds
+# everything and runs every test project under Mono. Its last line is "N passed, N failed".
+set -e
+cd "$(dirname "$0")/.."
+
+if ! command -v mono >/dev/null; then
+    apt-get update
+    DEBIAN_FRONTEND=noninteractive apt-get install -y mono-complete
+fi
+bash scripts/db.sh
+dotnet build OBRIVIA.slnx -v q -nologo
+
+passed=0; failed=0; status=0
+for exe in bin/OBRIVIA.Tests/OBRIVIA.Tests.exe bin/BrireZaUnitTest/BrireZaUnitTest.exe; do
+    # Exit code 8 is "no test ran": 001's project holds no file of the build yet.
+    out=$(cd "$(dirname "$exe")" && mono "$(basename "$exe")" --ignore-exit-code 8 2>&1) || status=1
+    echo "$out"
+    passed=$((passed + $(echo "$out" | sed -n 's/^ *succeeded: *//p' | tail -1)))
+    failed=$((failed + $(echo "$out" | sed -n 's/^ *failed: *//p' | tail -1)))
+done
+echo "$passed passed, $failed failed"
+exit $status

@@ -1,0 +1,210 @@
+// Stand-in for SQL Server: a command that runs on PostgreSQL through Npgsql.
+// What it adapts (anything else is passed to PostgreSQL unchanged):
+//  - CommandType.StoredProcedure "N" -> SELECT * FROM N(p1 => @p1, ...), names without '@'; Output,
+//    InputOutput and ReturnValue parameters are left out of the call and, when the function returns
+//    a single row, filled from the columns of the same name (ExecuteNonQuery, ExecuteScalar).
+//    String values go untyped, so PostgreSQL converts them to the function's argument types.
+//  - a DataTable value (table-valued parameter) -> jsonb: [{"Column": value, ...}, ...].
+//  - a function returning void gives an empty reader (no columns, no rows).
+//  - null / DBNull -> untyped NULL; a DbType the caller set -> the Npgsql type for it.
+//  - text: [name] -> name (or "name" if not a plain identifier); SELECT TOP n ... -> SELECT ... LIMIT n
+//    (single SELECT only); DELETE t WHERE -> DELETE FROM t WHERE; EXEC N @a = x, @b -> SELECT * FROM N(a => x, @b).
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Data.Common;
+using System.Globalization;
+using System.Linq;
+using System.Text;
+using System.Text.RegularExpressions;
+using Npgsql;
+using NpgsqlTypes;
+
+namespace OBRIVIA.Stubs.SqlServer
+{
+    public sealed class SqlServerStandInCommand : DbCommand
+    {
+        readonly SqlServerStandInParameterCollection parameters = new SqlServerStandInParameterCollection();
+        NpgsqlCommand running;
+
+        public override string CommandText { get; set; } = "";
+        public override int CommandTimeout { get; set; } = 30;
+        public override CommandType CommandType { get; set; } = CommandType.Text;
+        public override bool DesignTimeVisible { get; set; }
+        public override UpdateRowSource UpdatedRowSource { get; set; }
+        protected override DbConnection DbConnection { get; set; }
+        protected override DbTransaction DbTransaction { get; set; }
+        protected override DbParameterCollection DbParameterCollection => parameters;
+
+        protected override DbParameter CreateDbParameter() => new SqlServerStandInParameter();
+        public override void Cancel() => running?.Cancel();
+        public override void Prepare() { }
+
+        public override int ExecuteNonQuery()
+        {
+            using (var cmd = Build())
+            {
+                if (!Outputs.Any()) return cmd.ExecuteNonQuery();
+                using (var reader = cmd.ExecuteReader())
+                {
+                    ReadOutputs(reader);
+                    reader.Close();
+                    return reader.RecordsAffected;
+                }
+            }
+        }
+
+        public override object ExecuteScalar()
+        {
+            using (var cmd = Build())
+            {
+                if (!Outputs.Any()) return cmd.ExecuteScalar();
+                using (var reader = cmd.ExecuteReader()) return ReadOutputs(reader);
+            }
+        }
+
+        // A function returning void gives one row of one void column; callers get no result set instead.
+        protected override DbDataReader ExecuteDbDataReader(CommandBehavior behavior)
+        {
+            var reader = Build().ExecuteReader(behavior);
+            if (reader.FieldCount != 1 || reader.GetDataTypeName(0) != "void") return reader;
+            reader.Close();
+            return new DataTable().CreateDataReader();
+        }
+
+        IEnumerable<DbParameter> Outputs => CommandType == CommandType.StoredProcedure
+            ? parameters.Items.Where(p => p.Direction != ParameterDirection.Input) : Enumerable.Empty<DbParameter>();
+
+        // Copies the columns of a single returned row into the output parameters of the same name; gives the first value.
+        object ReadOutputs(DbDataReader reader)
+        {
+            if (!reader.Read()) return null;
+            var row = new object[reader.FieldCount];
+            reader.GetValues(row);
+            if (!reader.Read())
+                foreach (var p in Outputs)
+                    for (int i = 0; i < row.Length; i++)
+                        if (string.Equals(reader.GetName(i), Bare(p.ParameterName), StringComparison.OrdinalIgnoreCase)) p.Value = row[i];
+            return row.Length > 0 ? row[0] : null;
+        }
+
+        NpgsqlCommand Build()
+        {
+            var connection = (SqlServerStandInConnection)DbConnection ?? throw new InvalidOperationException("Connection property has not been initialized.");
+            var cmd = new NpgsqlCommand { Connection = connection.Inner, CommandTimeout = CommandTimeout };
+            if (DbTransaction is SqlServerStandInTransaction t) cmd.Transaction = t.Inner;
+            bool procedure = CommandType == CommandType.StoredProcedure;
+            var inputs = parameters.Items.Where(p => !procedure || p.Direction == ParameterDirection.Input).ToList();
+            cmd.CommandText = procedure
+                ? "SELECT * FROM " + Brackets(CommandText.Trim()) + "(" + string.Join(", ", inputs.Select(p => Bare(p.ParameterName) + " => @" + Bare(p.ParameterName))) + ")"
+                : AdaptText(CommandText);
+            foreach (var p in inputs) cmd.Parameters.Add(ToNpgsql(p, procedure));
+            running = cmd;
+            return cmd;
+        }
+
+        static string Bare(string name) => (name ?? "").TrimStart('@');
+
+        static NpgsqlParameter ToNpgsql(DbParameter p, bool procedure)
+        {
+            var n = new NpgsqlParameter { ParameterName = Bare(p.ParameterName), Value = p.Value ?? DBNull.Value };
+            bool explicitType = p is SqlServerStandInParameter s ? s.ExplicitDbType.HasValue : true;
+            if (p.Value is DataTable table) { n.NpgsqlDbType = NpgsqlDbType.Jsonb; n.Value = ToJson(table); }
+            else if (p.Value == null || p.Value is DBNull) { }
+            else if (p.Value is string)
+            {
+                if (procedure || (explicitType && !IsText(p.DbType))) n.NpgsqlDbType = NpgsqlDbType.Unknown;
+            }
+            else if (explicitType && p.DbType != DbType.Object) n.DbType = p.DbType;
+            return n;
+        }
+
+        static bool IsText(DbType t) => t == DbType.String || t == DbType.AnsiString || t == DbType.StringFixedLength || t == DbType.AnsiStringFixedLength || t == DbType.Xml;
+
+        static string ToJson(DataTable table)
+        {
+            var sb = new StringBuilder("[");
+            foreach (DataRow row in table.Rows)
+            {
+                if (sb.Length > 1) sb.Append(',');
+                sb.Append('{');
+                foreach (DataColumn c in table.Columns)
+                {
+                    if (c.Ordinal > 0) sb.Append(',');
+                    sb.Append(Quote(c.ColumnName)).Append(':').Append(JsonValue(row[c]));
+                }
+                sb.Append('}');
+            }
+            return sb.Append(']').ToString();
+        }
+
+        static string JsonValue(object v)
+        {
+            switch (v)
+            {
+                case null: case DBNull _: return "null";
+                case bool b: return b ? "true" : "false";
+                case DateTime d: return Quote(d.ToString("yyyy-MM-ddTHH:mm:ss.fff", CultureInfo.InvariantCulture));
+                case byte _: case short _: case int _: case long _: case decimal _: case double _: case float _:
+                    return Convert.ToString(v, CultureInfo.InvariantCulture);
+                default: return Quote(Convert.ToString(v, CultureInfo.InvariantCulture));
+            }
+        }
+
+        static string Quote(string s)
+        {
+            var sb = new StringBuilder("\"");
+            foreach (char ch in s)
+            {
+                if (ch == '"' || ch == '\\') sb.Append('\\').Append(ch);
+                else if (ch < ' ') sb.Append("\\u").Append(((int)ch).ToString("x4"));
+                else sb.Append(ch);
+            }
+            return sb.Append('"').ToString();
+        }
+
+        // ---- T-SQL text forms (string literals are left alone) ----
+        static readonly Regex bracketRx = new Regex(@"'(?:[^']|'')*'|\[([^\]]*)\]");
+        static readonly Regex identRx = new Regex(@"^[A-Za-z_][A-Za-z0-9_]*$");
+        static readonly Regex deleteRx = new Regex(@"\bDELETE\s+(?!FROM\b)([\w.""]+)(?=\s+WHERE\b|\s*;|\s*$)", RegexOptions.IgnoreCase);
+        static readonly Regex topRx = new Regex(@"^\s*SELECT\s+TOP\s*(?:\(\s*)?(\d+|@\w+)(?:\s*\))?\s+(.*?)\s*;?\s*$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
+        static readonly Regex execRx = new Regex(@"^\s*EXEC(?:UTE)?\s+([\w.""]+)\s*(.*?)\s*;?\s*$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
+        static readonly Regex argRx = new Regex(@"'(?:[^']|'')*'|[^,']+");
+        static readonly Regex namedArgRx = new Regex(@"^\s*@(\w+)\s*=\s*(.*?)\s*$", RegexOptions.Singleline);
+
+        internal static string AdaptText(string sql)
+        {
+            sql = Brackets(sql ?? "");
+            sql = deleteRx.Replace(sql, "DELETE FROM $1");
+            var top = topRx.Match(sql);
+            if (top.Success && Regex.Matches(sql, @"\bSELECT\b", RegexOptions.IgnoreCase).Count == 1)
+                sql = "SELECT " + top.Groups[2].Value + " LIMIT " + top.Groups[1].Value;
+            var exec = execRx.Match(sql);
+            if (exec.Success)
+                sql = "SELECT * FROM " + exec.Groups[1].Value + "(" + string.Join(", ", SplitArgs(exec.Groups[2].Value).Select(a =>
+                {
+                    var named = namedArgRx.Match(a);
+                    return named.Success ? named.Groups[1].Value + " => " + named.Groups[2].Value : a.Trim();
+                })) + ")";
+            return sql;
+        }
+
+        // Splits on commas outside string literals.
+        static IEnumerable<string> SplitArgs(string args)
+        {
+            var parts = new List<string>();
+            var current = new StringBuilder();
+            foreach (Match m in argRx.Matches(args))
+            {
+                current.Append(m.Value);
+                int end = m.Index + m.Length;
+                if (end < args.Length && args[end] == ',') { parts.Add(current.ToString()); current.Clear(); }
+            }
+            if (current.ToString().Trim().Length > 0) parts.Add(current.ToString());
+            return parts;
+        }
+
+        static string Brackets(string sql) => bracketRx.Replace(sql, m =>
+            !m.Groups[1].Success ? m.Value : identRx.IsMatch(m.Groups[1].Value) ? m.Groups[1].Value : "\"" + m.Groups[1].Value.Replace("\"", "\"\"") + "\"");
+    }
+}
