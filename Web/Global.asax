@@ -1,0 +1,1 @@
+<%@ Application Inherits="OBRIVIA.WebStart.Global" Language="C#" %>

@@ -1,0 +1,28 @@
+using System;
+using System.Runtime.CompilerServices;
+using System.Web;
+using System.Web.Hosting;
+
+namespace OBRIVIA.WebStart
+{
+    public class Global : HttpApplication
+    {
+        protected void Application_Start(object sender, EventArgs e)
+        {
+            RuntimeHelpers.RunClassConstructor(typeof(Config).TypeHandle);
+            ServiceProvider.Provider.AddService(typeof(ICurrent), new Current());
+        }
+    }
+
+    /// <summary>The current request of HttpContext.Current.</summary>
+    public class Current : ICurrent
+    {
+        static HttpRequest Request => HttpContext.Current.Request;
+
+        public string MapPath(string path) => HostingEnvironment.MapPath(path);
+        public string BaseUrl => Request.Url.GetLeftPart(UriPartial.Authority) + Request.ApplicationPath.TrimEnd('/') + "/";
+        public string FullUrl => Request.Url.AbsoluteUri;
+        public bool IsMockContext => false;
+        public object LGetValue(string key) => HttpContext.Current.Session?[key] ?? Request[key];
+    }
+}
