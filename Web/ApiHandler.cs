@@ -10,6 +10,8 @@ using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
+using OBRIVIA.Objects;
+using OBRIVIA.Processing;
 using OBRIVIA.Web;
 
 namespace OBRIVIA.WebStart
@@ -50,7 +52,14 @@ namespace OBRIVIA.WebStart
 
         static bool LogIn(string userName)
         {
-            GlobalVars.SetConfToken(new ConfToken(new UserConnectionCollection("ConfConnectionString", "DataConnectionString"), userName));
+            var confToken = new ConfToken(new UserConnectionCollection("ConfConnectionString", "DataConnectionString"), userName);
+            if (!Utilities.General.Util.IsBlank(Config.AppSettings["AfterLoginProcess"].Value))
+            {
+                var result = new ProcessManager(Config.AppSettings["AfterLoginProcess"].Value, confToken)
+                    .run(new EntityObject("sysUser", $"UserName='{userName.Replace("'", "''")}'", confToken), true);
+                if (!result.Success) throw result.LastException;
+            }
+            GlobalVars.SetConfToken(confToken);
             return true;
         }
 

@@ -9,6 +9,7 @@ if ! command -v mono >/dev/null; then
     DEBIAN_FRONTEND=noninteractive apt-get install -y mono-complete
 fi
 bash scripts/db.sh
+PGPASSWORD=obrivia psql -v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U obrivia -d obrivia -f tests/test_data.sql
 dotnet build OBRIVIA.slnx -v q -nologo
 
 passed=0; failed=0; status=0

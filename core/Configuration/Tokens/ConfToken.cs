@@ -1,6 +1,7 @@
 using System;
 using System.Data;
 using OBRIVIA.Data;
+using OBRIVIA.Objects.Settings;
 using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Configuration.Tokens
@@ -18,6 +19,7 @@ namespace OBRIVIA.Configuration.Tokens
         public string ConnStringId { get; private set; }
         public string ConfConnString => UserSecurity.ConnectionStrings[ConnStringId].ConnString;
         public eDBType ConfDBType => UserSecurity.ConnectionStrings[ConnStringId].DBType;
+        public ObjectSettingsCollection ObjectsConfiguration { get; }
 
         /// <summary>Opens the configuration database (the first connection given) and loads the user.</summary>
         public ConfToken(UserConnectionCollection connections, string userName)
@@ -42,6 +44,13 @@ namespace OBRIVIA.Configuration.Tokens
                 throw new UnauthorizedAccessException("Unknown user " + userName + ".");
             }
             UserSecurity = new UserSecurity(user.Rows[0], connections);
+            ObjectsConfiguration = new ObjectSettingsCollection(this);
+        }
+
+        /// <summary>A data manager on the user's connection of that name, or on the config file's.</summary>
+        public DataManager GetDataManager(string connStringId)
+        {
+            return new DataManager(UserSecurity.ConnectionStrings.TryGetValue(connStringId, out UserConnection connection) ? connection : UserConnection.FromConfig(connStringId));
         }
     }
 }

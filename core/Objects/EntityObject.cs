@@ -1,0 +1,215 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Globalization;
+using System.Linq;
+using OBRIVIA.Configuration.Tokens;
+using OBRIVIA.Data;
+using OBRIVIA.Exceptions;
+using OBRIVIA.Objects.Settings;
+using OBRIVIA.Utilities.General;
+using static OBRIVIA.Objects.Settings.ObjectSettings;
+
+namespace OBRIVIA.Objects
+{
+    /// <summary>
+    /// One row of a configured object: the row that matches the given filter, or a new one. Its columns
+    /// are read and set by name; Insert, Update and Delete build parameterised SQL on the object's table.
+    /// </summary>
+    public class EntityObject : IEntity
+    {
+        private DataSet data;
+
+        public ObjectSettings Configuration { get; }
+        public ConfToken ConfToken { get; }
+        public DataManager DataManager { get; }
+        public string Where { get; private set; }
+        public bool UseTransactions { get; set; } = true;
+        public Exception LastException { get; set; }
+
+        public string ObjectName => Configuration.ObjectName;
+        public string Name => ObjectName;
+        public string TableName => Configuration.TableName;
+        public bool IsNew => Row.RowState == DataRowState.Added;
+        public bool CanInsert => Configuration.CanInsert;
+        public bool CanUpdate => Configuration.CanUpdate;
+        public bool CanDelete => Configuration.CanDelete;
+
+        private DataRow Row => data.Tables[0].Rows[0];
+
+        /// <summary>A new row of the object.</summary>
+        public EntityObject(string objectName, ConfToken confToken, DataManager dataManager = null)
+            : this(objectName, null, confToken, dataManager) { }
+
+        /// <summary>The row that matches where (a SQL filter on the object's table), or a new row if none does.</summary>
+        public EntityObject(string objectName, string where, ConfToken confToken, DataManager dataManager = null)
+        {
+            ConfToken = confToken;
+            Configuration = confToken.ObjectsConfiguration[objectName];
+            DataManager = dataManager ?? confToken.GetDataManager(Configuration.ConnStringId);
+            Where = where;
+            data = new DataSet();
+            data.Tables.Add(Select(this, where ?? "1 = 0"));
+            if (data.Tables[0].Rows.Count == 0)
+            {
+                data.Tables[0].Rows.Add(data.Tables[0].NewRow());
+            }
+        }
+
+        internal EntityObject(EntityCollection collection, DataRow row)
+        {
+            ConfToken = collection.ConfToken;
+            Configuration = collection.Configuration;
+            DataManager = collection.DataManager;
+            data = new DataSet();
+            data.Tables.Add(row.Table.Clone());
+            data.Tables[0].ImportRow(row);
+            Where = KeyWhereString;
+        }
+
+        /// <summary>The rows of the object's table that match where, every column free to be set.</summary>
+        internal static DataTable Select(IEntity entity, string where)
+        {
+            var settings = entity.ConfToken.ObjectsConfiguration[entity.ObjectName];
+            DataTable table = entity.DataManager.DataTable("select * from " + settings.TableName + (where == null ? "" : " where " + where))
+                ?? throw entity.DataManager.LastException;
+            table.PrimaryKey = null;
+            table.Constraints.Clear();
+            foreach (DataColumn column in table.Columns)
+            {
+                column.ReadOnly = false;
+                column.AllowDBNull = true;
+                column.AutoIncrement = false;
+                column.MaxLength = -1;
+            }
+            table.AcceptChanges();
+            return table;
+        }
+
+        /// <summary>A column's value (DBNull when empty); null is stored as DBNull.</summary>
+        public object this[string columnName]
+        {
+            get => Row[columnName];
+            set => Row[columnName] = value ?? DBNull.Value;
+        }
+
+        /// <summary>The row as loaded (Original) and as set (Current) in its first table.</summary>
+        public DataSet GetData() => data;
+
+        /// <summary>A SQL filter on the row's key, e.g. "sysTestItem.ItemId = 5".</summary>
+        public string KeyWhereString => string.Join(" and ", Configuration.KeyFields.Select(key => TableName + "." + key + " = " + Literal(Row[key])));
+
+        private static string Literal(object value)
+        {
+            switch (value)
+            {
+                case DBNull _: return "null";
+                case DateTime date: return "'" + date.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture) + "'";
+                case string _:
+                case bool _:
+                case Guid _: return "'" + value.ToString().Replace("'", "''") + "'";
+                default: return Convert.ToString(value, CultureInfo.InvariantCulture);
+            }
+        }
+
+        public bool Insert(bool closeConnection = true, string lastProcessName = null, string lastAfterProcessName = null, bool runProcesses = true)
+            => InsertProcess(TableName);
+
+        public bool Update(bool closeConnection = true, string lastProcessName = null, string lastAfterProcessName = null)
+            => UpdateProcess();
+
+        public bool Delete(bool closeConnection = true, string lastProcessName = null, string lastAfterProcessName = null)
+            => DeleteProcess(TableName);
+
+        /// <summary>Inserts the row's non-empty columns into tableName; an identity key then holds its new value.</summary>
+        public bool InsertProcess(string tableName, eUpdateType updateType = eUpdateType.Standard, string caller = null)
+        {
+            return Run(CanInsert, "insert", () =>
+            {
+                var values = new BaseCollection();
+                var columns = new List<string>();
+                foreach (DataColumn column in Row.Table.Columns)
+                {
+                    if (Row[column] != DBNull.Value && !column.ColumnName.Equals(Configuration.IdentityField, StringComparison.OrdinalIgnoreCase))
+                    {
+                        columns.Add(column.ColumnName);
+                        values.Add("@p" + values.Count, Row[column]);
+                    }
+                }
+                string sql = "insert into " + tableName + " (" + string.Join(", ", columns) + ") values (" + string.Join(", ", values.Keys) + ")";
+                if (Configuration.IdentityField == null)
+                {
+                    return DataManager.ExecuteSql(sql, values);
+                }
+                object identity = DataManager.GetValue(sql + "; select scope_identity()", values);
+                if (identity == null)
+                {
+                    return false;
+                }
+                Row[Configuration.IdentityField] = identity;
+                return true;
+            });
+        }
+
+        /// <summary>Updates the columns changed since the row was read; a new row is inserted.</summary>
+        public bool UpdateProcess(eUpdateType updateType = eUpdateType.Standard, string caller = null)
+        {
+            if (IsNew)
+            {
+                return InsertProcess(TableName, updateType, caller);
+            }
+            return Run(CanUpdate, "update", () =>
+            {
+                var values = new BaseCollection();
+                var sets = new List<string>();
+                foreach (DataColumn column in Row.Table.Columns)
+                {
+                    if (!Equals(Row[column, DataRowVersion.Original], Row[column]))
+                    {
+                        sets.Add(column.ColumnName + " = @p" + values.Count);
+                        values.Add("@p" + values.Count, Row[column]);
+                    }
+                }
+                return sets.Count == 0 || DataManager.ExecuteSql("update " + TableName + " set " + string.Join(", ", sets) + KeyFilter(values), values);
+            });
+        }
+
+        public bool DeleteProcess(string tableName, eUpdateType updateType = eUpdateType.Standard, string caller = null)
+        {
+            return Run(CanDelete, "delete", () =>
+            {
+                var values = new BaseCollection();
+                return DataManager.ExecuteSql("delete from " + tableName + KeyFilter(values), values);
+            });
+        }
+
+        private string KeyFilter(BaseCollection values)
+        {
+            var keys = new List<string>();
+            foreach (string key in Configuration.KeyFields)
+            {
+                keys.Add(key + " = @k" + keys.Count);
+                values.Add("@k" + (keys.Count - 1), Row[key, IsNew ? DataRowVersion.Current : DataRowVersion.Original]);
+            }
+            return " where " + string.Join(" and ", keys);
+        }
+
+        private bool Run(bool allowed, string action, Func<bool> statement)
+        {
+            LastException = null;
+            if (!allowed)
+            {
+                LastException = new LocalizedException("The user " + ConfToken.UserSecurity.UserName + " may not " + action + " " + ObjectName + ".");
+                return false;
+            }
+            if (!statement())
+            {
+                LastException = DataManager.LastException;
+                return false;
+            }
+            data.AcceptChanges();
+            Where = KeyWhereString;
+            return true;
+        }
+    }
+}

@@ -1,0 +1,109 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using OBRIVIA.Configuration.Tokens;
+using OBRIVIA.Data;
+using OBRIVIA.Exceptions;
+using OBRIVIA.Utilities.General;
+
+namespace OBRIVIA.Objects.Settings
+{
+    /// <summary>An object's row of sysObject, its properties and the rights of the token's user on it.</summary>
+    [Serializable]
+    public class ObjectSettings
+    {
+        public enum eUpdateType { Standard, ERPStoredProcedure }
+
+        public string ObjectName { get; }
+        public string TableName { get; }
+        public string[] KeyFields { get; }
+        public string IdentityField { get; }
+        public string ConnStringId { get; }
+        public ObjectPropertyCollection Properties { get; } = new ObjectPropertyCollection();
+        public bool CanInsert { get; }
+        public bool CanUpdate { get; }
+        public bool CanDelete { get; }
+
+        public ObjectSettings(string objectName, ConfToken confToken)
+        {
+            DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
+            var name = new BaseCollection { { "@ObjectName", objectName } };
+            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId from sysObject where ObjectName = @ObjectName", name)
+                ?? throw dm.LastException;
+            if (obj.Rows.Count == 0)
+            {
+                throw new LocalizedException("Object " + objectName + " is not configured.");
+            }
+            DataRow row = obj.Rows[0];
+            ObjectName = (string)row["ObjectName"];
+            TableName = (string)row["TableName"];
+            KeyFields = ((string)row["KeyFields"]).Replace(" ", "").Split(',');
+            IdentityField = row["IdentityField"] as string;
+            ConnStringId = (string)row["ConnStringId"];
+
+            foreach (DataRow property in dm.DataTable("select PropertyName, DataType from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
+            {
+                Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"]) { DataType = (string)property["DataType"] });
+            }
+
+            name.Add("@RoleId", confToken.UserSecurity.RoleId);
+            DataTable rights = dm.DataTable("select CanInsert, CanUpdate, CanDelete from sysObjectRight where ObjectName = @ObjectName and RoleId = @RoleId", name);
+            bool admin = confToken.UserSecurity.IsAdministrator, granted = rights.Rows.Count > 0;
+            CanInsert = admin || granted && (bool)rights.Rows[0]["CanInsert"];
+            CanUpdate = admin || granted && (bool)rights.Rows[0]["CanUpdate"];
+            CanDelete = admin || granted && (bool)rights.Rows[0]["CanDelete"];
+        }
+    }
+
+    /// <summary>A property of an object (a row of sysObjectProperty) or a parameter of a process.</summary>
+    [Serializable]
+    public class ObjectProperty
+    {
+        public string Name { get; set; }
+        public string DataType { get; set; } = "string";
+        public bool DetachedFromDB { get; set; }
+
+        public ObjectProperty() { }
+
+        public ObjectProperty(string name)
+        {
+            Name = name;
+        }
+    }
+
+    [Serializable]
+    public class ObjectPropertyCollection : Dictionary<string, ObjectProperty>
+    {
+        public ObjectPropertyCollection() : base(StringComparer.OrdinalIgnoreCase) { }
+
+        protected ObjectPropertyCollection(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) { }
+    }
+
+    /// <summary>The settings of the objects a token has used, each loaded on first use.</summary>
+    [Serializable]
+    public class ObjectSettingsCollection
+    {
+        private readonly Dictionary<string, ObjectSettings> loaded = new Dictionary<string, ObjectSettings>(StringComparer.OrdinalIgnoreCase);
+        private readonly ConfToken confToken;
+
+        public ObjectSettingsCollection(ConfToken confToken)
+        {
+            this.confToken = confToken;
+        }
+
+        public ObjectSettings this[string objectName]
+        {
+            get
+            {
+                lock (loaded)
+                {
+                    if (!loaded.TryGetValue(objectName, out ObjectSettings settings))
+                    {
+                        loaded[objectName] = settings = new ObjectSettings(objectName, confToken);
+                    }
+                    return settings;
+                }
+            }
+        }
+    }
+}

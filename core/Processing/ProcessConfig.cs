@@ -1,0 +1,73 @@
+using System;
+using System.Data;
+using OBRIVIA.Configuration.Tokens;
+using OBRIVIA.Data;
+using OBRIVIA.Exceptions;
+using OBRIVIA.Objects.Settings;
+using OBRIVIA.Utilities.General;
+using OBRIVIA.Web;
+
+namespace OBRIVIA.Processing
+{
+    public enum eProcessType { Code = 0, Stored = 1 }
+
+    /// <summary>A process's row of sysProcess and its parameters (sysProcessParam).</summary>
+    public class ProcessConfig
+    {
+        public string ProcessName { get; }
+        public eProcessType TypeId { get; }
+        /// <summary>The assembly of a .NET process, loaded by name.</summary>
+        public string File { get; }
+        public string ClassName { get; }
+        public string MethodName { get; }
+        public string StoredName { get; }
+        public string ConnStringId { get; }
+        public bool SyrovoParams { get; }
+        public bool WebApiCanView { get; }
+        public ProcessParamCollection Params { get; } = new ProcessParamCollection();
+
+        public ProcessConfig(string processName) : this(processName, GlobalVars.ConfToken) { }
+
+        public ProcessConfig(string processName, ConfToken confToken)
+        {
+            DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
+            var name = new BaseCollection { { "@ProcessName", processName } };
+            DataTable process = dm.DataTable("select * from sysProcess where ProcessName = @ProcessName", name) ?? throw dm.LastException;
+            if (process.Rows.Count == 0)
+            {
+                throw new LocalizedException("Process " + processName + " is not configured.");
+            }
+            DataRow row = process.Rows[0];
+            ProcessName = (string)row["ProcessName"];
+            TypeId = (eProcessType)row["ProcessType"];
+            File = row["AssemblyName"] as string;
+            ClassName = row["ClassName"] as string;
+            MethodName = row["MethodName"] as string;
+            StoredName = row["ProcedureName"] as string;
+            ConnStringId = (string)row["ConnStringId"];
+            SyrovoParams = (bool)row["SyrovoParams"];
+            WebApiCanView = (bool)row["WebApiCanView"];
+            foreach (DataRow param in dm.DataTable("select ParamName, DataType, DetachedFromDB from sysProcessParam where ProcessName = @ProcessName order by PropertyOrder", name).Rows)
+            {
+                Params.Add((string)param["ParamName"], new ProcessParam((string)param["ParamName"]) { DataType = (string)param["DataType"], DetachedFromDB = (bool)param["DetachedFromDB"] });
+            }
+        }
+    }
+}
+
+namespace OBRIVIA.Objects.Settings
+{
+    [Serializable]
+    public class ProcessParam : ObjectProperty
+    {
+        public ProcessParam(string name) : base(name) { }
+    }
+
+    [Serializable]
+    public class ProcessParamCollection : ObjectPropertyCollection
+    {
+        public ProcessParamCollection() { }
+
+        protected ProcessParamCollection(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) { }
+    }
+}

@@ -1,0 +1,195 @@
+using System;
+using System.Data;
+using System.Globalization;
+using System.Linq;
+using System.Reflection;
+using OBRIVIA.Configuration.Tokens;
+using OBRIVIA.Objects;
+using OBRIVIA.Utilities.General;
+using OBRIVIA.Utilities.SQL;
+
+namespace OBRIVIA.Processing
+{
+    /// <summary>
+    /// Runs a configured process (sysProcess): a static .NET method, its parameters bound by name
+    /// (Entity, Ret and the named values), or a stored procedure.
+    /// </summary>
+    public class ProcessManager
+    {
+        public ProcessConfig Config { get; }
+        public ConfToken ConfToken { get; }
+        private readonly Exception configException;
+
+        public ProcessManager(string processName, ConfToken confToken)
+        {
+            ConfToken = confToken;
+            try
+            {
+                Config = new ProcessConfig(processName, confToken);
+            }
+            catch (Exception e)
+            {
+                configException = e;
+            }
+        }
+
+        public ProcessHelper run(IEntity Entity, bool UseTransaction = false)
+        {
+            KeyValuePairs[] none = null;
+            return run(Entity, ref none, UseTransaction);
+        }
+
+        /// <summary>Runs the process on the entity with the named values; a ByRef parameter's new value goes back into Params.</summary>
+        public ProcessHelper run(IEntity Entity, ref KeyValuePairs[] Params, bool UseTransaction = false)
+        {
+            var helper = new ProcessHelper { ConfToken = ConfToken };
+            try
+            {
+                if (configException != null)
+                {
+                    throw configException;
+                }
+                var values = (Params ?? new KeyValuePairs[0]).Where(pair => pair != null).ToArray();
+                bool done = Config.TypeId == eProcessType.Code ? RunMethod(Entity, values, ref helper) : RunStored(Entity, values, helper);
+                helper.Success = helper.Success && done;
+            }
+            catch (Exception e)
+            {
+                helper.Success = false;
+                helper.LastException = e is TargetInvocationException && e.InnerException != null ? e.InnerException : e;
+            }
+            return helper;
+        }
+
+        private bool RunMethod(IEntity entity, KeyValuePairs[] values, ref ProcessHelper helper)
+        {
+            MethodInfo method = Assembly.Load(Config.File).GetType(Config.ClassName, true)
+                .GetMethod(Config.MethodName, BindingFlags.Public | BindingFlags.Static)
+                ?? throw new MissingMethodException(Config.ClassName, Config.MethodName);
+            ParameterInfo[] parameters = method.GetParameters();
+            var args = new object[parameters.Length];
+            for (int i = 0; i < parameters.Length; i++)
+            {
+                Type type = parameters[i].ParameterType.IsByRef ? parameters[i].ParameterType.GetElementType() : parameters[i].ParameterType;
+                KeyValuePairs pair = values.FirstOrDefault(p => string.Equals(p.Key, parameters[i].Name, StringComparison.OrdinalIgnoreCase));
+                if (parameters[i].Name.Equals("Entity", StringComparison.OrdinalIgnoreCase))
+                {
+                    args[i] = entity;
+                }
+                else if (parameters[i].Name.Equals("Ret", StringComparison.OrdinalIgnoreCase))
+                {
+                    args[i] = helper;
+                }
+                else if (pair != null)
+                {
+                    args[i] = ChangeType(pair.Value, type);
+                }
+                else
+                {
+                    args[i] = parameters[i].HasDefaultValue ? parameters[i].DefaultValue : type.IsValueType ? Activator.CreateInstance(type) : null;
+                }
+            }
+            object returned = method.Invoke(null, args);
+            for (int i = 0; i < parameters.Length; i++)
+            {
+                if (parameters[i].ParameterType.IsByRef)
+                {
+                    if (args[i] is ProcessHelper byRef)
+                    {
+                        helper = byRef;
+                    }
+                    foreach (KeyValuePairs pair in values.Where(p => string.Equals(p.Key, parameters[i].Name, StringComparison.OrdinalIgnoreCase)))
+                    {
+                        pair.Value = args[i];
+                    }
+                }
+            }
+            return !(returned is bool ok) || ok;
+        }
+
+        private static object ChangeType(object value, Type type)
+        {
+            type = Nullable.GetUnderlyingType(type) ?? type;
+            if (Util.IsBlank(value) && type != typeof(string))
+            {
+                return type.IsValueType ? Activator.CreateInstance(type) : null;
+            }
+            if (type.IsInstanceOfType(value))
+            {
+                return value;
+            }
+            if (type.IsEnum)
+            {
+                return Enum.Parse(type, value.ToString(), true);
+            }
+            return Convert.ChangeType(value, type, CultureInfo.InvariantCulture);
+        }
+
+        /// <summary>Each configured parameter takes the named value, else the entity's column of that name.</summary>
+        private bool RunStored(IEntity entity, KeyValuePairs[] values, ProcessHelper helper)
+        {
+            var parameters = new BaseCollection();
+            DataSet row = (entity as EntityObject)?.GetData();
+            foreach (var param in Config.Params.Values.Where(p => !p.DetachedFromDB))
+            {
+                KeyValuePairs pair = values.FirstOrDefault(p => string.Equals(p.Key, param.Name, StringComparison.OrdinalIgnoreCase));
+                parameters.Add("@" + param.Name, pair != null ? pair.Value : row != null && row.Tables[0].Columns.Contains(param.Name) ? ((EntityObject)entity)[param.Name] : null);
+            }
+            var dm = ConfToken.GetDataManager(Config.ConnStringId);
+            DataTable result = null;
+            if (!dm.ExecuteStoredResult(Config.StoredName, parameters, ref result))
+            {
+                helper.LastException = dm.LastException;
+                return false;
+            }
+            helper.Data = new BaseCollection { { "Result", result.DataTableToList(ConfToken) } };
+            return true;
+        }
+
+        /// <summary>What a process gives back: success, messages, script for the page and data.</summary>
+        public class ProcessHelper
+        {
+            public bool Success { get; set; } = true;
+            public Exception LastException { get; set; }
+            public string JSCode { get; set; }
+            public string WarningMessage { get; set; }
+            public string SuccessMessage { get; set; }
+            public BaseCollection Data { get; set; }
+            public ConfToken ConfToken { get; set; }
+        }
+
+        /// <summary>The form whose property changed, as a form-logic process receives it.</summary>
+        public class FormSender
+        {
+            public EntityObject Entity { get; set; }
+            public string ObjectName { get; set; }
+            public string ProcessName { get; set; }
+            public string ReportName { get; set; }
+            public string PropertyName { get; set; }
+            public BaseCollection FormValues { get; set; } = new BaseCollection();
+        }
+
+        /// <summary>A change a form-logic process asks of a form's property.</summary>
+        public class FormAction
+        {
+            public string PropertyName { get; set; }
+            public string TriggerPropertyName { get; set; }
+            public string ObjectName { get; set; }
+            public string JSCode { get; set; }
+            public bool changeValue { get; set; }
+            public object newValue { get; set; }
+            public bool changeEnabled { get; set; }
+            public bool newEnabled { get; set; }
+            public bool changeVisibility { get; set; }
+            public bool newVisibility { get; set; }
+            public bool changeRequired { get; set; }
+            public bool newRequired { get; set; }
+            public bool changeClass { get; set; }
+            public string newClass { get; set; }
+            public bool changeLabel { get; set; }
+            public string newLabel { get; set; }
+            public bool changeSQL { get; set; }
+            public string newSQL { get; set; }
+        }
+    }
+}

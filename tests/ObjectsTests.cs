@@ -1,0 +1,68 @@
+using System;
+using System.Linq;
+using Microsoft.VisualStudio.TestTools.UnitTesting;
+using OBRIVIA.Objects;
+
+namespace OBRIVIA.Tests
+{
+    [TestClass]
+    public class ObjectsTests
+    {
+        [TestMethod]
+        public void AnEntityIsInsertedUpdatedAndDeleted()
+        {
+            var confToken = Session.LogIn("admin");
+            var item = new EntityObject("sysTestItem", confToken);
+            Assert.IsTrue(item.IsNew);
+            item["Name"] = "pen";
+            item["Quantity"] = 3;
+            Assert.IsTrue(item.Insert(), item.LastException?.Message);
+            Assert.IsFalse(item.IsNew);
+
+            var read = new EntityObject("sysTestItem", item.KeyWhereString, confToken);
+            Assert.AreEqual(item["ItemId"], read["itemid"], "the identity key holds the new value");
+            Assert.AreEqual("pen", read["Name"]);
+
+            read["Quantity"] = 5;
+            Assert.IsTrue(read.Update(), read.LastException?.Message);
+            Assert.AreEqual(5, new EntityObject("sysTestItem", item.KeyWhereString, confToken)["Quantity"]);
+
+            Assert.IsTrue(read.Delete(), read.LastException?.Message);
+            Assert.IsTrue(new EntityObject("sysTestItem", item.KeyWhereString, confToken).IsNew);
+        }
+
+        [TestMethod]
+        public void ACollectionHoldsTheRowsThatMatch()
+        {
+            var confToken = Session.LogIn("admin");
+            string name = Guid.NewGuid().ToString("N");
+            for (int i = 1; i <= 2; i++)
+            {
+                var item = new EntityObject("sysTestItem", confToken);
+                item["Name"] = name;
+                item["Quantity"] = i;
+                Assert.IsTrue(item.Insert(), item.LastException?.Message);
+            }
+
+            var items = new EntityCollection("sysTestItem", "Name = '" + name + "'", confToken);
+            Assert.AreEqual(2, items.Count);
+            CollectionAssert.AreEquivalent(new[] { 1, 2 }, items.Select(item => (int)item["Quantity"]).ToArray());
+        }
+
+        [TestMethod]
+        public void AUserWithoutUpdateRightsIsRefused()
+        {
+            var confToken = Session.LogIn("user");
+            var item = new EntityObject("sysTestItem", confToken);
+            item["Name"] = "cup";
+            Assert.IsTrue(item.Insert(), "the role may insert");
+
+            item["Name"] = "mug";
+            Assert.IsFalse(item.CanUpdate);
+            Assert.IsFalse(item.Update());
+            Assert.IsNotNull(item.LastException);
+            Assert.AreEqual("cup", new EntityObject("sysTestItem", item.KeyWhereString, confToken)["Name"]);
+            Assert.IsFalse(item.Delete());
+        }
+    }
+}

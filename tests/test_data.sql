@@ -1,0 +1,22 @@
+-- Rows of the core's own tests (tests/ObjectsTests.cs, tests/ProcessTests.cs), loaded by scripts/test.sh.
+drop table if exists sysTestItem;
+
+create table sysTestItem (
+    ItemId serial primary key,
+    Name text,
+    Quantity int
+);
+
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField) values ('sysTestItem', 'sysTestItem', 'ItemId', 'ItemId');
+insert into sysObjectRight (ObjectName, RoleId, CanInsert) values ('sysTestItem', 2, true);
+
+insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
+    ('sysTestRename', 'OBRIVIA.Tests', 'OBRIVIA.Tests.TestProcesses', 'Rename'),
+    ('sysTestRenameByVal', 'OBRIVIA.Tests', 'OBRIVIA.Tests.TestProcesses', 'RenameByVal'),
+    ('sysTestFail', 'OBRIVIA.Tests', 'OBRIVIA.Tests.TestProcesses', 'Fail');
+insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestCount', 1, 'systestitem_count');
+
+insert into sysProcessParam (ProcessName, ParamName) values ('sysTestCount', 'Name');
+create or replace function systestitem_count(name text) returns table ("Total" bigint) language sql as $$
+    select count(*) from sysTestItem where sysTestItem.Name = systestitem_count.name
+$$;
