@@ -16,3 +16,6 @@ create or replace function newid() returns uuid language sql as $$ select gen_ra
 -- string concatenation with +
 create or replace function sqlserver_concat(text, text) returns text language sql as $$ select $1 || $2 $$;
 create operator + (leftarg = text, rightarg = text, function = sqlserver_concat);
+
+-- SQL Server's default collation compares text without case: the configuration's names use it.
+create collation if not exists ci (provider = icu, locale = 'und-u-ks-level2', deterministic = false);

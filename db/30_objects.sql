@@ -11,7 +11,7 @@
 drop table if exists sysObjectRight, sysObjectProperty, sysProcessParam, sysProcess, sysObject;
 
 create table sysObject (
-    ObjectName text primary key,
+    ObjectName text collate ci primary key,
     TableName text not null,
     KeyFields text not null,
     IdentityField text,
@@ -19,7 +19,7 @@ create table sysObject (
 );
 
 create table sysObjectProperty (
-    ObjectName text not null references sysObject on delete cascade,
+    ObjectName text collate ci not null references sysObject on delete cascade,
     PropertyName text not null,
     DataType text not null default 'string',
     PropertyOrder int not null default 0,
@@ -27,7 +27,7 @@ create table sysObjectProperty (
 );
 
 create table sysObjectRight (
-    ObjectName text not null references sysObject on delete cascade,
+    ObjectName text collate ci not null references sysObject on delete cascade,
     RoleId int not null,
     CanInsert boolean not null default false,
     CanUpdate boolean not null default false,
@@ -36,7 +36,7 @@ create table sysObjectRight (
 );
 
 create table sysProcess (
-    ProcessName text primary key,
+    ProcessName text collate ci primary key,
     ProcessType int not null default 0,
     AssemblyName text,
     ClassName text,
@@ -48,7 +48,7 @@ create table sysProcess (
 );
 
 create table sysProcessParam (
-    ProcessName text not null references sysProcess on delete cascade,
+    ProcessName text collate ci not null references sysProcess on delete cascade,
     ParamName text not null,
     DataType text not null default 'string',
     DetachedFromDB boolean not null default false,

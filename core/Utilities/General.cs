@@ -35,6 +35,19 @@ namespace OBRIVIA.Utilities.General
         {
             return value == null || value == DBNull.Value || (value is string text && text.Trim().Length == 0);
         }
+
+        /// <summary>The value as text; null and DBNull read as an empty string.</summary>
+        public static string ObjectToStr(object value)
+        {
+            return value == null || value == DBNull.Value ? string.Empty : Convert.ToString(value);
+        }
+
+        /// <summary>True for a true Boolean, a number other than zero, and the texts true, on, yes, si and s (any case).</summary>
+        public static bool StrToBool(object value)
+        {
+            string text = ObjectToStr(value).Trim().ToLowerInvariant();
+            return double.TryParse(text, out double number) ? number != 0 : text == "true" || text == "on" || text == "yes" || text == "si" || text == "s";
+        }
     }
 
     public static class TypeExtensions
