@@ -110,13 +110,13 @@ namespace OBRIVIA.Processing
         private static object ChangeType(object value, Type type)
         {
             type = Nullable.GetUnderlyingType(type) ?? type;
-            if (Util.IsBlank(value) && type != typeof(string))
-            {
-                return type.IsValueType ? Activator.CreateInstance(type) : null;
-            }
             if (type.IsInstanceOfType(value))
             {
                 return value;
+            }
+            if (Util.IsBlank(value) && type != typeof(string))
+            {
+                return type.IsValueType ? Activator.CreateInstance(type) : null;
             }
             if (type.IsEnum)
             {
