@@ -19,3 +19,11 @@ create operator + (leftarg = text, rightarg = text, function = sqlserver_concat)
 
 -- SQL Server's default collation compares text without case: the configuration's names use it.
 create collation if not exists ci (provider = icu, locale = 'und-u-ks-level2', deterministic = false);
+
+-- text = integer (and <>) compare as text, as SQL Server's implicit conversion does for a code like '-1'
+create or replace function sqlserver_texteqint(text, integer) returns boolean language sql as $$ select $1 = $2::text $$;
+create or replace function sqlserver_textneint(text, integer) returns boolean language sql as $$ select $1 <> $2::text $$;
+drop operator if exists = (text, integer);
+drop operator if exists <> (text, integer);
+create operator = (leftarg = text, rightarg = integer, function = sqlserver_texteqint, negator = <>);
+create operator <> (leftarg = text, rightarg = integer, function = sqlserver_textneint, negator = =);

@@ -14,8 +14,7 @@ dotnet build OBRIVIA.slnx -v q -nologo
 
 passed=0; failed=0; status=0
 for exe in bin/OBRIVIA.Tests/OBRIVIA.Tests.exe bin/BrireZaUnitTest/BrireZaUnitTest.exe; do
-    # Exit code 8 is "no test ran": 001's project holds no file of the build yet.
-    out=$(cd "$(dirname "$exe")" && mono "$(basename "$exe")" --ignore-exit-code 8 2>&1) || status=1
+    out=$(cd "$(dirname "$exe")" && mono "$(basename "$exe")" 2>&1) || status=1
     echo "$out"
     passed=$((passed + $(echo "$out" | sed -n 's/^ *succeeded: *//p' | tail -1)))
     failed=$((failed + $(echo "$out" | sed -n 's/^ *failed: *//p' | tail -1)))

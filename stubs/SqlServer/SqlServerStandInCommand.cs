@@ -7,8 +7,10 @@
 //  - a DataTable value (table-valued parameter) -> jsonb: [{"Column": value, ...}, ...].
 //  - a function returning void gives an empty reader (no columns, no rows).
 //  - null / DBNull -> untyped NULL; a DbType the caller set -> the Npgsql type for it.
-//  - text: [name] -> name (or "name" if not a plain identifier); SELECT TOP n ... -> SELECT ... LIMIT n
-//    (single SELECT only); DELETE t WHERE -> DELETE FROM t WHERE; EXEC N @a = x, @b -> SELECT * FROM N(a => x, @b).
+//  - text: [name] -> name (or "name" if not a plain identifier); DELETE t WHERE -> DELETE FROM t WHERE;
+//    EXEC N @a = x, @b -> SELECT * FROM N(a => x, @b); in each SELECT (also nested): TOP n -> LIMIT n at
+//    the end of its own scope, list items alias = expr -> expr AS alias; CROSS APPLY -> CROSS JOIN LATERAL;
+//    OUTER APPLY (...) alias -> LEFT JOIN LATERAL (...) alias ON true. Comments and literals are left alone.
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -167,7 +169,14 @@ namespace OBRIVIA.Stubs.SqlServer
         static readonly Regex bracketRx = new Regex(@"'(?:[^']|'')*'|\[([^\]]*)\]");
         static readonly Regex identRx = new Regex(@"^[A-Za-z_][A-Za-z0-9_]*$");
         static readonly Regex deleteRx = new Regex(@"\bDELETE\s+(?!FROM\b)([\w.""]+)(?=\s+WHERE\b|\s*;|\s*$)", RegexOptions.IgnoreCase);
-        static readonly Regex topRx = new Regex(@"^\s*SELECT\s+TOP\s*(?:\(\s*)?(\d+|@\w+)(?:\s*\))?\s+(.*?)\s*;?\s*$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
+        static readonly Regex maskRx = new Regex(@"'(?:[^']|'')*'|/\*.*?\*/|--[^\n]*", RegexOptions.Singleline);
+        static readonly Regex selectRx = new Regex(@"\bSELECT\b", RegexOptions.IgnoreCase);
+        static readonly Regex headRx = new Regex(@"\G\s*(?:DISTINCT\s+)?(TOP\s*\(?\s*(\d+|@\w+)\s*\)?\s*)?", RegexOptions.IgnoreCase);
+        static readonly Regex clauseRx = new Regex(@"\b(?:FROM|WHERE|GROUP|ORDER|UNION)\b", RegexOptions.IgnoreCase);
+        static readonly Regex itemAliasRx = new Regex(@"\G\s*([A-Za-z_]\w*)\s*=(?!=)\s*");
+        static readonly Regex applyRx = new Regex(@"\b(?:(OUTER)|CROSS)\s+APPLY\b", RegexOptions.IgnoreCase);
+        static readonly Regex openRx = new Regex(@"\G\s*[\w.]*\s*\(");
+        static readonly Regex applyAliasRx = new Regex(@"\G\s*(?:AS\s+)?\w+", RegexOptions.IgnoreCase);
         static readonly Regex execRx = new Regex(@"^\s*EXEC(?:UTE)?\s+([\w.""]+)\s*(.*?)\s*;?\s*$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
         static readonly Regex argRx = new Regex(@"'(?:[^']|'')*'|[^,']+");
         static readonly Regex namedArgRx = new Regex(@"^\s*@(\w+)\s*=\s*(.*?)\s*$", RegexOptions.Singleline);
@@ -176,9 +185,7 @@ namespace OBRIVIA.Stubs.SqlServer
         {
             sql = Brackets(sql ?? "");
             sql = deleteRx.Replace(sql, "DELETE FROM $1");
-            var top = topRx.Match(sql);
-            if (top.Success && Regex.Matches(sql, @"\bSELECT\b", RegexOptions.IgnoreCase).Count == 1)
-                sql = "SELECT " + top.Groups[2].Value + " LIMIT " + top.Groups[1].Value;
+            sql = Selects(sql);
             var exec = execRx.Match(sql);
             if (exec.Success)
                 sql = "SELECT * FROM " + exec.Groups[1].Value + "(" + string.Join(", ", SplitArgs(exec.Groups[2].Value).Select(a =>
@@ -187,6 +194,50 @@ namespace OBRIVIA.Stubs.SqlServer
                     return named.Success ? named.Groups[1].Value + " => " + named.Groups[2].Value : a.Trim();
                 })) + ")";
             return sql;
+        }
+
+        // The SELECT and APPLY forms, found in a copy with literals and comments masked, applied as edits from the end
+        // (edits at one place come out in reverse order: LIMIT after an item's AS alias and an APPLY's ON true).
+        static string Selects(string sql)
+        {
+            string m = maskRx.Replace(sql, x => new string(x.Value[0] == '\'' ? '\u0001' : ' ', x.Length));
+            var depth = new int[m.Length + 1];
+            for (int i = 0; i < m.Length; i++) depth[i + 1] = depth[i] + (m[i] == '(' ? 1 : m[i] == ')' ? -1 : 0);
+            int End(int from, int d) { for (int j = from; j < m.Length; j++) if (m[j] == ')' && depth[j] == d) return j; return m.Length; }
+            int Trim(int j) { while (j > 0 && (char.IsWhiteSpace(m[j - 1]) || m[j - 1] == ';')) j--; return j; }
+            var edits = new List<(int at, int cut, string put)>();
+            foreach (Match s in selectRx.Matches(m))
+            {
+                int d = depth[s.Index], end = End(s.Index, d), listEnd = end;
+                var head = headRx.Match(m, s.Index + s.Length);
+                var top = head.Groups[1];
+                if (top.Success) { edits.Add((top.Index, top.Length, "")); edits.Add((Trim(end), 0, " LIMIT " + head.Groups[2].Value)); }
+                for (var c = clauseRx.Match(m, head.Index + head.Length); c.Success && c.Index < end; c = c.NextMatch())
+                    if (depth[c.Index] == d) { listEnd = c.Index; break; }
+                for (int i = head.Index + head.Length, j = i; j <= listEnd; j++)
+                    if (j == listEnd || m[j] == ',' && depth[j] == d)
+                    {
+                        var alias = itemAliasRx.Match(m, i);
+                        if (alias.Success && alias.Index + alias.Length <= j)
+                        {
+                            edits.Add((alias.Groups[1].Index, alias.Index + alias.Length - alias.Groups[1].Index, ""));
+                            edits.Add((Trim(j), 0, " AS " + alias.Groups[1].Value));
+                        }
+                        i = j + 1;
+                    }
+            }
+            foreach (Match a in applyRx.Matches(m))
+            {
+                edits.Add((a.Index, a.Length, a.Groups[1].Success ? "LEFT JOIN LATERAL" : "CROSS JOIN LATERAL"));
+                var open = openRx.Match(m, a.Index + a.Length);
+                if (!a.Groups[1].Success || !open.Success) continue;
+                int o = open.Index + open.Length - 1;
+                var alias = applyAliasRx.Match(m, Math.Min(End(o + 1, depth[o] + 1) + 1, m.Length));
+                if (alias.Success) edits.Add((alias.Index + alias.Length, 0, " ON true"));
+            }
+            var sb = new StringBuilder(sql);
+            foreach (var e in edits.OrderByDescending(e => e.at)) sb.Remove(e.at, e.cut).Insert(e.at, e.put);
+            return sb.ToString();
         }
 
         // Splits on commas outside string literals.
