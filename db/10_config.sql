@@ -34,3 +34,8 @@ create table sysTranslation (
     Translation text,
     primary key (Area, Text, Language)
 );
+
+create table Settings (
+    SettingName text primary key,
+    SettingValue text
+);
