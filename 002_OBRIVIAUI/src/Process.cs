@@ -7,7 +7,7 @@ namespace OBRIVIA.UI
     using OBRIVIA.Environment;
     using OBRIVIA.Objects;
     using OBRIVIA.Objects.Settings;
-    using OBRIVIA.Processing.ProcessManager;
+    using static OBRIVIA.Processing.ProcessManager;
     using OBRIVIA.Web;
     using OBRIVIA.Utilities.General.Enums;
 

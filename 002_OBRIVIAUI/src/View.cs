@@ -8,7 +8,7 @@ using OBRIVIA.UI.Security;
 using System.Security.Principal;
 using OBRIVIA.Utilities;
 using OBRIVIA.Processing;
-using OBRIVIA.Processing.ProcessManager;
+using static OBRIVIA.Processing.ProcessManager;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Objects.Settings;
 using OBRIVIA.Data;

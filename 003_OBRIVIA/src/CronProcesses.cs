@@ -13,7 +13,7 @@ using OBRIVIA.Utilities.General;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Objects;
 using OBRIVIA.Objects.Settings;
-using OBRIVIA.Processing.ProcessManager;
+using static OBRIVIA.Processing.ProcessManager;
 using OBRIVIA.Mails;
 
 namespace OBRIVIA

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using NuGet.Packaging;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Objects;
-using OBRIVIA.Processing.ProcessManager;
+using static OBRIVIA.Processing.ProcessManager;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.OfficeResourceTypes;
 using System.Net;

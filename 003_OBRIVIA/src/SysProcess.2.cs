@@ -5,7 +5,7 @@ using Microsoft.AspNetCore.Http;
 using System.Collections.Generic;
 
 using OBRIVIA.Interfaces.SignalR.Events;
-using OBRIVIA.Processing.ProcessManager;
+using static OBRIVIA.Processing.ProcessManager;
 using OBRIVIA.Data;
 using OBRIVIA.Objects;
 using OBRIVIA.Utilities.General;

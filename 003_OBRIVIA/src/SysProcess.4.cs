@@ -3,7 +3,7 @@ using OBRIVIA.Exceptions;
 using OBRIVIA.Localization;
 using OBRIVIA.Objects;
 using OBRIVIA.Objects.Settings;
-using OBRIVIA.Processing.ProcessManager;
+using static OBRIVIA.Processing.ProcessManager;
 using OBRIVIA.Utilities.General;
 using Microsoft.Data.SqlClient;
 using Microsoft.SqlServer.Management.Common;

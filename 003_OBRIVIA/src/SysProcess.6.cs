@@ -6,7 +6,7 @@ using OBRIVIA.Interfaces.SignalR.Events;
 using OBRIVIA.Objects;
 using OBRIVIA.Objects.Settings;
 using OBRIVIA.PowerBI.Services;
-using OBRIVIA.Processing.ProcessManager;
+using static OBRIVIA.Processing.ProcessManager;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Utilities.SQL;
 using OBRIVIA.Web;

@@ -7,7 +7,7 @@ using OBRIVIA.Localization;
 using OBRIVIA.Objects;
 using OBRIVIA.Objects.Settings;
 using OBRIVIA.Processing.ModelGenerator;
-using OBRIVIA.Processing.ProcessManager;
+using static OBRIVIA.Processing.ProcessManager;
 using OBRIVIA.Security;
 using OBRIVIA.Interfaces.MasterPage;
 using OBRIVIA.Interfaces.SignalR.Events;

@@ -8,7 +8,7 @@ using System.Data.SqlClient;
 using System.Runtime.CompilerServices;
 using OBRIVIA.Objects;
 using OBRIVIA.Processing;
-using OBRIVIA.Processing.ProcessManager;
+using static OBRIVIA.Processing.ProcessManager;
 using OBRIVIA.Businesses;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Utilities.SQL;

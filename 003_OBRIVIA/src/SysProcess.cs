@@ -1,6 +1,6 @@
 using OBRIVIA.Objects;
 using System;
-using OBRIVIA.Processing.ProcessManager;
+using static OBRIVIA.Processing.ProcessManager;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Interfaces.SignalR.Events;
 

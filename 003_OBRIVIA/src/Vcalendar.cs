@@ -7,7 +7,7 @@ using System.Net.Mime;
 using OBRIVIA;
 using OBRIVIA.Localization;
 using OBRIVIA.Objects;
-using OBRIVIA.Processing.ProcessManager;
+using static OBRIVIA.Processing.ProcessManager;
 using OBRIVIA.Security;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Web;

@@ -1,7 +1,7 @@
 using System;
 using OBRIVIA.Interfaces;
 using OBRIVIA.Login;
-using OBRIVIA.Processing.ProcessManager;
+using static OBRIVIA.Processing.ProcessManager;
 using OBRIVIA.Caching;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Objects;
