@@ -15,7 +15,8 @@ create table sysObject (
     TableName text not null,
     KeyFields text not null,
     IdentityField text,
-    ConnStringId text not null default 'DataConnectionString'
+    ConnStringId text not null default 'DataConnectionString',
+    IsCollection boolean not null default false
 );
 
 create table sysObjectProperty (
@@ -44,7 +45,8 @@ create table sysProcess (
     ProcedureName text,
     ConnStringId text not null default 'DataConnectionString',
     SyrovoParams boolean not null default false,
-    WebApiCanView boolean not null default false
+    WebApiCanView boolean not null default false,
+    NextProcessName text
 );
 
 create table sysProcessParam (

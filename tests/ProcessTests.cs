@@ -48,6 +48,23 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void AProcessChainRunsUpToItsLastProcess()
+        {
+            var confToken = Session.LogIn("admin");
+            var values = new[] { new KeyValuePairs("Name", "chained"), new KeyValuePairs("Quantity", "3") };
+            var whole = NewItem(confToken, "old");
+            var cut = NewItem(confToken, "old");
+
+            Assert.IsTrue(UI.Process.ExecProcessChain("sysTestRename", "sysTestItem", whole.KeyWhereString, values).Success);
+            Assert.IsTrue(UI.Process.ExecProcessChain("sysTestRename", "sysTestItem", cut.KeyWhereString, values, "sysTestRename").Success);
+
+            Assert.AreEqual(3, new EntityObject("sysTestItem", whole.KeyWhereString, confToken)["Quantity"], "the next process ran");
+            var first = new EntityObject("sysTestItem", cut.KeyWhereString, confToken);
+            Assert.AreEqual("chained", first["Name"]);
+            Assert.AreEqual(DBNull.Value, first["Quantity"], "the chain stopped at its last process");
+        }
+
+        [TestMethod]
         public void AFailingProcessReturnsItsException()
         {
             var confToken = Session.LogIn("admin");

@@ -10,10 +10,10 @@ create table sysTestItem (
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField) values ('sysTestItem', 'sysTestItem', 'ItemId', 'ItemId');
 insert into sysObjectRight (ObjectName, RoleId, CanInsert) values ('sysTestItem', 2, true);
 
-insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
-    ('sysTestRename', 'OBRIVIA.Tests', 'OBRIVIA.Tests.TestProcesses', 'Rename'),
-    ('sysTestRenameByVal', 'OBRIVIA.Tests', 'OBRIVIA.Tests.TestProcesses', 'RenameByVal'),
-    ('sysTestFail', 'OBRIVIA.Tests', 'OBRIVIA.Tests.TestProcesses', 'Fail');
+insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName, NextProcessName) values
+    ('sysTestRename', 'OBRIVIA.Tests', 'OBRIVIA.Tests.TestProcesses', 'Rename', 'sysTestRenameByVal'),
+    ('sysTestRenameByVal', 'OBRIVIA.Tests', 'OBRIVIA.Tests.TestProcesses', 'RenameByVal', null),
+    ('sysTestFail', 'OBRIVIA.Tests', 'OBRIVIA.Tests.TestProcesses', 'Fail', null);
 insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestCount', 1, 'systestitem_count');
 
 insert into sysProcessParam (ProcessName, ParamName) values ('sysTestCount', 'Name');

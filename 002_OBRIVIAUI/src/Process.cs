@@ -7,9 +7,9 @@ namespace OBRIVIA.UI
     using OBRIVIA.Environment;
     using OBRIVIA.Objects;
     using OBRIVIA.Objects.Settings;
+    using OBRIVIA.Processing;
     using static OBRIVIA.Processing.ProcessManager;
     using OBRIVIA.Web;
-    using OBRIVIA.Utilities.General.Enums;
 
     public class Process
     {

@@ -10,6 +10,11 @@ using OBRIVIA.Web;
 namespace OBRIVIA.Processing
 {
     public enum eProcessType { Code = 0, Stored = 1 }
+}
+
+namespace OBRIVIA.Objects.Settings
+{
+    using OBRIVIA.Processing;
 
     /// <summary>A process's row of sysProcess and its parameters (sysProcessParam).</summary>
     public class ProcessConfig
@@ -24,6 +29,8 @@ namespace OBRIVIA.Processing
         public string ConnStringId { get; }
         public bool SyrovoParams { get; }
         public bool WebApiCanView { get; }
+        /// <summary>The process that follows this one in its chain, or null.</summary>
+        public string NextProcessName { get; }
         public ProcessParamCollection Params { get; } = new ProcessParamCollection();
 
         public ProcessConfig(string processName) : this(processName, GlobalVars.ConfToken) { }
@@ -47,16 +54,14 @@ namespace OBRIVIA.Processing
             ConnStringId = (string)row["ConnStringId"];
             SyrovoParams = (bool)row["SyrovoParams"];
             WebApiCanView = (bool)row["WebApiCanView"];
+            NextProcessName = row["NextProcessName"] as string;
             foreach (DataRow param in dm.DataTable("select ParamName, DataType, DetachedFromDB from sysProcessParam where ProcessName = @ProcessName order by PropertyOrder", name).Rows)
             {
                 Params.Add((string)param["ParamName"], new ProcessParam((string)param["ParamName"]) { DataType = (string)param["DataType"], DetachedFromDB = (bool)param["DetachedFromDB"] });
             }
         }
     }
-}
 
-namespace OBRIVIA.Objects.Settings
-{
     [Serializable]
     public class ProcessParam : ObjectProperty
     {

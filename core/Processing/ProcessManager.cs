@@ -5,6 +5,7 @@ using System.Linq;
 using System.Reflection;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Objects;
+using OBRIVIA.Objects.Settings;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Utilities.SQL;
 
@@ -57,6 +58,21 @@ namespace OBRIVIA.Processing
             {
                 helper.Success = false;
                 helper.LastException = e is TargetInvocationException && e.InnerException != null ? e.InnerException : e;
+            }
+            return helper;
+        }
+
+        /// <summary>
+        /// Runs the process, then each next process of its chain on the same entity and values, while they
+        /// succeed, up to lastProcessName (included); the result is that of the last process run.
+        /// </summary>
+        public ProcessHelper runProcessChain(IEntity Entity, KeyValuePairs[] Params, string lastProcessName = null, bool UseTransaction = false, bool runNextProcesses = true)
+        {
+            ProcessHelper helper = run(Entity, ref Params, UseTransaction);
+            string next = Config?.NextProcessName;
+            if (helper.Success && runNextProcesses && !Util.IsBlank(next) && !string.Equals(Config.ProcessName, lastProcessName, StringComparison.OrdinalIgnoreCase))
+            {
+                return new ProcessManager(next, ConfToken).runProcessChain(Entity, Params, lastProcessName, UseTransaction, runNextProcesses);
             }
             return helper;
         }
@@ -155,6 +171,7 @@ namespace OBRIVIA.Processing
             public string WarningMessage { get; set; }
             public string SuccessMessage { get; set; }
             public BaseCollection Data { get; set; }
+            [Newtonsoft.Json.JsonIgnore]
             public ConfToken ConfToken { get; set; }
         }
 

@@ -23,12 +23,14 @@ namespace OBRIVIA.Objects.Settings
         public bool CanInsert { get; }
         public bool CanUpdate { get; }
         public bool CanDelete { get; }
+        /// <summary>Whether the object is handed to processes as a collection of its rows.</summary>
+        public bool IsCollection { get; }
 
         public ObjectSettings(string objectName, ConfToken confToken)
         {
             DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
             var name = new BaseCollection { { "@ObjectName", objectName } };
-            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId from sysObject where ObjectName = @ObjectName", name)
+            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection from sysObject where ObjectName = @ObjectName", name)
                 ?? throw dm.LastException;
             if (obj.Rows.Count == 0)
             {
@@ -40,6 +42,7 @@ namespace OBRIVIA.Objects.Settings
             KeyFields = ((string)row["KeyFields"]).Replace(" ", "").Split(',');
             IdentityField = row["IdentityField"] as string;
             ConnStringId = (string)row["ConnStringId"];
+            IsCollection = (bool)row["IsCollection"];
 
             foreach (DataRow property in dm.DataTable("select PropertyName, DataType from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {
