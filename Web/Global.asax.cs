@@ -2,6 +2,8 @@ using System;
 using System.Runtime.CompilerServices;
 using System.Web;
 using System.Web.Hosting;
+using OBRIVIA.Data;
+using OBRIVIA.QuartzSheduler;
 
 namespace OBRIVIA.WebStart
 {
@@ -11,6 +13,7 @@ namespace OBRIVIA.WebStart
         {
             RuntimeHelpers.RunClassConstructor(typeof(Config).TypeHandle);
             ServiceProvider.Provider.AddService(typeof(ICurrent), new Current());
+            JobScheduler.AsyncHelper.Sync(() => JobScheduler.Start(new DataManager("CORE")));
         }
     }
 

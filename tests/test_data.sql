@@ -20,3 +20,9 @@ insert into sysProcessParam (ProcessName, ParamName) values ('sysTestCount', 'Na
 create or replace function systestitem_count(name text) returns table ("Total" bigint) language sql as $$
     select count(*) from sysTestItem where sysTestItem.Name = systestitem_count.name
 $$;
+
+-- Jobs of tests/JobTests.cs (db/50_jobs.sql), every second: one renames item -1, one fails.
+insert into sysTestItem (ItemId, Name) values (-1, 'job target');
+insert into QUARTZ_SCHEDULER_JOBS (objidr, objgroup, objProcessName, objprocessparams, objObjectName, objObjectWhere, objUser, objcronexpression) values
+    ('testRename', 'tests', 'sysTestRename', '[{"param": "Name", "value": "scheduled"}]', 'sysTestItem', 'ItemId = -1', 'admin', '* * * * * ?'),
+    ('testFail', 'tests', 'sysTestFail', null, null, null, 'admin', '* * * * * ?');

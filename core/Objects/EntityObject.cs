@@ -30,6 +30,8 @@ namespace OBRIVIA.Objects
         public string ObjectName => Configuration.ObjectName;
         public string Name => ObjectName;
         public string TableName => Configuration.TableName;
+        /// <summary>The name of the connection the object's table is on.</summary>
+        public string ConnectionKey => Configuration.ConnStringId;
         public bool IsNew => Row.RowState == DataRowState.Added;
         public bool CanInsert => Configuration.CanInsert;
         public bool CanUpdate => Configuration.CanUpdate;
@@ -94,7 +96,7 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>The row as loaded (Original) and as set (Current) in its first table.</summary>
-        public DataSet GetData() => data;
+        public DataSet GetData => data;
 
         /// <summary>A SQL filter on the row's key, e.g. "sysTestItem.ItemId = 5".</summary>
         public string KeyWhereString => string.Join(" and ", Configuration.KeyFields.Select(key => TableName + "." + key + " = " + Literal(Row[key])));

@@ -145,7 +145,7 @@ namespace OBRIVIA.Processing
         private bool RunStored(IEntity entity, KeyValuePairs[] values, ProcessHelper helper)
         {
             var parameters = new BaseCollection();
-            DataSet row = (entity as EntityObject)?.GetData();
+            DataSet row = (entity as EntityObject)?.GetData;
             foreach (var param in Config.Params.Values.Where(p => !p.DetachedFromDB))
             {
                 KeyValuePairs pair = values.FirstOrDefault(p => string.Equals(p.Key, param.Name, StringComparison.OrdinalIgnoreCase));

@@ -26,6 +26,9 @@ namespace OBRIVIA.Utilities.General
             Key = key;
             Value = value;
         }
+
+        /// <summary>A name given as another value (e.g. a JSON token), kept as its text.</summary>
+        public KeyValuePairs(object key, object value) : this(Convert.ToString(key), value) { }
     }
 
     public static class Util
@@ -47,6 +50,20 @@ namespace OBRIVIA.Utilities.General
         {
             string text = ObjectToStr(value).Trim().ToLowerInvariant();
             return double.TryParse(text, out double number) ? number != 0 : text == "true" || text == "on" || text == "yes" || text == "si" || text == "s";
+        }
+
+        public static bool ConvertToBoolean(object value) => StrToBool(value);
+
+        /// <summary>The message of the error and of each inner error, one below the other.</summary>
+        public static string ReadInnerExceptions(Exception ex)
+        {
+            return ex.Message + (ex.InnerException == null ? "" : System.Environment.NewLine + "---------" + System.Environment.NewLine + ReadInnerExceptions(ex.InnerException));
+        }
+
+        /// <summary>Appends a dated line to the file at path.</summary>
+        public static void LogError(string message, string path)
+        {
+            System.IO.File.AppendAllText(path, DateTime.Now.ToString("s") + " " + message + System.Environment.NewLine);
         }
     }
 

@@ -1,6 +1,8 @@
+using System.Collections.Concurrent;
 using System.Security.Principal;
 using System.Web;
 using OBRIVIA.Configuration.Tokens;
+using OBRIVIA.Data;
 
 namespace OBRIVIA.Web
 {
@@ -16,6 +18,12 @@ namespace OBRIVIA.Web
         public static void SetConfToken(ConfToken confToken)
         {
             MySession.Set("ConfToken", confToken);
+        }
+
+        /// <summary>A new token of the user of that name, as a login makes it.</summary>
+        public static ConfToken CreateConfToken(string userName)
+        {
+            return new ConfToken(new UserConnectionCollection(ConfToken.ConfConnStringIdDefault, "DataConnectionString"), userName);
         }
     }
 
@@ -35,6 +43,11 @@ namespace OBRIVIA.Web
         {
             HttpContext.Current?.Session?.Clear();
         }
+
+        private static readonly ConcurrentDictionary<string, ConcurrentDictionary<string, object>> userSessions = new ConcurrentDictionary<string, ConcurrentDictionary<string, object>>();
+
+        /// <summary>Values kept per user token outside any request (e.g. for scheduled jobs).</summary>
+        public static ConcurrentDictionary<string, object> UserSession(string token) => userSessions.GetOrAdd(token, _ => new ConcurrentDictionary<string, object>());
     }
 
     /// <summary>Puts a context in place of HttpContext.Current outside a request.</summary>

@@ -283,6 +283,7 @@ namespace OBRIVIA.QuartzSheduler
 				                              { "quartz.jobStore.dataSource", "myDS" },
 				                              { "quartz.jobStore.useProperties", "false" },
 				                              { "quartz.jobStore.lockHandler.type", "Quartz.Impl.AdoJobStore.UpdateLockRowSemaphore, Quartz" },
+				                              { "quartz.serializer.type", "binary" },
 
 				                              // DataSource Settings
 				                              { "quartz.dataSource.myDS.connectionString", ConfigurationManager.ConnectionStrings[@"CORE"].ConnectionString },
@@ -296,11 +297,11 @@ namespace OBRIVIA.QuartzSheduler
 			// The job data keys are what ProcessJob reads; renaming one here breaks that lookup.
 			IJobDetail job = JobBuilder.Create<ProcessJob>()
 				.WithIdentity(JobName, JobGroup)
-				.UsingJobData(@"objProcessName", ProcessName)
-				.UsingJobData(@"objProcessParams", ProcessParams)
-				.UsingJobData(@"objObjectName", ObjectName)
-				.UsingJobData(@"objObjectWhere", ObjectWhere)
-				.UsingJobData(@"objUser", UserName)
+				.UsingJobData(@"JobDescription", ProcessName)
+				.UsingJobData(@"StartUp", ProcessParams)
+				.UsingJobData(@"ObjectName", ObjectName)
+				.UsingJobData(@"ObjectToken", ObjectWhere)
+				.UsingJobData(@"Token", UserName)
 				.Build();
 
 			return job;
