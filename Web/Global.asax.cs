@@ -3,7 +3,9 @@ using System.Runtime.CompilerServices;
 using System.Web;
 using System.Web.Hosting;
 using OBRIVIA.Data;
+using OBRIVIA.Interfaces.SignalR.Events;
 using OBRIVIA.QuartzSheduler;
+using OBRIVIA.Stubs.SignalR;
 
 namespace OBRIVIA.WebStart
 {
@@ -13,6 +15,7 @@ namespace OBRIVIA.WebStart
         {
             RuntimeHelpers.RunClassConstructor(typeof(Config).TypeHandle);
             ServiceProvider.Provider.AddService(typeof(ICurrent), new Current());
+            ServiceProvider.Provider.AddService(typeof(ISignalRProvider), new InMemorySignalRProvider());
             JobScheduler.AsyncHelper.Sync(() => JobScheduler.Start(new DataManager("CORE")));
         }
     }

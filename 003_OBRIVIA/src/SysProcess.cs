@@ -6,7 +6,7 @@ using OBRIVIA.Interfaces.SignalR.Events;
 
 namespace OBRIVIA
 {
-    public class SysProcess
+    public partial class SysProcess
     {
         #region Methods
 

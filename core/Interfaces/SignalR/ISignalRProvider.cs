@@ -1,0 +1,22 @@
+namespace OBRIVIA.Interfaces.SignalR.Events
+{
+    public enum eEventClass { Process }
+
+    public enum eEventType { Executed }
+
+    /// <summary>An event pushed to the browsers: its kind, and what it is about (master and detail).</summary>
+    public class EventHelper
+    {
+        public eEventClass EventClass { get; set; }
+        public eEventType EventType { get; set; }
+        public string masterIdentity { get; set; }
+        public string detailIdentity { get; set; }
+    }
+
+    /// <summary>Pushes events to the users' browsers; the host registers it in ServiceProvider.</summary>
+    public interface ISignalRProvider
+    {
+        void FireGenericAllUserEvent(EventHelper eventHelper);
+        void FireGenericUserIDEvent(EventHelper eventHelper, string userName);
+    }
+}
