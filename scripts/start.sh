@@ -4,11 +4,6 @@
 set -e
 cd "$(dirname "$0")/.."
 
-if ! command -v mono >/dev/null; then
-    apt-get update
-    DEBIAN_FRONTEND=noninteractive apt-get install -y mono-complete
-fi
-bash scripts/db.sh
-dotnet build OBRIVIA.slnx -v q -nologo
+bash scripts/setup.sh
 mkdir -p /tmp/obrivia-mail
 exec mono bin/WebHost/OBRIVIA.WebHost.exe Web "${PORT:-8080}"

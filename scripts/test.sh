@@ -4,13 +4,8 @@
 set -e
 cd "$(dirname "$0")/.."
 
-if ! command -v mono >/dev/null; then
-    apt-get update
-    DEBIAN_FRONTEND=noninteractive apt-get install -y mono-complete
-fi
-bash scripts/db.sh
+bash scripts/setup.sh
 PGPASSWORD=obrivia psql -v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U obrivia -d obrivia -f tests/test_data.sql
-dotnet build OBRIVIA.slnx -v q -nologo
 
 passed=0; failed=0; status=0
 for exe in bin/OBRIVIA.Tests/OBRIVIA.Tests.exe bin/BrireZaUnitTest/BrireZaUnitTest.exe; do
