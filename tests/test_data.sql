@@ -26,3 +26,17 @@ insert into sysTestItem (ItemId, Name) values (-1, 'job target');
 insert into QUARTZ_SCHEDULER_JOBS (objidr, objgroup, objProcessName, objprocessparams, objObjectName, objObjectWhere, objUser, objcronexpression) values
     ('testRename', 'tests', 'sysTestRename', '[{"param": "Name", "value": "scheduled"}]', 'sysTestItem', 'ItemId = -1', 'admin', '* * * * * ?'),
     ('testFail', 'tests', 'sysTestFail', null, null, null, 'admin', '* * * * * ?');
+
+-- Modules of tests/ModuleTests.cs (db/70_modules.sql).
+insert into sysTestItem (ItemId, Name, Quantity) values (-2, 'pie a', 2), (-3, 'pie b', 3), (-4, 'pie c', 4);
+insert into sysToolbarButton (ToolbarId, ButtonName, TypeId, Text, ProcessName) values ('testBar', 'rename', 'process', 'Rename {Name}', 'sysTestRename');
+insert into sysModule (ModuleName, HTMLText, Header, Footer, CssText, ScriptText, ToolbarId) values
+    ('testHtml', '<p>{UserName}: {Topic}</p>', '<h1>{Topic}</h1>', '', 'p {}', 'go()', 'testBar');
+insert into sysModule (ModuleName, ObjectFilter, SQLSentence, JsonOptions) values
+    ('testPie', 'ItemId in (-2, -3)', 'select Name, Quantity from sysTestItem order by ItemId desc', '{"type": "pie"}');
+insert into sysModule (ModuleName, ObjectName, ObjectFilter, SQLSentence, ToolbarId) values
+    ('testLine', 'sysTestItem', 'ItemId = {ItemId}', 'select Name, {Quantity} * 10 as Scaled from sysTestItem', 'testBar'),
+    ('testMarkers', '#object#', '#where#', 'select Name from sysTestItem', null);
+insert into sysModule (ModuleName, ObjectFilter, SQLSentence) values
+    ('testFunnel', 'ItemId < -1', 'select Name as keyword, Quantity as value, ''red'' as backgroundColor from sysTestItem order by ItemId desc');
+insert into sysModulePageFilter (ModuleName, PageName, Filter) values ('testMarkers', 'testPage', 'Quantity > 3');

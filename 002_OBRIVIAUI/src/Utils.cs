@@ -3,8 +3,6 @@ using System;
 using OBRIVIA.Objects;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Utilities.SQL;
-using OBRIVIA.EntityControl;
-using OBRIVIA.SysFile;
 using OBRIVIA.Web;
 
 namespace OBRIVIA.UI

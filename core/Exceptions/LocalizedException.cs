@@ -43,13 +43,13 @@ namespace OBRIVIA.Exceptions
         }
 
         /// <summary>Throws the error as a LocalizedException, as it stands if it already is one.</summary>
-        public static void ThrowLocalizedException(Exception e)
+        public static void ThrowLocalizedException(Exception e, SeverityTypes severity = SeverityTypes.Error)
         {
             if (e is LocalizedException)
             {
                 throw e;
             }
-            throw new LocalizedException(e);
+            throw new LocalizedException(e, severity);
         }
     }
 }

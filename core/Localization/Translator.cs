@@ -28,5 +28,11 @@ namespace OBRIVIA.Localization
                 new BaseCollection { { "@Area", area.ToString() }, { "@Text", text }, { "@Language", CultureInfo.CurrentUICulture.TwoLetterISOLanguageName } });
             return Util.IsBlank(translation) ? text : translation.ToString();
         }
+
+        /// <summary>The text with each marker [[text]] replaced by its translation.</summary>
+        public string TranslateMarker(string text)
+        {
+            return System.Text.RegularExpressions.Regex.Replace(text, @"\[\[(.+?)\]\]", m => Translate(m.Groups[1].Value));
+        }
     }
 }

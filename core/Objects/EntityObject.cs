@@ -5,6 +5,7 @@ using System.Globalization;
 using System.Linq;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
+using OBRIVIA.Environment;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Objects.Settings;
 using OBRIVIA.Utilities.General;
@@ -112,6 +113,28 @@ namespace OBRIVIA.Objects
                 case Guid _: return "'" + value.ToString().Replace("'", "''") + "'";
                 default: return Convert.ToString(value, CultureInfo.InvariantCulture);
             }
+        }
+
+        /// <summary>The text with each {Column} replaced by the row's value, then (by default) the user's variables; \{ escapes a brace.</summary>
+        public string ParseString(string text, bool parseDefaultVars = true)
+        {
+            text = System.Text.RegularExpressions.Regex.Replace(text, @"(?<!\\)\{(\w+)\}", m => Row.Table.Columns.Contains(m.Groups[1].Value) ? Convert.ToString(Row[m.Groups[1].Value], CultureInfo.InvariantCulture) : m.Value);
+            return parseDefaultVars ? ConfToken.UserSecurity.ParseDefaultVars(text) : text;
+        }
+
+        /// <summary>The toolbar's buttons for this row: their texts parsed with its values.</summary>
+        public ModuleToolbar GetToolBar(ModuleToolbar toolbar, KeyValuePairs[] defaults = null)
+        {
+            if (toolbar == null)
+            {
+                return null;
+            }
+            var buttons = new ModuleToolbar();
+            foreach (ToolbarButton button in toolbar.Values)
+            {
+                buttons.Add(button.ButtonName, new ToolbarButton { ButtonName = button.ButtonName, TypeId = button.TypeId, Text = ParseString(button.Text), ProcessName = button.ProcessName });
+            }
+            return buttons;
         }
 
         public bool Insert(bool closeConnection = true, string lastProcessName = null, string lastAfterProcessName = null, bool runProcesses = true)

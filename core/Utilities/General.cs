@@ -31,6 +31,11 @@ namespace OBRIVIA.Utilities.General
         public KeyValuePairs(object key, object value) : this(Convert.ToString(key), value) { }
     }
 
+    public static class Str
+    {
+        public const string EMPTY = "";
+    }
+
     public static class Util
     {
         /// <summary>True for null, DBNull and a string of white space only.</summary>
@@ -43,6 +48,12 @@ namespace OBRIVIA.Utilities.General
         public static string ObjectToStr(object value)
         {
             return value == null || value == DBNull.Value ? string.Empty : Convert.ToString(value);
+        }
+
+        /// <summary>The text with each occurrence of find, in any case, replaced by replacement.</summary>
+        public static string ReplaceStr(string text, string find, string replacement)
+        {
+            return System.Text.RegularExpressions.Regex.Replace(text, System.Text.RegularExpressions.Regex.Escape(find), m => replacement, System.Text.RegularExpressions.RegexOptions.IgnoreCase);
         }
 
         /// <summary>True for a true Boolean, a number other than zero, and the texts true, on, yes, si and s (any case).</summary>

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
+using System.Text.RegularExpressions;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Utilities.General;
 
@@ -20,6 +21,54 @@ namespace OBRIVIA.Utilities.SQL
             }
             return table;
         }
+
+        /// <summary>
+        /// The sentence with the filter added to its own where clause (its last outside parentheses and
+        /// quotes), or as a new where clause before any group by, having or order by. With parenthesize,
+        /// the existing condition and the filter are each put in parentheses.
+        /// </summary>
+        public static string AddWhere(string sql, string where, bool parenthesize = false)
+        {
+            int depth = 0, wherePos = -1, endPos = sql.Length;
+            for (int i = 0; i < sql.Length; i++)
+            {
+                char c = sql[i];
+                if (c == '\'')
+                {
+                    i = sql.IndexOf('\'', i + 1);
+                    if (i < 0)
+                    {
+                        break;
+                    }
+                }
+                else if (c == '(' || c == ')')
+                {
+                    depth += c == '(' ? 1 : -1;
+                }
+                else if (depth == 0 && (i == 0 || !char.IsLetterOrDigit(sql[i - 1]) && sql[i - 1] != '_'))
+                {
+                    Match clause = Clause.Match(sql, i);
+                    if (clause.Success && clause.Value.ToLower() == "where")
+                    {
+                        wherePos = i + clause.Length;
+                        endPos = sql.Length;
+                    }
+                    else if (clause.Success && endPos == sql.Length)
+                    {
+                        endPos = i;
+                    }
+                }
+            }
+            string filter = parenthesize ? "(" + where + ")" : where;
+            if (wherePos < 0)
+            {
+                return (sql.Substring(0, endPos).TrimEnd() + " where " + filter + " " + sql.Substring(endPos)).TrimEnd();
+            }
+            string condition = sql.Substring(wherePos, endPos - wherePos).Trim();
+            return (sql.Substring(0, wherePos) + " " + (parenthesize ? "(" + condition + ")" : condition) + " and " + filter + " " + sql.Substring(endPos)).TrimEnd();
+        }
+
+        private static readonly Regex Clause = new Regex(@"\G(where|group\s+by|having|order\s+by)\b", RegexOptions.IgnoreCase);
 
         /// <summary>Each row as a collection of its columns; DBNull reads as null.</summary>
         public static List<BaseCollection> DataTableToList(this DataTable table, ConfToken confToken)

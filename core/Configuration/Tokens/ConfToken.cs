@@ -1,6 +1,7 @@
 using System;
 using System.Data;
 using OBRIVIA.Data;
+using OBRIVIA.Environment;
 using OBRIVIA.Objects.Settings;
 using OBRIVIA.Utilities.General;
 
@@ -20,6 +21,7 @@ namespace OBRIVIA.Configuration.Tokens
         public string ConfConnString => UserSecurity.ConnectionStrings[ConnStringId].ConnString;
         public eDBType ConfDBType => UserSecurity.ConnectionStrings[ConnStringId].DBType;
         public ObjectSettingsCollection ObjectsConfiguration { get; }
+        public EnvironmentSettings EnvironmentSettings { get; }
 
         /// <summary>Opens the configuration database (the first connection given) and loads the user.</summary>
         public ConfToken(UserConnectionCollection connections, string userName)
@@ -45,6 +47,7 @@ namespace OBRIVIA.Configuration.Tokens
             }
             UserSecurity = new UserSecurity(user.Rows[0], connections);
             ObjectsConfiguration = new ObjectSettingsCollection(this);
+            EnvironmentSettings = new EnvironmentSettings(this);
         }
 
         /// <summary>A data manager on the user's connection of that name, or on the config file's.</summary>
@@ -52,5 +55,14 @@ namespace OBRIVIA.Configuration.Tokens
         {
             return new DataManager(UserSecurity.ConnectionStrings.TryGetValue(connStringId, out UserConnection connection) ? connection : UserConnection.FromConfig(connStringId));
         }
+
+        /// <summary>The file path of a path in the application's folder ("~/a/b", "/a/b" or "\a\b").</summary>
+        public string MapPath(string path)
+        {
+            return System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, path.TrimStart('~', '/', '\\').Replace('\\', System.IO.Path.DirectorySeparatorChar));
+        }
+
+        /// <summary>The file path of a path in the application's public documents folder.</summary>
+        public string MapDocumentPath(string path) => MapPath("~/Documents/" + path.TrimStart('~', '/', '\\'));
     }
 }

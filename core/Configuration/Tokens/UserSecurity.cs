@@ -1,6 +1,7 @@
 using System;
 using System.Data;
 using OBRIVIA.Data;
+using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Configuration.Tokens
 {
@@ -31,6 +32,13 @@ namespace OBRIVIA.Configuration.Tokens
             RoleName = Convert.ToString(user["RoleName"]);
             Profile = new UserProfile(Convert.ToString(user["InterfaceName"]));
             ConnectionStrings = connections;
+        }
+
+        /// <summary>The text with each {UserId}, {UserName}, {Email}, {Reference}, {RoleId} and {RoleName} replaced by the user's value; \{ escapes a brace.</summary>
+        public string ParseDefaultVars(string text)
+        {
+            var vars = new BaseCollection { { "UserId", UserId }, { "UserName", UserName }, { "Email", Email }, { "Reference", Reference }, { "RoleId", RoleId }, { "RoleName", RoleName } };
+            return System.Text.RegularExpressions.Regex.Replace(text, @"(?<!\\)\{(\w+)\}", m => vars.TryGetValue(m.Groups[1].Value, out object value) ? Convert.ToString(value) : m.Value);
         }
     }
 

@@ -25,12 +25,14 @@ namespace OBRIVIA.Objects.Settings
         public bool CanDelete { get; }
         /// <summary>Whether the object is handed to processes as a collection of its rows.</summary>
         public bool IsCollection { get; }
+        /// <summary>The object that stands for a collection's rows.</summary>
+        public string DefaultChild { get; }
 
         public ObjectSettings(string objectName, ConfToken confToken)
         {
             DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
             var name = new BaseCollection { { "@ObjectName", objectName } };
-            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection from sysObject where ObjectName = @ObjectName", name)
+            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild from sysObject where ObjectName = @ObjectName", name)
                 ?? throw dm.LastException;
             if (obj.Rows.Count == 0)
             {
@@ -43,6 +45,7 @@ namespace OBRIVIA.Objects.Settings
             IdentityField = row["IdentityField"] as string;
             ConnStringId = (string)row["ConnStringId"];
             IsCollection = (bool)row["IsCollection"];
+            DefaultChild = row["DefaultChild"] as string;
 
             foreach (DataRow property in dm.DataTable("select PropertyName, DataType from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {

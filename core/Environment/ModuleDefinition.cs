@@ -1,0 +1,54 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using OBRIVIA.Configuration.Tokens;
+using OBRIVIA.Utilities.General;
+
+namespace OBRIVIA.Environment
+{
+    /// <summary>A module of the UI: its row of sysModule (the object or SQL sentence it shows, its texts and toolbar) and its filters per page.</summary>
+    [Serializable]
+    public class ModuleDefinition
+    {
+        private readonly Dictionary<string, string> pageFilters = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+
+        public string ObjectName { get; }
+        public string ObjectFilter { get; }
+        public string SQLSentence { get; set; }
+        public string ConnStringID { get; }
+        public string JsonOptions { get; }
+        public string HTMLText { get; }
+        public string Header { get; }
+        public string Footer { get; }
+        public string CssText { get; }
+        public string ScriptText { get; }
+        public ModuleToolbar Toolbar { get; }
+
+        public ModuleDefinition(DataRow module, DataTable pageFilters, ConfToken confToken)
+        {
+            ObjectName = Util.ObjectToStr(module["ObjectName"]);
+            ObjectFilter = Util.ObjectToStr(module["ObjectFilter"]);
+            SQLSentence = Util.ObjectToStr(module["SQLSentence"]);
+            ConnStringID = Util.ObjectToStr(module["ConnStringID"]);
+            JsonOptions = Util.ObjectToStr(module["JsonOptions"]);
+            HTMLText = Util.ObjectToStr(module["HTMLText"]);
+            Header = Util.ObjectToStr(module["Header"]);
+            Footer = Util.ObjectToStr(module["Footer"]);
+            CssText = Util.ObjectToStr(module["CssText"]);
+            ScriptText = Util.ObjectToStr(module["ScriptText"]);
+            if (!Util.IsBlank(module["ToolbarId"]))
+            {
+                Toolbar = new ModuleToolbar((string)module["ToolbarId"], confToken.ConfConnString, confToken.ConfDBType, confToken.UserSecurity);
+            }
+            foreach (DataRow filter in pageFilters.Rows)
+            {
+                this.pageFilters[(string)filter["PageName"]] = (string)filter["Filter"];
+            }
+        }
+
+        /// <summary>The module's filter on that page, or an empty string.</summary>
+        public string GetPageFilter(string pageName) => pageFilters.TryGetValue(pageName, out string filter) ? filter : "";
+
+        internal ModuleDefinition Copy() => (ModuleDefinition)MemberwiseClone();
+    }
+}
