@@ -39,3 +39,16 @@ create table Settings (
     SettingName text primary key,
     SettingValue text
 );
+
+-- The assemblies whose tests the UI's test runner (002 Test.cs) lists and runs.
+create table sysTestDefinition (
+    TestId text primary key,
+    Title text,
+    AssemblyFile text not null,
+    SetCategory text
+);
+
+create function GetTestsDefinition() returns table ("TestId" text, "Title" text, "AssemblyFile" text, "SetCategory" text)
+language sql as $$
+    select TestId, Title, AssemblyFile, SetCategory from sysTestDefinition order by TestId
+$$;

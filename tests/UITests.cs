@@ -54,5 +54,17 @@ namespace OBRIVIA.Tests
             Assert.ThrowsException<LocalizedException>(() => MenuManager.DeleteMenu("1"));
             Assert.AreEqual(0, MenuManager.GetMenus(app).Count);
         }
+
+        [TestMethod]
+        public void TheTestRunnerListsAndRunsTheTestsOfItsAssemblies()
+        {
+            Session.LogIn("admin");
+
+            var tests = Test.GetTests();
+            Assert.IsTrue(tests.Exists(test => test.TestClass == typeof(CoreTests).FullName && test.TestName == nameof(CoreTests.ATokenForAnUnknownUserFails)));
+
+            var result = Test.ExecuteTest(nameof(CoreTests.ATokenForAnUnknownUserFails), typeof(CoreTests).FullName, "core");
+            Assert.IsTrue(result.Result, result.LastError);
+        }
     }
 }

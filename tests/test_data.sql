@@ -40,3 +40,6 @@ insert into sysModule (ModuleName, ObjectName, ObjectFilter, SQLSentence, Toolba
 insert into sysModule (ModuleName, ObjectFilter, SQLSentence) values
     ('testFunnel', 'ItemId < -1', 'select Name as keyword, Quantity as value, ''red'' as backgroundColor from sysTestItem order by ItemId desc');
 insert into sysModulePageFilter (ModuleName, PageName, Filter) values ('testMarkers', 'testPage', 'Quantity > 3');
+
+-- The UI's test runner lists and runs this test assembly's own tests.
+insert into sysTestDefinition (TestId, Title, AssemblyFile, SetCategory) values ('core', 'Core tests', 'OBRIVIA.Tests.exe', '');
