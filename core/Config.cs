@@ -29,6 +29,10 @@ namespace OBRIVIA
                 connectionStrings[settings.Name] = settings;
             }
             providers = DbProviderFactories.GetFactoryClasses();
+            // System.Net reads its settings through the same config system on first use (RestSharp's calls).
+            _ = System.Net.WebRequest.DefaultWebProxy;
+            _ = System.Net.WebRequest.Create("http://127.0.0.1/");
+            _ = System.Net.ServicePointManager.DefaultConnectionLimit;
         }
 
         /// <summary>The connection string of that name, or null.</summary>
@@ -63,5 +67,19 @@ namespace OBRIVIA
         }
 
         public bool Contains(string key) => ContainsKey(key);
+
+        /// <summary>Reads the rows of the Settings table over the settings, as a saved setting takes effect.</summary>
+        public void Reload()
+        {
+            var dm = new Data.DataManager("ConfConnectionString");
+            try
+            {
+                foreach (DataRow row in dm.DataTable("select SettingName, SettingValue from Settings").Rows)
+                {
+                    this[(string)row[0]] = new KeyValueConfigurationElement((string)row[0], row[1] as string);
+                }
+            }
+            finally { dm.Close(); }
+        }
     }
 }

@@ -43,3 +43,18 @@ insert into sysModulePageFilter (ModuleName, PageName, Filter) values ('testMark
 
 -- The UI's test runner lists and runs this test assembly's own tests.
 insert into sysTestDefinition (TestId, Title, AssemblyFile, SetCategory) values ('core', 'Core tests', 'OBRIVIA.Tests.exe', '');
+
+-- Org chart and security of tests/UIModuleTests.cs (db/72_ui.sql): objects of two and three keys.
+insert into sysModule (ModuleName, SQLSentence, HTMLText, Empty, ToolbarId) values
+    ('testOrgChart', 'select Name from sysTestItem where ItemId between -4 and -2 order by ItemId desc', '<b>{Topic}</b>', 'none', 'testBar');
+insert into sysObject (ObjectName, TableName, KeyFields) values ('sysTestPair', 'sysTestItem', 'ItemId, Name'), ('sysTestTriple', 'sysTestItem', 'ItemId, Name, Quantity');
+insert into sysModule (ModuleName, ObjectName, ObjectFilter, HTMLText, Header, Footer) values
+    ('testRelations', '#object#', '#where#', '$OBJTITLE @OBJSCNAME@ @OBJPRCNAME@ @REPORTNAME@ *ICONCLASS* _A_DATA_WHERE_ _PARENT_OB_ID_ _A_DATA_DEFAULTS_;', '<ul title="{Name}">', '</ul>');
+insert into sysObjectRelation (ObjectName, RelationName, RelatedObject, Description, ParentFields, ChildFields) values ('sysTestItem', 'twins', 'sysTestItem', 'Twins', 'Name', 'Name');
+insert into sysObjectProcess (ObjectName, ProcessName, MenuText, IconClass, TargetId, Defaults) values ('sysTestItem', 'sysTestRename', 'Rename', 'fa-pen', 'main', '{"Name": "x"}');
+insert into sysObjectReport (ObjectName, ReportName, ReportDescrip, IconClass, ParamsTargetId) values ('sysTestItem', 'itemSheet', 'Sheet', 'fa-file', 'side');
+
+-- Office sync of 001's OfficeTest.vb (db/80_office.sql): a contact and a follow-up that the tests queue for Office.
+insert into Contactos (IdContacto, Nombre, Cargo, Ciudad, Pais, TelefonoTrabajo, E_Mail) values (-1, 'Ana Office', 'Buyer', 'Madrid', 'Spain', '910000000', 'ana@example.com');
+insert into Seguimiento_Claves (Clave, Descrip) values ('VIS', 'Visit');
+insert into Seguimiento (IdSeguimiento, Clave, Descrip, IdEmpleado, IdContacto, Fecha, Hora, TiempoReal, IdPrioridad) values (-1, 'VIS', 'Demo', 1, -1, '2030-01-15', '10:30', 45, 0);

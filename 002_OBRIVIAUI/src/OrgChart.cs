@@ -40,9 +40,9 @@ namespace OBRIVIA.UI
                 //Verifica si el objeto es una colección
                 if (!Util.IsBlank(ObjectName))
                 {
-                    if (GlobalVars.ConfToken.ObjectsConfiguration[ObjectName].IsCollection)
+                    if (Web.GlobalVars.ConfToken.ObjectsConfiguration[ObjectName].IsCollection)
                     {
-                        ObjName = GlobalVars.ConfToken.ObjectsConfiguration[ObjectName].DefaultChild;
+                        ObjName = Web.GlobalVars.ConfToken.ObjectsConfiguration[ObjectName].DefaultChild;
                     }
                 }
 
@@ -80,7 +80,7 @@ namespace OBRIVIA.UI
                     CSSText = Settings.CssText
                 };
 
-                Template.TableData = SQLUtilities.DataTableToList(getData(Settings, AdditionalWhere), GlobalVars.ConfToken);
+                Template.TableData = SQLUtilities.DataTableToList(getData(Settings, AdditionalWhere), Web.GlobalVars.ConfToken);
                 Obj.Template = Template;
 
                 #endregion

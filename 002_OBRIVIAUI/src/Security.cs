@@ -6,7 +6,7 @@ namespace OBRIVIA.UI
     using OBRIVIA.Web;
     using OBRIVIA.Objects.Settings;
     using System.Linq;
-    using OBRIVIA.Utilities.General.Enums;
+    using OBRIVIA.Utilities.General;
     using System.Security;
     using OBRIVIA.Localization;
 

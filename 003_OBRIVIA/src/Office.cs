@@ -10,8 +10,6 @@ using System.Net;
 using System.Diagnostics;
 using RestSharp;
 using OBRIVIA.Data;
-using OBRIVIA.Data.DataManagements;
-using OBRIVIA.Data.DataManagements.Helper;
 using OBRIVIA.Web;
 using System.Linq;
 using OBRIVIA.Localization;

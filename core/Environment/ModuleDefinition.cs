@@ -20,6 +20,9 @@ namespace OBRIVIA.Environment
         public string HTMLText { get; }
         public string Header { get; }
         public string Footer { get; }
+        public string Empty { get; }
+        public string IconClass { get; }
+        public string Title { get; }
         public string CssText { get; }
         public string ScriptText { get; }
         public ModuleToolbar Toolbar { get; }
@@ -34,6 +37,9 @@ namespace OBRIVIA.Environment
             HTMLText = Util.ObjectToStr(module["HTMLText"]);
             Header = Util.ObjectToStr(module["Header"]);
             Footer = Util.ObjectToStr(module["Footer"]);
+            Empty = Util.ObjectToStr(module["Empty"]);
+            IconClass = Util.ObjectToStr(module["IconClass"]);
+            Title = Util.ObjectToStr(module["Title"]);
             CssText = Util.ObjectToStr(module["CssText"]);
             ScriptText = Util.ObjectToStr(module["ScriptText"]);
             if (!Util.IsBlank(module["ToolbarId"]))

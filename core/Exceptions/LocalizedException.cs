@@ -33,6 +33,12 @@ namespace OBRIVIA.Exceptions
             Severity = SeverityTypes.Error;
         }
 
+        public LocalizedException(string message, SeverityTypes severity, params object[] args)
+            : base(Format(message, args))
+        {
+            Severity = severity;
+        }
+
         private static string Format(string message, object[] args)
         {
             for (int i = (args?.Length ?? 0) - 1; i >= 0; i--)

@@ -5,9 +5,12 @@ using System.Data;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
 using OBRIVIA.Objects.Settings;
+using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Objects
 {
+    public enum eWhereType { Type_AND }
+
     /// <summary>The rows of a configured object that match a SQL filter (all rows without one).</summary>
     public class EntityCollection : IEntity, IEnumerable<EntityObject>
     {
@@ -17,6 +20,11 @@ namespace OBRIVIA.Objects
         public ConfToken ConfToken { get; }
         public DataManager DataManager { get; }
         public string Where { get; }
+        /// <summary>The object's name, or the relation's for an object's related rows.</summary>
+        public string Name { get; internal set; }
+        public string Description { get; internal set; }
+        /// <summary>The values that a new related row takes from its parent row, by column.</summary>
+        public BaseCollection ParentDefaults { get; internal set; } = new BaseCollection();
         public Exception LastException { get; set; }
         public string ObjectName => Configuration.ObjectName;
         public string TableName => Configuration.TableName;
@@ -33,11 +41,15 @@ namespace OBRIVIA.Objects
             Configuration = confToken.ObjectsConfiguration[objectName];
             DataManager = dataManager ?? confToken.GetDataManager(Configuration.ConnStringId);
             Where = where;
+            Name = Configuration.ObjectName;
             foreach (DataRow row in EntityObject.Select(this, where).Rows)
             {
                 items.Add(new EntityObject(this, row));
             }
         }
+
+        /// <summary>The collection's filter: its conditions joined with and.</summary>
+        public string GetWhere(eWhereType whereType) => Where;
 
         public IEnumerator<EntityObject> GetEnumerator() => items.GetEnumerator();
 

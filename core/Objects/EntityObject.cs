@@ -137,6 +137,46 @@ namespace OBRIVIA.Objects
             return buttons;
         }
 
+        /// <summary>The rows of each object related to this row (sysObjectRelation), by relation name.</summary>
+        public Dictionary<string, EntityCollection> RelatedObjects() => Relations(false);
+
+        public EntityCollection RelatedObjects(string relationName) => RelatedObjects()[relationName];
+
+        /// <summary>The related rows that the row's menu shows.</summary>
+        public Dictionary<string, EntityCollection> RelatedMenuVisibleObjects() => Relations(true);
+
+        private Dictionary<string, EntityCollection> Relations(bool menuVisible)
+        {
+            var relations = new Dictionary<string, EntityCollection>(StringComparer.OrdinalIgnoreCase);
+            DataManager dm = ConfToken.GetDataManager(ConfToken.ConnStringId);
+            DataTable rows = dm.DataTable("select RelationName, RelatedObject, Description, ParentFields, ChildFields from sysObjectRelation where ObjectName = @ObjectName"
+                + (menuVisible ? " and MenuVisible = @MenuVisible" : "") + " order by MenuOrder",
+                menuVisible ? new BaseCollection { { "@ObjectName", ObjectName }, { "@MenuVisible", true } } : new BaseCollection { { "@ObjectName", ObjectName } })
+                ?? throw dm.LastException;
+            foreach (DataRow relation in rows.Rows)
+            {
+                string[] parentFields = ((string)relation["ParentFields"]).Replace(" ", "").Split(','), childFields = ((string)relation["ChildFields"]).Replace(" ", "").Split(',');
+                var defaults = new BaseCollection();
+                for (int i = 0; i < childFields.Length; i++)
+                {
+                    defaults.Add(childFields[i], Row[parentFields[i]] == DBNull.Value ? null : Row[parentFields[i]]);
+                }
+                relations.Add((string)relation["RelationName"], new EntityCollection((string)relation["RelatedObject"], string.Join(" and ", defaults.Select(d => d.Key + " = " + Literal(d.Value ?? DBNull.Value))), ConfToken)
+                {
+                    Name = (string)relation["RelationName"],
+                    Description = Util.ObjectToStr(relation["Description"]),
+                    ParentDefaults = defaults
+                });
+            }
+            return relations;
+        }
+
+        /// <summary>The processes that the object's menu offers (only processName's when given).</summary>
+        public Dictionary<string, ObjectProcess> ProcessCollection(string processName) => ObjectProcess.Load(ConfToken, ObjectName, processName);
+
+        /// <summary>The reports that the object's menu offers (only reportName's when given).</summary>
+        public Dictionary<string, ObjectReport> Reports(string reportName) => ObjectReport.Load(ConfToken, ObjectName, reportName);
+
         public bool Insert(bool closeConnection = true, string lastProcessName = null, string lastAfterProcessName = null, bool runProcesses = true)
             => InsertProcess(TableName);
 

@@ -170,7 +170,7 @@ namespace OBRIVIA.Processing
             public string JSCode { get; set; }
             public string WarningMessage { get; set; }
             public string SuccessMessage { get; set; }
-            public BaseCollection Data { get; set; }
+            public BaseCollection Data { get; set; } = new BaseCollection();
             [Newtonsoft.Json.JsonIgnore]
             public ConfToken ConfToken { get; set; }
         }

@@ -9,6 +9,8 @@ namespace OBRIVIA.Utilities.General
     {
         public BaseCollection() : base(StringComparer.OrdinalIgnoreCase) { }
 
+        public string ToJson() => Newtonsoft.Json.JsonConvert.SerializeObject(this);
+
         protected BaseCollection(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) { }
     }
 
@@ -38,6 +40,16 @@ namespace OBRIVIA.Utilities.General
 
     public static class Util
     {
+        static readonly Random random = new Random();
+
+        public static int RandomNumber() => random.Next();
+
+        /// <summary>Writes the message to the trace listeners under that source (Mono has no Windows event log).</summary>
+        public static void LogEvent(string message, System.Diagnostics.EventLogEntryType type, string source)
+        {
+            System.Diagnostics.Trace.WriteLine(source + " " + type + ": " + message);
+        }
+
         /// <summary>True for null, DBNull and a string of white space only.</summary>
         public static bool IsBlank(object value)
         {

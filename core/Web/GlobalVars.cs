@@ -15,6 +15,13 @@ namespace OBRIVIA.Web
         /// <summary>The token of the current session, or null when no one is logged in.</summary>
         public static ConfToken ConfToken => MySession.Contains("ConfToken") ? (ConfToken)MySession.Get("ConfToken") : null;
 
+        /// <summary>The application's base URL (ending in /) in a request, else empty.</summary>
+        public static string GetPath()
+        {
+            var request = HttpContext.Current?.Request;
+            return request == null ? "" : request.Url.GetLeftPart(System.UriPartial.Authority) + (HttpRuntime.AppDomainAppVirtualPath ?? "").TrimEnd('/') + "/";
+        }
+
         public static void SetConfToken(ConfToken confToken)
         {
             MySession.Set("ConfToken", confToken);

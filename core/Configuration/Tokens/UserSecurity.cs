@@ -9,7 +9,7 @@ namespace OBRIVIA.Configuration.Tokens
     [Serializable]
     public class UserSecurity
     {
-        public int UserId { get; }
+        public string UserId { get; }
         public string UserName { get; }
         public string Email { get; }
         public string Reference { get; }
@@ -22,7 +22,7 @@ namespace OBRIVIA.Configuration.Tokens
 
         public UserSecurity(DataRow user, UserConnectionCollection connections)
         {
-            UserId = Convert.ToInt32(user["UserId"]);
+            UserId = Convert.ToString(user["UserId"]);
             UserName = Convert.ToString(user["UserName"]);
             Email = Convert.ToString(user["Email"]);
             Reference = Convert.ToString(user["Reference"]);
@@ -32,6 +32,23 @@ namespace OBRIVIA.Configuration.Tokens
             RoleName = Convert.ToString(user["RoleName"]);
             Profile = new UserProfile(Convert.ToString(user["InterfaceName"]));
             ConnectionStrings = connections;
+        }
+
+        /// <summary>Sets an item of the security of a row of an object (the security type), by the row's key values, for a security id (sysSecurity).</summary>
+        public bool SetSecurity(string securityType, string securityKey, string securityKey2, string securityItem, string securityItemValue, string securityId, string securityKey3)
+        {
+            var dm = new DataManager();
+            var values = new BaseCollection
+            {
+                { "@Type", securityType }, { "@Key", securityKey }, { "@Key2", securityKey2 ?? "" }, { "@Key3", securityKey3 ?? "" },
+                { "@Id", securityId }, { "@Item", securityItem }, { "@Value", securityItemValue }
+            };
+            if (!dm.ExecuteSql("delete from sysSecurity where SecurityType = @Type and SecurityKey = @Key and SecurityKey2 = @Key2 and SecurityKey3 = @Key3 and SecurityId = @Id and SecurityItem = @Item; " +
+                "insert into sysSecurity (SecurityType, SecurityKey, SecurityKey2, SecurityKey3, SecurityId, SecurityItem, SecurityItemValue) values (@Type, @Key, @Key2, @Key3, @Id, @Item, @Value)", values))
+            {
+                throw dm.LastException;
+            }
+            return true;
         }
 
         /// <summary>The text with each {UserId}, {UserName}, {Email}, {Reference}, {RoleId} and {RoleName} replaced by the user's value; \{ escapes a brace.</summary>

@@ -27,12 +27,15 @@ namespace OBRIVIA.Objects.Settings
         public bool IsCollection { get; }
         /// <summary>The object that stands for a collection's rows.</summary>
         public string DefaultChild { get; }
+        public string IconClass { get; }
+        /// <summary>The key fields, in key order.</summary>
+        public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
 
         public ObjectSettings(string objectName, ConfToken confToken)
         {
             DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
             var name = new BaseCollection { { "@ObjectName", objectName } };
-            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild from sysObject where ObjectName = @ObjectName", name)
+            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild, IconClass from sysObject where ObjectName = @ObjectName", name)
                 ?? throw dm.LastException;
             if (obj.Rows.Count == 0)
             {
@@ -42,10 +45,15 @@ namespace OBRIVIA.Objects.Settings
             ObjectName = (string)row["ObjectName"];
             TableName = (string)row["TableName"];
             KeyFields = ((string)row["KeyFields"]).Replace(" ", "").Split(',');
+            foreach (string key in KeyFields)
+            {
+                Keys.Add(key, new ObjectProperty(key));
+            }
             IdentityField = row["IdentityField"] as string;
             ConnStringId = (string)row["ConnStringId"];
             IsCollection = (bool)row["IsCollection"];
             DefaultChild = row["DefaultChild"] as string;
+            IconClass = row["IconClass"] as string;
 
             foreach (DataRow property in dm.DataTable("select PropertyName, DataType from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {
@@ -111,5 +119,20 @@ namespace OBRIVIA.Objects.Settings
                 }
             }
         }
+
+        /// <summary>The names of all configured objects.</summary>
+        public HashSet<string> Objects()
+        {
+            DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
+            DataTable names = dm.DataTable("select ObjectName from sysObject") ?? throw dm.LastException;
+            var objects = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+            foreach (DataRow name in names.Rows)
+            {
+                objects.Add((string)name["ObjectName"]);
+            }
+            return objects;
+        }
+
+        public ObjectSettings Objects(string objectName) => this[objectName];
     }
 }

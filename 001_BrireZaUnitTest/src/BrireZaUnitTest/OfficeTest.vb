@@ -1,0 +1,68 @@
+Imports OBRIVIA.Data
+Imports OBRIVIA.Processing
+Imports OBRIVIA.Stubs.Graph
+Imports OBRIVIA.Utilities.General
+Imports Microsoft.VisualStudio.TestTools.UnitTesting
+
+Namespace BrireZaUnitTest
+    ''' <summary>
+    ''' The Office sync jobs against the Graph stand-in (stubs/Graph, at the address of OfficeGraphUrl): a
+    ''' contact or follow-up queued for the user reaches the stand-in and its queue row is marked synced
+    ''' with the stand-in's id.
+    ''' </summary>
+    <TestClass()> Public Class OfficeSync
+        Inherits Global.BrireZaUnitTest.Testing.UnitTest
+
+        Shared Graph As GraphStandIn
+
+        <ClassInitialize()> Public Shared Sub StartGraph(context As TestContext)
+            Graph = New GraphStandIn(New Uri(OBRIVIA.Config.AppSettings("OfficeGraphUrl").Value).GetLeftPart(UriPartial.Authority) & "/")
+        End Sub
+
+        <ClassCleanup()> Public Shared Sub StopGraph()
+            Graph.Dispose()
+        End Sub
+
+        <TestMethod()> Public Sub ContactoLlegaAOffice()
+            Dim lRow = Sync("contacts", "crm_Office_Contactos", "IdCrmContacto", DateTime.Now.AddHours(-1), "crm_office_contactos", True)
+            Assert.AreEqual(1, CInt(lRow("ActualizadoOffice")))
+            Assert.AreEqual("Ana Office", CStr(Graph.Item("contacts", lRow("IdOfficeContacto"))("givenName")))
+            ' The token had expired: the one the stand-in issued in its place is saved.
+            Assert.IsTrue(lRow("ExpiryDate") > DateTime.Now)
+        End Sub
+
+        <TestMethod()> Public Sub ActuacionLlegaAOffice()
+            Dim lRow = Sync("calendar", "crm_Office_Eventos", "IdCrmSeguimiento", DateTime.Now.AddHours(-1), "crm_office_actuaciones", True)
+            Assert.AreEqual(1, CInt(lRow("ActualizadoOffice")))
+            Assert.AreEqual("CRM Visit: Demo", CStr(Graph.Item("events", lRow("IdOfficeEvento"))("subject")))
+        End Sub
+
+        ''' <summary>A token that the service refuses: the job fails and the contact stays queued.</summary>
+        <TestMethod()> Public Sub TokenRechazadoNoSincroniza()
+            Dim lRow = Sync("contacts", "crm_Office_Contactos", "IdCrmContacto", DateTime.Now.AddHours(1), "crm_office_contactos", False)
+            Assert.AreEqual(0, CInt(lRow("ActualizadoOffice")))
+        End Sub
+
+        ''' <summary>
+        ''' Queues CRM row -1 in the table for the user, with an active integration and a token that
+        ''' expires at pExpiry, runs the job's process and returns the queue row with the token's expiry.
+        ''' </summary>
+        Private Function Sync(pService As String, pTable As String, pCrmColumn As String, pExpiry As DateTime, pProcess As String, pSuccess As Boolean) As DataRow
+            Dim lData As New DataManager("ConfConnectionString")
+            Dim lParams As New BaseCollection From {{"@Id", Me._conftoken.UserSecurity.UserId}, {"@Type", "office-" & pService}, {"@Expiry", pExpiry}}
+            Dim lClean = $"delete from AspNetUsers_Tokens where Id = @Id; delete from AspNetUsers_Integrations where Id = @Id; delete from {pTable} where IdUsuario = @Id;"
+            Try
+                lData.ExecuteSql(lClean & $"insert into {pTable} ({pCrmColumn}, IdUsuario) values (-1, @Id);
+                    insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, @Type, 1);
+                    insert into AspNetUsers_Tokens (Id, TokenType, AccessToken, RefreshToken, ExpiryDate) values (@Id, @Type, 'not-issued', 'refresh', @Expiry)", lParams)
+                Assert.IsNull(lData.LastException)
+                Dim lRet = New ProcessManager(pProcess, Me._conftoken).run(Nothing)
+                Assert.AreEqual(pSuccess, lRet.Success, If(lRet.LastException?.ToString(), lRet.WarningMessage))
+                Return lData.DataTable($"select q.*, t.ExpiryDate from {pTable} q join AspNetUsers_Tokens t on t.Id = q.IdUsuario and t.TokenType = @Type where q.IdUsuario = @Id", lParams).Rows(0)
+            Finally
+                lData.ExecuteSql(lClean, lParams)
+                lData.Close()
+            End Try
+        End Function
+    End Class
+End Namespace

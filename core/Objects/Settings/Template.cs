@@ -1,0 +1,20 @@
+using System;
+using System.Collections.Generic;
+using OBRIVIA.Utilities.General;
+
+namespace OBRIVIA.Objects.Settings
+{
+    /// <summary>What the UI renders a module's rows with: its texts, of a type (e.g. ORGCHART), and the rows.</summary>
+    [Serializable]
+    public class Template
+    {
+        public string TemplateType { get; set; }
+        public string Header { get; set; }
+        public string Body { get; set; }
+        public string Footer { get; set; }
+        public string Empty { get; set; }
+        public string ScriptText { get; set; }
+        public string CSSText { get; set; }
+        public List<BaseCollection> TableData { get; set; }
+    }
+}

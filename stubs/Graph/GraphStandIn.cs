@@ -1,0 +1,131 @@
+// Stand-in for Microsoft Graph and its login (Microsoft identity platform), which can't be reached here:
+// an HttpListener on 127.0.0.1 that issues tokens (POST {tenant}/oauth2/v2.0/token), keeps contacts and
+// events in memory for the holders of those tokens (v1.0/me/contacts, v1.0/me/contacts/$count,
+// v1.0/me/events) and answers v1.0/$batch by running each sub-request (POST, PATCH, DELETE by id).
+using System;
+using System.Collections.Generic;
+using System.Collections.Specialized;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Text;
+using Newtonsoft.Json.Linq;
+
+namespace OBRIVIA.Stubs.Graph
+{
+    public class GraphStandIn : IDisposable
+    {
+        private readonly HttpListener listener = new HttpListener();
+        private readonly HashSet<string> tokens = new HashSet<string>();
+        private readonly Dictionary<string, Dictionary<string, JObject>> items = new Dictionary<string, Dictionary<string, JObject>>
+        {
+            { "contacts", new Dictionary<string, JObject>() }, { "events", new Dictionary<string, JObject>() }
+        };
+
+        /// <summary>Listens on the prefix, e.g. http://127.0.0.1:5081/.</summary>
+        public GraphStandIn(string prefix)
+        {
+            listener.Prefixes.Add(prefix);
+            listener.Start();
+            listener.BeginGetContext(Serve, null);
+        }
+
+        /// <summary>The stored contact or event of that id, or null.</summary>
+        public JObject Item(string resource, string id)
+        {
+            lock (items) { return items[resource].TryGetValue(id, out var item) ? item : null; }
+        }
+
+        private void Serve(IAsyncResult result)
+        {
+            HttpListenerContext context;
+            try { context = listener.EndGetContext(result); } catch (Exception) { return; }
+            listener.BeginGetContext(Serve, null);
+            var request = context.Request;
+            string body = new StreamReader(request.InputStream, Encoding.UTF8).ReadToEnd();
+            string path = request.Url.AbsolutePath;
+            KeyValuePair<int, JToken> answer;
+            lock (items)
+            {
+                if (path.EndsWith("/oauth2/v2.0/token")) answer = Token(body.Split('&').Select(p => p.Split('=')).ToDictionary(p => WebUtility.UrlDecode(p[0]), p => p.Length > 1 ? WebUtility.UrlDecode(p[1]) : ""));
+                else if (!path.StartsWith("/v1.0/")) answer = Error(404, "Not found");
+                else if (!tokens.Contains((request.Headers["Authorization"] ?? "").Replace("Bearer ", ""))) answer = Error(401, "Access token is missing or invalid");
+                else if (path == "/v1.0/$batch" && request.HttpMethod == "POST") answer = Batch(JObject.Parse(body));
+                else answer = Run(request.HttpMethod, path.Substring(5), null, request.QueryString);
+            }
+            var bytes = Encoding.UTF8.GetBytes(answer.Value?.ToString() ?? "");
+            context.Response.StatusCode = answer.Key;
+            context.Response.ContentType = "application/json";
+            context.Response.OutputStream.Write(bytes, 0, bytes.Length);
+            context.Response.Close();
+        }
+
+        private KeyValuePair<int, JToken> Token(Dictionary<string, string> form)
+        {
+            form.TryGetValue("grant_type", out var grant);
+            form.TryGetValue("refresh_token", out var refresh);
+            form.TryGetValue("scope", out var scope);
+            if (grant != "client_credentials" && !(grant == "refresh_token" && !string.IsNullOrEmpty(refresh)))
+            {
+                return new KeyValuePair<int, JToken>(400, new JObject { ["error"] = "invalid_grant", ["error_description"] = "Unknown grant or refresh token" });
+            }
+            string token = Guid.NewGuid().ToString("N");
+            tokens.Add(token);
+            return new KeyValuePair<int, JToken>(200, new JObject
+            {
+                ["token_type"] = "Bearer", ["scope"] = scope, ["expires_in"] = 3600,
+                ["access_token"] = token, ["refresh_token"] = Guid.NewGuid().ToString("N")
+            });
+        }
+
+        private KeyValuePair<int, JToken> Batch(JObject batch)
+        {
+            var responses = new JArray();
+            foreach (JObject sub in batch["requests"])
+            {
+                var answer = Run((string)sub["method"], (string)sub["url"], sub["body"] as JObject, new NameValueCollection());
+                responses.Add(new JObject { ["id"] = sub["id"], ["status"] = answer.Key, ["body"] = answer.Value });
+            }
+            return new KeyValuePair<int, JToken>(200, new JObject { ["responses"] = responses });
+        }
+
+        /// <summary>One call on /me/{contacts|events}[/{id}|/$count]; path starts after /v1.0.</summary>
+        private KeyValuePair<int, JToken> Run(string method, string path, JObject body, NameValueCollection query)
+        {
+            var parts = path.Trim('/').Split('/');
+            if (parts.Length < 2 || parts[0] != "me" || !items.TryGetValue(parts[1], out var store)) return Error(404, "Resource not found");
+            string id = parts.Length > 2 ? parts[2] : null;
+            if (method == "GET" && id == "$count") return new KeyValuePair<int, JToken>(200, store.Count);
+            if (method == "GET" && id == null)
+            {
+                int skip = int.TryParse(query["$skip"], out var s) ? s : 0, top = int.TryParse(query["$top"], out var t) ? t : 10;
+                return new KeyValuePair<int, JToken>(200, new JObject { ["value"] = new JArray(store.Values.Skip(skip).Take(top)) });
+            }
+            if (method == "POST" && id == null)
+            {
+                body = (JObject)body.DeepClone();
+                body["id"] = Guid.NewGuid().ToString("N");
+                store[(string)body["id"]] = body;
+                return new KeyValuePair<int, JToken>(201, body);
+            }
+            if (id == null || !store.TryGetValue(id, out var item)) return Error(404, "The specified object was not found in the store.");
+            if (method == "GET") return new KeyValuePair<int, JToken>(200, item);
+            if (method == "DELETE")
+            {
+                store.Remove(id);
+                return new KeyValuePair<int, JToken>(204, null);
+            }
+            if (method != "PATCH") return Error(405, "Method not allowed");
+            body.Remove("id");
+            item.Merge(body);
+            return new KeyValuePair<int, JToken>(200, item);
+        }
+
+        private static KeyValuePair<int, JToken> Error(int status, string message)
+        {
+            return new KeyValuePair<int, JToken>(status, new JObject { ["error"] = new JObject { ["code"] = status.ToString(), ["message"] = message } });
+        }
+
+        public void Dispose() => listener.Close();
+    }
+}
