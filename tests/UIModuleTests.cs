@@ -53,8 +53,8 @@ namespace OBRIVIA.Tests
         {
             Session.LogIn("admin");
 
-            Assert.IsTrue(Security.SetSecurity("sysTestItem", "-2", null, "CanUpdate", "false", "7", null));
-            Assert.IsTrue(Security.SetSecurity("sysTestItem", "-2", null, "CanUpdate", "true", "7", null));
+            Assert.IsTrue(UI.Security.SetSecurity("sysTestItem", "-2", null, "CanUpdate", "false", "7", null));
+            Assert.IsTrue(UI.Security.SetSecurity("sysTestItem", "-2", null, "CanUpdate", "true", "7", null));
 
             var rows = new DataManager().DataTable("select SecurityItemValue from sysSecurity where SecurityType = 'sysTestItem' and SecurityKey = '-2' and SecurityId = '7'");
             Assert.AreEqual(1, rows.Rows.Count);
@@ -66,7 +66,7 @@ namespace OBRIVIA.Tests
         {
             Session.LogIn("user");
 
-            var error = Assert.ThrowsException<LocalizedException>(() => Security.SetSecurity("sysTestItem", "-3", null, "CanUpdate", "true", "7", null));
+            var error = Assert.ThrowsException<LocalizedException>(() => UI.Security.SetSecurity("sysTestItem", "-3", null, "CanUpdate", "true", "7", null));
 
             Assert.IsInstanceOfType(error.InnerException, typeof(UnauthorizedAccessException));
             Assert.AreEqual(0L, new DataManager().GetValue("select count(*) from sysSecurity where SecurityKey = '-3'"));
@@ -77,9 +77,9 @@ namespace OBRIVIA.Tests
         {
             Session.LogIn("admin");
 
-            Assert.AreEqual(" ItemId = 5", Security.GetObjectKey("sysTestItem", "5", null, null));
-            Assert.AreEqual(" ItemId = 5 AND Name = 'a' ", Security.GetObjectKey("sysTestPair", "5", "'a'", null));
-            Assert.AreEqual(" ItemId = 5 AND Name = 'a' AND Quantity = 2", Security.GetObjectKey("sysTestTriple", "5", "'a'", "2"));
+            Assert.AreEqual(" ItemId = 5", UI.Security.GetObjectKey("sysTestItem", "5", null, null));
+            Assert.AreEqual(" ItemId = 5 AND Name = 'a' ", UI.Security.GetObjectKey("sysTestPair", "5", "'a'", null));
+            Assert.AreEqual(" ItemId = 5 AND Name = 'a' AND Quantity = 2", UI.Security.GetObjectKey("sysTestTriple", "5", "'a'", "2"));
         }
 
         [TestMethod]
@@ -87,7 +87,7 @@ namespace OBRIVIA.Tests
         {
             Session.LogIn("admin");
 
-            var error = Assert.ThrowsException<LocalizedException>(() => Security.GetObjectKey("noSuchObject", "5", null, null));
+            var error = Assert.ThrowsException<LocalizedException>(() => UI.Security.GetObjectKey("noSuchObject", "5", null, null));
 
             Assert.AreEqual("InvaidSecurityType", error.Message);
         }

@@ -58,3 +58,23 @@ insert into sysObjectReport (ObjectName, ReportName, ReportDescrip, IconClass, P
 insert into Contactos (IdContacto, Nombre, Cargo, Ciudad, Pais, TelefonoTrabajo, E_Mail) values (-1, 'Ana Office', 'Buyer', 'Madrid', 'Spain', '910000000', 'ana@example.com');
 insert into Seguimiento_Claves (Clave, Descrip) values ('VIS', 'Visit');
 insert into Seguimiento (IdSeguimiento, Clave, Descrip, IdEmpleado, IdContacto, Fecha, Hora, TiempoReal, IdPrioridad) values (-1, 'VIS', 'Demo', 1, -1, '2030-01-15', '10:30', 45, 0);
+
+-- Navigation and notices of tests/NavigationTests.cs (db/86_navigation.sql): the Desktop interface's trees.
+insert into config_nodos (codigo_nodo, codigo_nodo_padre, orden, nombre, roleid) values
+    ('desk', null, 0, 'Desktop', null), ('bar', null, 0, 'Bar', null), ('sales', 'desk', 1, 'Sales', null), ('admin', 'desk', 2, 'Admin', 1),
+    ('home', 'bar', 1, 'Home', null), ('folder', 'bar', 2, 'Folder', null), ('drop', 'folder', 1, 'Drop', null), ('move', 'folder', 2, 'Move', null),
+    ('target', 'folder', 3, 'Target', null), ('stay', 'target', 1, 'Stay', null);
+insert into config_nodos (codigo_nodo, codigo_nodo_padre, orden, nombre, url, sentencia_sql) values
+    ('items', 'sales', 1, 'Items', 'list/sysTestItem', 'select Name as Id, Name as Nombre from sysTestItem where ItemId between -4 and -2 order by ItemId desc');
+insert into config_nodos (codigo_nodo, codigo_nodo_padre, orden, nombre, proceso, origen, destino) values
+    ('rename', 'sales', 2, 'Rename items', 'sysTestRename', 'sysTestItem', 'sysTestItem');
+insert into config_interfaz (interfaz, codigo_nodo, codigo_nodo_principal) values ('Desktop', 'desk', 'bar');
+insert into config_noticias (id_noticia, titulo, texto, tipo_sys) values
+    (-1, 'Welcome', 'Hello', null), (-2, 'Admins', 'Only admins', null), (-3, 'Other', 'Elsewhere', 'OTHER'), (-4, 'Users', 'For users', 'USER');
+insert into config_noticias_usuarios (id_noticia, codigo_usuario)
+select n, (select UserId from sysUser where UserName = 'admin') from unnest(array[-1, -2]) n
+union all select n, (select UserId from sysUser where UserName = 'user') from unnest(array[-1, -3, -4]) n;
+
+-- Contact lists of 001's ListaTest.vb (db/84_lists.sql): two contacts, a list and a list that the tests link to MailChimp.
+insert into Contactos (IdContacto, Nombre, E_Mail) values (-11, 'Ana Lista', 'ana.lista@example.com'), (-12, 'Blas Lista', 'blas.lista@example.com');
+insert into crm_Listas (IdLista, Descrip) values (-11, 'Clientes'), (-12, 'Boletín');

@@ -11,7 +11,6 @@ using OBRIVIA.User.Interface.UserNavigateNodes;
 using OBRIVIA.Utilities.SQL;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Localization;
-using OBRIVIA.Timing;
 
 namespace OBRIVIA.UI
 {

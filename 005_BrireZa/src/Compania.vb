@@ -21,7 +21,7 @@ Public Class Compania
         Dim tr As New Translator
 
         Try
-            Dim CurrentUser As CRM.User = Entity.ConfToken.UserSecurity.Reference
+            Dim CurrentUser = Entity.ConfToken.UserSecurity.Reference
 
             Entity("Notas") = aNotas
             If Entity.Update Then
@@ -327,7 +327,7 @@ Public Class MailChimp
     End Function
 
 
-    Public Shared Function SendCampaignToList(Entity As EntityObject, ByRef Ret As ProcessManager.ProcessHelper, ByVal Subject As String, ByVal PreviewText, ByVal Title As String, ByVal Type As String, ByVal Folder, ByVal ListId As String, ByVal FromName As String, ByVal ReplyTo As String, ByVal Template, ByVal Html, ByVal PlainText) As Boolean
+    Public Shared Function SendCampaignToList(Entity As EntityObject, ByRef Ret As ProcessManager.ProcessHelper, ByVal Subject As String, ByVal PreviewText As Object, ByVal Title As String, ByVal Type As String, ByVal Folder As Object, ByVal ListId As String, ByVal FromName As String, ByVal ReplyTo As String, ByVal Template As Object, ByVal Html As Object, ByVal PlainText As Object) As Boolean
 
 
         Try

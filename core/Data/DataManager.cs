@@ -200,6 +200,19 @@ namespace OBRIVIA.Data
             return true;
         }
 
+        /// <summary>Fills one table of the result under the given name.</summary>
+        public bool ExecuteStoredResult(string procedureName, object parameters, ref DataSet result, string tableName)
+        {
+            DataTable table = null;
+            if (!ExecuteStoredResult(procedureName, parameters, ref table))
+            {
+                return false;
+            }
+            table.TableName = tableName;
+            result.Tables.Add(table);
+            return true;
+        }
+
         public void BeginTrans()
         {
             transaction = Open().BeginTransaction();

@@ -28,6 +28,8 @@ namespace OBRIVIA.Objects
         public Exception LastException { get; set; }
         public string ObjectName => Configuration.ObjectName;
         public string TableName => Configuration.TableName;
+        /// <summary>The settings of the object that stands for the collection's rows.</summary>
+        public ObjectSettings ChildConfiguration => ConfToken.ObjectsConfiguration[Configuration.DefaultChild ?? ObjectName];
         public int Count => items.Count;
 
         public EntityObject this[int index] => items[index];

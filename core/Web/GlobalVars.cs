@@ -15,6 +15,8 @@ namespace OBRIVIA.Web
         /// <summary>The token of the current session, or null when no one is logged in.</summary>
         public static ConfToken ConfToken => MySession.Contains("ConfToken") ? (ConfToken)MySession.Get("ConfToken") : null;
 
+        public static bool IsLoggedIn => ConfToken != null;
+
         /// <summary>The application's base URL (ending in /) in a request, else empty.</summary>
         public static string GetPath()
         {

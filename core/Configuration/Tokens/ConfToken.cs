@@ -64,5 +64,8 @@ namespace OBRIVIA.Configuration.Tokens
 
         /// <summary>The file path of a path in the application's public documents folder.</summary>
         public string MapDocumentPath(string path) => MapPath("~/Documents/" + path.TrimStart('~', '/', '\\'));
+
+        /// <summary>An application-relative address ("~/a") as an address on the server ("/app/a").</summary>
+        public string ResolveUrl(string url) => url.StartsWith("~") ? (System.Web.HttpRuntime.AppDomainAppVirtualPath ?? "").TrimEnd('/') + url.Substring(1) : url;
     }
 }

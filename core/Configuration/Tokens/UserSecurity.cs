@@ -19,6 +19,8 @@ namespace OBRIVIA.Configuration.Tokens
         public string RoleName { get; }
         public UserProfile Profile { get; }
         public UserConnectionCollection ConnectionStrings { get; }
+        /// <summary>The account the user's mail goes from: the user's address, under the user's name.</summary>
+        public Security.EmailAccount EmailAccountSettings => Util.IsBlank(Email) ? null : new Security.EmailAccount { Account = Email, VisibleName = UserName };
 
         public UserSecurity(DataRow user, UserConnectionCollection connections)
         {
@@ -32,6 +34,7 @@ namespace OBRIVIA.Configuration.Tokens
             RoleName = Convert.ToString(user["RoleName"]);
             Profile = new UserProfile(Convert.ToString(user["InterfaceName"]));
             ConnectionStrings = connections;
+            Profile.ActiveInterface().refreshNodes(this);
         }
 
         /// <summary>Sets an item of the security of a row of an object (the security type), by the row's key values, for a security id (sysSecurity).</summary>
@@ -74,7 +77,7 @@ namespace OBRIVIA.Configuration.Tokens
     }
 
     [Serializable]
-    public class UserInterface
+    public partial class UserInterface
     {
         public string InterfaceName { get; set; }
     }

@@ -30,6 +30,8 @@ namespace OBRIVIA.Objects.Settings
         public string IconClass { get; }
         /// <summary>The key fields, in key order.</summary>
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
+        /// <summary>The (first) key field, which identifies a row.</summary>
+        public string UniqueIdentifier => KeyFields[0];
 
         public ObjectSettings(string objectName, ConfToken confToken)
         {
