@@ -78,3 +78,17 @@ union all select n, (select UserId from sysUser where UserName = 'user') from un
 -- Contact lists of 001's ListaTest.vb (db/84_lists.sql): two contacts, a list and a list that the tests link to MailChimp.
 insert into Contactos (IdContacto, Nombre, E_Mail) values (-11, 'Ana Lista', 'ana.lista@example.com'), (-12, 'Blas Lista', 'blas.lista@example.com');
 insert into crm_Listas (IdLista, Descrip) values (-11, 'Clientes'), (-12, 'Boletín');
+
+-- IP lockouts of tests/ObjectProcessTests.cs (db/88_objectprocesses.sql).
+insert into sysIPLockout (IPAddress, FailedAttempts, LockedUntil) values ('10.0.0.1', 3, null), ('10.0.0.2', 5, '2030-01-01 10:00'), ('10.0.0.3', 2, null), ('10.0.0.4', 1, null);
+
+-- Calendar events of tests/ExportTests.cs (db/87_exports.sql): one to mail as an invitation, one without dates.
+insert into sysCalendarEvent (EventId, StartDate, EndDate, Name, Organizer, OrganizerEmail, Summary, Subject, guid) values
+    (-1, '2030-03-04 09:30', '2030-03-04 11:00', 'Room 2', 'Ana Org', 'ana@example.com', 'Review, plan; go', 'Quarterly review', 'EVT-1'),
+    (-2, null, null, 'Room 3', 'Ana Org', 'ana@example.com', 'Undated', 'Undated', 'EVT-2');
+
+-- Follow-ups of 001's ActuacionTest (db/89_followups.sql): an account, its default contact and an opportunity; each
+-- test makes its own follow-ups for the account 'ACT'.
+insert into Contactos (IdContacto, Nombre, IdCliente) values (-21, 'Carla Actuación', 'ACT');
+insert into Clientes_Datos (IdCliente, Cliente, IdContacto) values ('ACT', 'Actuaciones SL', -21);
+insert into crm_Oportunidades (IdOportunidad, IdCliente, Descrip) values (-21, 'ACT', 'Renovación');

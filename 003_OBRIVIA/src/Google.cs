@@ -790,10 +790,10 @@ namespace OBRIVIA
                 if (deleteEvent && !Util.IsBlank(GoogleEvent.id))
                 {
                     /*DELETE*/
-                    bodyCreate = bodyCreate + oa.oi.DD() + Environment.NewLine + oa.oi.Dd() + Environment.NewLine +
-                                 string.Format(oa.oi.DE(), contador, calendarId) + Environment.NewLine +
-                                 Environment.NewLine + oa.oi.De() + calendarId + oa.oi.DF() +
-                                 GoogleEvent.id + oa.oi.Cg() + Environment.NewLine + Environment.NewLine;
+                    bodyCreate = bodyCreate + oa.oi.DD() + System.Environment.NewLine + oa.oi.Dd() + System.Environment.NewLine +
+                                 string.Format(oa.oi.DE(), contador, calendarId) + System.Environment.NewLine +
+                                 System.Environment.NewLine + oa.oi.De() + calendarId + oa.oi.DF() +
+                                 GoogleEvent.id + oa.oi.Cg() + System.Environment.NewLine + System.Environment.NewLine;
                 }
                 else
                 {
@@ -820,21 +820,21 @@ namespace OBRIVIA
                     if (Util.IsBlank(GoogleEvent.id))
                     {
                         /*CREATE*/
-                        bodyCreate = bodyCreate + oa.oi.DD() + Environment.NewLine + oa.oi.Dd() +
-                                     Environment.NewLine + string.Format(oa.oi.DE(), contador, calendarId) +
-                                     Environment.NewLine + Environment.NewLine + oa.oi.DG() + calendarId +
-                                     oa.oi.Dg() + Environment.NewLine + oa.oi.DH() + Environment.NewLine +
-                                     Environment.NewLine + body + Environment.NewLine + Environment.NewLine;
+                        bodyCreate = bodyCreate + oa.oi.DD() + System.Environment.NewLine + oa.oi.Dd() +
+                                     System.Environment.NewLine + string.Format(oa.oi.DE(), contador, calendarId) +
+                                     System.Environment.NewLine + System.Environment.NewLine + oa.oi.DG() + calendarId +
+                                     oa.oi.Dg() + System.Environment.NewLine + oa.oi.DH() + System.Environment.NewLine +
+                                     System.Environment.NewLine + body + System.Environment.NewLine + System.Environment.NewLine;
                     }
                     else
                     {
                         /*PATH*/
-                        bodyCreate = bodyCreate + oa.oi.DD() + Environment.NewLine + oa.oi.Dd() +
-                                     Environment.NewLine + string.Format(oa.oi.DE(), contador, calendarId) +
-                                     Environment.NewLine + Environment.NewLine + oa.oi.Dh() + calendarId +
-                                     oa.oi.DF() + GoogleEvent.id + Environment.NewLine + oa.oi.DI() +
-                                     Environment.NewLine + Environment.NewLine + body + Environment.NewLine +
-                                     Environment.NewLine;
+                        bodyCreate = bodyCreate + oa.oi.DD() + System.Environment.NewLine + oa.oi.Dd() +
+                                     System.Environment.NewLine + string.Format(oa.oi.DE(), contador, calendarId) +
+                                     System.Environment.NewLine + System.Environment.NewLine + oa.oi.Dh() + calendarId +
+                                     oa.oi.DF() + GoogleEvent.id + System.Environment.NewLine + oa.oi.DI() +
+                                     System.Environment.NewLine + System.Environment.NewLine + body + System.Environment.NewLine +
+                                     System.Environment.NewLine;
                     }
                 }
 
@@ -861,7 +861,7 @@ namespace OBRIVIA
             // The body is cut from the first occurrence of the opening character to the last
             // occurrence of the closing one, found by scanning from each end.
             char[] charArray = str.ToArray(); //arra de caracteres                
-            var charArrayReverse = charArray.Reverse().ToArray(); //cadena en reversa                
+            var charArrayReverse = str.Reverse().ToArray(); //cadena en reversa                
             // Setting j to the length ends the loop after the first match; if no match exists the
             // loop reads one past the end and throws.
             for (int j = 0; j <= str.Length; j++)

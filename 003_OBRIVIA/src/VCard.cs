@@ -163,14 +163,14 @@ namespace OBRIVIA {
             Translator t=new Translator();
             return
                 String.Format(
-                    t.Translate(oi.eR(), eTranslation_Areas.OS) + oi.No() + Environment.NewLine +
-                    t.Translate(oi.ez(), eTranslation_Areas.OS) + oi.mA() + Environment.NewLine +
-                    t.Translate(oi.NP(), eTranslation_Areas.OS) + oi.ma() + Environment.NewLine +
-                    t.Translate(oi.at(), eTranslation_Areas.OS) + oi.mB() + Environment.NewLine +
-                    t.Translate(oi.Np(), eTranslation_Areas.OS) + oi.mb() + Environment.NewLine +
-                    t.Translate(oi.NQ(), eTranslation_Areas.OS) + oi.mC() + Environment.NewLine +
-                    t.Translate(oi.Nq(), eTranslation_Areas.OS) + oi.NR() + Environment.NewLine +
-                    t.Translate(oi.Nr(), eTranslation_Areas.OS) + oi.NS() + Environment.NewLine,
+                    t.Translate(oi.eR(), eTranslation_Areas.OS) + oi.No() + System.Environment.NewLine +
+                    t.Translate(oi.ez(), eTranslation_Areas.OS) + oi.mA() + System.Environment.NewLine +
+                    t.Translate(oi.NP(), eTranslation_Areas.OS) + oi.ma() + System.Environment.NewLine +
+                    t.Translate(oi.at(), eTranslation_Areas.OS) + oi.mB() + System.Environment.NewLine +
+                    t.Translate(oi.Np(), eTranslation_Areas.OS) + oi.mb() + System.Environment.NewLine +
+                    t.Translate(oi.NQ(), eTranslation_Areas.OS) + oi.mC() + System.Environment.NewLine +
+                    t.Translate(oi.Nq(), eTranslation_Areas.OS) + oi.NR() + System.Environment.NewLine +
+                    t.Translate(oi.Nr(), eTranslation_Areas.OS) + oi.NS() + System.Environment.NewLine,
                     this._FirstName + " " + this._LastName,
                     this._CompanyName,
                     this._StreetAddress + oi.ka() + this._City + oi.ka() + this._Zip + oi.ka() + this._CountryName,
@@ -189,7 +189,7 @@ namespace OBRIVIA {
             Translator t=new Translator();
             return
                 String.Format(
-                    oi.MV() + Environment.NewLine + oi.Mv() + Environment.NewLine + oi.MW() + Environment.NewLine + oi.Ns() + Environment.NewLine + oi.MX() + Environment.NewLine + oi.Mx() + Environment.NewLine + oi.MY() + Environment.NewLine + oi.My() + Environment.NewLine + oi.MZ() + Environment.NewLine + oi.NT() + Environment.NewLine + t.Translate(oi.eR(), eTranslation_Areas.OS) + oi.No() + Environment.NewLine + t.Translate(oi.ez(), eTranslation_Areas.OS) + oi.mA() + Environment.NewLine + t.Translate(oi.NP(), eTranslation_Areas.OS) + oi.ma() + Environment.NewLine + t.Translate(oi.at(), eTranslation_Areas.OS) + oi.mB() + Environment.NewLine + t.Translate(oi.Np(), eTranslation_Areas.OS) + oi.mb() + Environment.NewLine + t.Translate(oi.NQ(), eTranslation_Areas.OS) + oi.mC() + Environment.NewLine + t.Translate(oi.Nq(), eTranslation_Areas.OS) + oi.NR() + Environment.NewLine + t.Translate(oi.Nr(), eTranslation_Areas.OS) + oi.NS() + Environment.NewLine + oi.mc() + Environment.NewLine + oi.mD() + Environment.NewLine + oi.mc() + Environment.NewLine + oi.mE() + Environment.NewLine + oi.me() + Environment.NewLine + Environment.NewLine + oi.mF() + Environment.NewLine + oi.mf(), this._FirstName + " " + this._LastName, this._CompanyName, this._StreetAddress + oi.ka() + this._City + oi.ka() + this._Zip + oi.ka() + this._CountryName, this._Phone, this._Mobile, this._Fax, this._Email, this._HomePage);
+                    oi.MV() + System.Environment.NewLine + oi.Mv() + System.Environment.NewLine + oi.MW() + System.Environment.NewLine + oi.Ns() + System.Environment.NewLine + oi.MX() + System.Environment.NewLine + oi.Mx() + System.Environment.NewLine + oi.MY() + System.Environment.NewLine + oi.My() + System.Environment.NewLine + oi.MZ() + System.Environment.NewLine + oi.NT() + System.Environment.NewLine + t.Translate(oi.eR(), eTranslation_Areas.OS) + oi.No() + System.Environment.NewLine + t.Translate(oi.ez(), eTranslation_Areas.OS) + oi.mA() + System.Environment.NewLine + t.Translate(oi.NP(), eTranslation_Areas.OS) + oi.ma() + System.Environment.NewLine + t.Translate(oi.at(), eTranslation_Areas.OS) + oi.mB() + System.Environment.NewLine + t.Translate(oi.Np(), eTranslation_Areas.OS) + oi.mb() + System.Environment.NewLine + t.Translate(oi.NQ(), eTranslation_Areas.OS) + oi.mC() + System.Environment.NewLine + t.Translate(oi.Nq(), eTranslation_Areas.OS) + oi.NR() + System.Environment.NewLine + t.Translate(oi.Nr(), eTranslation_Areas.OS) + oi.NS() + System.Environment.NewLine + oi.mc() + System.Environment.NewLine + oi.mD() + System.Environment.NewLine + oi.mc() + System.Environment.NewLine + oi.mE() + System.Environment.NewLine + oi.me() + System.Environment.NewLine + System.Environment.NewLine + oi.mF() + System.Environment.NewLine + oi.mf(), this._FirstName + " " + this._LastName, this._CompanyName, this._StreetAddress + oi.ka() + this._City + oi.ka() + this._Zip + oi.ka() + this._CountryName, this._Phone, this._Mobile, this._Fax, this._Email, this._HomePage);
         }
 		
         /// <summary>

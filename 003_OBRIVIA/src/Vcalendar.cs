@@ -157,13 +157,13 @@ namespace OBRIVIA
         {
             var T = new Translator();
 
-            return string.Format(T.Translate("Asunto: ", eTranslation_Areas.SimpleUI) + "{0}" + Environment.NewLine +
-                                 T.Translate("Organizador: ", eTranslation_Areas.SimpleUI) + "{1}" + Environment.NewLine +
-                                 T.Translate("Fecha de Inicio: ", eTranslation_Areas.SimpleUI) + "{2}" + Environment.NewLine +
-                                 T.Translate("Fecha de Finalización: ", eTranslation_Areas.SimpleUI) + "{3}" + Environment.NewLine +
-                                 T.Translate("Zona Horaria: ", eTranslation_Areas.SimpleUI) + "{4}" + Environment.NewLine +
-                                 T.Translate("Ubicación: ", eTranslation_Areas.SimpleUI) + "{5}" + Environment.NewLine +
-                                 Environment.NewLine + "*~*~*~*~*~*~*~*~*~*" + Environment.NewLine + Environment.NewLine
+            return string.Format(T.Translate("Asunto: ", eTranslation_Areas.SimpleUI) + "{0}" + System.Environment.NewLine +
+                                 T.Translate("Organizador: ", eTranslation_Areas.SimpleUI) + "{1}" + System.Environment.NewLine +
+                                 T.Translate("Fecha de Inicio: ", eTranslation_Areas.SimpleUI) + "{2}" + System.Environment.NewLine +
+                                 T.Translate("Fecha de Finalización: ", eTranslation_Areas.SimpleUI) + "{3}" + System.Environment.NewLine +
+                                 T.Translate("Zona Horaria: ", eTranslation_Areas.SimpleUI) + "{4}" + System.Environment.NewLine +
+                                 T.Translate("Ubicación: ", eTranslation_Areas.SimpleUI) + "{5}" + System.Environment.NewLine +
+                                 System.Environment.NewLine + "*~*~*~*~*~*~*~*~*~*" + System.Environment.NewLine + System.Environment.NewLine
                                  + "Resend Invitation", Subject, OrganizerName, startDate.ToLongDateString() + " " + startDate.ToLongTimeString(), endDate.ToLongDateString()
                                  + " " + endDate.ToLongTimeString(), TimeZone.CurrentTimeZone.StandardName, location, Body);
         }
@@ -175,35 +175,35 @@ namespace OBRIVIA
             // The default layout shows the full field list. Otherwise only the description is
             // shown. Every user-supplied value is HTML-encoded before insertion.
             if (DefaultBodyText)
-                return string.Format("<html>" + Environment.NewLine +
-                                     "<head>" + Environment.NewLine +
-                                     "<meta name='Generator' content='Microsoft Exchange Server'>" + Environment.NewLine +
-                                     "<!-- converted from text -->" + Environment.NewLine +
-                                     "<style><!-- .EmailQuote { margin-left: 1pt; padding-left: 4pt; border-left: #800000 2px solid; } --></style></head>" + Environment.NewLine +
-                                     "<body>" + Environment.NewLine +
-                                     "<font face='Calibri' color=navy size=2><p>" + Environment.NewLine +
-                                     "<b>Asunto: </b>{6}<br>" + Environment.NewLine +
-                                     "<b>" + T.Translate("Organizador: ", eTranslation_Areas.SimpleUI) + "</b>{1}<br>" + Environment.NewLine +
-                                     "<b>" + T.Translate("Fecha de Inicio: ", eTranslation_Areas.SimpleUI) + "</b>{2}<br>" + Environment.NewLine +
-                                     "<b>" + T.Translate("Fecha de Finalización: ", eTranslation_Areas.SimpleUI) + "</b>{3}<br>" + Environment.NewLine +
-                                     "<b>" + T.Translate("Zona Horaria: ", eTranslation_Areas.SimpleUI) + "</b>{4}<br>" + Environment.NewLine +
-                                     "<b>" + T.Translate("Ubicación: ", eTranslation_Areas.SimpleUI) + "</b>{5}<br>" + Environment.NewLine +
-                                     "<b>Descripción: </b><br>" + Environment.NewLine + "<br>" + Environment.NewLine + Environment.NewLine +
-                                     "<a href='#'>Resend Invitation</a></body>" + Environment.NewLine +
+                return string.Format("<html>" + System.Environment.NewLine +
+                                     "<head>" + System.Environment.NewLine +
+                                     "<meta name='Generator' content='Microsoft Exchange Server'>" + System.Environment.NewLine +
+                                     "<!-- converted from text -->" + System.Environment.NewLine +
+                                     "<style><!-- .EmailQuote {{ margin-left: 1pt; padding-left: 4pt; border-left: #800000 2px solid; }} --></style></head>" + System.Environment.NewLine +
+                                     "<body>" + System.Environment.NewLine +
+                                     "<font face='Calibri' color=navy size=2><p>" + System.Environment.NewLine +
+                                     "<b>Asunto: </b>{6}<br>" + System.Environment.NewLine +
+                                     "<b>" + T.Translate("Organizador: ", eTranslation_Areas.SimpleUI) + "</b>{1}<br>" + System.Environment.NewLine +
+                                     "<b>" + T.Translate("Fecha de Inicio: ", eTranslation_Areas.SimpleUI) + "</b>{2}<br>" + System.Environment.NewLine +
+                                     "<b>" + T.Translate("Fecha de Finalización: ", eTranslation_Areas.SimpleUI) + "</b>{3}<br>" + System.Environment.NewLine +
+                                     "<b>" + T.Translate("Zona Horaria: ", eTranslation_Areas.SimpleUI) + "</b>{4}<br>" + System.Environment.NewLine +
+                                     "<b>" + T.Translate("Ubicación: ", eTranslation_Areas.SimpleUI) + "</b>{5}<br>" + System.Environment.NewLine +
+                                     "<b>Descripción: </b><br>" + System.Environment.NewLine + "<br>" + System.Environment.NewLine + System.Environment.NewLine +
+                                     "<a href='#'>Resend Invitation</a></body>" + System.Environment.NewLine +
                                      "</html>", WebUtility.HtmlEncode(Body), WebUtility.HtmlEncode(OrganizerName), startDate.ToLongDateString() + " " + startDate.ToLongTimeString(),
                                                                               endDate.ToLongDateString() + " " + endDate.ToLongTimeString(),
                                                                               TimeZone.CurrentTimeZone.StandardName,
                                                                               WebUtility.HtmlEncode(location), WebUtility.HtmlEncode(Body), WebUtility.HtmlEncode(Subject));
 
-            return string.Format("<html>" + Environment.NewLine +
-                                 "<head>" + Environment.NewLine +
-                                 "<meta name='Generator' content='Microsoft Exchange Server'>" + Environment.NewLine +
-                                 "<!-- converted from text -->" + Environment.NewLine +
-                                 "<style><!-- .EmailQuote { margin-left: 1pt; padding-left: 4pt; border-left: #800000 2px solid; } --></style></head>" + Environment.NewLine +
-                                 "<body>" + Environment.NewLine +
-                                 "<font face='Calibri' color=navy size=2><p>" + Environment.NewLine +
-                                 "<b>Descripción: </b>{0}<br>" + Environment.NewLine +
-                                 "<a href='#'>Resend Invitation</a></body>" + Environment.NewLine +
+            return string.Format("<html>" + System.Environment.NewLine +
+                                 "<head>" + System.Environment.NewLine +
+                                 "<meta name='Generator' content='Microsoft Exchange Server'>" + System.Environment.NewLine +
+                                 "<!-- converted from text -->" + System.Environment.NewLine +
+                                 "<style><!-- .EmailQuote {{ margin-left: 1pt; padding-left: 4pt; border-left: #800000 2px solid; }} --></style></head>" + System.Environment.NewLine +
+                                 "<body>" + System.Environment.NewLine +
+                                 "<font face='Calibri' color=navy size=2><p>" + System.Environment.NewLine +
+                                 "<b>Descripción: </b>{0}<br>" + System.Environment.NewLine +
+                                 "<a href='#'>Resend Invitation</a></body>" + System.Environment.NewLine +
                                  "</html>", WebUtility.HtmlEncode(Body));
         }
 
@@ -261,56 +261,56 @@ namespace OBRIVIA
             // The reminder variant differs only by the VALARM block. Its trigger is relative to
             // DTSTART and uses the offset computed above.
             if (Reminder)
-                return string.Format("BEGIN:VCALENDAR" + Environment.NewLine +
-                                     "PRODID:-//Software Professionals//CDO Calendar //EN" + Environment.NewLine +
-                                     "VERSION:2.0" + Environment.NewLine +
-                                     "CALSCALE:GREGORIAN" + Environment.NewLine +
-                                     "METHOD:REQUEST" + Environment.NewLine +
-                                     "BEGIN:VEVENT" + Environment.NewLine +
-                                     "DTSTART:{0}" + Environment.NewLine +
-                                     "DTEND:{1}" + Environment.NewLine +
-                                     "DTSTAMP:{8}" + Environment.NewLine +
-                                     "LOCATION:{2}" + Environment.NewLine +
-                                     "ORGANIZER:CN=\"{3}\":MAILTO:{4}" + Environment.NewLine +
-                                     "UID:{5}" + Environment.NewLine +
-                                     "CLASS:PUBLIC" + Environment.NewLine +
-                                     "PRIORITY:5" + Environment.NewLine +
-                                     "DESCRIPTION:{6}" + Environment.NewLine +
-                                     "SUMMARY:{6}" + Environment.NewLine +
-                                     "X-ALT-DESC;FMTTYPE=text/html:{7}" + Environment.NewLine +
-                                     "ATTENDEE;RSVP=FALSE:MAILTO:{9}" + Environment.NewLine +
-                                     "BEGIN:VALARM" + Environment.NewLine +
-                                     "ACTION:DISPLAY" + Environment.NewLine +
-                                     "DESCRIPTION:REMINDER" + Environment.NewLine +
-                                     "TRIGGER;RELATED=START:{10}" + Environment.NewLine +
-                                     "END:VALARM" + Environment.NewLine +
-                                     "END:VEVENT" + Environment.NewLine +
-                                     "END:VCALENDAR" + Environment.NewLine, startDate.ToUniversalTime().ToString("yyyyMMddTHHmmssZ"),
+                return string.Format("BEGIN:VCALENDAR" + System.Environment.NewLine +
+                                     "PRODID:-//Software Professionals//CDO Calendar //EN" + System.Environment.NewLine +
+                                     "VERSION:2.0" + System.Environment.NewLine +
+                                     "CALSCALE:GREGORIAN" + System.Environment.NewLine +
+                                     "METHOD:REQUEST" + System.Environment.NewLine +
+                                     "BEGIN:VEVENT" + System.Environment.NewLine +
+                                     "DTSTART:{0}" + System.Environment.NewLine +
+                                     "DTEND:{1}" + System.Environment.NewLine +
+                                     "DTSTAMP:{8}" + System.Environment.NewLine +
+                                     "LOCATION:{2}" + System.Environment.NewLine +
+                                     "ORGANIZER:CN=\"{3}\":MAILTO:{4}" + System.Environment.NewLine +
+                                     "UID:{5}" + System.Environment.NewLine +
+                                     "CLASS:PUBLIC" + System.Environment.NewLine +
+                                     "PRIORITY:5" + System.Environment.NewLine +
+                                     "DESCRIPTION:{6}" + System.Environment.NewLine +
+                                     "SUMMARY:{6}" + System.Environment.NewLine +
+                                     "X-ALT-DESC;FMTTYPE=text/html:{7}" + System.Environment.NewLine +
+                                     "ATTENDEE;RSVP=FALSE:MAILTO:{9}" + System.Environment.NewLine +
+                                     "BEGIN:VALARM" + System.Environment.NewLine +
+                                     "ACTION:DISPLAY" + System.Environment.NewLine +
+                                     "DESCRIPTION:REMINDER" + System.Environment.NewLine +
+                                     "TRIGGER;RELATED=START:{10}" + System.Environment.NewLine +
+                                     "END:VALARM" + System.Environment.NewLine +
+                                     "END:VEVENT" + System.Environment.NewLine +
+                                     "END:VCALENDAR" + System.Environment.NewLine, startDate.ToUniversalTime().ToString("yyyyMMddTHHmmssZ"),
                                                       endDate.ToUniversalTime().ToString("yyyyMMddTHHmmssZ"),
                                                       IcsText(location), IcsParam(OrganizerName), IcsValue(OrganizerEmail), "040000008200E00074C5B7101A82E00800000000" + IcsValue(guid) + "10",
                                                       IcsText(Summary), IcsText(WebUtility.HtmlEncode(Subject)),
                                                       DateTime.Now.ToUniversalTime().ToString("yyyyMMddTHHmmssZ"), IcsValue(AttendeeEmail), adjustHour);
 
-            return string.Format("BEGIN:VCALENDAR" + Environment.NewLine +
-                                 "PRODID:-//Software Professionals//CDO Calendar //EN" + Environment.NewLine +
-                                 "VERSION:2.0" + Environment.NewLine +
-                                 "CALSCALE:GREGORIAN" + Environment.NewLine +
-                                 "METHOD:REQUEST" + Environment.NewLine +
-                                 "BEGIN:VEVENT" + Environment.NewLine +
-                                 "DTSTART:{0}" + Environment.NewLine +
-                                 "DTEND:{1}" + Environment.NewLine +
-                                 "DTSTAMP:{8}" + Environment.NewLine +
-                                 "LOCATION:{2}" + Environment.NewLine +
-                                 "ORGANIZER:CN=\"{3}\":MAILTO:{4}" + Environment.NewLine +
-                                 "UID:{5}" + Environment.NewLine +
-                                 "CLASS:PUBLIC" + Environment.NewLine +
-                                 "PRIORITY:5" + Environment.NewLine +
-                                 "DESCRIPTION:{6}" + Environment.NewLine +
-                                 "SUMMARY:{6}" + Environment.NewLine +
-                                 "X-ALT-DESC;FMTTYPE=text/html:{7}" + Environment.NewLine +
-                                 "ATTENDEE;RSVP=FALSE:MAILTO:{9}" + Environment.NewLine +
-                                 "END:VEVENT" + Environment.NewLine +
-                                 "END:VCALENDAR" + Environment.NewLine, startDate.ToUniversalTime().ToString("yyyyMMddTHHmmssZ"),
+            return string.Format("BEGIN:VCALENDAR" + System.Environment.NewLine +
+                                 "PRODID:-//Software Professionals//CDO Calendar //EN" + System.Environment.NewLine +
+                                 "VERSION:2.0" + System.Environment.NewLine +
+                                 "CALSCALE:GREGORIAN" + System.Environment.NewLine +
+                                 "METHOD:REQUEST" + System.Environment.NewLine +
+                                 "BEGIN:VEVENT" + System.Environment.NewLine +
+                                 "DTSTART:{0}" + System.Environment.NewLine +
+                                 "DTEND:{1}" + System.Environment.NewLine +
+                                 "DTSTAMP:{8}" + System.Environment.NewLine +
+                                 "LOCATION:{2}" + System.Environment.NewLine +
+                                 "ORGANIZER:CN=\"{3}\":MAILTO:{4}" + System.Environment.NewLine +
+                                 "UID:{5}" + System.Environment.NewLine +
+                                 "CLASS:PUBLIC" + System.Environment.NewLine +
+                                 "PRIORITY:5" + System.Environment.NewLine +
+                                 "DESCRIPTION:{6}" + System.Environment.NewLine +
+                                 "SUMMARY:{6}" + System.Environment.NewLine +
+                                 "X-ALT-DESC;FMTTYPE=text/html:{7}" + System.Environment.NewLine +
+                                 "ATTENDEE;RSVP=FALSE:MAILTO:{9}" + System.Environment.NewLine +
+                                 "END:VEVENT" + System.Environment.NewLine +
+                                 "END:VCALENDAR" + System.Environment.NewLine, startDate.ToUniversalTime().ToString("yyyyMMddTHHmmssZ"),
                                                   endDate.ToUniversalTime().ToString("yyyyMMddTHHmmssZ"),
                                                   IcsText(location), IcsParam(OrganizerName), IcsValue(OrganizerEmail), "040000008200E00074C5B7101A82E00800000000" + IcsValue(guid) + "10",
                                                   IcsText(Summary), IcsText(WebUtility.HtmlEncode(Subject)),

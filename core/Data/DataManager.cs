@@ -164,8 +164,14 @@ namespace OBRIVIA.Data
             return Try(() => { Run(sql, parameters, CommandType.Text, cmd => cmd.ExecuteNonQuery()); return true; }, false);
         }
 
+        /// <summary>The first column of the first row; given a column's name instead of parameters, that column of the first row.</summary>
         public object GetValue(string sql, object parameters = null)
         {
+            if (parameters is string column)
+            {
+                DataTable table = DataTable(sql);
+                return table?.Rows.Count > 0 ? table.Rows[0][column] : null;
+            }
             return Try(() => Run(sql, parameters, CommandType.Text, cmd => cmd.ExecuteScalar()), null);
         }
 

@@ -23,7 +23,7 @@ namespace OBRIVIA.Objects
 
         public ObjectSettings Configuration { get; }
         public ConfToken ConfToken { get; }
-        public DataManager DataManager { get; }
+        public DataManager DataManager { get; set; }
         public string Where { get; private set; }
         public bool UseTransactions { get; set; } = true;
         public Exception LastException { get; set; }
@@ -98,6 +98,34 @@ namespace OBRIVIA.Objects
 
         /// <summary>The row as loaded (Original) and as set (Current) in its first table.</summary>
         public DataSet GetData => data;
+
+        /// <summary>Makes this a new row of the object holding source's values; asNew leaves the identity column empty.</summary>
+        public void CloneFrom(EntityObject source, bool asNew)
+        {
+            data = new DataSet();
+            data.Tables.Add(source.Row.Table.Clone());
+            DataRow row = data.Tables[0].Rows.Add(source.Row.ItemArray);
+            if (asNew && Configuration.IdentityField != null)
+            {
+                row[Configuration.IdentityField] = DBNull.Value;
+            }
+        }
+
+        /// <summary>
+        /// The rows of the object's table that the entity's filter and addWhere select, ordered by orderBy: page (from 0) of pageSize rows.
+        /// The callers in the build name no view and pass no connection, value or options.
+        /// </summary>
+        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy, string connection = null, object value = null, object options = null, bool cached = false)
+        {
+            DataTable table = DataManager.DataTable("select * from " + TableName + " where (" + (Where ?? "1 = 0") + ")" + (Util.IsBlank(addWhere) ? "" : " and (" + addWhere + ")")
+                + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy)) ?? throw DataManager.LastException;
+            DataTable rows = table.Clone();
+            foreach (DataRow row in table.Rows.Cast<DataRow>().Skip(page * pageSize).Take(pageSize))
+            {
+                rows.ImportRow(row);
+            }
+            return rows;
+        }
 
         /// <summary>A SQL filter on the row's key, e.g. "sysTestItem.ItemId = 5".</summary>
         public string KeyWhereString => string.Join(" and ", Configuration.KeyFields.Select(key => TableName + "." + key + " = " + Literal(Row[key])));

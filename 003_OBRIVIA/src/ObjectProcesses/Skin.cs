@@ -1,6 +1,5 @@
 using System;
 using OBRIVIA.Interfaces;
-using OBRIVIA.Login;
 using static OBRIVIA.Processing.ProcessManager;
 using OBRIVIA.Caching;
 using OBRIVIA.Exceptions;
@@ -9,7 +8,6 @@ using OBRIVIA.Objects.Settings;
 using OBRIVIA.Processing;
 using System.Net.Mail;
 using OBRIVIA.Localization;
-using OBRIVIA.Session;
 
 namespace OBRIVIA.ObjectProcesses
 {

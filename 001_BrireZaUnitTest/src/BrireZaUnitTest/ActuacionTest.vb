@@ -1,0 +1,157 @@
+Imports OBRIVIA.Data
+Imports OBRIVIA.Objects
+Imports OBRIVIA.Processing
+Imports OBRIVIA.Stubs.Graph
+Imports OBRIVIA.Utilities.General
+Imports Microsoft.VisualStudio.TestTools.UnitTesting
+
+Namespace BrireZaUnitTest
+    ''' <summary>
+    ''' The follow-ups of the account 'ACT' of tests/test_data.sql (its contact -21 and opportunity -21), each test
+    ''' making its own; the Office queue against the Graph stand-in and the Google calendar sync, which stops at a
+    ''' hidden string.
+    ''' </summary>
+    <TestClass()> Public Class Actuacion
+        Inherits Global.BrireZaUnitTest.Testing.UnitTest
+
+        Dim _datos As New DataManager("DataConnectionString")
+
+        <TestCleanup()> Public Sub Limpiar()
+            _datos.ExecuteSql("delete from crm_Office_Eventos where IdUsuario = @Id; delete from crm_Google_Eventos where IdUsuario = @Id;
+                delete from AspNetUsers_Integrations where Id = @Id; delete from AspNetUsers_Tokens where Id = @Id;
+                delete from Seguimiento where IdCliente = 'ACT' or IdOportunidad = -21", Params())
+            _datos.Close()
+        End Sub
+
+        Private Function Params() As BaseCollection
+            Return New BaseCollection From {{"@Id", Me._conftoken.UserSecurity.UserId}}
+        End Function
+
+        ''' <summary>A pending visit of employee 1 for the account, created by employee 1, on Monday 2030-01-14 at 10:00.</summary>
+        Private Function Nueva() As Integer
+            Return CInt(_datos.GetValue("insert into Seguimiento (Clave, Descrip, IdEmpleado, IdCliente, IdContacto, Fecha, Hora, HoraFin, FechaFin, TiempoReal, CreadoPorId)
+                values ('VIS', 'Visita', 1, 'ACT', -21, '2030-01-14', '10:00', '11:00', '2030-01-14', 60, 1) returning IdSeguimiento"))
+        End Function
+
+        Private Function Ejecutar(aProceso As String, aEntidad As IEntity, ParamArray aParametros() As KeyValuePairs) As ProcessManager.ProcessHelper
+            Dim lRet = New ProcessManager(aProceso, Me._conftoken).run(aEntidad, aParametros, False)
+            Assert.IsTrue(lRet.Success, If(lRet.LastException?.ToString(), lRet.WarningMessage))
+            Return lRet
+        End Function
+
+        Private Function Valor(aSql As String) As Object
+            Return _datos.GetValue(aSql)
+        End Function
+
+        ''' <summary>Makes the calendar integration of aServicio active for the user, with a token, and queues follow-up aId in aTabla.</summary>
+        Private Sub Integrar(aServicio As String, aTabla As String, aId As Integer, aActualizado As Integer)
+            Dim lParams = Params()
+            lParams.Add("@Type", aServicio & "-calendar")
+            lParams.Add("@Seg", aId)
+            Assert.IsTrue(_datos.ExecuteSql($"insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, @Type, 1);
+                insert into AspNetUsers_Tokens (Id, TokenType, AccessToken, RefreshToken, ExpiryDate) values (@Id, @Type, 'not-issued', 'refresh', now() - interval '1 hour');
+                insert into {aTabla} (IdCrmSeguimiento, IdUsuario, Actualizado{If(aServicio = "office", "Office", "Google")}) values (@Seg, @Id, {aActualizado})", lParams), _datos.LastException?.Message)
+        End Sub
+
+        <TestMethod()> Public Sub ActuacionCreadaParaOportunidad()
+            Dim lSeg As New EntityObject("crm_Actuacion", Me._conftoken)
+            lSeg("Clave") = "VIS"
+            lSeg("Descrip") = "Llamada"
+            lSeg("IdEmpleado") = 1
+            lSeg("IdOportunidad") = -21
+            Ejecutar("crm_Actuacion_Insert", lSeg)
+            Assert.AreEqual("ACT/-21", CStr(Valor("select IdCliente || '/' || IdContacto from Seguimiento where IdOportunidad = -21")))
+        End Sub
+
+        <TestMethod()> Public Sub ActuacionRealizada()
+            Dim lId = Nueva()
+            Ejecutar("crm_Actuacion_Realizada", New EntityObject("crm_Actuacion", "IdSeguimiento=" & lId, Me._conftoken))
+            Assert.AreEqual(0, CInt(Valor("select Pendiente from Seguimiento where IdSeguimiento=" & lId)))
+        End Sub
+
+        <TestMethod()> Public Sub ActuacionesPendientes()
+            Dim lIds = Nueva() & "," & Nueva()
+            _datos.ExecuteSql("update Seguimiento set Pendiente = 0 where IdCliente = 'ACT'")
+            Ejecutar("crm_Actuaciones_Pendiente", New EntityCollection("crm_Actuaciones", $"IdSeguimiento in ({lIds})", Me._conftoken), New KeyValuePairs("Pendiente", True))
+            Assert.AreEqual(2, CInt(Valor($"select sum(Pendiente) from Seguimiento where IdSeguimiento in ({lIds})")))
+        End Sub
+
+        <TestMethod()> Public Sub ActuacionesEliminadas()
+            Dim lIds = Nueva() & "," & Nueva()
+            Ejecutar("crm_Actuaciones_Eliminar", New EntityCollection("crm_Actuaciones", $"IdSeguimiento in ({lIds})", Me._conftoken))
+            Assert.AreEqual(0, CInt(Valor("select count(*) from Seguimiento where IdCliente = 'ACT'")))
+        End Sub
+
+        ''' <summary>Repeated weekly twice: two copies, a week and two weeks later.</summary>
+        <TestMethod()> Public Sub ActuacionRepetida()
+            Dim lId = Nueva()
+            Ejecutar("crm_Actuacion_Repetir", New EntityObject("crm_Actuacion", "IdSeguimiento=" & lId, Me._conftoken),
+                     New KeyValuePairs("Modo", 1), New KeyValuePairs("Cantidad", 2), New KeyValuePairs("ExcluirFindes", False))
+            Assert.AreEqual("2030-01-21,2030-01-28", CStr(Valor($"select string_agg(to_char(Fecha, 'YYYY-MM-DD'), ',' order by Fecha) from Seguimiento where IdCliente = 'ACT' and IdSeguimiento <> {lId} and Descrip = 'Visita'")))
+        End Sub
+
+        <TestMethod()> Public Sub ActuacionMovida()
+            Dim lId = Nueva()
+            Ejecutar("crm_Actuacion_CambiarFechas", New EntityObject("crm_Actuacion", "IdSeguimiento=" & lId, Me._conftoken),
+                     New KeyValuePairs("IdEmpleado", 1), New KeyValuePairs("NuevaFecha", #2030-02-04#), New KeyValuePairs("NuevaHora", #2030-02-04 16:30#),
+                     New KeyValuePairs("Avisar", False), New KeyValuePairs("NuevaFechaAviso", #2030-02-04#), New KeyValuePairs("NuevaHoraAviso", #2030-02-04 16:00#), New KeyValuePairs("Copiar", False))
+            Assert.AreEqual("2030-02-04 16:30-17:30", CStr(Valor("select to_char(Fecha, 'YYYY-MM-DD ') || Hora || '-' || HoraFin from Seguimiento where IdSeguimiento=" & lId)))
+        End Sub
+
+        ''' <summary>A follow-up queued for Office (synced before) is changed: it is queued again and its event reaches the Graph stand-in.</summary>
+        <TestMethod()> Public Sub ActuacionCambiadaLlegaAOffice()
+            Dim lId = Nueva()
+            Integrar("office", "crm_Office_Eventos", lId, 1)
+            Dim lSeg As New EntityObject("crm_Actuacion", "IdSeguimiento=" & lId, Me._conftoken)
+            lSeg("Descrip") = "Visita cambiada"
+            Ejecutar("crm_Actuacion_Update", lSeg)
+            Using lGraph As New GraphStandIn(New Uri(OBRIVIA.Config.AppSettings("OfficeGraphUrl").Value).GetLeftPart(UriPartial.Authority) & "/")
+                Ejecutar("crm_office_actuaciones", Nothing)
+                Dim lEvento = Valor("select IdOfficeEvento from crm_Office_Eventos where ActualizadoOffice = 1 and IdCrmSeguimiento=" & lId)
+                StringAssert.EndsWith(CStr(lGraph.Item("events", lEvento)("subject")), ": Actuaciones SL - Visita cambiada")
+            End Using
+        End Sub
+
+        <TestMethod()> Public Sub ActuacionEliminadaSeBorraDeOffice()
+            Dim lId = Nueva()
+            Integrar("office", "crm_Office_Eventos", lId, 1)
+            Ejecutar("crm_Actuacion_Delete", New EntityObject("crm_Actuacion", "IdSeguimiento=" & lId, Me._conftoken))
+            Assert.AreEqual("0/1", CStr(Valor("select count(s.IdSeguimiento) || '/' || max(e.BorrarOffice) from crm_Office_Eventos e left join Seguimiento s on s.IdSeguimiento = e.IdCrmSeguimiento where e.IdCrmSeguimiento=" & lId)))
+        End Sub
+
+        <TestMethod()> Public Sub CuentaGoogleYaConectada()
+            _datos.ExecuteSql("insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, 'google-calendar', 1), (@Id, 'google-contacts', 1)", Params())
+            Dim lRet = Ejecutar("crm_Google_Conectar", Nothing)
+            Assert.AreEqual("obrivia.crm.getGoogleTokens();", lRet.JSCode)
+            Assert.IsNotNull(lRet.WarningMessage)
+        End Sub
+
+        ''' <summary>
+        ''' The Google calendar sync (which reads dates day-first, as a Spanish server does) stops at the first hidden
+        ''' string of 003's Google: the follow-up stays queued.
+        ''' </summary>
+        <TestMethod()> Public Sub ActuacionParaGoogleSeDetiene()
+            Dim lId = Nueva()
+            Integrar("google", "crm_Google_Eventos", lId, 0)
+            Dim lCultura = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
+            Dim lRet As ProcessManager.ProcessHelper
+            Try
+                lRet = New ProcessManager("crm_google_calendar", Me._conftoken).run(Nothing)
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = lCultura
+            End Try
+            Assert.IsFalse(lRet.Success)
+            StringAssert.StartsWith(lRet.LastException.Message, "hidden string oi.")
+            Assert.AreEqual(0, CInt(Valor("select ActualizadoGoogle from crm_Google_Eventos where IdCrmSeguimiento=" & lId)))
+        End Sub
+
+        <TestMethod()> Public Sub PMANoSeInserta()
+            Dim lSeg As New EntityObject("crm_Actuacion", Me._conftoken)
+            lSeg("Clave") = "PMA"
+            Dim lRet = New ProcessManager("crm_Actuacion_Insert", Me._conftoken).run(lSeg, New KeyValuePairs() {}, False)
+            Assert.IsFalse(lRet.Success)
+            Assert.AreEqual(0, CInt(Valor("select count(*) from Seguimiento where Clave = 'PMA'")))
+        End Sub
+    End Class
+End Namespace

@@ -1,0 +1,55 @@
+-- Follow-ups (005 Actuaciones.vb) and the Google sync (005 Google.vb): the follow-up columns the jobs set, the
+-- users the integrations look up by employee (AspNetUsers), the CRM rows queued for Google, the objects and processes.
+
+alter table Seguimiento
+    add column if not exists IdOportunidad int, add column if not exists IdOferta int,
+    add column if not exists Pendiente int not null default 1, add column if not exists ClasificacionCRM int,
+    add column if not exists Observaciones text, add column if not exists Ubicacion text,
+    add column if not exists HoraFin text, add column if not exists FechaFin date,
+    add column if not exists Aviso boolean not null default false, add column if not exists CreadoPorId int,
+    add column if not exists ModificadoPorId int, add column if not exists FechaModificacion timestamp;
+alter table Seguimiento_Claves add column if not exists Vcalendar boolean not null default false;
+
+create or replace view AspNetUsers as select UserId::text as Id, UserName, Email, Reference from sysUser;
+
+create table if not exists crm_Google_Contactos (
+    Id serial primary key,
+    IdCrmContacto int not null,
+    IdGoogleContacto text,
+    IdUsuario text not null,
+    FechaActualizacion timestamp,
+    ActualizadoGoogle int not null default 0,
+    BorrarGoogle int not null default 0
+);
+
+create table if not exists crm_Google_Eventos (
+    Id serial primary key,
+    IdCrmSeguimiento int not null,
+    IdGoogleEvento text,
+    IdUsuario text not null,
+    FechaActualizacion timestamp,
+    ActualizadoGoogle int not null default 0,
+    BorrarGoogle int not null default 0
+);
+
+delete from sysObject where ObjectName in ('crm_Actuacion', 'crm_Actuaciones');
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection) values
+    ('crm_Actuacion', 'Seguimiento', 'IdSeguimiento', 'IdSeguimiento', false),
+    ('crm_Actuaciones', 'Seguimiento', 'IdSeguimiento', 'IdSeguimiento', true);
+
+delete from sysProcess where ProcessName in ('crm_Actuacion_Insert', 'crm_Actuacion_Update', 'crm_Actuacion_Delete',
+    'crm_Actuacion_Realizada', 'crm_Actuacion_Pendiente', 'crm_Actuaciones_Pendiente', 'crm_Actuaciones_Eliminar',
+    'crm_Actuacion_Repetir', 'crm_Actuacion_CambiarFechas', 'crm_google_calendar', 'crm_google_contacts', 'crm_Google_Conectar');
+insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
+    ('crm_Actuacion_Insert', 'BrireZa', 'BrireZa.Actuaciones', 'Insert'),
+    ('crm_Actuacion_Update', 'BrireZa', 'BrireZa.Actuaciones', 'Update'),
+    ('crm_Actuacion_Delete', 'BrireZa', 'BrireZa.Actuaciones', 'Delete'),
+    ('crm_Actuacion_Realizada', 'BrireZa', 'BrireZa.Actuaciones', 'QuitarPendiente'),
+    ('crm_Actuacion_Pendiente', 'BrireZa', 'BrireZa.Actuaciones', 'Pendiente'),
+    ('crm_Actuaciones_Pendiente', 'BrireZa', 'BrireZa.Actuaciones', 'MarcarPendienteCol'),
+    ('crm_Actuaciones_Eliminar', 'BrireZa', 'BrireZa.Actuaciones', 'ElimninarCol'),
+    ('crm_Actuacion_Repetir', 'BrireZa', 'BrireZa.Actuaciones', 'Repetir'),
+    ('crm_Actuacion_CambiarFechas', 'BrireZa', 'BrireZa.Actuaciones', 'CambiarFechas'),
+    ('crm_google_calendar', 'BrireZa', 'BrireZa.Google', 'SynchronizeEvents'),
+    ('crm_google_contacts', 'BrireZa', 'BrireZa.Google', 'SynchronizeContacts'),
+    ('crm_Google_Conectar', 'BrireZa', 'BrireZa.Google', 'ConnectGoogleAccount');

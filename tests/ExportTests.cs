@@ -1,0 +1,101 @@
+using System;
+using System.Configuration;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using Microsoft.VisualStudio.TestTools.UnitTesting;
+using OBRIVIA.Objects;
+using OBRIVIA.Processing;
+using OBRIVIA.Stubs.Smtp;
+using OBRIVIA.Utilities.General;
+
+namespace OBRIVIA.Tests
+{
+    /// <summary>003's iCalendar and vCard exports (db/87_exports.sql), mailed through the SMTP stand-in to the pickup folder of App.config.</summary>
+    [TestClass]
+    public class ExportTests
+    {
+        private const string MailFolder = "/tmp/obrivia-mail";
+        private static SmtpStandIn smtp;
+
+        [ClassInitialize]
+        public static void StartSmtp(TestContext context) => smtp = new SmtpStandIn(2525, MailFolder);
+
+        [ClassCleanup]
+        public static void StopSmtp() => smtp.Dispose();
+
+        private static ProcessManager.ProcessHelper Send(string processName, string objectName, string where, string email)
+        {
+            var confToken = Session.LogIn("admin");
+            var values = new[] { new KeyValuePairs("email", email) };
+            return WithAppConfig(() => new ProcessManager(processName, confToken).run(where == null ? null : new EntityObject(objectName, where, confToken), ref values));
+        }
+
+        /// <summary>
+        /// Under Mono, System.Web takes the config system over once a test has made an HTTP context, and SmtpClient reads its
+        /// SMTP host and port through it on each construction: the sends run under the App.config's own config system.
+        /// </summary>
+        private static T WithAppConfig<T>(Func<T> send)
+        {
+            MethodInfo change = typeof(ConfigurationManager).GetMethod("ChangeConfigurationSystem", BindingFlags.Static | BindingFlags.NonPublic);
+            object client = Activator.CreateInstance(typeof(ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), true);
+            object web = change.Invoke(null, new[] { client });
+            try
+            {
+                return send();
+            }
+            finally
+            {
+                change.Invoke(null, new[] { web });
+            }
+        }
+
+        [TestMethod]
+        public void AnEventIsMailedAsAnInvitationWhoseCalendarParsesBack()
+        {
+            foreach (string old in Directory.GetFiles(MailFolder, "*.eml").Where(f => File.ReadAllText(f).Contains("guest@example.com")))
+            {
+                File.Delete(old);
+            }
+
+            var ret = Send("sysSendVcalendar", "sysCalendarEvent", "EventId = -1", "guest@example.com");
+
+            Assert.IsTrue(ret.Success, ret.LastException?.Message);
+            string mail = Directory.GetFiles(MailFolder, "*.eml").Select(File.ReadAllText).Single(m => m.Contains("guest@example.com"));
+            var ics = mail.Substring(mail.IndexOf("BEGIN:VCALENDAR")).Split('\n').Select(l => l.TrimEnd('\r')).TakeWhile(l => l != "END:VCALENDAR")
+                .Where(l => l.Contains(':')).ToLookup(l => l.Substring(0, l.IndexOf(':')), l => l.Substring(l.IndexOf(':') + 1));
+            Assert.AreEqual(new DateTime(2030, 3, 4, 9, 30, 0).ToUniversalTime().ToString("yyyyMMddTHHmmssZ"), ics["DTSTART"].Single());
+            Assert.AreEqual(new DateTime(2030, 3, 4, 11, 0, 0).ToUniversalTime().ToString("yyyyMMddTHHmmssZ"), ics["DTEND"].Single());
+            Assert.AreEqual(@"Review\, plan\; go", ics["SUMMARY"].Single(), "TEXT values escape ',' and ';'");
+            Assert.AreEqual(@"Room 2", ics["LOCATION"].Single());
+            Assert.AreEqual("MAILTO:guest@example.com", ics["ATTENDEE;RSVP=FALSE"].Single());
+            Assert.AreEqual("040000008200E00074C5B7101A82E00800000000EVT-110", ics["UID"].Single());
+        }
+
+        [TestMethod]
+        public void AnEventWithoutDatesFailsTheSend()
+        {
+            var ret = Send("sysSendVcalendar", "sysCalendarEvent", "EventId = -2", "nobody@example.com");
+
+            Assert.IsFalse(ret.Success);
+            Assert.IsNotNull(ret.LastException, "a row without dates fails the cast to DateTime");
+        }
+
+        [TestMethod]
+        public void TheReminderOffsetCountsDaysHoursAndMinutes()
+        {
+            var start = new DateTime(2030, 3, 4, 10, 0, 0);
+
+            Assert.AreEqual("P1DT2H30M", Vcalendar.CalcReminderDate(start, start.AddDays(1).AddHours(2).AddMinutes(30)));
+        }
+
+        [TestMethod]
+        public void ContactCardsStopAtAHiddenString()
+        {
+            var ret = Send("sysSendVcard", null, null, "guest@example.com");
+
+            Assert.IsFalse(ret.Success);
+            Assert.AreEqual("hidden string oi.nb is not part of the project", ret.LastException.Message);
+        }
+    }
+}
