@@ -92,3 +92,21 @@ insert into sysCalendarEvent (EventId, StartDate, EndDate, Name, Organizer, Orga
 insert into Contactos (IdContacto, Nombre, IdCliente) values (-21, 'Carla Actuación', 'ACT');
 insert into Clientes_Datos (IdCliente, Cliente, IdContacto) values ('ACT', 'Actuaciones SL', -21);
 insert into crm_Oportunidades (IdOportunidad, IdCliente, Descrip) values (-21, 'ACT', 'Renovación');
+
+-- SysProcess.8.cs's tests (db/92_sysprocess8.sql): an object view.
+insert into sysObjectView (ViewId, SetName, SetSendTo, ViewSQL) values (-1, 'Weekly', null, 'select 1');
+
+-- Schedulers of tests/SchedulerTests.cs (db/94_scheduler.sql): events of admin and user, a calendar over them, its modules;
+-- the role of 'user' may view the events but not change them.
+drop table if exists sysTestEvent;
+create table sysTestEvent (EventId int primary key, UserId int, StartDate timestamp, StartTime text, EndDate timestamp, Duration int, Color text, TextColor text, AllDay boolean);
+insert into sysObject (ObjectName, TableName, KeyFields) values ('sysTestEvent', 'sysTestEvent', 'EventId');
+insert into sysObjectRight (ObjectName, RoleId) values ('sysTestEvent', 2);
+insert into sysTestEvent select -1, UserId, '2030-05-01 23:30', '23:30', '2030-05-01', 90, 'red', 'white', false from sysUser where UserName = 'admin';
+insert into sysTestEvent select -2, UserId, '2030-05-03 09:00', '09:00', '2030-05-03', null, 'blue', 'black', true from sysUser where UserName = 'user';
+insert into sysTestEvent select -3, UserId, '2030-06-10 09:00', '09:00', '2030-06-10', 30, 'red', 'white', false from sysUser where UserName = 'admin';
+insert into CRM_SCHEDULERS_CONFIG (FILTER_SCHEDULER, SCHEDULER_NAME_EDIT, SC_DESCRIPTION, FILTER_OBJECT_EDIT, SELECT_START_DATE_EDIT, SELECT_END_DATE_EDIT,
+    SELECT_START_TIME_EDIT, SELECT_DURATION_EDIT, SELECT_COLOR_EDIT, SELECT_FILTER_EDIT, TEMPLATE_HTML_EDIT, EVENT_CLICK_PAGE_TARGET_EDIT, LIMIT_EVENT_DRAG_EDIT)
+values ('testCalendar', 'Test calendar', 'Events', 'sysTestEvent', 'StartDate', 'EndDate', 'StartTime', 'Duration', 'Color', 'UserId', '<b>[[Event]]</b>', '_self', true);
+insert into sysModule (ModuleName, SchedulerName) values ('testScheduler', 'testCalendar');
+insert into sysModule (ModuleName, ObjectName, ObjectFilter) values ('testSchedulerOwn', 'CRM_SCHEDULERS_CONFIG', 'FILTER_SCHEDULER = ''testCalendar''');

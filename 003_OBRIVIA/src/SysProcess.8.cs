@@ -9,7 +9,6 @@ using System.Runtime.CompilerServices;
 using OBRIVIA.Objects;
 using OBRIVIA.Processing;
 using static OBRIVIA.Processing.ProcessManager;
-using OBRIVIA.Businesses;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Utilities.SQL;
 using OBRIVIA.Data;
@@ -197,7 +196,7 @@ namespace OBRIVIA
             // First, every closing brace not next to a pipe becomes a line break. Then
             // brace-enclosed option clauses such as {clustered ...} or {index ... in ...} are
             // stripped before execution.
-            var parts = Regex.Split(Regex.Replace(Script, @"(?<=[^\|])\}(?=[^|])", Environment.NewLine), @"(?<!{)\{(of|ON|STATIC|without|LIMIT|option|keydef|noreplicate|clustered|default|(index\s.*?in)).*}(?!})", RegexOptions.IgnoreCase | RegexOptions.IgnorePatternWhitespace | RegexOptions.Multiline);
+            var parts = Regex.Split(Regex.Replace(Script, @"(?<=[^\|])\}(?=[^|])", System.Environment.NewLine), @"(?<!{)\{(of|ON|STATIC|without|LIMIT|option|keydef|noreplicate|clustered|default|(index\s.*?in)).*}(?!})", RegexOptions.IgnoreCase | RegexOptions.IgnorePatternWhitespace | RegexOptions.Multiline);
             Script = string.Join(@"", parts);
 
             string TruncateScript = "", EnableScript = "";
@@ -210,26 +209,26 @@ namespace OBRIVIA
                 Script = Regex.Replace(Script, regex, @"#" + TableName + @"#");
                 // Triggers on every listed table are disabled before the inserts and re-enabled
                 // after them, so the inserts fire no triggers.
-                TruncateScript += @"ALTER TABLE " + TableName + @" DISABLE TRIGGER ALL" + Environment.NewLine;
-                EnableScript += @"ALTER TABLE " + TableName + @" ENABLE TRIGGER ALL" + Environment.NewLine;
+                TruncateScript += @"ALTER TABLE " + TableName + @" DISABLE TRIGGER ALL" + System.Environment.NewLine;
+                EnableScript += @"ALTER TABLE " + TableName + @" ENABLE TRIGGER ALL" + System.Environment.NewLine;
             }
 
             // An empty value or "generate" (any case) skips the insert section, and with it the
             // trigger toggling.
             if (!Inserts.IsBlank() && Inserts.ToLower() != "generate")
             {
-                parts = Regex.Split(Regex.Replace(Inserts, @"(?<=[^\|])\}(?=[^|])", Environment.NewLine), @"(?<!{)\{(of|ON|STATIC|without|LIMIT|option|keydef|noreplicate|clustered|default|(index\s.*?in)).*}(?!})", RegexOptions.IgnoreCase | RegexOptions.IgnorePatternWhitespace | RegexOptions.Multiline);
+                parts = Regex.Split(Regex.Replace(Inserts, @"(?<=[^\|])\}(?=[^|])", System.Environment.NewLine), @"(?<!{)\{(of|ON|STATIC|without|LIMIT|option|keydef|noreplicate|clustered|default|(index\s.*?in)).*}(?!})", RegexOptions.IgnoreCase | RegexOptions.IgnorePatternWhitespace | RegexOptions.Multiline);
                 Inserts = string.Join(@"", parts);
 
 
-                Script = Script + Environment.NewLine + TruncateScript + Inserts + Environment.NewLine + EnableScript;
+                Script = Script + System.Environment.NewLine + TruncateScript + Inserts + System.Environment.NewLine + EnableScript;
             }
 
             dm.KeepOpen = true;
             dm.BeginTrans();
 
             // A script that affects no rows still commits when no exception was recorded.
-            if (dm.ExecuteSql(Script) >= 1 || dm.LastException == null)
+            if (dm.ExecuteSql(Script, null) >= 1 || dm.LastException == null)
             {
                 Ret.Success = true;
                 Ret.SuccessMessage = "Data model has been successfully created.";

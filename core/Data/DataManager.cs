@@ -21,6 +21,7 @@ namespace OBRIVIA.Data
         public eDBType Type => Connection.DBType;
         public string ConnectString => Connection.ConnString;
         public bool InTrans => transaction != null;
+        public bool ParseLinkedServers { get; set; } = true;
 
         private readonly bool useContext;
         private DbProviderFactory factory;
@@ -55,6 +56,7 @@ namespace OBRIVIA.Data
         private static UserConnection Resolve(string connStringId)
         {
             UserConnection found = null;
+            connStringId = connStringId == "" ? GlobalVars.ConnStringConfig : connStringId;
             var userConnections = GlobalVars.ConfToken?.UserSecurity?.ConnectionStrings;
             if (connStringId != null && userConnections != null)
             {
@@ -162,6 +164,18 @@ namespace OBRIVIA.Data
         public bool ExecuteSql(string sql, object parameters = null)
         {
             return Try(() => { Run(sql, parameters, CommandType.Text, cmd => cmd.ExecuteNonQuery()); return true; }, false);
+        }
+
+        /// <summary>The rows affected; 0 on failure.</summary>
+        public int ExecuteSql(string sql, List<DbParameter> parameters)
+        {
+            return Try(() => Run(sql, parameters, CommandType.Text, cmd => cmd.ExecuteNonQuery()), 0);
+        }
+
+        /// <summary>The field defaults (sysUFields rows) of a table.</summary>
+        public DataTable GetTableDefaults(string tableName)
+        {
+            return DataTable("select * from sysUFields where SfTable = @Table", new BaseCollection { { "@Table", tableName } });
         }
 
         /// <summary>The first column of the first row; given a column's name instead of parameters, that column of the first row.</summary>

@@ -26,6 +26,8 @@ namespace OBRIVIA.Environment
         public string CssText { get; }
         public string ScriptText { get; }
         public ModuleToolbar Toolbar { get; }
+        /// <summary>The scheduler (CRM_SCHEDULERS_CONFIG) the module shows, or an empty string.</summary>
+        public string SchedulerName { get; }
 
         public ModuleDefinition(DataRow module, DataTable pageFilters, ConfToken confToken)
         {
@@ -42,6 +44,7 @@ namespace OBRIVIA.Environment
             Title = Util.ObjectToStr(module["Title"]);
             CssText = Util.ObjectToStr(module["CssText"]);
             ScriptText = Util.ObjectToStr(module["ScriptText"]);
+            SchedulerName = Util.ObjectToStr(module["SchedulerName"]);
             if (!Util.IsBlank(module["ToolbarId"]))
             {
                 Toolbar = new ModuleToolbar((string)module["ToolbarId"], confToken.ConfConnString, confToken.ConfDBType, confToken.UserSecurity);

@@ -2,6 +2,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Data;
+using System.Linq;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
 using OBRIVIA.Objects.Settings;
@@ -48,6 +49,18 @@ namespace OBRIVIA.Objects
             {
                 items.Add(new EntityObject(this, row));
             }
+        }
+
+        /// <summary>The collection's rows that addWhere also selects: page (from 0) of pageSize rows. The callers in the build configure no view.</summary>
+        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere)
+        {
+            DataTable table = EntityObject.Select(this, Util.IsBlank(Where) ? addWhere : Util.IsBlank(addWhere) ? Where : "(" + Where + ") and (" + addWhere + ")");
+            DataTable rows = table.Clone();
+            foreach (DataRow row in table.Rows.Cast<DataRow>().Skip(page * pageSize).Take(pageSize))
+            {
+                rows.ImportRow(row);
+            }
+            return rows;
         }
 
         /// <summary>The collection's filter: its conditions joined with and.</summary>

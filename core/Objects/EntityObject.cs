@@ -37,6 +37,20 @@ namespace OBRIVIA.Objects
         public bool CanInsert => Configuration.CanInsert;
         public bool CanUpdate => Configuration.CanUpdate;
         public bool CanDelete => Configuration.CanDelete;
+        public bool CanView => Configuration.CanView;
+        /// <summary>The row's key values by key field.</summary>
+        public BaseCollection KeyCollection
+        {
+            get
+            {
+                var keys = new BaseCollection();
+                foreach (string key in Configuration.KeyFields)
+                {
+                    keys.Add(key, Row[key]);
+                }
+                return keys;
+            }
+        }
 
         private DataRow Row => data.Tables[0].Rows[0];
 
@@ -52,7 +66,7 @@ namespace OBRIVIA.Objects
             DataManager = dataManager ?? confToken.GetDataManager(Configuration.ConnStringId);
             Where = where;
             data = new DataSet();
-            data.Tables.Add(Select(this, where ?? "1 = 0"));
+            data.Tables.Add(Select(this, Util.IsBlank(where) ? "1 = 0" : where));
             if (data.Tables[0].Rows.Count == 0)
             {
                 data.Tables[0].Rows.Add(data.Tables[0].NewRow());
@@ -74,7 +88,7 @@ namespace OBRIVIA.Objects
         internal static DataTable Select(IEntity entity, string where)
         {
             var settings = entity.ConfToken.ObjectsConfiguration[entity.ObjectName];
-            DataTable table = entity.DataManager.DataTable("select * from " + settings.TableName + (where == null ? "" : " where " + where))
+            DataTable table = entity.DataManager.DataTable("select * from " + settings.TableName + (Util.IsBlank(where) ? "" : " where " + where))
                 ?? throw entity.DataManager.LastException;
             table.PrimaryKey = null;
             table.Constraints.Clear();

@@ -70,6 +70,17 @@ namespace OBRIVIA.Utilities.SQL
 
         private static readonly Regex Clause = new Regex(@"\G(where|group\s+by|having|order\s+by)\b", RegexOptions.IgnoreCase);
 
+        /// <summary>A row as a collection of its columns; DBNull reads as null.</summary>
+        public static BaseCollection DataRowToList(DataRow row, ConfToken confToken, bool formatted)
+        {
+            var item = new BaseCollection();
+            foreach (DataColumn column in row.Table.Columns)
+            {
+                item[column.ColumnName] = row[column] == DBNull.Value ? null : row[column];
+            }
+            return item;
+        }
+
         /// <summary>Each row as a collection of its columns; DBNull reads as null.</summary>
         public static List<BaseCollection> DataTableToList(this DataTable table, ConfToken confToken)
         {

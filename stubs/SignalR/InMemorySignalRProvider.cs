@@ -14,6 +14,8 @@ namespace OBRIVIA.Stubs.SignalR
 
         public void FireGenericUserIDEvent(EventHelper eventHelper, string userName) => Fire(userName, eventHelper);
 
+        public void FireGenericUserEvent(EventHelper eventHelper, string userName) => Fire(userName, eventHelper);
+
         private void Fire(string userName, EventHelper eventHelper)
         {
             lock (fired) { fired.Add(new KeyValuePair<string, EventHelper>(userName, eventHelper)); }

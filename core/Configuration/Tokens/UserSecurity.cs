@@ -19,6 +19,9 @@ namespace OBRIVIA.Configuration.Tokens
         public string RoleName { get; }
         public UserProfile Profile { get; }
         public UserConnectionCollection ConnectionStrings { get; }
+        private Objects.Security.UserObjectSecurityCollection objectSecurity;
+        /// <summary>The user's role's rights by object (sysObjectRight), loaded on first use.</summary>
+        public Objects.Security.UserObjectSecurityCollection ObjectSecurity => objectSecurity ?? (objectSecurity = new Objects.Security.UserObjectSecurityCollection(new DataManager(), RoleId));
         /// <summary>The account the user's mail goes from: the user's address, under the user's name.</summary>
         public Security.EmailAccount EmailAccountSettings => Util.IsBlank(Email) ? null : new Security.EmailAccount { Account = Email, VisibleName = UserName };
 
@@ -54,11 +57,11 @@ namespace OBRIVIA.Configuration.Tokens
             return true;
         }
 
-        /// <summary>The text with each {UserId}, {UserName}, {Email}, {Reference}, {RoleId} and {RoleName} replaced by the user's value; \{ escapes a brace.</summary>
+        /// <summary>The text with each {UserId}, {UserName}, {Email}, {Reference}, {RoleId} and {RoleName} (or @#UserId#@, ...) replaced by the user's value; \{ escapes a brace.</summary>
         public string ParseDefaultVars(string text)
         {
             var vars = new BaseCollection { { "UserId", UserId }, { "UserName", UserName }, { "Email", Email }, { "Reference", Reference }, { "RoleId", RoleId }, { "RoleName", RoleName } };
-            return System.Text.RegularExpressions.Regex.Replace(text, @"(?<!\\)\{(\w+)\}", m => vars.TryGetValue(m.Groups[1].Value, out object value) ? Convert.ToString(value) : m.Value);
+            return System.Text.RegularExpressions.Regex.Replace(text, @"(?<!\\)\{(\w+)\}|@#(\w+)#@", m => vars.TryGetValue(m.Groups[1].Value + m.Groups[2].Value, out object value) ? Convert.ToString(value) : m.Value);
         }
     }
 

@@ -1,8 +1,8 @@
 namespace OBRIVIA.Interfaces.SignalR.Events
 {
-    public enum eEventClass { Process }
+    public enum eEventClass { Process, Push }
 
-    public enum eEventType { Executed }
+    public enum eEventType { Executed, Updated }
 
     /// <summary>An event pushed to the browsers: its kind, and what it is about (master and detail).</summary>
     public class EventHelper
@@ -11,6 +11,7 @@ namespace OBRIVIA.Interfaces.SignalR.Events
         public eEventType EventType { get; set; }
         public string masterIdentity { get; set; }
         public string detailIdentity { get; set; }
+        public object sender { get; set; }
     }
 
     /// <summary>Pushes events to the users' browsers; the host registers it in ServiceProvider.</summary>
@@ -18,5 +19,6 @@ namespace OBRIVIA.Interfaces.SignalR.Events
     {
         void FireGenericAllUserEvent(EventHelper eventHelper);
         void FireGenericUserIDEvent(EventHelper eventHelper, string userName);
+        void FireGenericUserEvent(EventHelper eventHelper, string userName);
     }
 }

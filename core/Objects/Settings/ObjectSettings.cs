@@ -23,6 +23,10 @@ namespace OBRIVIA.Objects.Settings
         public bool CanInsert { get; }
         public bool CanUpdate { get; }
         public bool CanDelete { get; }
+        /// <summary>Whether the user sees the object's rows: an administrator, or a role with a rights row.</summary>
+        public bool CanView { get; }
+        /// <summary>The collection object whose rows this object stands for (its DefaultChild), or the object itself.</summary>
+        public string ParentName { get; }
         /// <summary>Whether the object is handed to processes as a collection of its rows.</summary>
         public bool IsCollection { get; }
         /// <summary>The object that stands for a collection's rows.</summary>
@@ -62,12 +66,15 @@ namespace OBRIVIA.Objects.Settings
                 Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"]) { DataType = (string)property["DataType"] });
             }
 
+            ParentName = dm.GetValue("select ObjectName from sysObject where DefaultChild = @ObjectName", name) as string ?? ObjectName;
+
             name.Add("@RoleId", confToken.UserSecurity.RoleId);
             DataTable rights = dm.DataTable("select CanInsert, CanUpdate, CanDelete from sysObjectRight where ObjectName = @ObjectName and RoleId = @RoleId", name);
             bool admin = confToken.UserSecurity.IsAdministrator, granted = rights.Rows.Count > 0;
             CanInsert = admin || granted && (bool)rights.Rows[0]["CanInsert"];
             CanUpdate = admin || granted && (bool)rights.Rows[0]["CanUpdate"];
             CanDelete = admin || granted && (bool)rights.Rows[0]["CanDelete"];
+            CanView = admin || granted;
         }
     }
 
