@@ -110,3 +110,6 @@ insert into CRM_SCHEDULERS_CONFIG (FILTER_SCHEDULER, SCHEDULER_NAME_EDIT, SC_DES
 values ('testCalendar', 'Test calendar', 'Events', 'sysTestEvent', 'StartDate', 'EndDate', 'StartTime', 'Duration', 'Color', 'UserId', '<b>[[Event]]</b>', '_self', true);
 insert into sysModule (ModuleName, SchedulerName) values ('testScheduler', 'testCalendar');
 insert into sysModule (ModuleName, ObjectName, ObjectFilter) values ('testSchedulerOwn', 'CRM_SCHEDULERS_CONFIG', 'FILTER_SCHEDULER = ''testCalendar''');
+insert into sysModule (ModuleName, Path) values ('testRss', 'http://127.0.0.1:18093/feed'), ('testRssDown', 'http://127.0.0.1:18094/feed');
+insert into sysModule (ModuleName, ObjectFilter, SQLSentence, TransformFilePath, Params) values
+    ('testSqlFeed', 'Quantity > 2', 'select Name from sysTestItem where ItemId < -1 order by ItemId', '~/testFeed.xsl', 'Label="Rows"');

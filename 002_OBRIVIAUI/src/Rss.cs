@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Utilities.General;
-using OBRIVIA.Utilities.XML;
 using OBRIVIA.Utilities.SQL;
 using System.Xml.Xsl;
 using OBRIVIA.Web;

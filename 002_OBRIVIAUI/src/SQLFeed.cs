@@ -5,11 +5,9 @@ using OBRIVIA.Environment;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Web;
 using System.Xml.Xsl;
-using OBRIVIA.BO;
 using OBRIVIA.Objects;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Data;
-using OBRIVIA.Globals.Entities;
 using OBRIVIA.Utilities.SQL;
 
 namespace OBRIVIA.UI

@@ -28,6 +28,12 @@ namespace OBRIVIA.Environment
         public ModuleToolbar Toolbar { get; }
         /// <summary>The scheduler (CRM_SCHEDULERS_CONFIG) the module shows, or an empty string.</summary>
         public string SchedulerName { get; }
+        public string ModuleName { get; }
+        /// <summary>The address of the feed the module shows (Rss).</summary>
+        public string Path { get; }
+        public string TransformFilePath { get; }
+        /// <summary>XSLT parameters: "name=value name=value".</summary>
+        public string Params { get; }
 
         public ModuleDefinition(DataRow module, DataTable pageFilters, ConfToken confToken)
         {
@@ -45,6 +51,10 @@ namespace OBRIVIA.Environment
             CssText = Util.ObjectToStr(module["CssText"]);
             ScriptText = Util.ObjectToStr(module["ScriptText"]);
             SchedulerName = Util.ObjectToStr(module["SchedulerName"]);
+            ModuleName = Util.ObjectToStr(module["ModuleName"]);
+            Path = Util.ObjectToStr(module["Path"]);
+            TransformFilePath = Util.ObjectToStr(module["TransformFilePath"]);
+            Params = Util.ObjectToStr(module["Params"]);
             if (!Util.IsBlank(module["ToolbarId"]))
             {
                 Toolbar = new ModuleToolbar((string)module["ToolbarId"], confToken.ConfConnString, confToken.ConfDBType, confToken.UserSecurity);

@@ -56,6 +56,28 @@ namespace OBRIVIA.Utilities.General
             return value == null || value == DBNull.Value || (value is string text && text.Trim().Length == 0);
         }
 
+        public static bool IsNull(object value) => value == null || value == DBNull.Value;
+
+        public static System.Xml.XmlDocument GetXMLFromUrl(string url)
+        {
+            var document = new System.Xml.XmlDocument();
+            document.Load(url);
+            return document;
+        }
+
+        /// <summary>The XML transformed by the XSLT file.</summary>
+        public static string GetHtmlFromXML(string xslFile, System.Xml.Xsl.XsltArgumentList arguments, string xml)
+        {
+            var transform = new System.Xml.Xsl.XslCompiledTransform();
+            transform.Load(new System.Xml.XmlTextReader(xslFile), null, new System.Xml.XmlUrlResolver());
+            var html = new System.IO.StringWriter();
+            using (var writer = System.Xml.XmlWriter.Create(html, transform.OutputSettings))
+            {
+                transform.Transform(new System.Xml.XmlTextReader(new System.IO.StringReader(xml)), arguments, writer, new System.Xml.XmlUrlResolver());
+            }
+            return html.ToString();
+        }
+
         /// <summary>The value as text; null and DBNull read as an empty string.</summary>
         public static string ObjectToStr(object value)
         {

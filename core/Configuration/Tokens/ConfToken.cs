@@ -65,6 +65,9 @@ namespace OBRIVIA.Configuration.Tokens
         /// <summary>The file path of a path in the application's public documents folder.</summary>
         public string MapDocumentPath(string path) => MapPath("~/Documents/" + path.TrimStart('~', '/', '\\'));
 
+        /// <summary>The application's address on the server ("/app/").</summary>
+        public string AppFullPath => ResolveUrl("~/");
+
         /// <summary>An application-relative address ("~/a") as an address on the server ("/app/a").</summary>
         public string ResolveUrl(string url) => url.StartsWith("~") ? (System.Web.HttpRuntime.AppDomainAppVirtualPath ?? "").TrimEnd('/') + url.Substring(1) : url;
     }
