@@ -30,5 +30,6 @@ namespace OBRIVIA.WebStart
         public string FullUrl => Request.Url.AbsoluteUri;
         public bool IsMockContext => false;
         public object LGetValue(string key) => HttpContext.Current.Session?[key] ?? Request[key];
+        public string LGetCurrentProduct() => Config.AppSettings["ProductName"].Value;
     }
 }

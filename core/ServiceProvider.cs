@@ -29,5 +29,6 @@ namespace OBRIVIA
         string FullUrl { get; }
         bool IsMockContext { get; }
         object LGetValue(string key);
+        string LGetCurrentProduct();
     }
 }

@@ -113,3 +113,5 @@ insert into sysModule (ModuleName, ObjectName, ObjectFilter) values ('testSchedu
 insert into sysModule (ModuleName, Path) values ('testRss', 'http://127.0.0.1:18093/feed'), ('testRssDown', 'http://127.0.0.1:18094/feed');
 insert into sysModule (ModuleName, ObjectFilter, SQLSentence, TransformFilePath, Params) values
     ('testSqlFeed', 'Quantity > 2', 'select Name from sysTestItem where ItemId < -1 order by ItemId', '~/testFeed.xsl', 'Label="Rows"');
+insert into sysModule (ModuleName, Path) values ('testMarket', 'http://127.0.0.1:18095/');
+insert into Modules (ModuleName, Version) values ('mktCrm', '1.0'), ('mktGlobal', '2.0');

@@ -9,7 +9,6 @@ using OBRIVIA.Environment;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Localization;
 using OBRIVIA.Utilities.General;
-using OBRIVIA.Utilities.IO.Ficheros;
 using OBRIVIA.Data;
 
 namespace OBRIVIA.UI

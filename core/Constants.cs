@@ -1,0 +1,11 @@
+using OBRIVIA.Configuration.Tokens;
+
+namespace OBRIVIA
+{
+    public static class Constants
+    {
+        public const string INTERNAL_CONNECTION = ConfToken.ConfConnStringIdDefault;
+        public const string ID = "id";
+        public const string VERSION = "version";
+    }
+}
