@@ -53,11 +53,13 @@ namespace OBRIVIA.Data
             this.useContext = useContext;
         }
 
-        private static UserConnection Resolve(string connStringId)
+        private static UserConnection Resolve(string connStringId) => Resolve(connStringId, GlobalVars.ConfToken?.UserSecurity?.ConnectionStrings);
+
+        /// <summary>The connection of that name among the user's, else in the config file, else the name taken as a connection string.</summary>
+        internal static UserConnection Resolve(string connStringId, UserConnectionCollection userConnections)
         {
             UserConnection found = null;
             connStringId = connStringId == "" ? GlobalVars.ConnStringConfig : connStringId;
-            var userConnections = GlobalVars.ConfToken?.UserSecurity?.ConnectionStrings;
             if (connStringId != null && userConnections != null)
             {
                 userConnections.TryGetValue(connStringId, out found);

@@ -53,7 +53,7 @@ namespace OBRIVIA.Configuration.Tokens
         /// <summary>A data manager on the user's connection of that name, or on the config file's.</summary>
         public DataManager GetDataManager(string connStringId)
         {
-            return new DataManager(UserSecurity.ConnectionStrings.TryGetValue(connStringId, out UserConnection connection) ? connection : UserConnection.FromConfig(connStringId));
+            return new DataManager(DataManager.Resolve(connStringId, UserSecurity.ConnectionStrings));
         }
 
         /// <summary>The file path of a path in the application's folder ("~/a/b", "/a/b" or "\a\b").</summary>
