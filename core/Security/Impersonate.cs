@@ -1,3 +1,5 @@
+using System;
+
 namespace OBRIVIA.Security
 {
     /// <summary>
@@ -6,6 +8,22 @@ namespace OBRIVIA.Security
     public class Impersonate
     {
         public void startImpersonation() { }
+
+        /// <summary>
+        /// Runs the work as the process's own user and hands back its result.
+        /// </summary>
+        public object startImpersonation(Func<object> work)
+        {
+            return work();
+        }
+
+        /// <summary>
+        /// Runs the work as the process's own user.
+        /// </summary>
+        public void startImpersonation(Action work)
+        {
+            work();
+        }
 
         public void undoImpersonation() { }
     }
