@@ -115,3 +115,6 @@ insert into sysModule (ModuleName, ObjectFilter, SQLSentence, TransformFilePath,
     ('testSqlFeed', 'Quantity > 2', 'select Name from sysTestItem where ItemId < -1 order by ItemId', '~/testFeed.xsl', 'Label="Rows"');
 insert into sysModule (ModuleName, Path) values ('testMarket', 'http://127.0.0.1:18095/');
 insert into Modules (ModuleName, Version) values ('mktCrm', '1.0'), ('mktGlobal', '2.0');
+
+-- Documents and chatter (tests/DocumentTests.cs, db/74_documents.sql): a file browser over an opportunity's folder.
+insert into sysModule (ModuleName, ObjectName, ObjectFilter, Path) values ('testFiles', '#object#', '#where#', '~/testFiles/{IdOportunidad}');

@@ -99,6 +99,20 @@ namespace OBRIVIA.Utilities.General
 
         public static bool ConvertToBoolean(object value) => StrToBool(value);
 
+        /// <summary>Copies a folder, its files and its sub-folders into another (made if missing).</summary>
+        public static void DirCopy(System.IO.DirectoryInfo source, System.IO.DirectoryInfo target)
+        {
+            target.Create();
+            foreach (System.IO.FileInfo file in source.GetFiles())
+            {
+                file.CopyTo(System.IO.Path.Combine(target.FullName, file.Name), true);
+            }
+            foreach (System.IO.DirectoryInfo folder in source.GetDirectories())
+            {
+                DirCopy(folder, target.CreateSubdirectory(folder.Name));
+            }
+        }
+
         /// <summary>The message of the error and of each inner error, one below the other.</summary>
         public static string ReadInnerExceptions(Exception ex)
         {
