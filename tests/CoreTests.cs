@@ -23,6 +23,19 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void EachResultSetOfAProcedureFillsATableNamedInOrder()
+        {
+            Session.LogIn("admin");
+            var dm = new DataManager("DataConnectionString");
+            var result = new System.Data.DataSet();
+
+            Assert.IsTrue(dm.ExecuteStoredResult("sysTestTwoSets", new Utilities.General.BaseCollection { { "Top", 2 } }, ref result, "users,numbers"), dm.LastException?.Message);
+            Assert.AreEqual(1, result.Tables["users"].Select("UserName = 'admin'").Length);
+            Assert.AreEqual(2, result.Tables["numbers"].Rows.Count);
+            Assert.AreEqual(2, dm.DataSet("select 1 as a; select 2 as b, 3 as c").Tables["Table1"].Columns.Count);
+        }
+
+        [TestMethod]
         public void ATokenForAnUnknownUserFails()
         {
             Assert.ThrowsException<UnauthorizedAccessException>(() =>

@@ -115,3 +115,15 @@ insert into sysModule (ModuleName, ObjectFilter, SQLSentence, TransformFilePath,
     ('testSqlFeed', 'Quantity > 2', 'select Name from sysTestItem where ItemId < -1 order by ItemId', '~/testFeed.xsl', 'Label="Rows"');
 insert into sysModule (ModuleName, Path) values ('testMarket', 'http://127.0.0.1:18095/');
 insert into Modules (ModuleName, Version) values ('mktCrm', '1.0'), ('mktGlobal', '2.0');
+
+-- tests/CoreTests.cs: a procedure with two result sets (a function returning one cursor per result set).
+create function sysTestTwoSets(Top int) returns setof refcursor language plpgsql as $$
+declare
+    users refcursor := 'users';
+    numbers refcursor := 'numbers';
+begin
+    open users for select UserName from sysUser;
+    return next users;
+    open numbers for select n from generate_series(1, Top) n;
+    return next numbers;
+end $$;

@@ -196,14 +196,11 @@ namespace OBRIVIA.Data
             return Try(() => Run(sql, parameters, CommandType.Text, Fill), null);
         }
 
+        /// <summary>A table for each result set of the batch: Table, Table1, ... as a data adapter names them.</summary>
         public DataSet DataSet(string sql, object parameters = null)
         {
-            return Try(() =>
-            {
-                var set = new DataSet();
-                set.Tables.Add(Run(sql, parameters, CommandType.Text, Fill));
-                return set;
-            }, null);
+            var set = new DataSet();
+            return Try(() => Run(sql, parameters, CommandType.Text, cmd => FillSet(cmd, set, "Table")), null);
         }
 
         public bool ExecuteStored(string procedureName, object parameters = null)
@@ -222,17 +219,30 @@ namespace OBRIVIA.Data
             return true;
         }
 
-        /// <summary>Fills one table of the result under the given name.</summary>
+        /// <summary>Fills a table of the result for each result set, named in order by the comma-separated names.</summary>
         public bool ExecuteStoredResult(string procedureName, object parameters, ref DataSet result, string tableName)
         {
-            DataTable table = null;
-            if (!ExecuteStoredResult(procedureName, parameters, ref table))
+            DataSet set = result;
+            return Try(() => Run(procedureName, parameters, CommandType.StoredProcedure, cmd => FillSet(cmd, set, tableName)), null) != null;
+        }
+
+        /// <summary>
+        /// Loads each result set of the command into a table of the set; past the given names, a result set is named
+        /// after the first name and its number, as a data adapter names them.
+        /// </summary>
+        private DataSet FillSet(DbCommand command, DataSet set, string tableNames)
+        {
+            string[] names = tableNames.Split(',');
+            using (DbDataReader reader = command.ExecuteReader())
             {
-                return false;
+                for (int i = 0; !reader.IsClosed; i++)
+                {
+                    var table = new DataTable(i < names.Length ? names[i].Trim() : names[0].Trim() + i);
+                    table.Load(reader);
+                    set.Tables.Add(table);
+                }
             }
-            table.TableName = tableName;
-            result.Tables.Add(table);
-            return true;
+            return set;
         }
 
         public void BeginTrans()

@@ -6,6 +6,8 @@
 //    String values go untyped, so PostgreSQL converts them to the function's argument types.
 //  - a DataTable value (table-valued parameter) -> jsonb: [{"Column": value, ...}, ...].
 //  - a function returning void gives an empty reader (no columns, no rows).
+//  - a function returning SETOF refcursor (a procedure with several result sets) gives a reader with one result
+//    set per cursor, fetched in the call's transaction.
 //  - null / DBNull -> untyped NULL; a DbType the caller set -> the Npgsql type for it.
 //  - text: [name] -> name (or "name" if not a plain identifier); DELETE t WHERE -> DELETE FROM t WHERE;
 //    EXEC N @a = x, @b -> SELECT * FROM N(a => x, @b); in each SELECT (also nested): TOP n -> LIMIT n at
@@ -68,10 +70,49 @@ namespace OBRIVIA.Stubs.SqlServer
         // A function returning void gives one row of one void column; callers get no result set instead.
         protected override DbDataReader ExecuteDbDataReader(CommandBehavior behavior)
         {
+            if (CommandType == CommandType.StoredProcedure && ReturnsCursors()) return ReadCursors();
             var reader = Build().ExecuteReader(behavior);
             if (reader.FieldCount != 1 || reader.GetDataTypeName(0) != "void") return reader;
             reader.Close();
             return new DataTable().CreateDataReader();
+        }
+
+        bool ReturnsCursors()
+        {
+            var connection = ((SqlServerStandInConnection)DbConnection).Inner;
+            using (var cmd = new NpgsqlCommand("SELECT EXISTS (SELECT 1 FROM pg_proc WHERE proname = lower(@name) AND prorettype = 'refcursor'::regtype)", connection))
+            {
+                cmd.Parameters.AddWithValue("name", Brackets(CommandText.Trim()).Split('.').Last().Trim('"'));
+                return (bool)cmd.ExecuteScalar();
+            }
+        }
+
+        DbDataReader ReadCursors()
+        {
+            var connection = ((SqlServerStandInConnection)DbConnection).Inner;
+            var own = DbTransaction == null ? connection.BeginTransaction() : null;
+            try
+            {
+                var names = new List<string>();
+                using (var cmd = Build())
+                using (var reader = cmd.ExecuteReader())
+                    while (reader.Read()) names.Add(reader.GetString(0));
+                var tables = new List<DataTable>();
+                foreach (var name in names)
+                    using (var fetch = new NpgsqlCommand("FETCH ALL IN \"" + name.Replace("\"", "\"\"") + "\"", connection))
+                    using (var reader = fetch.ExecuteReader())
+                    {
+                        var table = new DataTable(name);
+                        table.Load(reader);
+                        tables.Add(table);
+                    }
+                own?.Commit();
+                return new DataTableReader(tables.ToArray());
+            }
+            finally
+            {
+                own?.Dispose();
+            }
         }
 
         IEnumerable<DbParameter> Outputs => CommandType == CommandType.StoredProcedure
