@@ -2,7 +2,7 @@ using OBRIVIA.Configuration.Tokens;
 
 namespace OBRIVIA
 {
-    public static class Constants
+    public static partial class Constants
     {
         public const string INTERNAL_CONNECTION = ConfToken.ConfConnStringIdDefault;
         public const string ID = "id";

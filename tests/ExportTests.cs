@@ -1,12 +1,9 @@
 using System;
-using System.Configuration;
 using System.IO;
 using System.Linq;
-using System.Reflection;
 using Microsoft.VisualStudio.TestTools.UnitTesting;
 using OBRIVIA.Objects;
 using OBRIVIA.Processing;
-using OBRIVIA.Stubs.Smtp;
 using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Tests
@@ -15,39 +12,16 @@ namespace OBRIVIA.Tests
     [TestClass]
     public class ExportTests
     {
-        private const string MailFolder = "/tmp/obrivia-mail";
-        private static SmtpStandIn smtp;
+        private const string MailFolder = MailPickup.Folder;
 
         [ClassInitialize]
-        public static void StartSmtp(TestContext context) => smtp = new SmtpStandIn(2525, MailFolder);
-
-        [ClassCleanup]
-        public static void StopSmtp() => smtp.Dispose();
+        public static void StartSmtp(TestContext context) => MailPickup.Start();
 
         private static ProcessManager.ProcessHelper Send(string processName, string objectName, string where, string email)
         {
             var confToken = Session.LogIn("admin");
             var values = new[] { new KeyValuePairs("email", email) };
-            return WithAppConfig(() => new ProcessManager(processName, confToken).run(where == null ? null : new EntityObject(objectName, where, confToken), ref values));
-        }
-
-        /// <summary>
-        /// Under Mono, System.Web takes the config system over once a test has made an HTTP context, and SmtpClient reads its
-        /// SMTP host and port through it on each construction: the sends run under the App.config's own config system.
-        /// </summary>
-        private static T WithAppConfig<T>(Func<T> send)
-        {
-            MethodInfo change = typeof(ConfigurationManager).GetMethod("ChangeConfigurationSystem", BindingFlags.Static | BindingFlags.NonPublic);
-            object client = Activator.CreateInstance(typeof(ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), true);
-            object web = change.Invoke(null, new[] { client });
-            try
-            {
-                return send();
-            }
-            finally
-            {
-                change.Invoke(null, new[] { web });
-            }
+            return MailPickup.WithAppConfig(() => new ProcessManager(processName, confToken).run(where == null ? null : new EntityObject(objectName, where, confToken), ref values));
         }
 
         [TestMethod]

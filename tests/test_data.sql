@@ -127,5 +127,7 @@ begin
     open numbers for select n from generate_series(1, Top) n;
     return next numbers;
 end $$;
+
 -- Documents and chatter (tests/DocumentTests.cs, db/74_documents.sql): a file browser over an opportunity's folder.
 insert into sysModule (ModuleName, ObjectName, ObjectFilter, Path) values ('testFiles', '#object#', '#where#', '~/testFiles/{IdOportunidad}');
+insert into crm_Oportunidades (IdOportunidad, IdCliente, Descrip) values (-22, 'ACT', 'Ampliación');

@@ -17,10 +17,8 @@ using OBRIVIA.Utilities;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Utilities.SQL;
 using OBRIVIA.Mails;
-using OBRIVIA.Utilities.Text;
 using OBRIVIA.Processing;
 using OBRIVIA.Environment;
-using OBRIVIA.Localization.Helpers;
 using OBRIVIA.Web;
 
 namespace OBRIVIA.UI
@@ -29,6 +27,10 @@ namespace OBRIVIA.UI
     {
 
         private static object oLock = new object();
+
+        /// <summary>The document type and action of a chatter message's attachment: a file stored on disk.</summary>
+        public const string TYPE_TELNOVIK_ATTACH = Constants.sBase64;
+        public const string BUCKET_FILES = Constants.sDisk;
 
         #region structs
         

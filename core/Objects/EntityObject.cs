@@ -8,6 +8,7 @@ using OBRIVIA.Data;
 using OBRIVIA.Environment;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Objects.Settings;
+using OBRIVIA.Processing;
 using OBRIVIA.Utilities.General;
 using static OBRIVIA.Objects.Settings.ObjectSettings;
 
@@ -38,6 +39,10 @@ namespace OBRIVIA.Objects
         public bool CanUpdate => Configuration.CanUpdate;
         public bool CanDelete => Configuration.CanDelete;
         public bool CanView => Configuration.CanView;
+        /// <summary>Whether the user may list the object's rows: the right to view them.</summary>
+        public bool CanViewCollection => CanView;
+        /// <summary>What the processes of the last insert, update or delete handed back.</summary>
+        public ProcessManager.ProcessHelper LastReturnvalues { get; } = new ProcessManager.ProcessHelper();
         /// <summary>The row's key values by key field.</summary>
         public BaseCollection KeyCollection
         {

@@ -43,7 +43,7 @@ namespace OBRIVIA.Processing
         /// <summary>Runs the process on the entity with the named values; a ByRef parameter's new value goes back into Params.</summary>
         public ProcessHelper run(IEntity Entity, ref KeyValuePairs[] Params, bool UseTransaction = false)
         {
-            var helper = new ProcessHelper { ConfToken = ConfToken };
+            var helper = new ProcessHelper { ConfToken = ConfToken, LastProcessName = Config?.ProcessName };
             try
             {
                 if (configException != null)
@@ -75,6 +75,18 @@ namespace OBRIVIA.Processing
                 return new ProcessManager(next, ConfToken).runProcessChain(Entity, Params, lastProcessName, UseTransaction, runNextProcesses);
             }
             return helper;
+        }
+
+        /// <summary>The process after processName in its chain; for a blank name, this process, the chain's start.</summary>
+        public string getNextProcess(string processName)
+        {
+            return Util.IsBlank(processName) ? Config?.ProcessName : new ProcessManager(processName, ConfToken).Config?.NextProcessName;
+        }
+
+        /// <summary>Runs the chain from the process fromProcessName (none: nothing to run) up to untilProcessName (included; none: to its end).</summary>
+        public ProcessHelper runProcessChainFromUntil(IEntity Entity, KeyValuePairs[] Params, string fromProcessName, string untilProcessName)
+        {
+            return Util.IsBlank(fromProcessName) ? new ProcessHelper { ConfToken = ConfToken } : new ProcessManager(fromProcessName, ConfToken).runProcessChain(Entity, Params, untilProcessName);
         }
 
         private bool RunMethod(IEntity entity, KeyValuePairs[] values, ref ProcessHelper helper)
@@ -168,6 +180,9 @@ namespace OBRIVIA.Processing
             public bool Success { get; set; } = true;
             public Exception LastException { get; set; }
             public string JSCode { get; set; }
+            /// <summary>The process that gave this result (the last one run of a chain).</summary>
+            public string LastProcessName { get; set; }
+            public string LastAfterProcessName { get; set; }
             public string WarningMessage { get; set; }
             public string SuccessMessage { get; set; }
             public BaseCollection Data { get; set; } = new BaseCollection();

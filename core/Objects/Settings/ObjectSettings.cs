@@ -32,6 +32,20 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>The object that stands for a collection's rows.</summary>
         public string DefaultChild { get; }
         public string IconClass { get; }
+        /// <summary>The row's description: a text with {Column} markers (ParseString fills them).</summary>
+        public string ParsedDescription { get; }
+        /// <summary>The processes run before and after an insert, update and delete, and the chains that hold the step itself.</summary>
+        public string BeforeInsert { get; }
+        public string AfterInsert { get; }
+        public string BeforeUpdate { get; }
+        public string AfterUpdate { get; }
+        public string BeforeDelete { get; }
+        public string AfterDelete { get; }
+        public string InsertProcessName { get; }
+        public string UpdateProcessName { get; }
+        public string DeleteProcessName { get; }
+        public eUpdateType InsertType { get; }
+        public eUpdateType UpdateType { get; }
         /// <summary>The key fields, in key order.</summary>
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
         /// <summary>The (first) key field, which identifies a row.</summary>
@@ -41,7 +55,7 @@ namespace OBRIVIA.Objects.Settings
         {
             DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
             var name = new BaseCollection { { "@ObjectName", objectName } };
-            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild, IconClass from sysObject where ObjectName = @ObjectName", name)
+            DataTable obj = dm.DataTable("select * from sysObject where ObjectName = @ObjectName", name)
                 ?? throw dm.LastException;
             if (obj.Rows.Count == 0)
             {
@@ -60,6 +74,18 @@ namespace OBRIVIA.Objects.Settings
             IsCollection = (bool)row["IsCollection"];
             DefaultChild = row["DefaultChild"] as string;
             IconClass = row["IconClass"] as string;
+            ParsedDescription = row["Description"] as string;
+            BeforeInsert = row["BeforeInsert"] as string;
+            AfterInsert = row["AfterInsert"] as string;
+            BeforeUpdate = row["BeforeUpdate"] as string;
+            AfterUpdate = row["AfterUpdate"] as string;
+            BeforeDelete = row["BeforeDelete"] as string;
+            AfterDelete = row["AfterDelete"] as string;
+            InsertProcessName = row["InsertProcessName"] as string;
+            UpdateProcessName = row["UpdateProcessName"] as string;
+            DeleteProcessName = row["DeleteProcessName"] as string;
+            InsertType = (eUpdateType)Convert.ToInt32(row["InsertType"]);
+            UpdateType = (eUpdateType)Convert.ToInt32(row["UpdateType"]);
 
             foreach (DataRow property in dm.DataTable("select PropertyName, DataType from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {
