@@ -7,7 +7,8 @@ alter table Seguimiento
     add column if not exists Observaciones text, add column if not exists Ubicacion text,
     add column if not exists HoraFin text, add column if not exists FechaFin date,
     add column if not exists Aviso boolean not null default false, add column if not exists CreadoPorId int,
-    add column if not exists ModificadoPorId int, add column if not exists FechaModificacion timestamp;
+    add column if not exists ModificadoPorId int, add column if not exists FechaModificacion timestamp,
+    add column if not exists Pcrm_Cobro boolean not null default false, add column if not exists Pcrm_ImporteCobrado numeric(18, 2);
 alter table Seguimiento_Claves add column if not exists Vcalendar boolean not null default false;
 
 create or replace view AspNetUsers as select UserId::text as Id, UserName, Email, Reference from sysUser;

@@ -11,7 +11,10 @@ using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>003's iCalendar and vCard exports (db/87_exports.sql), mailed through the SMTP stand-in to the pickup folder of App.config.</summary>
+    /// <summary>
+    /// 003's iCalendar and vCard exports (db/87_exports.sql) and 005's payment receipts (db/76_reports.sql), mailed through
+    /// the SMTP stand-in to the pickup folder of App.config.
+    /// </summary>
     [TestClass]
     public class ExportTests
     {
@@ -96,6 +99,32 @@ namespace OBRIVIA.Tests
 
             Assert.IsFalse(ret.Success);
             Assert.AreEqual("hidden string oi.nb is not part of the project", ret.LastException.Message);
+        }
+    
+        /// <summary>A payment's follow-up (as 005's Actuaciones.AddSeguimientoCobro makes it) gets its receipt mailed as a PDF that lists the follow-up.</summary>
+        [TestMethod]
+        public void APaymentsReceiptIsMailedAsAPdfListingItsFollowUp()
+        {
+            string folder = Path.Combine(Path.GetTempPath(), "obrivia-receipts");
+            var confToken = Session.LogIn("admin");
+            var data = new Data.DataManager("DataConnectionString");
+            object id = data.GetValue("insert into Seguimiento (Clave, Descrip, IdCliente, Pcrm_Cobro, Pcrm_ImporteCobrado) values ('COB', 'Pago (enero)', 'ACT', true, 200) returning IdSeguimiento");
+            foreach (string old in Directory.GetFiles(MailFolder, "*.eml").Where(f => File.ReadAllText(f).Contains("cobros@example.com")))
+            {
+                File.Delete(old);
+            }
+
+            WithAppConfig(() => DataTasks.Mail.CobroEnviarJustificante(new EntityObject("crm_Actuacion", "IdSeguimiento = " + id, confToken), new ProcessManager.ProcessHelper { ConfToken = confToken },
+                "crm_JustificanteCobro", "cobros@example.com", "Justificante", "<p>Adjunto</p>", folder, "Justificante_" + id + ".pdf", ""));
+
+            data.ExecuteSql("delete from Seguimiento where IdSeguimiento = " + id);
+            string mail = Directory.GetFiles(MailFolder, "*.eml").Select(File.ReadAllText).Single(m => m.Contains("cobros@example.com"));
+            string attachment = mail.Substring(mail.IndexOf("application/pdf"));
+            attachment = attachment.Substring(attachment.IndexOf("\r\n\r\n") + 4);
+            string pdf = System.Text.Encoding.GetEncoding("ISO-8859-1").GetString(Convert.FromBase64String(attachment.Substring(0, attachment.IndexOf("--")).Replace("\r\n", "")));
+            StringAssert.StartsWith(pdf, "%PDF-1.4");
+            StringAssert.Contains(pdf, "(" + id + " | ACT | Pago \\(enero\\) | 200.00) Tj", "the follow-up's row, parentheses escaped");
+            Assert.IsTrue(File.Exists(Path.Combine(folder, "Justificante_" + id + ".pdf")));
         }
     }
 }

@@ -115,3 +115,8 @@ insert into sysModule (ModuleName, ObjectFilter, SQLSentence, TransformFilePath,
     ('testSqlFeed', 'Quantity > 2', 'select Name from sysTestItem where ItemId < -1 order by ItemId', '~/testFeed.xsl', 'Label="Rows"');
 insert into sysModule (ModuleName, Path) values ('testMarket', 'http://127.0.0.1:18095/');
 insert into Modules (ModuleName, Version) values ('mktCrm', '1.0'), ('mktGlobal', '2.0');
+
+-- Payments and their receipts (db/76_reports.sql): bills due of the account 'ACT' and one of another account.
+insert into Clientes_Datos (IdCliente, Cliente) values ('CBR', 'Cobros Otro SL');
+insert into Clientes_Efectos (IdDoc, IdFactura, IdEfecto, IdCliente, Importe, Vencimiento) values
+    (-31, 310, 1, 'ACT', 120.50, '2030-01-31'), (-32, 310, 2, 'ACT', 79.50, '2030-02-28'), (-33, 330, 1, 'CBR', 50, '2030-01-31');

@@ -32,6 +32,7 @@ namespace OBRIVIA.Objects
         /// <summary>The settings of the object that stands for the collection's rows.</summary>
         public ObjectSettings ChildConfiguration => ConfToken.ObjectsConfiguration[Configuration.DefaultChild ?? ObjectName];
         public int Count => items.Count;
+        public bool IsCollection => true;
 
         public EntityObject this[int index] => items[index];
 

@@ -34,6 +34,7 @@ namespace OBRIVIA.Objects
         /// <summary>The name of the connection the object's table is on.</summary>
         public string ConnectionKey => Configuration.ConnStringId;
         public bool IsNew => Row.RowState == DataRowState.Added;
+        public bool IsCollection => false;
         public bool CanInsert => Configuration.CanInsert;
         public bool CanUpdate => Configuration.CanUpdate;
         public bool CanDelete => Configuration.CanDelete;

@@ -85,6 +85,8 @@ namespace OBRIVIA.Objects.Settings
         public string Name { get; set; }
         public string DataType { get; set; } = "string";
         public bool DetachedFromDB { get; set; }
+        /// <summary>The value a parameter takes when none is given.</summary>
+        public string DefaultValue { get; set; }
 
         public ObjectProperty() { }
 
