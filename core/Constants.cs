@@ -7,5 +7,8 @@ namespace OBRIVIA
         public const string INTERNAL_CONNECTION = ConfToken.ConfConnStringIdDefault;
         public const string ID = "id";
         public const string VERSION = "version";
+        /// <summary>The filter of FLEXIWEB_CHARTSETTINGS on a setting's name, followed by the name as a literal.</summary>
+        public const string CHART_SETTING_NAME = "ChartSettingName = ";
+        public const string QUOTES = "'";
     }
 }

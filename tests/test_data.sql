@@ -115,3 +115,22 @@ insert into sysModule (ModuleName, ObjectFilter, SQLSentence, TransformFilePath,
     ('testSqlFeed', 'Quantity > 2', 'select Name from sysTestItem where ItemId < -1 order by ItemId', '~/testFeed.xsl', 'Label="Rows"');
 insert into sysModule (ModuleName, Path) values ('testMarket', 'http://127.0.0.1:18095/');
 insert into Modules (ModuleName, Version) values ('mktCrm', '1.0'), ('mktGlobal', '2.0');
+
+-- Charts, network maps, Kanban boards, planners and timelines of tests/ViewTests.cs (db/75_views.sql): two projects,
+-- the tasks of each, and the modules over them.
+drop table if exists sysTestTask, sysTestProject;
+create table sysTestProject (ProjectId int primary key, Name text);
+create table sysTestTask (TaskId int primary key, ProjectId int, Title text, Status text, Position int, Resource text, StartDate timestamp, EndDate timestamp);
+insert into sysObject (ObjectName, TableName, KeyFields, Description) values ('sysTestProject', 'sysTestProject', 'ProjectId', 'Projects'), ('sysTestTask', 'sysTestTask', 'TaskId', 'Task {Title}');
+insert into sysObjectRelation (ObjectName, RelationName, RelatedObject, Description, ParentFields, ChildFields, MenuOrder) values
+    ('sysTestProject', 'tasks', 'sysTestTask', 'Tasks', 'ProjectId', 'ProjectId', 1), ('sysTestProject', 'namesakes', 'sysTestProject', 'Namesakes', 'Name', 'Name', 2);
+insert into sysTestProject values (-1, 'Alpha'), (-2, 'Beta');
+insert into sysTestTask values (-1, -1, 'Plan', 'todo', 2, 'ann', '2030-05-06 09:00', '2030-05-06 11:00'), (-2, -1, 'Build', 'todo', 1, 'bob', '2030-05-07 09:00', '2030-05-08 18:00'),
+    (-3, -1, 'Test', 'done', 1, 'ann', '2030-05-09 09:00', '2030-05-09 12:00'), (-4, -2, 'Ship', 'todo', 1, 'bob', '2030-05-10 09:00', '2030-05-10 10:00');
+insert into FLEXIWEB_CHARTSETTINGS (ChartSettingName, LegendPosition, Stacked) values ('testChart', 'bottom', true);
+insert into sysModule (ModuleName, ObjectFilter, SQLSentence, ChartSettingName, ChartTypeId, Labels, ChartValues, Series, Title, ToolbarId) values
+    ('testChart', 'ItemId < -1', 'select Name, Quantity, ''q'' as Serie, ''red'' as backgroundColor from sysTestItem order by ItemId desc', 'testChart', 'bar', 'Name', 'Quantity', 'Serie', 'Items', 'testBar'),
+    ('testChartNoSql', null, null, 'testChart', 'bar', 'Name', 'Quantity', 'Serie', 'None', null);
+insert into sysModule (ModuleName, SQLSentence, ChartSettingName, ChartTypeId, Labels, ChartValues, Series, MixedChartTypes, MixedChartLabels, ChartLineFill) values
+    ('testMixedChart', 'select Title, Position from sysTestTask where ProjectId = -1 order by TaskId desc;select Title, Position * 10 as Position from sysTestTask where ProjectId = -2',
+     'Default', 'bar', 'Title', 'Position', 'Status', 'line|bar', 'Alpha|Beta', true);

@@ -2,15 +2,12 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Data;
-using OBRIVIA.Data.NET;
-using OBRIVIA.flxDataManager;
+using OBRIVIA.Data;
 using OBRIVIA.Environment;
-using OBRIVIA.UI.Service;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Utilities.SQL;
 using OBRIVIA.Web;
 using OBRIVIA.Exceptions;
-using OBRIVIA.Restful.Access;
 using OBRIVIA.Objects;
 using OBRIVIA.Localization;
 

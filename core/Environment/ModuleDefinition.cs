@@ -34,6 +34,21 @@ namespace OBRIVIA.Environment
         public string TransformFilePath { get; }
         /// <summary>XSLT parameters: "name=value name=value".</summary>
         public string Params { get; }
+        /// <summary>The chart's settings (FLEXIWEB_CHARTSETTINGS) and the columns of its SQL sentence: label, value and series.</summary>
+        public string ChartSettingName { get; }
+        public string Labels { get; }
+        public string ChartValues { get; }
+        public string Series { get; }
+        public string ChartTypeId { get; }
+        public string ChartBackground { get; }
+        public string ChartBorder { get; }
+        /// <summary>The series' chart types and labels when the SQL sentence holds several, separated by |.</summary>
+        public string MixedChartTypes { get; }
+        public string MixedChartLabels { get; }
+        public bool ChartLineBorderDash { get; }
+        public bool ChartLineFill { get; }
+        /// <summary>How long the browser may keep the module's data, in seconds.</summary>
+        public int Cache { get; }
 
         public ModuleDefinition(DataRow module, DataTable pageFilters, ConfToken confToken)
         {
@@ -55,6 +70,18 @@ namespace OBRIVIA.Environment
             Path = Util.ObjectToStr(module["Path"]);
             TransformFilePath = Util.ObjectToStr(module["TransformFilePath"]);
             Params = Util.ObjectToStr(module["Params"]);
+            ChartSettingName = Util.ObjectToStr(module["ChartSettingName"]);
+            Labels = Util.ObjectToStr(module["Labels"]);
+            ChartValues = Util.ObjectToStr(module["ChartValues"]);
+            Series = Util.ObjectToStr(module["Series"]);
+            ChartTypeId = Util.ObjectToStr(module["ChartTypeId"]);
+            ChartBackground = Util.ObjectToStr(module["ChartBackground"]);
+            ChartBorder = Util.ObjectToStr(module["ChartBorder"]);
+            MixedChartTypes = Util.ObjectToStr(module["MixedChartTypes"]);
+            MixedChartLabels = Util.ObjectToStr(module["MixedChartLabels"]);
+            ChartLineBorderDash = Util.StrToBool(module["ChartLineBorderDash"]);
+            ChartLineFill = Util.StrToBool(module["ChartLineFill"]);
+            Cache = Util.IsBlank(module["Cache"]) ? 0 : System.Convert.ToInt32(module["Cache"]);
             if (!Util.IsBlank(module["ToolbarId"]))
             {
                 Toolbar = new ModuleToolbar((string)module["ToolbarId"], confToken.ConfConnString, confToken.ConfDBType, confToken.UserSecurity);

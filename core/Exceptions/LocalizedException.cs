@@ -26,6 +26,11 @@ namespace OBRIVIA.Exceptions
             Severity = severity;
         }
 
+        public LocalizedException(Exception inner, SeverityTypes severity, params object[] args)
+            : this(inner, severity)
+        {
+        }
+
         /// <summary>A message whose markers ___1, ___2, ... are replaced by the arguments in order.</summary>
         public LocalizedException(Exception inner, string message, params object[] args)
             : base(Format(message, args), inner)

@@ -51,10 +51,10 @@ namespace OBRIVIA.Objects
             }
         }
 
-        /// <summary>The collection's rows that addWhere also selects: page (from 0) of pageSize rows. The callers in the build configure no view.</summary>
-        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere)
+        /// <summary>The collection's rows that addWhere also selects, ordered by orderBy: page (from 0) of pageSize rows. The callers in the build configure no view.</summary>
+        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy = null)
         {
-            DataTable table = EntityObject.Select(this, Util.IsBlank(Where) ? addWhere : Util.IsBlank(addWhere) ? Where : "(" + Where + ") and (" + addWhere + ")");
+            DataTable table = EntityObject.Select(this, Util.IsBlank(Where) ? addWhere : Util.IsBlank(addWhere) ? Where : "(" + Where + ") and (" + addWhere + ")", orderBy);
             DataTable rows = table.Clone();
             foreach (DataRow row in table.Rows.Cast<DataRow>().Skip(page * pageSize).Take(pageSize))
             {

@@ -30,6 +30,8 @@ namespace OBRIVIA.Objects
 
         public string ObjectName => Configuration.ObjectName;
         public string Name => ObjectName;
+        /// <summary>The row's title: the object's description with the row's {Column} values, or the object's name.</summary>
+        public string Description => ParseString(Configuration.Description ?? ObjectName, false);
         public string TableName => Configuration.TableName;
         /// <summary>The name of the connection the object's table is on.</summary>
         public string ConnectionKey => Configuration.ConnStringId;
@@ -85,10 +87,10 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>The rows of the object's table that match where, every column free to be set.</summary>
-        internal static DataTable Select(IEntity entity, string where)
+        internal static DataTable Select(IEntity entity, string where, string orderBy = null)
         {
             var settings = entity.ConfToken.ObjectsConfiguration[entity.ObjectName];
-            DataTable table = entity.DataManager.DataTable("select * from " + settings.TableName + (Util.IsBlank(where) ? "" : " where " + where))
+            DataTable table = entity.DataManager.DataTable("select * from " + settings.TableName + (Util.IsBlank(where) ? "" : " where " + where) + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy))
                 ?? throw entity.DataManager.LastException;
             table.PrimaryKey = null;
             table.Constraints.Clear();

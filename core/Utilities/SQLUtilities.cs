@@ -1,8 +1,10 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
+using System.Globalization;
 using System.Text.RegularExpressions;
 using OBRIVIA.Configuration.Tokens;
+using OBRIVIA.Data;
 using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Utilities.SQL
@@ -66,6 +68,39 @@ namespace OBRIVIA.Utilities.SQL
             }
             string condition = sql.Substring(wherePos, endPos - wherePos).Trim();
             return (sql.Substring(0, wherePos) + " " + (parenthesize ? "(" + condition + ")" : condition) + " and " + filter + " " + sql.Substring(endPos)).TrimEnd();
+        }
+
+        /// <summary>
+        /// The value as a literal of the database's SQL: null as null, numbers and Booleans as they are, dates as
+        /// 'yyyy-MM-dd HH:mm:ss', other values as text in quotes (quotes: the quote mark, ' when empty) with each
+        /// quote mark doubled when escape is set; without quoted, text is written bare.
+        /// </summary>
+        public static string FormatField(Type type, object value, eDBType dbType = eDBType.MSSQLServer, bool quoted = true, bool escape = true, string quotes = "")
+        {
+            if (Util.IsNull(value))
+            {
+                return "null";
+            }
+            string quote = Util.IsBlank(quotes) ? "'" : quotes;
+            if (type == typeof(bool) || value is bool)
+            {
+                bool flag = Util.StrToBool(value);
+                return dbType == eDBType.postgre ? (flag ? "true" : "false") : (flag ? "1" : "0");
+            }
+            if (type == typeof(DateTime) || value is DateTime)
+            {
+                return quote + Convert.ToDateTime(value, CultureInfo.InvariantCulture).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + quote;
+            }
+            if (type != typeof(string) && (value is int || value is long || value is short || value is decimal || value is double || value is float || value is byte))
+            {
+                return Convert.ToString(value, CultureInfo.InvariantCulture);
+            }
+            string text = Convert.ToString(value, CultureInfo.InvariantCulture);
+            if (escape)
+            {
+                text = text.Replace(quote, quote + quote);
+            }
+            return quoted ? quote + text + quote : text;
         }
 
         private static readonly Regex Clause = new Regex(@"\G(where|group\s+by|having|order\s+by)\b", RegexOptions.IgnoreCase);
