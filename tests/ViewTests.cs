@@ -48,6 +48,19 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void NetworkMapGivesTheRowAndItsRelationsLinkedToIt()
+        {
+            Session.LogIn("admin");
+
+            var map = Network.GetData("sysTestProject", "ProjectId = -1", null, false, 0, 10, null, null);
+
+            CollectionAssert.AreEqual(new[] { "11 Projects sysTestProject", "12 Tasks tasks", "13 Namesakes namesakes" },
+                map.Nodes.Select(n => n[BaseModule.KEY_ID] + " " + n["DESCRIPCION"] + " " + n["NOMBREOBJETO"]).ToArray());
+            Assert.IsTrue(map.Nodes.All(n => (string)n["WHEREOBJETO"] == "ProjectId = -1"));
+            CollectionAssert.AreEqual(new[] { "11-12", "11-13" }, map.Edges.Select(e => e["DESDE"] + "-" + e["HASTA"]).ToArray());
+        }
+
+        [TestMethod]
         public void NetworkDetailsGiveTheRelatedRowsLinkedToTheirParentNode()
         {
             Session.LogIn("admin");

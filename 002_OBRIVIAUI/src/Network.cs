@@ -33,7 +33,7 @@ namespace OBRIVIA.UI
                 if (!Details)
                 {
                     BaseCollection Params = new BaseCollection { { "NOMBREOBJETO", ObjectName }, { "WHEREOBJETO", ObjectWhere }, { "MAXID", MaxId } };
-                    DM.ExecuteStoredResult("CONFIG_NODOS_MAPA_RED", Params, ref Result, "NODOS_MAPA_RED");
+                    DM.ExecuteStoredResult("CONFIG_NODOS_MAPA_RED", Params, ref Result, "NODOS_MAPA_RED,VINCULOS_MAPA_RED");
                     Objeto.Nodes = SQLUtilities.DataTableToList(Result.Tables["NODOS_MAPA_RED"], GlobalVars.ConfToken);
                     Objeto.Edges = SQLUtilities.DataTableToList(Result.Tables["VINCULOS_MAPA_RED"], GlobalVars.ConfToken);
                 }
