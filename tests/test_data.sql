@@ -127,6 +127,9 @@ begin
     open numbers for select n from generate_series(1, Top) n;
     return next numbers;
 end $$;
+-- Documents and chatter (tests/DocumentTests.cs, db/74_documents.sql): a file browser over an opportunity's folder.
+insert into sysModule (ModuleName, ObjectName, ObjectFilter, Path) values ('testFiles', '#object#', '#where#', '~/testFiles/{IdOportunidad}');
+
 
 -- Charts, network maps, Kanban boards, planners and timelines of tests/ViewTests.cs (db/75_views.sql): two projects,
 -- the tasks of each, and the modules over them.
