@@ -145,7 +145,7 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>A SQL filter on the row's key, e.g. "sysTestItem.ItemId = 5".</summary>
-        public string KeyWhereString => string.Join(" and ", Configuration.KeyFields.Select(key => TableName + "." + key + " = " + Literal(Row[key])));
+        public string KeyWhereString => string.Join(" and ", Configuration.KeyFields.Cast<string>().Select(key => TableName + "." + key + " = " + Literal(Row[key])));
 
         private static string Literal(object value)
         {

@@ -16,7 +16,8 @@ namespace OBRIVIA.Objects.Settings
 
         public string ObjectName { get; }
         public string TableName { get; }
-        public string[] KeyFields { get; }
+        /// <summary>The key columns, in key order (strings).</summary>
+        public System.Collections.ArrayList KeyFields { get; }
         public string IdentityField { get; }
         public string ConnStringId { get; }
         public ObjectPropertyCollection Properties { get; } = new ObjectPropertyCollection();
@@ -37,7 +38,7 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>The key fields, in key order.</summary>
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
         /// <summary>The (first) key field, which identifies a row.</summary>
-        public string UniqueIdentifier => KeyFields[0];
+        public string UniqueIdentifier => (string)KeyFields[0];
 
         public ObjectSettings(string objectName, ConfToken confToken)
         {
@@ -52,7 +53,7 @@ namespace OBRIVIA.Objects.Settings
             DataRow row = obj.Rows[0];
             ObjectName = (string)row["ObjectName"];
             TableName = (string)row["TableName"];
-            KeyFields = ((string)row["KeyFields"]).Replace(" ", "").Split(',');
+            KeyFields = new System.Collections.ArrayList(((string)row["KeyFields"]).Replace(" ", "").Split(','));
             foreach (string key in KeyFields)
             {
                 Keys.Add(key, new ObjectProperty(key));
