@@ -32,6 +32,7 @@ namespace OBRIVIA.Objects
         /// <summary>The settings of the object that stands for the collection's rows.</summary>
         public ObjectSettings ChildConfiguration => ConfToken.ObjectsConfiguration[Configuration.DefaultChild ?? ObjectName];
         public int Count => items.Count;
+        public bool IsCollection => true;
 
         public EntityObject this[int index] => items[index];
 
@@ -54,10 +55,9 @@ namespace OBRIVIA.Objects
         /// <summary>The collection's rows that addWhere also selects, ordered by orderBy: page (from 0) of pageSize rows. The callers in the build configure no view.</summary>
         public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy = null)
         {
-            DataTable table = EntityObject.Select(this, Util.IsBlank(Where) ? addWhere : Util.IsBlank(addWhere) ? Where : "(" + Where + ") and (" + addWhere + ")");
-            table.DefaultView.Sort = orderBy ?? "";
+            DataTable table = EntityObject.Select(this, Util.IsBlank(Where) ? addWhere : Util.IsBlank(addWhere) ? Where : "(" + Where + ") and (" + addWhere + ")", orderBy);
             DataTable rows = table.Clone();
-            foreach (DataRow row in table.DefaultView.Cast<DataRowView>().Select(view => view.Row).Skip(page * pageSize).Take(pageSize))
+            foreach (DataRow row in table.Rows.Cast<DataRow>().Skip(page * pageSize).Take(pageSize))
             {
                 rows.ImportRow(row);
             }

@@ -16,7 +16,8 @@ namespace OBRIVIA.Objects.Settings
 
         public string ObjectName { get; }
         public string TableName { get; }
-        public string[] KeyFields { get; }
+        /// <summary>The key columns, in key order (strings).</summary>
+        public System.Collections.ArrayList KeyFields { get; }
         public string IdentityField { get; }
         public string ConnStringId { get; }
         public ObjectPropertyCollection Properties { get; } = new ObjectPropertyCollection();
@@ -32,8 +33,10 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>The object that stands for a collection's rows.</summary>
         public string DefaultChild { get; }
         public string IconClass { get; }
-        /// <summary>The row's description: a text with {Column} markers (ParseString fills them).</summary>
-        public string ParsedDescription { get; }
+        /// <summary>The object's title; {Column} markers give a row's own.</summary>
+        public string Description { get; }
+        /// <summary>The description, its {Column} markers to be parsed.</summary>
+        public string ParsedDescription => Description;
         /// <summary>The processes run before and after an insert, update and delete, and the chains that hold the step itself.</summary>
         public string BeforeInsert { get; }
         public string AfterInsert { get; }
@@ -49,13 +52,14 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>The key fields, in key order.</summary>
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
         /// <summary>The (first) key field, which identifies a row.</summary>
-        public string UniqueIdentifier => KeyFields[0];
+        public string UniqueIdentifier => (string)KeyFields[0];
 
         public ObjectSettings(string objectName, ConfToken confToken)
         {
             DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
             var name = new BaseCollection { { "@ObjectName", objectName } };
-            DataTable obj = dm.DataTable("select * from sysObject where ObjectName = @ObjectName", name)
+            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild, IconClass, Description, BeforeInsert, AfterInsert, BeforeUpdate, AfterUpdate, BeforeDelete, AfterDelete,
+                InsertProcessName, UpdateProcessName, DeleteProcessName, InsertType, UpdateType from sysObject where ObjectName = @ObjectName", name)
                 ?? throw dm.LastException;
             if (obj.Rows.Count == 0)
             {
@@ -64,7 +68,7 @@ namespace OBRIVIA.Objects.Settings
             DataRow row = obj.Rows[0];
             ObjectName = (string)row["ObjectName"];
             TableName = (string)row["TableName"];
-            KeyFields = ((string)row["KeyFields"]).Replace(" ", "").Split(',');
+            KeyFields = new System.Collections.ArrayList(((string)row["KeyFields"]).Replace(" ", "").Split(','));
             foreach (string key in KeyFields)
             {
                 Keys.Add(key, new ObjectProperty(key));
@@ -74,7 +78,7 @@ namespace OBRIVIA.Objects.Settings
             IsCollection = (bool)row["IsCollection"];
             DefaultChild = row["DefaultChild"] as string;
             IconClass = row["IconClass"] as string;
-            ParsedDescription = row["Description"] as string;
+            Description = row["Description"] as string;
             BeforeInsert = row["BeforeInsert"] as string;
             AfterInsert = row["AfterInsert"] as string;
             BeforeUpdate = row["BeforeUpdate"] as string;
@@ -111,6 +115,8 @@ namespace OBRIVIA.Objects.Settings
         public string Name { get; set; }
         public string DataType { get; set; } = "string";
         public bool DetachedFromDB { get; set; }
+        /// <summary>The value a parameter takes when none is given.</summary>
+        public string DefaultValue { get; set; }
 
         public ObjectProperty() { }
 
