@@ -127,3 +127,11 @@ begin
     open numbers for select n from generate_series(1, Top) n;
     return next numbers;
 end $$;
+
+-- Searches, saved searches and the record jobs (List, Entity, Page, WA_Entity; tests/RecordTests.cs).
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values
+    ('sysTestItem', 'ItemId', 'System.Int32', 1), ('sysTestItem', 'Name', 'System.String', 2), ('sysTestItem', 'Quantity', 'System.Int32', 3)
+on conflict do nothing;
+insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
+insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
+    ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);

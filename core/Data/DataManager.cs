@@ -3,6 +3,7 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Data;
 using System.Data.Common;
+using OBRIVIA.flxDataManager;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Web;
 

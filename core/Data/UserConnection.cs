@@ -1,11 +1,10 @@
 using System;
 using System.Collections.Generic;
 using System.Configuration;
+using OBRIVIA.flxDataManager;
 
 namespace OBRIVIA.Data
 {
-    public enum eDBType { MSSQLServer, SQLServer = MSSQLServer, MSSQL = MSSQLServer, postgre }
-
     /// <summary>A connection a user works with: its string, provider and the SQL run around each session.</summary>
     public class UserConnection
     {

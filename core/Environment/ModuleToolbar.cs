@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
+using OBRIVIA.flxDataManager;
 using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Environment

@@ -1,8 +1,10 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
+using System.Globalization;
 using System.Text.RegularExpressions;
 using OBRIVIA.Configuration.Tokens;
+using OBRIVIA.flxDataManager;
 using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Utilities.SQL
@@ -67,6 +69,36 @@ namespace OBRIVIA.Utilities.SQL
             string condition = sql.Substring(wherePos, endPos - wherePos).Trim();
             return (sql.Substring(0, wherePos) + " " + (parenthesize ? "(" + condition + ")" : condition) + " and " + filter + " " + sql.Substring(endPos)).TrimEnd();
         }
+
+        /// <summary>A value as a SQL literal of the type, for the database: text between quotes (quote doubled), dates as 'yyyy-MM-dd HH:mm:ss.fff', numbers invariant, null as null.</summary>
+        public static string FormatField(Type type, object value, eDBType dbType, bool quoted, bool escape, string quote)
+        {
+            if (value == null || value == DBNull.Value)
+            {
+                return "null";
+            }
+            string q = quoted ? (string.IsNullOrEmpty(quote) ? "'" : quote) : "";
+            if (type == typeof(bool))
+            {
+                bool flag = value is bool b ? b : Util.StrToBool(value.ToString());
+                return dbType == eDBType.postgre ? (flag ? "true" : "false") : (flag ? "1" : "0");
+            }
+            if (type == typeof(DateTime))
+            {
+                return q + Convert.ToDateTime(value, CultureInfo.InvariantCulture).ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture) + q;
+            }
+            if (type != typeof(string) && type != typeof(Guid) && value is IConvertible && !(value is string))
+            {
+                return Convert.ToString(value, CultureInfo.InvariantCulture);
+            }
+            string text = Convert.ToString(value, CultureInfo.InvariantCulture);
+            return q + (escape ? text.Replace("'", "''") : text) + q;
+        }
+
+        public static string FormatField(Type type, object value) => FormatField(type, value, eDBType.MSSQLServer, true, true, "'");
+
+        /// <summary>A value as a SQL literal of its own type.</summary>
+        public static string FormatField(object value, eDBType dbType) => FormatField(value == null ? typeof(string) : value.GetType(), value, dbType, true, true, "'");
 
         private static readonly Regex Clause = new Regex(@"\G(where|group\s+by|having|order\s+by)\b", RegexOptions.IgnoreCase);
 

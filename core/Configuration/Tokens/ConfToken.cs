@@ -1,6 +1,7 @@
 using System;
 using System.Data;
 using OBRIVIA.Data;
+using OBRIVIA.flxDataManager;
 using OBRIVIA.Environment;
 using OBRIVIA.Objects.Settings;
 using OBRIVIA.Utilities.General;
