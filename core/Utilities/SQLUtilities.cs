@@ -4,6 +4,7 @@ using System.Data;
 using System.Globalization;
 using System.Text.RegularExpressions;
 using OBRIVIA.Configuration.Tokens;
+using OBRIVIA.Data;
 using OBRIVIA.flxDataManager;
 using OBRIVIA.Utilities.General;
 
@@ -70,35 +71,41 @@ namespace OBRIVIA.Utilities.SQL
             return (sql.Substring(0, wherePos) + " " + (parenthesize ? "(" + condition + ")" : condition) + " and " + filter + " " + sql.Substring(endPos)).TrimEnd();
         }
 
-        /// <summary>A value as a SQL literal of the type, for the database: text between quotes (quote doubled), dates as 'yyyy-MM-dd HH:mm:ss.fff', numbers invariant, null as null.</summary>
-        public static string FormatField(Type type, object value, eDBType dbType, bool quoted, bool escape, string quote)
+        /// <summary>
+        /// The value as a literal of the database's SQL: null as null, numbers and Booleans as they are, dates as
+        /// 'yyyy-MM-dd HH:mm:ss', other values as text in quotes (quotes: the quote mark, ' when empty) with each
+        /// quote mark doubled when escape is set; without quoted, text is written bare.
+        /// </summary>
+        public static string FormatField(Type type, object value, eDBType dbType = eDBType.MSSQLServer, bool quoted = true, bool escape = true, string quotes = "")
         {
-            if (value == null || value == DBNull.Value)
+            if (Util.IsNull(value))
             {
                 return "null";
             }
-            string q = quoted ? (string.IsNullOrEmpty(quote) ? "'" : quote) : "";
-            if (type == typeof(bool))
+            string quote = Util.IsBlank(quotes) ? "'" : quotes;
+            if (type == typeof(bool) || value is bool)
             {
-                bool flag = value is bool b ? b : Util.StrToBool(value.ToString());
+                bool flag = Util.StrToBool(value);
                 return dbType == eDBType.postgre ? (flag ? "true" : "false") : (flag ? "1" : "0");
             }
-            if (type == typeof(DateTime))
+            if (type == typeof(DateTime) || value is DateTime)
             {
-                return q + Convert.ToDateTime(value, CultureInfo.InvariantCulture).ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture) + q;
+                return quote + Convert.ToDateTime(value, CultureInfo.InvariantCulture).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + quote;
             }
-            if (type != typeof(string) && type != typeof(Guid) && value is IConvertible && !(value is string))
+            if (type != typeof(string) && (value is int || value is long || value is short || value is decimal || value is double || value is float || value is byte))
             {
                 return Convert.ToString(value, CultureInfo.InvariantCulture);
             }
             string text = Convert.ToString(value, CultureInfo.InvariantCulture);
-            return q + (escape ? text.Replace("'", "''") : text) + q;
+            if (escape)
+            {
+                text = text.Replace(quote, quote + quote);
+            }
+            return quoted ? quote + text + quote : text;
         }
 
-        public static string FormatField(Type type, object value) => FormatField(type, value, eDBType.MSSQLServer, true, true, "'");
-
         /// <summary>A value as a SQL literal of its own type.</summary>
-        public static string FormatField(object value, eDBType dbType) => FormatField(value == null ? typeof(string) : value.GetType(), value, dbType, true, true, "'");
+        public static string FormatField(object value, eDBType dbType) => FormatField(value == null ? typeof(string) : value.GetType(), value, dbType);
 
         private static readonly Regex Clause = new Regex(@"\G(where|group\s+by|having|order\s+by)\b", RegexOptions.IgnoreCase);
 
