@@ -27,3 +27,13 @@ drop operator if exists = (text, integer);
 drop operator if exists <> (text, integer);
 create operator = (leftarg = text, rightarg = integer, function = sqlserver_texteqint, negator = <>);
 create operator <> (leftarg = text, rightarg = integer, function = sqlserver_textneint, negator = =);
+
+-- dbo. is left out of the callers' names, so the functions of the dbo schema are found on the search path.
+create schema if not exists dbo;
+do $$ begin execute format('alter database %I set search_path = public, dbo', current_database()); end $$;
+
+create or replace function stuff(text, integer, integer, text) returns text language sql as $$ select overlay($1 placing $4 from $2 for $3) $$;
+
+-- sys.tables: the names of the database's tables, compared without case.
+create schema if not exists sys;
+create or replace view sys.tables as select table_name::text collate ci as name from information_schema.tables where table_schema = 'public';

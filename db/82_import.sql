@@ -66,3 +66,8 @@ insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
     ('crm_Importacion_Cuenta_VerCuentas', 'BrireZa', 'BrireZa.Importacion', 'Cuentas_VerCuentasImportadas'),
     ('crm_Importacion_Cuenta_Importar', 'BrireZa', 'BrireZa.Importacion', 'Cuentas_ImportarCuentas'),
     ('crm_Importacion_Cuenta_Comprobar', 'BrireZa', 'BrireZa.Importacion', 'Cuentas_ComprobarDatos');
+
+-- The checks and the import run on the selected lines (a collection), from the lines' menu.
+insert into sysObjectProcess (ObjectName, ProcessName, MenuText, MenuOrder) values
+    ('crm_Importacion_Cuenta_Lineas', 'crm_Importacion_Cuenta_Comprobar', 'Comprobar', 1),
+    ('crm_Importacion_Cuenta_Lineas', 'crm_Importacion_Cuenta_Importar', 'Importar', 2);

@@ -12,7 +12,9 @@
 //  - text: [name] -> name (or "name" if not a plain identifier); DELETE t WHERE -> DELETE FROM t WHERE;
 //    EXEC N @a = x, @b -> SELECT * FROM N(a => x, @b); in each SELECT (also nested): TOP n -> LIMIT n at
 //    the end of its own scope, list items alias = expr -> expr AS alias; CROSS APPLY -> CROSS JOIN LATERAL;
-//    OUTER APPLY (...) alias -> LEFT JOIN LATERAL (...) alias ON true. Comments and literals are left alone.
+//    OUTER APPLY (...) alias -> LEFT JOIN LATERAL (...) alias ON true; a SELECT [DISTINCT] expr ... [ORDER BY o]
+//    FOR XML PATH('') -> SELECT string_agg([DISTINCT] (expr)::text, '' [ORDER BY o]) ...; then the statement-level
+//    forms of SqlServerStandInBatch.cs. Comments and literals are left alone.
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -139,8 +141,8 @@ namespace OBRIVIA.Stubs.SqlServer
             bool procedure = CommandType == CommandType.StoredProcedure;
             var inputs = parameters.Items.Where(p => !procedure || p.Direction == ParameterDirection.Input).ToList();
             cmd.CommandText = procedure
-                ? "SELECT * FROM " + Brackets(CommandText.Trim()) + "(" + string.Join(", ", inputs.Select(p => Bare(p.ParameterName) + " => @" + Bare(p.ParameterName))) + ")"
-                : AdaptText(CommandText);
+                ? "SELECT * FROM " + Regex.Replace(Brackets(CommandText.Trim()), @"^dbo\.", "", RegexOptions.IgnoreCase) + "(" + string.Join(", ", inputs.Select(p => Bare(p.ParameterName) + " => @" + Bare(p.ParameterName))) + ")"
+                : SqlServerStandInBatch.Adapt(AdaptText(CommandText));
             foreach (var p in inputs) cmd.Parameters.Add(ToNpgsql(p, procedure));
             running = cmd;
             return cmd;
@@ -215,6 +217,9 @@ namespace OBRIVIA.Stubs.SqlServer
         static readonly Regex headRx = new Regex(@"\G\s*(?:DISTINCT\s+)?(TOP\s*\(?\s*(\d+|@\w+)\s*\)?\s*)?", RegexOptions.IgnoreCase);
         static readonly Regex clauseRx = new Regex(@"\b(?:FROM|WHERE|GROUP|ORDER|UNION)\b", RegexOptions.IgnoreCase);
         static readonly Regex itemAliasRx = new Regex(@"\G\s*([A-Za-z_]\w*)\s*=(?!=)\s*");
+        static readonly Regex forXmlRx = new Regex(@"\bFOR\s+XML\s+PATH\s*\(\s*\u0001\u0001\s*\)", RegexOptions.IgnoreCase);
+        static readonly Regex distinctRx = new Regex(@"\G\s*DISTINCT\s+", RegexOptions.IgnoreCase);
+        static readonly Regex orderRx = new Regex(@"\bORDER\s+BY\b", RegexOptions.IgnoreCase);
         static readonly Regex applyRx = new Regex(@"\b(?:(OUTER)|CROSS)\s+APPLY\b", RegexOptions.IgnoreCase);
         static readonly Regex openRx = new Regex(@"\G\s*[\w.]*\s*\(");
         static readonly Regex applyAliasRx = new Regex(@"\G\s*(?:AS\s+)?\w+", RegexOptions.IgnoreCase);
@@ -255,6 +260,19 @@ namespace OBRIVIA.Stubs.SqlServer
                 if (top.Success) { edits.Add((top.Index, top.Length, "")); edits.Add((Trim(end), 0, " LIMIT " + head.Groups[2].Value)); }
                 for (var c = clauseRx.Match(m, head.Index + head.Length); c.Success && c.Index < end; c = c.NextMatch())
                     if (depth[c.Index] == d) { listEnd = c.Index; break; }
+                var xml = forXmlRx.Matches(m.Substring(0, end), s.Index).Cast<Match>().FirstOrDefault(x => depth[x.Index] == d);
+                if (xml != null)
+                {
+                    var distinct = distinctRx.Match(m, s.Index + s.Length);
+                    var order = orderRx.Matches(m.Substring(0, xml.Index), listEnd).Cast<Match>().FirstOrDefault(o => depth[o.Index] == d);
+                    string orderBy = order == null ? "" : " " + sql.Substring(order.Index, Trim(xml.Index) - order.Index);
+                    if (distinct.Success) edits.Add((distinct.Index, distinct.Length, " "));
+                    if (order != null) edits.Add((order.Index, Trim(xml.Index) - order.Index, ""));
+                    edits.Add((xml.Index, xml.Length, ""));
+                    edits.Add((head.Index + head.Length, 0, "string_agg(" + (distinct.Success ? "DISTINCT " : "") + "("));
+                    edits.Add((Trim(listEnd), 0, ")::text, ''" + orderBy + ")"));
+                    continue;
+                }
                 for (int i = head.Index + head.Length, j = i; j <= listEnd; j++)
                     if (j == listEnd || m[j] == ',' && depth[j] == d)
                     {

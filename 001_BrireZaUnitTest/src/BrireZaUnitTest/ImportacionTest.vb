@@ -9,8 +9,7 @@ Imports Microsoft.VisualStudio.TestTools.UnitTesting
 Namespace BrireZaUnitTest
     ''' <summary>
     ''' The CSV import of accounts: a file in the documents folder loaded into staging lines, their
-    ''' import, and the CSV templates served by the web application. The lines' checks stop at their
-    ''' second statement (UPDATE by alias, which the SQL Server stand-in does not adapt).
+    ''' checks and import, and the CSV templates served by the web application.
     ''' </summary>
     <TestClass()> Public Class ImportacionCuentas
         Inherits Global.BrireZaUnitTest.Testing.UnitTest
@@ -19,6 +18,7 @@ Namespace BrireZaUnitTest
 
         <TestCleanup()> Public Sub LimpiarEscenario()
             Call New DataManager("DataConnectionString").ExecuteSql("delete from Crm_importaciones where Descrip = @Descrip", New BaseCollection From {{"@Descrip", Descripcion}})
+            Call New DataManager("DataConnectionString").ExecuteSql("delete from Clientes_Datos where IdCliente like 'IMP-%'")
         End Sub
 
         ''' <summary>Writes the lines to a file in the documents folder and runs the load on it.</summary>
@@ -45,17 +45,27 @@ Namespace BrireZaUnitTest
             Assert.AreEqual("Uno", lLineas(0)("RazonSocial"))
             Assert.AreEqual("-1", lLineas(0)("TipoCliente"))
             Assert.AreEqual("2", lLineas(1)("TipoCliente"))
-            ' The check stops at its UPDATE by alias: the lines stay unchecked and the load still succeeds.
-            Assert.AreEqual(0, CInt(lLineas(1)("Estado")))
-            StringAssert.StartsWith(lRet.WarningMessage, "Error al analizar las líneas")
+            ' The load checks the lines: both pass and are ready to import.
+            Assert.AreEqual(1, CInt(lLineas(0)("Estado")))
+            Assert.AreEqual(1, CInt(lLineas(1)("Estado")))
         End Sub
 
-        <TestMethod()> Public Sub ImportarCuentasParaEnLaComprobacion()
-            Assert.IsTrue(Cargar("IdCliente;Nombre;Etiquetas", "IMP-3;Tres;vip").Success)
+        <TestMethod()> Public Sub SeImportanLasCuentasYSeMarcanLasQueYaExisten()
+            Assert.IsTrue(Cargar("IdCliente;Nombre;NIF", "IMP-3;Tres;B333").Success)
             Dim lRet = New ProcessManager("crm_Importacion_Cuenta_Importar", Me._conftoken).run(Lineas())
-            Assert.IsTrue(lRet.Success)
+            Assert.IsTrue(lRet.Success, lRet.LastException?.ToString())
+            Assert.IsNull(lRet.WarningMessage)
+            Dim lCliente As New EntityObject("crm_Cliente", "IdCliente = 'IMP-3'", Me._conftoken)
+            Assert.AreEqual("Tres", lCliente("Cliente"))
+            Assert.AreEqual(2, CInt(Lineas()(0)("Estado")))
+            ' A later line with the same NIF matches the imported account (4) and is not imported.
+            Assert.IsTrue(Cargar("IdCliente;Nombre;NIF", "IMP-4;Cuatro;B333").Success)
+            Dim lLinea = Lineas()(1)
+            Assert.AreEqual(4, CInt(lLinea("Estado")))
+            Assert.AreEqual("'IMP-3'", lLinea("MatchCuentas"))
+            lRet = New ProcessManager("crm_Importacion_Cuenta_Importar", Me._conftoken).run(Lineas())
             Assert.AreEqual("Se encontraron errores en la importación", lRet.WarningMessage)
-            Assert.IsTrue(New EntityObject("crm_Cliente", "IdCliente = 'IMP-3'", Me._conftoken).IsNew)
+            Assert.IsTrue(New EntityObject("crm_Cliente", "IdCliente = 'IMP-4'", Me._conftoken).IsNew)
         End Sub
 
         <TestMethod()> Public Sub SeBorraLaImportacion()
