@@ -16,7 +16,8 @@ namespace OBRIVIA.Objects.Settings
 
         public string ObjectName { get; }
         public string TableName { get; }
-        public string[] KeyFields { get; }
+        /// <summary>The key columns, in key order (strings).</summary>
+        public System.Collections.ArrayList KeyFields { get; }
         public string IdentityField { get; }
         public string ConnStringId { get; }
         public ObjectPropertyCollection Properties { get; } = new ObjectPropertyCollection();
@@ -32,16 +33,18 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>The object that stands for a collection's rows.</summary>
         public string DefaultChild { get; }
         public string IconClass { get; }
+        /// <summary>The object's title; {Column} markers give a row's own.</summary>
+        public string Description { get; }
         /// <summary>The key fields, in key order.</summary>
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
         /// <summary>The (first) key field, which identifies a row.</summary>
-        public string UniqueIdentifier => KeyFields[0];
+        public string UniqueIdentifier => (string)KeyFields[0];
 
         public ObjectSettings(string objectName, ConfToken confToken)
         {
             DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
             var name = new BaseCollection { { "@ObjectName", objectName } };
-            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild, IconClass from sysObject where ObjectName = @ObjectName", name)
+            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild, IconClass, Description from sysObject where ObjectName = @ObjectName", name)
                 ?? throw dm.LastException;
             if (obj.Rows.Count == 0)
             {
@@ -50,7 +53,7 @@ namespace OBRIVIA.Objects.Settings
             DataRow row = obj.Rows[0];
             ObjectName = (string)row["ObjectName"];
             TableName = (string)row["TableName"];
-            KeyFields = ((string)row["KeyFields"]).Replace(" ", "").Split(',');
+            KeyFields = new System.Collections.ArrayList(((string)row["KeyFields"]).Replace(" ", "").Split(','));
             foreach (string key in KeyFields)
             {
                 Keys.Add(key, new ObjectProperty(key));
@@ -60,6 +63,7 @@ namespace OBRIVIA.Objects.Settings
             IsCollection = (bool)row["IsCollection"];
             DefaultChild = row["DefaultChild"] as string;
             IconClass = row["IconClass"] as string;
+            Description = row["Description"] as string;
 
             foreach (DataRow property in dm.DataTable("select PropertyName, DataType from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {
@@ -85,6 +89,8 @@ namespace OBRIVIA.Objects.Settings
         public string Name { get; set; }
         public string DataType { get; set; } = "string";
         public bool DetachedFromDB { get; set; }
+        /// <summary>The value a parameter takes when none is given.</summary>
+        public string DefaultValue { get; set; }
 
         public ObjectProperty() { }
 
