@@ -156,3 +156,11 @@ insert into sysModule (ModuleName, SQLSentence, ChartSettingName, ChartTypeId, L
 insert into Clientes_Datos (IdCliente, Cliente) values ('CBR', 'Cobros Otro SL');
 insert into Clientes_Efectos (IdDoc, IdFactura, IdEfecto, IdCliente, Importe, Vencimiento) values
     (-31, 310, 1, 'ACT', 120.50, '2030-01-31'), (-32, 310, 2, 'ACT', 79.50, '2030-02-28'), (-33, 330, 1, 'CBR', 50, '2030-01-31');
+
+-- Searches, saved searches and the record jobs (List, Entity, Page, WA_Entity; tests/RecordTests.cs).
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values
+    ('sysTestItem', 'ItemId', 'System.Int32', 1), ('sysTestItem', 'Name', 'System.String', 2), ('sysTestItem', 'Quantity', 'System.Int32', 3)
+on conflict do nothing;
+insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
+insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
+    ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);
