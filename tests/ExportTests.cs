@@ -88,7 +88,7 @@ namespace OBRIVIA.Tests
                 File.Delete(old);
             }
 
-            WithAppConfig(() => DataTasks.Mail.CobroEnviarJustificante(new EntityObject("crm_Actuacion", "IdSeguimiento = " + id, confToken), new ProcessManager.ProcessHelper { ConfToken = confToken },
+            MailPickup.WithAppConfig(() => DataTasks.Mail.CobroEnviarJustificante(new EntityObject("crm_Actuacion", "IdSeguimiento = " + id, confToken), new ProcessManager.ProcessHelper { ConfToken = confToken },
                 "crm_JustificanteCobro", "cobros@example.com", "Justificante", "<p>Adjunto</p>", folder, "Justificante_" + id + ".pdf", ""));
 
             data.ExecuteSql("delete from Seguimiento where IdSeguimiento = " + id);
