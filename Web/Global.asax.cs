@@ -28,6 +28,7 @@ namespace OBRIVIA.WebStart
         public string MapPath(string path) => HostingEnvironment.MapPath(path);
         public string BaseUrl => Request.Url.GetLeftPart(UriPartial.Authority) + Request.ApplicationPath.TrimEnd('/') + "/";
         public string FullUrl => Request.Url.AbsoluteUri;
+        public string AbsoluteUri => Request.Url.AbsoluteUri;
         public bool IsMockContext => false;
         public object LGetValue(string key) => HttpContext.Current.Session?[key] ?? Request[key];
         public string LGetCurrentProduct() => Config.AppSettings["ProductName"].Value;

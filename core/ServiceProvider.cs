@@ -27,6 +27,8 @@ namespace OBRIVIA
         string MapPath(string path);
         string BaseUrl { get; }
         string FullUrl { get; }
+        /// <summary>The request's address, as the browser asked for it.</summary>
+        string AbsoluteUri { get; }
         bool IsMockContext { get; }
         object LGetValue(string key);
         string LGetCurrentProduct();

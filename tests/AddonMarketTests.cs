@@ -17,6 +17,7 @@ namespace OBRIVIA.Tests
             public string MapPath(string path) => path;
             public string BaseUrl => "";
             public string FullUrl => "";
+            public string AbsoluteUri => "";
             public bool IsMockContext => true;
             public object LGetValue(string key) => null;
             public string LGetCurrentProduct() => "CRM";

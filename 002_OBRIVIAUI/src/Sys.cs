@@ -8,26 +8,16 @@ using System.Linq;
 using System.Text.RegularExpressions;
 using OBRIVIA.Caching;
 using OBRIVIA.Data;
-using OBRIVIA.Encrypter;
 using OBRIVIA.Environment;
 using OBRIVIA.Exceptions;
-using OBRIVIA.Filtering;
 using OBRIVIA.Objects.Settings;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Utilities.SQL;
 using OBRIVIA.Web;
-using OBRIVIA.Utilities.XML;
-using flxLocalization;
-using OBRIVIA.Globals;
 using System.Text;
-using flxMail;
-using flxMail.Settings;
 using flxSysReports;
 using OBRIVIA.Localization;
-using OBRIVIA.Misc;
-using flxSettings;
 using OBRIVIA.Security;
-using OBRIVIA.UI.Helpers;
 using nu;
 
 namespace OBRIVIA.UI

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Configuration;
+using System.Linq;
 using OBRIVIA.flxDataManager;
 
 namespace OBRIVIA.Data
@@ -40,5 +41,9 @@ namespace OBRIVIA.Data
                 this[name] = UserConnection.FromConfig(name) ?? throw new ConfigurationErrorsException("Connection string " + name + " is not configured.");
             }
         }
+
+        /// <summary>The configuration database's connection: the first one given.</summary>
+        public string ConfConnString => this.First().Value.ConnString;
+        public eDBType ConfConnDbType => this.First().Value.DBType;
     }
 }

@@ -38,7 +38,7 @@ namespace OBRIVIA.Utilities.General
         public const string EMPTY = "";
     }
 
-    public static class Util
+    public static partial class Util
     {
         static readonly Random random = new Random();
 

@@ -17,6 +17,9 @@ namespace OBRIVIA.Web
 
         public static bool IsLoggedIn => ConfToken != null;
 
+        /// <summary>The application's version (the core's assembly version).</summary>
+        public static string VersionStr => typeof(GlobalVars).Assembly.GetName().Version.ToString();
+
         /// <summary>The application's base URL (ending in /) in a request, else empty.</summary>
         public static string GetPath()
         {

@@ -12,6 +12,8 @@ namespace OBRIVIA.Objects.Settings
     public class ObjectProcess
     {
         public string ProcessName { get; set; }
+        /// <summary>The object whose menu offers the process.</summary>
+        public string ObjectName { get; set; }
         public string MenuText { get; set; }
         public string IconClass { get; set; }
         public string TargetId { get; set; }

@@ -49,17 +49,27 @@ namespace OBRIVIA.Objects.Settings
         public string DeleteProcessName { get; }
         public eUpdateType InsertType { get; }
         public eUpdateType UpdateType { get; }
+        /// <summary>What the Web API offers of the object: insert, view a row, edit, delete, view the collection.</summary>
+        public bool WebAPICanInsert { get; }
+        public bool WebAPICanView { get; }
+        public bool WebAPICanEdit { get; }
+        public bool WebAPICanDelete { get; }
+        public bool WebAPICanViewCollection { get; }
+        /// <summary>The processes of the object's menu (sysObjectProcess), by process name, in menu order.</summary>
+        public Dictionary<string, ObjectProcess> ProcessCollection { get; } = new Dictionary<string, ObjectProcess>(StringComparer.OrdinalIgnoreCase);
         /// <summary>The key fields, in key order.</summary>
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
         /// <summary>The (first) key field, which identifies a row.</summary>
         public string UniqueIdentifier => (string)KeyFields[0];
 
-        public ObjectSettings(string objectName, ConfToken confToken)
+        public ObjectSettings(string objectName, ConfToken confToken) : this(objectName, confToken.GetDataManager(confToken.ConnStringId), confToken.UserSecurity) { }
+
+        /// <summary>The object's settings read through dm, with the user's rights; without a user, as the system sees them (every right).</summary>
+        internal ObjectSettings(string objectName, DataManager dm, UserSecurity user)
         {
-            DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
             var name = new BaseCollection { { "@ObjectName", objectName } };
             DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild, IconClass, Description, BeforeInsert, AfterInsert, BeforeUpdate, AfterUpdate, BeforeDelete, AfterDelete, "
-                + "InsertProcessName, UpdateProcessName, DeleteProcessName, InsertType, UpdateType from sysObject where ObjectName = @ObjectName", name)
+                + "InsertProcessName, UpdateProcessName, DeleteProcessName, InsertType, UpdateType, WebAPICanInsert, WebAPICanView, WebAPICanEdit, WebAPICanDelete, WebAPICanViewCollection from sysObject where ObjectName = @ObjectName", name)
                 ?? throw dm.LastException;
             if (obj.Rows.Count == 0)
             {
@@ -90,17 +100,27 @@ namespace OBRIVIA.Objects.Settings
             DeleteProcessName = row["DeleteProcessName"] as string;
             InsertType = (eUpdateType)Convert.ToInt32(row["InsertType"]);
             UpdateType = (eUpdateType)Convert.ToInt32(row["UpdateType"]);
+            WebAPICanInsert = (bool)row["WebAPICanInsert"];
+            WebAPICanView = (bool)row["WebAPICanView"];
+            WebAPICanEdit = (bool)row["WebAPICanEdit"];
+            WebAPICanDelete = (bool)row["WebAPICanDelete"];
+            WebAPICanViewCollection = (bool)row["WebAPICanViewCollection"];
 
             foreach (DataRow property in dm.DataTable("select PropertyName, DataType from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {
                 Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"]) { DataType = (string)property["DataType"] });
             }
 
+            foreach (DataRow process in dm.DataTable("select ProcessName from sysObjectProcess where ObjectName = @ObjectName order by MenuOrder", name).Rows)
+            {
+                ProcessCollection.Add((string)process["ProcessName"], new ObjectProcess { ProcessName = (string)process["ProcessName"], ObjectName = ObjectName });
+            }
+
             ParentName = dm.GetValue("select ObjectName from sysObject where DefaultChild = @ObjectName", name) as string ?? ObjectName;
 
-            name.Add("@RoleId", confToken.UserSecurity.RoleId);
+            name.Add("@RoleId", user?.RoleId ?? 0);
             DataTable rights = dm.DataTable("select CanInsert, CanUpdate, CanDelete from sysObjectRight where ObjectName = @ObjectName and RoleId = @RoleId", name);
-            bool admin = confToken.UserSecurity.IsAdministrator, granted = rights.Rows.Count > 0;
+            bool admin = user == null || user.IsAdministrator, granted = rights.Rows.Count > 0;
             CanInsert = admin || granted && (bool)rights.Rows[0]["CanInsert"];
             CanUpdate = admin || granted && (bool)rights.Rows[0]["CanUpdate"];
             CanDelete = admin || granted && (bool)rights.Rows[0]["CanDelete"];
