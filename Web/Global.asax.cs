@@ -31,5 +31,7 @@ namespace OBRIVIA.WebStart
         public bool IsMockContext => false;
         public object LGetValue(string key) => HttpContext.Current.Session?[key] ?? Request[key];
         public string LGetCurrentProduct() => Config.AppSettings["ProductName"].Value;
+        /// <summary>No licence is part of the project: the check always refuses.</summary>
+        public void lCheckValue(string path) => throw new UnauthorizedAccessException("No licence value can be checked at " + path + ": no licence is part of the project.");
     }
 }

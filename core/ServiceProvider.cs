@@ -30,5 +30,7 @@ namespace OBRIVIA
         bool IsMockContext { get; }
         object LGetValue(string key);
         string LGetCurrentProduct();
+        /// <summary>Checks the licence value kept in the file at that path; throws when it does not hold.</summary>
+        void lCheckValue(string path);
     }
 }

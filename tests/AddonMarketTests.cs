@@ -20,6 +20,7 @@ namespace OBRIVIA.Tests
             public bool IsMockContext => true;
             public object LGetValue(string key) => null;
             public string LGetCurrentProduct() => "CRM";
+            public void lCheckValue(string path) => throw new System.UnauthorizedAccessException(path);
         }
 
         [TestInitialize]

@@ -11,6 +11,7 @@ using OBRIVIA.Objects;
 using OBRIVIA.UI;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Caching;
+using OBRIVIA.Web;
 using OBRIVIA.Objects.Settings;
 using Microsoft.AspNetCore.Hosting.Internal;
 

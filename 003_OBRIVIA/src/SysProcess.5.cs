@@ -12,7 +12,6 @@ using OBRIVIA.Web;
 using Microsoft.SqlServer.Management.Smo;
 using OBRIVIA.Exceptions;
 using System.IO.Compression;
-using OBRIVIA.Diagnostics;
 using OBRIVIA.Objects;
 using OBRIVIA.Localization;
 using System.Data.SqlClient;
@@ -21,8 +20,6 @@ using OBRIVIA.Utilities.SQL;
 using OBRIVIA.Security;
 using System.Net;
 using Newtonsoft.Json;
-using OBRIVIA.Utilities.Email;
-using OBRIVIA.Entity;
 using OBRIVIA.Utilities;
 using OBRIVIA.Utilities.General;
 

@@ -16,8 +16,6 @@ using System.Data;
 using System.Net;
 using System.IO;
 using static OBRIVIA.Exceptions.LocalizedException;
-using OBRIVIA.Capabilities.Workflows;
-using OBRIVIA.Utilities.Enumerators;
 
 namespace OBRIVIA
 {

@@ -2,14 +2,11 @@ using OBRIVIA.Caching;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
 using OBRIVIA.Exceptions;
-using OBRIVIA.Exceptions.Managed;
 using OBRIVIA.Localization;
 using OBRIVIA.Objects;
 using OBRIVIA.Objects.Settings;
-using OBRIVIA.Processing.ModelGenerator;
 using static OBRIVIA.Processing.ProcessManager;
 using OBRIVIA.Security;
-using OBRIVIA.Interfaces.MasterPage;
 using OBRIVIA.Interfaces.SignalR.Events;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Web;
@@ -25,11 +22,8 @@ using System.Xml.Linq;
 using System.Data.SqlClient;
 using System.IO.Compression;
 using System.Web;
-using OBRIVIA.Utilities.XML;
 
-using OBRIVIA.Utilities.Security;
 using System.Linq.Expressions;
-using OBRIVIA.Interfaces.PowerBI.API.Helpers;
 using oi = oa.oi;
 
 namespace OBRIVIA

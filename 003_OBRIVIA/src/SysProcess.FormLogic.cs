@@ -13,8 +13,6 @@ using OBRIVIA.Web;
 using System;
 using System.Collections.Generic;
 using static OBRIVIA.Exceptions.LocalizedException;
-using OBRIVIA.Capabilities.Workflows;
-using OBRIVIA.Utilities.Enumerators;
 
 namespace OBRIVIA
 {

@@ -235,6 +235,11 @@ namespace OBRIVIA.Data
             return true;
         }
 
+        /// <summary>Procedure parameters are passed by name on each call, never derived and kept, so there is no cache to clear.</summary>
+        public void ClearParamsCache(string connString)
+        {
+        }
+
         public void BeginTrans()
         {
             transaction = Open().BeginTransaction();

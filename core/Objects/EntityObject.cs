@@ -58,18 +58,26 @@ namespace OBRIVIA.Objects
         public EntityObject(string objectName, ConfToken confToken, DataManager dataManager = null)
             : this(objectName, null, confToken, dataManager) { }
 
-        /// <summary>The row that matches where (a SQL filter on the object's table), or a new row if none does.</summary>
+        /// <summary>
+        /// The row that matches where (a SQL filter on the object's table, or a bare value of its first key
+        /// field, e.g. "APP_WEB_API_ENABLED"), or a new row if none does, holding that key value.
+        /// </summary>
         public EntityObject(string objectName, string where, ConfToken confToken, DataManager dataManager = null)
         {
             ConfToken = confToken;
             Configuration = confToken.ObjectsConfiguration[objectName];
             DataManager = dataManager ?? confToken.GetDataManager(Configuration.ConnStringId);
-            Where = where;
+            string keyValue = !Util.IsBlank(where) && where.IndexOfAny(new[] { '=', '<', '>', ' ', '(' }) < 0 ? where : null;
+            Where = keyValue == null ? where : Configuration.KeyFields[0] + " = " + Literal(keyValue);
             data = new DataSet();
-            data.Tables.Add(Select(this, Util.IsBlank(where) ? "1 = 0" : where));
+            data.Tables.Add(Select(this, Util.IsBlank(Where) ? "1 = 0" : Where));
             if (data.Tables[0].Rows.Count == 0)
             {
                 data.Tables[0].Rows.Add(data.Tables[0].NewRow());
+                if (keyValue != null)
+                {
+                    Row[Configuration.KeyFields[0]] = keyValue;
+                }
             }
         }
 

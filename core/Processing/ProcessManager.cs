@@ -123,6 +123,71 @@ namespace OBRIVIA.Processing
             return !(returned is bool ok) || ok;
         }
 
+        /// <summary>
+        /// Fills Params with the parameters the process declares: a .NET method's, but Entity and Ret (its
+        /// assembly from binPath when it is there), or a stored procedure's; false when the process can't be found.
+        /// </summary>
+        public bool GetParamList(BaseCollection Params, string binPath)
+        {
+            if (configException != null)
+            {
+                return false;
+            }
+            if (Config.TypeId == eProcessType.Stored)
+            {
+                var dm = ConfToken.GetDataManager(Config.ConnStringId);
+                DataTable declared = dm.DataTable("select p.parameter_name, p.data_type from information_schema.parameters p join information_schema.routines r on r.specific_name = p.specific_name " +
+                    "where r.routine_name = @Name and p.parameter_mode in ('IN', 'INOUT') order by p.ordinal_position", new BaseCollection { { "@Name", Config.StoredName } });
+                if (declared == null)
+                {
+                    return false;
+                }
+                foreach (DataRow row in declared.Rows)
+                {
+                    string name = row[0].ToString().TrimStart('@');
+                    Params[name] = new BasicParam { Name = name, ParamType = row[1].ToString() };
+                }
+                return true;
+            }
+            try
+            {
+                string file = System.IO.Path.Combine(binPath ?? "", Config.File + ".dll");
+                Assembly assembly = System.IO.File.Exists(file) ? Assembly.LoadFrom(file) : Assembly.Load(Config.File);
+                MethodInfo method = assembly.GetType(Config.ClassName, true).GetMethod(Config.MethodName, BindingFlags.Public | BindingFlags.Static);
+                if (method == null)
+                {
+                    return false;
+                }
+                foreach (ParameterInfo parameter in method.GetParameters().Where(p => !p.Name.Equals("Entity", StringComparison.OrdinalIgnoreCase) && !p.Name.Equals("Ret", StringComparison.OrdinalIgnoreCase)))
+                {
+                    Type type = parameter.ParameterType.IsByRef ? parameter.ParameterType.GetElementType() : parameter.ParameterType;
+                    Params[parameter.Name] = new BasicParam { Name = parameter.Name, ParamType = (Nullable.GetUnderlyingType(type) ?? type).Name };
+                }
+                return true;
+            }
+            catch (Exception)
+            {
+                return false;
+            }
+        }
+
+        /// <summary>Compiles a process's C# source into an assembly in binPath, named after its first class; throws with the compiler's errors.</summary>
+        public static string generateAssemblyFromCode(string sourceCode, string binPath, ConfToken confToken)
+        {
+            string name = System.Text.RegularExpressions.Regex.Match(sourceCode, @"\bclass\s+(\w+)").Groups[1].Value;
+            var options = new System.CodeDom.Compiler.CompilerParameters { OutputAssembly = System.IO.Path.Combine(binPath, name + ".dll"), GenerateInMemory = false };
+            options.ReferencedAssemblies.AddRange(new[] { "System.dll", "System.Data.dll", "System.Core.dll", typeof(ProcessManager).Assembly.Location });
+            using (var compiler = new Microsoft.CSharp.CSharpCodeProvider())
+            {
+                var result = compiler.CompileAssemblyFromSource(options, sourceCode);
+                if (result.Errors.HasErrors)
+                {
+                    throw new Exceptions.LocalizedException(string.Join(System.Environment.NewLine, result.Errors.Cast<System.CodeDom.Compiler.CompilerError>().Where(e => !e.IsWarning).Select(e => e.ToString())));
+                }
+            }
+            return options.OutputAssembly;
+        }
+
         private static object ChangeType(object value, Type type)
         {
             type = Nullable.GetUnderlyingType(type) ?? type;

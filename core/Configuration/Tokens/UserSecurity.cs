@@ -17,7 +17,9 @@ namespace OBRIVIA.Configuration.Tokens
         public bool IsDesigner { get; }
         public int RoleId { get; }
         public string RoleName { get; }
-        public UserProfile Profile { get; }
+        public UserProfile Profile { get; private set; }
+        /// <summary>The session's context variables by name: the user's own values, and those a process sets.</summary>
+        public BaseCollection DefaultVars { get; }
         public UserConnectionCollection ConnectionStrings { get; }
         private Objects.Security.UserObjectSecurityCollection objectSecurity;
         /// <summary>The user's role's rights by object (sysObjectRight), loaded on first use.</summary>
@@ -37,7 +39,16 @@ namespace OBRIVIA.Configuration.Tokens
             RoleName = Convert.ToString(user["RoleName"]);
             Profile = new UserProfile(Convert.ToString(user["InterfaceName"]));
             ConnectionStrings = connections;
+            DefaultVars = new BaseCollection { { "UserId", UserId }, { "UserName", UserName }, { "Email", Email }, { "Reference", Reference }, { "RoleId", RoleId }, { "RoleName", RoleName } };
             Profile.ActiveInterface().refreshNodes(this);
+        }
+
+        /// <summary>Makes the profile of that name (its interface) the user's for the session, with its navigation.</summary>
+        public void ChangeProfile(string profile)
+        {
+            var changed = new UserProfile(profile);
+            changed.ActiveInterface().refreshNodes(this);
+            Profile = changed;
         }
 
         /// <summary>Sets an item of the security of a row of an object (the security type), by the row's key values, for a security id (sysSecurity).</summary>
@@ -57,10 +68,10 @@ namespace OBRIVIA.Configuration.Tokens
             return true;
         }
 
-        /// <summary>The text with each {UserId}, {UserName}, {Email}, {Reference}, {RoleId} and {RoleName} (or @#UserId#@, ...) replaced by the user's value; \{ escapes a brace.</summary>
+        /// <summary>The text with each {UserId}, {UserName}, {Email}, {Reference}, {RoleId}, {RoleName} or other context variable (or @#UserId#@, ...) replaced by its value; \{ escapes a brace.</summary>
         public string ParseDefaultVars(string text)
         {
-            var vars = new BaseCollection { { "UserId", UserId }, { "UserName", UserName }, { "Email", Email }, { "Reference", Reference }, { "RoleId", RoleId }, { "RoleName", RoleName } };
+            var vars = DefaultVars;
             return System.Text.RegularExpressions.Regex.Replace(text, @"(?<!\\)\{(\w+)\}|@#(\w+)#@", m => vars.TryGetValue(m.Groups[1].Value + m.Groups[2].Value, out object value) ? Convert.ToString(value) : m.Value);
         }
     }

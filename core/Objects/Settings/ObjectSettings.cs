@@ -143,5 +143,14 @@ namespace OBRIVIA.Objects.Settings
         }
 
         public ObjectSettings Objects(string objectName) => this[objectName];
+
+        /// <summary>Forgets the object's settings (of the area named, e.g. its QuickSettings), so they are read again on next use.</summary>
+        public void Reload(string area, string objectName)
+        {
+            lock (loaded)
+            {
+                loaded.Remove(objectName);
+            }
+        }
     }
 }
