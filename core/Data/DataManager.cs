@@ -220,7 +220,7 @@ namespace OBRIVIA.Data
         }
 
         /// <summary>Fills a table of the result for each result set, named in order by the comma-separated names.</summary>
-        public bool ExecuteStoredResult(string procedureName, object parameters, ref DataSet result, string tableName)
+        public bool ExecuteStoredResult(string procedureName, object parameters, ref DataSet result, string tableName = "Table")
         {
             DataSet set = result;
             return Try(() => Run(procedureName, parameters, CommandType.StoredProcedure, cmd => FillSet(cmd, set, tableName)), null) != null;

@@ -69,6 +69,8 @@ namespace OBRIVIA.Configuration.Tokens
         public string AppFullPath => ResolveUrl("~/");
 
         /// <summary>An application-relative address ("~/a") as an address on the server ("/app/a").</summary>
+        public string ResolveUrlFullPath(string url) => Web.GlobalVars.GetPath() + url.TrimStart('~', '/');
+
         public string ResolveUrl(string url) => url.StartsWith("~") ? (System.Web.HttpRuntime.AppDomainAppVirtualPath ?? "").TrimEnd('/') + url.Substring(1) : url;
     }
 }
