@@ -36,6 +36,7 @@ namespace OBRIVIA.Objects
         /// <summary>The name of the connection the object's table is on.</summary>
         public string ConnectionKey => Configuration.ConnStringId;
         public bool IsNew => Row.RowState == DataRowState.Added;
+        public bool IsCollection => false;
         public bool CanInsert => Configuration.CanInsert;
         public bool CanUpdate => Configuration.CanUpdate;
         public bool CanDelete => Configuration.CanDelete;
@@ -70,7 +71,7 @@ namespace OBRIVIA.Objects
             Configuration = confToken.ObjectsConfiguration[objectName];
             DataManager = dataManager ?? confToken.GetDataManager(Configuration.ConnStringId);
             string keyValue = !Util.IsBlank(where) && where.IndexOfAny(new[] { '=', '<', '>', ' ', '(' }) < 0 ? where : null;
-            Where = keyValue == null ? where : Configuration.KeyFields[0] + " = " + Literal(keyValue);
+            Where = keyValue == null ? where : Configuration.UniqueIdentifier + " = " + Literal(keyValue);
             data = new DataSet();
             data.Tables.Add(Select(this, Util.IsBlank(Where) ? "1 = 0" : Where));
             if (data.Tables[0].Rows.Count == 0)
@@ -78,7 +79,7 @@ namespace OBRIVIA.Objects
                 data.Tables[0].Rows.Add(data.Tables[0].NewRow());
                 if (keyValue != null)
                 {
-                    Row[Configuration.KeyFields[0]] = keyValue;
+                    Row[Configuration.UniqueIdentifier] = keyValue;
                 }
             }
         }
@@ -152,7 +153,7 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>A SQL filter on the row's key, e.g. "sysTestItem.ItemId = 5".</summary>
-        public string KeyWhereString => string.Join(" and ", Configuration.KeyFields.Select(key => TableName + "." + key + " = " + Literal(Row[key])));
+        public string KeyWhereString => string.Join(" and ", Configuration.KeyFields.Cast<string>().Select(key => TableName + "." + key + " = " + Literal(Row[key])));
 
         private static string Literal(object value)
         {
