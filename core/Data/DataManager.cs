@@ -197,6 +197,18 @@ namespace OBRIVIA.Data
             return Try(() => Run(sql, parameters, CommandType.Text, Fill), null);
         }
 
+        /// <summary>Runs the sentence to test it: true, with its result's columns (no rows) in schema; false, with LastException.</summary>
+        public bool TestSql(string sql, ref DataTable schema)
+        {
+            DataTable result = DataTable(sql);
+            if (result == null)
+            {
+                return false;
+            }
+            schema = result.Clone();
+            return true;
+        }
+
         /// <summary>A table for each result set of the batch: Table, Table1, ... as a data adapter names them.</summary>
         public DataSet DataSet(string sql, object parameters = null)
         {

@@ -71,6 +71,43 @@ namespace OBRIVIA.Utilities.SQL
             return (sql.Substring(0, wherePos) + " " + (parenthesize ? "(" + condition + ")" : condition) + " and " + filter + " " + sql.Substring(endPos)).TrimEnd();
         }
 
+        /// <summary>The sentence without its own order by (its last clause outside parentheses and quotes), if it has one.</summary>
+        public static string RemoveOrderBy(string sql)
+        {
+            int depth = 0, orderPos = -1;
+            for (int i = 0; i < sql.Length; i++)
+            {
+                char c = sql[i];
+                if (c == '\'')
+                {
+                    i = sql.IndexOf('\'', i + 1);
+                    if (i < 0)
+                    {
+                        break;
+                    }
+                }
+                else if (c == '(' || c == ')')
+                {
+                    depth += c == '(' ? 1 : -1;
+                }
+                else if (depth == 0 && (i == 0 || !char.IsLetterOrDigit(sql[i - 1]) && sql[i - 1] != '_'))
+                {
+                    Match clause = Clause.Match(sql, i);
+                    if (clause.Success && clause.Value.ToLower().StartsWith("order"))
+                    {
+                        orderPos = i;
+                    }
+                }
+            }
+            return orderPos < 0 ? sql : sql.Substring(0, orderPos).TrimEnd();
+        }
+
+        /// <summary>The sentence ordered by orderBy (e.g. "2 ASC, 1 DESC") instead of its own order by.</summary>
+        public static string addOrderBy(string sql, string orderBy)
+        {
+            return RemoveOrderBy(sql) + " order by " + orderBy;
+        }
+
         /// <summary>
         /// The value as a literal of the database's SQL: null as null, numbers and Booleans as they are, dates as
         /// 'yyyy-MM-dd HH:mm:ss', other values as text in quotes (quotes: the quote mark, ' when empty) with each
