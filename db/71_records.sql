@@ -68,3 +68,119 @@ returns table (gridsearchid integer, searchid text, gridsearchname text, gridsea
       and (g.UserId = _flx_gridsearch_get_forobject.userid or g.IsGeneric)
     order by g.GridSearchName
 $$;
+
+-- Pages (OBRIVIA.Environment.Page, 002's Page.cs): a sysPage row (PageType view, edit, search or modal_search for the
+--   pages found by object: ObjectName is the object, or the collection it is a row of; InterfaceName null = every
+--   interface) and its modules in sysPageModule (TabName: the tab module it sits in; SQLEnabled: a query whose value 0
+--   keeps the module off the page; ShowWhenNew false: hidden at first on a new row). Who may open a page: an
+--   administrator, or a role with a sysPageRight row. sysHelpPage: a window's help by language.
+-- sysDefaultTemplate: the template of a type that a list takes when its object has none.
+alter table sysObject add column if not exists ImagePath text;
+alter table sysObjectRight add column if not exists VisibleFilter text;
+alter table sysUser add column if not exists FullName text;
+
+create table sysPage (
+    PageName text collate ci primary key,
+    Descrip text,
+    PageType text,
+    ObjectName text collate ci,
+    InterfaceName text,
+    LayoutName text,
+    Script text,
+    IconCssClass text
+);
+
+create table sysPageModule (
+    PageName text collate ci not null references sysPage on delete cascade,
+    ModuleName text collate ci not null,
+    LayoutPositionId text,
+    ModuleOrder int not null default 0,
+    TabName text collate ci,
+    TabOrder int,
+    RelationWhere text,
+    SQLEnabled text,
+    ConnStringID text,
+    WebComponent text not null default 'flx-module',
+    ShowWhenNew boolean not null default true,
+    IconName text,
+    primary key (PageName, ModuleName)
+);
+
+create table sysPageRight (
+    PageName text collate ci not null references sysPage on delete cascade,
+    RoleId int not null,
+    primary key (PageName, RoleId)
+);
+
+create table sysHelpPage (
+    HelpId text collate ci not null,
+    Lang text not null,
+    Title text,
+    Body text,
+    primary key (HelpId, Lang)
+);
+
+create table sysDefaultTemplate (
+    TemplateType text collate ci primary key,
+    Description text,
+    Header text,
+    Body text,
+    Footer text
+);
+insert into sysDefaultTemplate values ('IsErpGrid', 'Grid', '<table>', '<tr>{{Columns}}</tr>', '</table>');
+
+-- Who viewed which row, and actions done in designers (ProcessManager.LogExternalAction).
+create table sysObjectViewLog (
+    ViewId serial primary key,
+    UserName text not null,
+    ObjectName text collate ci not null,
+    ObjectWhere text,
+    ViewDate timestamp not null
+);
+
+create table sysExternalActionLog (
+    ActionId serial primary key,
+    UserName text not null,
+    StartDate timestamp not null,
+    EndDate timestamp not null,
+    ActionType text,
+    Source text,
+    ActionName text,
+    Description text
+);
+
+-- The users as the pages' viewers list reads them.
+create view _OBRIVIA_SECURITY_USERS as
+    select UserId::text as User_Id, UserName as User_Name, coalesce(FullName, UserName) as Full_Name from sysUser;
+
+-- A page's layout and modules as the page designer saves them (_Modules: the modules as jsonb, one object a module).
+create function P_OBRIVIA_SAVEPAGECONFIG(_PageName text, objectName text, _LayoutName text, _Modules jsonb default null) returns void language plpgsql as $$
+begin
+    update sysPage set LayoutName = _LayoutName, ObjectName = coalesce(P_OBRIVIA_SAVEPAGECONFIG.objectName, ObjectName) where PageName = _PageName;
+    if _Modules is not null then
+        delete from sysPageModule where PageName = _PageName;
+        insert into sysPageModule (PageName, ModuleName, LayoutPositionId, RelationWhere, ModuleOrder, TabName, TabOrder)
+        select _PageName, m."ModuleName", m."LayoutPositionId", m."RelationWhere", coalesce(m."Order", 0), m."TabName", m."TabOrder"
+        from jsonb_to_recordset(_Modules) as m("ModuleName" text, "LayoutPositionId" text, "RelationWhere" text, "Order" int, "TabName" text, "TabOrder" int);
+    end if;
+end $$;
+
+-- An external API's address (Conf_Value) and token, by type and application.
+create table sysExternalAuth (
+    Type text not null,
+    App_Name text collate ci not null,
+    Conf_Value text,
+    Token text,
+    primary key (Type, App_Name)
+);
+
+create function P_OBRIVIA_GET_EXTERNALAUTH(_Type text, _App_Name text) returns setof refcursor language plpgsql as $$
+declare
+    urls refcursor := 'urls';
+    tokens refcursor := 'tokens';
+begin
+    open urls for select Conf_Value as "Conf_Value" from sysExternalAuth where Type = _Type and App_Name = _App_Name;
+    return next urls;
+    open tokens for select Token as "Token" from sysExternalAuth where Type = _Type and App_Name = _App_Name and Token is not null;
+    return next tokens;
+end $$;

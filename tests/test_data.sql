@@ -164,3 +164,14 @@ on conflict do nothing;
 insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
     ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);
+insert into sysPage (PageName, Descrip, PageType, ObjectName, Script) values
+    ('testPage', 'Items', null, null, 'start();'), ('testItemView', '[[-Empty-]]', 'view', 'sysTestItem', null);
+insert into sysPageModule (PageName, ModuleName, ModuleOrder, TabName, SQLEnabled, ConnStringID, WebComponent, ShowWhenNew) values
+    ('testPage', 'testPageGrid', 1, null, null, null, 'flx-grid', true),
+    ('testPage', 'testPageOff', 2, null, 'select 0', 'DataConnectionString', 'flx-grid', true),
+    ('testPage', 'testPageTabs', 3, null, null, null, 'flx-tab', true),
+    ('testPage', 'testPageTabA', 4, 'testPageTabs', null, null, 'flx-grid', true),
+    ('testPage', 'testPageTabB', 5, 'testPageTabs', 'select count(*) from sysTestItem where ItemId = -99', 'DataConnectionString', 'flx-grid', false),
+    ('testItemView', 'testItemBig', 1, null, 'select count(*) from sysTestItem where ItemId = {ItemId} and Quantity > 2', null, 'flx-form', true),
+    ('testItemView', 'testItemNotes', 2, null, null, null, 'flx-form', false);
+insert into sysPageRight values ('testPage', 2);

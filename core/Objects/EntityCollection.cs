@@ -64,6 +64,9 @@ namespace OBRIVIA.Objects
             return rows;
         }
 
+        /// <summary>The text with (by default) the user's variables replaced.</summary>
+        public string ParseString(string text, bool parseDefaultVars = true) => parseDefaultVars ? ConfToken.UserSecurity.ParseDefaultVars(text) : text;
+
         /// <summary>The collection's filter: its conditions joined with and.</summary>
         public string GetWhere(eWhereType whereType) => Where;
 

@@ -42,6 +42,8 @@ namespace OBRIVIA.Objects
         public bool CanUpdate => Configuration.CanUpdate;
         public bool CanDelete => Configuration.CanDelete;
         public bool CanView => Configuration.CanView;
+        /// <summary>The collection object whose rows this object stands for, or the object itself.</summary>
+        public string ParentName => Configuration.ParentName;
         /// <summary>Whether the user may list the object's rows: the right to view them.</summary>
         public bool CanViewCollection => CanView;
         /// <summary>What the processes of the last insert, update or delete handed back.</summary>
@@ -162,6 +164,17 @@ namespace OBRIVIA.Objects
                 case bool _:
                 case Guid _: return "'" + value.ToString().Replace("'", "''") + "'";
                 default: return Convert.ToString(value, CultureInfo.InvariantCulture);
+            }
+        }
+
+        /// <summary>Logs that the user viewed the row (sysObjectViewLog).</summary>
+        public void LogView()
+        {
+            DataManager dm = ConfToken.GetDataManager(ConfToken.ConnStringId);
+            if (!dm.ExecuteSql("insert into sysObjectViewLog (UserName, ObjectName, ObjectWhere, ViewDate) values (@UserName, @ObjectName, @ObjectWhere, @ViewDate)",
+                new BaseCollection { { "@UserName", ConfToken.UserSecurity.UserName }, { "@ObjectName", ObjectName }, { "@ObjectWhere", KeyWhereString }, { "@ViewDate", DateTime.Now } }))
+            {
+                throw dm.LastException;
             }
         }
 

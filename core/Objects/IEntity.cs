@@ -11,5 +11,9 @@ namespace OBRIVIA.Objects
         ConfToken ConfToken { get; }
         DataManager DataManager { get; }
         Exception LastException { get; set; }
+        Settings.ObjectSettings Configuration { get; }
+        string Description { get; }
+        bool IsCollection { get; }
+        string ParseString(string text, bool parseDefaultVars = true);
     }
 }

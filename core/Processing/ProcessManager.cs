@@ -34,6 +34,17 @@ namespace OBRIVIA.Processing
             }
         }
 
+        /// <summary>Logs an action done outside a process (e.g. in a designer) with its start and end, in sysExternalActionLog.</summary>
+        public static void LogExternalAction(ConfToken confToken, DateTime start, DateTime end, string actionType, string source, string actionName, string description)
+        {
+            var dm = confToken.GetDataManager(confToken.ConnStringId);
+            if (!dm.ExecuteSql("insert into sysExternalActionLog (UserName, StartDate, EndDate, ActionType, Source, ActionName, Description) values (@UserName, @StartDate, @EndDate, @ActionType, @Source, @ActionName, @Description)",
+                new BaseCollection { { "@UserName", confToken.UserSecurity.UserName }, { "@StartDate", start }, { "@EndDate", end }, { "@ActionType", actionType }, { "@Source", source }, { "@ActionName", actionName }, { "@Description", description } }))
+            {
+                throw dm.LastException;
+            }
+        }
+
         public ProcessHelper run(IEntity Entity, bool UseTransaction = false)
         {
             KeyValuePairs[] none = null;

@@ -90,6 +90,8 @@ namespace OBRIVIA.Utilities.General
             return System.Text.RegularExpressions.Regex.Replace(text, System.Text.RegularExpressions.Regex.Escape(find), m => replacement, System.Text.RegularExpressions.RegexOptions.IgnoreCase);
         }
 
+        public static string FormatedReplace(string text, string find, string replacement) => ReplaceStr(text, find, replacement);
+
         /// <summary>True for a true Boolean, a number other than zero, and the texts true, on, yes, si and s (any case).</summary>
         public static bool StrToBool(object value)
         {

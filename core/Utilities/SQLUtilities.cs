@@ -25,6 +25,22 @@ namespace OBRIVIA.Utilities.SQL
             return table;
         }
 
+        /// <summary>Items as a table of their public properties, one row an item, for a table-valued parameter.</summary>
+        public static DataTable ArrayToDatatable<T>(T[] items)
+        {
+            var table = new DataTable();
+            var properties = typeof(T).GetProperties();
+            foreach (var property in properties)
+            {
+                table.Columns.Add(property.Name, typeof(object));
+            }
+            foreach (T item in items)
+            {
+                table.Rows.Add(Array.ConvertAll(properties, property => property.GetValue(item) ?? DBNull.Value));
+            }
+            return table;
+        }
+
         /// <summary>
         /// The sentence with the filter added to its own where clause (its last outside parentheses and
         /// quotes), or as a new where clause before any group by, having or order by. With parenthesize,

@@ -15,6 +15,12 @@ namespace OBRIVIA.Web
         /// <summary>The token of the current session, or null when no one is logged in.</summary>
         public static ConfToken ConfToken => MySession.Contains("ConfToken") ? (ConfToken)MySession.Get("ConfToken") : null;
 
+        /// <summary>The name of the main (configuration) connection: the session's, or the config file's.</summary>
+        public static string MainConnStringId => ConnStringConfig;
+
+        /// <summary>Script lines the pages of every session start with, by name.</summary>
+        public static ConcurrentDictionary<string, string> GlobalData { get; } = new ConcurrentDictionary<string, string>();
+
         public static bool IsLoggedIn => ConfToken != null;
 
         /// <summary>The application's base URL (ending in /) in a request, else empty.</summary>

@@ -63,6 +63,57 @@ namespace OBRIVIA.Configuration.Tokens
             var vars = new BaseCollection { { "UserId", UserId }, { "UserName", UserName }, { "Email", Email }, { "Reference", Reference }, { "RoleId", RoleId }, { "RoleName", RoleName } };
             return System.Text.RegularExpressions.Regex.Replace(text, @"(?<!\\)\{(\w+)\}|@#(\w+)#@", m => vars.TryGetValue(m.Groups[1].Value + m.Groups[2].Value, out object value) ? Convert.ToString(value) : m.Value);
         }
+
+        /// <summary>Whether the user may open the page: an administrator, or a role with a row in sysPageRight.</summary>
+        public bool CanViewPage(string pageName)
+        {
+            return IsAdministrator || HasRow("select count(*) from sysPageRight where PageName = @Name and RoleId = @RoleId", pageName);
+        }
+
+        /// <summary>Whether the user sees the object's rows: an administrator, or a role with a rights row (sysObjectRight).</summary>
+        public bool CanViewCollection(string objectName)
+        {
+            return IsAdministrator || HasRow("select count(*) from sysObjectRight where ObjectName = @Name and RoleId = @RoleId", objectName);
+        }
+
+        /// <summary>Whether a page of the object shows the module: the user sees the rows of the module's own object, if it has one.</summary>
+        public bool CanViewObjectModule(Objects.Settings.IObjectSettings settings, string where, string moduleName)
+        {
+            var dm = new DataManager();
+            object moduleObject = dm.GetValue("select m.ObjectName from sysModule m join sysObject o on o.ObjectName = m.ObjectName where m.ModuleName = @Name", new BaseCollection { { "@Name", moduleName } });
+            return Util.IsBlank(moduleObject) || CanViewCollection((string)moduleObject);
+        }
+
+        /// <summary>Whether the user sees the property of a search: the user sees the property's object.</summary>
+        public bool CanViewFilterProperty(string searchId, string objectName, string propertyName) => CanViewProperty(objectName, propertyName);
+
+        /// <summary>Whether the user sees the property: the user sees its object.</summary>
+        public bool CanViewProperty(string objectName, string propertyName) => CanViewCollection(objectName);
+
+        /// <summary>The filter of the object's rows that the user sees: the role's VisibleFilter (sysObjectRight), all rows without one.</summary>
+        public string GetCollectionVisibleFilter(string objectName)
+        {
+            var dm = new DataManager();
+            object filter = dm.GetValue("select VisibleFilter from sysObjectRight where ObjectName = @Name and RoleId = @RoleId", new BaseCollection { { "@Name", objectName }, { "@RoleId", RoleId } });
+            return IsAdministrator || Util.IsBlank(filter) ? "1 = 1" : ParseDefaultVars((string)filter);
+        }
+
+        /// <summary>The text with each {Key} of the values replaced by its value.</summary>
+        public string ParseKeyPairsValues(string text, KeyValuePairs[] values)
+        {
+            foreach (KeyValuePairs pair in values ?? new KeyValuePairs[0])
+            {
+                text = text.Replace("{" + pair.Key + "}", Convert.ToString(pair.Value));
+            }
+            return text;
+        }
+
+        private bool HasRow(string sql, string name)
+        {
+            var dm = new DataManager();
+            object count = dm.GetValue(sql, new BaseCollection { { "@Name", name }, { "@RoleId", RoleId } }) ?? throw dm.LastException;
+            return Convert.ToInt32(count) > 0;
+        }
     }
 
     /// <summary>The user's profile: the interface (device layout) the user works in.</summary>

@@ -2,7 +2,7 @@ namespace OBRIVIA.Interfaces.SignalR.Events
 {
     public enum eEventClass { Process, Push }
 
-    public enum eEventType { Executed, Updated }
+    public enum eEventType { Executed, Updated, Notify }
 
     /// <summary>An event pushed to the browsers: its kind, and what it is about (master and detail).</summary>
     public class EventHelper
@@ -12,6 +12,14 @@ namespace OBRIVIA.Interfaces.SignalR.Events
         public string masterIdentity { get; set; }
         public string detailIdentity { get; set; }
         public object sender { get; set; }
+
+        public EventHelper() { }
+
+        public EventHelper(eEventClass eventClass, eEventType eventType)
+        {
+            EventClass = eventClass;
+            EventType = eventType;
+        }
     }
 
     /// <summary>Pushes events to the users' browsers; the host registers it in ServiceProvider.</summary>

@@ -10,7 +10,7 @@ namespace OBRIVIA.Objects.Settings
 {
     /// <summary>An object's row of sysObject, its properties and the rights of the token's user on it.</summary>
     [Serializable]
-    public class ObjectSettings
+    public class ObjectSettings : IObjectSettings
     {
         public enum eUpdateType { Standard, ERPStoredProcedure }
 
@@ -33,6 +33,8 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>The object that stands for a collection's rows.</summary>
         public string DefaultChild { get; }
         public string IconClass { get; }
+        /// <summary>The object's image, beside its icon.</summary>
+        public string ImagePath { get; }
         /// <summary>The object's title; {Column} markers give a row's own.</summary>
         public string Description { get; }
         /// <summary>The description, its {Column} markers to be parsed.</summary>
@@ -97,6 +99,7 @@ namespace OBRIVIA.Objects.Settings
             }
 
             ParentName = dm.GetValue("select ObjectName from sysObject where DefaultChild = @ObjectName", name) as string ?? ObjectName;
+            ImagePath = dm.GetValue("select ImagePath from sysObject where ObjectName = @ObjectName", name) as string;
 
             name.Add("@RoleId", confToken.UserSecurity.RoleId);
             DataTable rights = dm.DataTable("select CanInsert, CanUpdate, CanDelete from sysObjectRight where ObjectName = @ObjectName and RoleId = @RoleId", name);
@@ -175,5 +178,27 @@ namespace OBRIVIA.Objects.Settings
         }
 
         public ObjectSettings Objects(string objectName) => this[objectName];
+
+        /// <summary>Every configured object, its settings loaded on first use.</summary>
+        public AllObjectsCollection AllObjects() => new AllObjectsCollection(this, Objects());
+
+        /// <summary>The configured objects by name; an object's settings are loaded when read.</summary>
+        public class AllObjectsCollection
+        {
+            private readonly ObjectSettingsCollection settings;
+            private readonly HashSet<string> names;
+
+            internal AllObjectsCollection(ObjectSettingsCollection settings, HashSet<string> names)
+            {
+                this.settings = settings;
+                this.names = names;
+            }
+
+            public bool ContainsKey(string objectName) => names.Contains(objectName);
+
+            public ObjectSettings this[string objectName] => settings[objectName];
+
+            public IEnumerable<string> Keys => names;
+        }
     }
 }
