@@ -427,15 +427,15 @@ namespace OBRIVIA
 
 
                     if (dt.Columns.Contains("omEmailDest"))
-                        eoMail["omEmailDest"] = dr["omEmailDest"].ToString().Replace(Environment.NewLine, String.Empty);
+                        eoMail["omEmailDest"] = dr["omEmailDest"].ToString().Replace(System.Environment.NewLine, String.Empty);
                     else
                         throw new ArgumentException("El registro debe contener un campo omEmailDest");
 
                     if (dt.Columns.Contains("omOrigen") && !Util.IsBlank(dr["omOrigen"]))
-                        eoMail["omOrigen"] = dr["omOrigen"].ToString().Replace(Environment.NewLine, String.Empty);
+                        eoMail["omOrigen"] = dr["omOrigen"].ToString().Replace(System.Environment.NewLine, String.Empty);
 
                     if (dt.Columns.Contains("omSubject") && !Util.IsBlank(dr["omSubject"]))
-                        eoMail["omSubject"] = dr["omSubject"].ToString().Replace(Environment.NewLine, String.Empty);
+                        eoMail["omSubject"] = dr["omSubject"].ToString().Replace(System.Environment.NewLine, String.Empty);
 
                     if (dt.Columns.Contains("omContent"))
                         eoMail["omContent"] = dr["omContent"];

@@ -8,6 +8,8 @@ namespace oa
     {
         private static System.Exception Hidden(string accessor) => new System.NotSupportedException("hidden string oi." + accessor + " is not part of the project");
 
+        public static string Bi() => throw Hidden(nameof(Bi));
+        public static string Bn() => throw Hidden(nameof(Bn));
         public static string Bo() => throw Hidden(nameof(Bo));
         public static string CB() => throw Hidden(nameof(CB));
         public static string CC() => throw Hidden(nameof(CC));
@@ -71,6 +73,10 @@ namespace oa
         public static string Dy() => throw Hidden(nameof(Dy));
         public static string Dz() => throw Hidden(nameof(Dz));
         public static string HO() => throw Hidden(nameof(HO));
+        public static string Hq() => throw Hidden(nameof(Hq));
+        public static string IZ() => throw Hidden(nameof(IZ));
+        public static string Iy() => throw Hidden(nameof(Iy));
+        public static string Iz() => throw Hidden(nameof(Iz));
         public static string MV() => throw Hidden(nameof(MV));
         public static string MW() => throw Hidden(nameof(MW));
         public static string MX() => throw Hidden(nameof(MX));
@@ -107,8 +113,13 @@ namespace oa
         public static string Ny() => throw Hidden(nameof(Ny));
         public static string Nz() => throw Hidden(nameof(Nz));
         public static string a() => throw Hidden(nameof(a));
+        public static string aM() => throw Hidden(nameof(aM));
+        public static string aQ() => throw Hidden(nameof(aQ));
+        public static string ac() => throw Hidden(nameof(ac));
         public static string ar() => throw Hidden(nameof(ar));
         public static string at() => throw Hidden(nameof(at));
+        public static string bA() => throw Hidden(nameof(bA));
+        public static string bd() => throw Hidden(nameof(bd));
         public static string cH() => throw Hidden(nameof(cH));
         public static string cI() => throw Hidden(nameof(cI));
         public static string cJ() => throw Hidden(nameof(cJ));
@@ -151,6 +162,19 @@ namespace oa
         public static string dJ() => throw Hidden(nameof(dJ));
         public static string eR() => throw Hidden(nameof(eR));
         public static string ez() => throw Hidden(nameof(ez));
+        public static string gN() => throw Hidden(nameof(gN));
+        public static string iA() => throw Hidden(nameof(iA));
+        public static string iB() => throw Hidden(nameof(iB));
+        public static string iC() => throw Hidden(nameof(iC));
+        public static string iD() => throw Hidden(nameof(iD));
+        public static string iE() => throw Hidden(nameof(iE));
+        public static string iF() => throw Hidden(nameof(iF));
+        public static string ia() => throw Hidden(nameof(ia));
+        public static string ib() => throw Hidden(nameof(ib));
+        public static string ic() => throw Hidden(nameof(ic));
+        public static string id() => throw Hidden(nameof(id));
+        public static string ie() => throw Hidden(nameof(ie));
+        public static string @if() => throw Hidden(nameof(@if));
         public static string kB() => throw Hidden(nameof(kB));
         public static string ka() => throw Hidden(nameof(ka));
         public static string lI() => throw Hidden(nameof(lI));
@@ -171,11 +195,13 @@ namespace oa
         public static string nD() => throw Hidden(nameof(nD));
         public static string nE() => throw Hidden(nameof(nE));
         public static string nF() => throw Hidden(nameof(nF));
+        public static string nQ() => throw Hidden(nameof(nQ));
         public static string na() => throw Hidden(nameof(na));
         public static string nb() => throw Hidden(nameof(nb));
         public static string nc() => throw Hidden(nameof(nc));
         public static string nd() => throw Hidden(nameof(nd));
         public static string ne() => throw Hidden(nameof(ne));
+        public static string nq() => throw Hidden(nameof(nq));
         public static string x() => throw Hidden(nameof(x));
     }
 }

@@ -5,6 +5,9 @@ namespace OBRIVIA.Utilities
     {
         public string Path { get; set; }
 
+        /// <summary>The file's application-relative address ("~/download/a.csv").</summary>
+        public string GetLink() => GetLink(false);
+
         /// <summary>The file's address: application-relative ("~/download/a.csv"), or absolute in a request.</summary>
         public string GetLink(bool absolute)
         {

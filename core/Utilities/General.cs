@@ -58,6 +58,9 @@ namespace OBRIVIA.Utilities.General
 
         public static bool IsNull(object value) => value == null || value == DBNull.Value;
 
+        /// <summary>Not blank (IsBlank).</summary>
+        public static bool HasValue(object value) => !IsBlank(value);
+
         public static System.Xml.XmlDocument GetXMLFromUrl(string url)
         {
             var document = new System.Xml.XmlDocument();
