@@ -35,7 +35,7 @@ namespace OBRIVIA.Tests
         /// Under Mono, System.Web takes the config system over once a test has made an HTTP context, and SmtpClient reads its
         /// SMTP host and port through it on each construction: the sends run under the App.config's own config system.
         /// </summary>
-        private static T WithAppConfig<T>(Func<T> send)
+        internal static T WithAppConfig<T>(Func<T> send)
         {
             MethodInfo change = typeof(ConfigurationManager).GetMethod("ChangeConfigurationSystem", BindingFlags.Static | BindingFlags.NonPublic);
             object client = Activator.CreateInstance(typeof(ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), true);

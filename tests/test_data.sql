@@ -129,3 +129,6 @@ begin
 end $$;
 -- Documents and chatter (tests/DocumentTests.cs, db/74_documents.sql): a file browser over an opportunity's folder.
 insert into sysModule (ModuleName, ObjectName, ObjectFilter, Path) values ('testFiles', '#object#', '#where#', '~/testFiles/{IdOportunidad}');
+
+-- 003's services (tests/CronProcessesTests.cs, db/95_services.sql): sofUser -> rSES_USERID.
+insert into flxSettingsUsers (UserID, rSES_USERID) values ('admin', 'SES-ADMIN'), ('user', 'SES-USER');

@@ -1,0 +1,184 @@
+-- 003's services. SysImports: its processes (the import definitions it reads are hidden strings).
+-- CronProcesses: the queues of mails (flxEmail, with attachments in
+-- sIINotificationsAttachments) and SMS (flxSMS) that SendMails and SendSms send, and that
+-- BuildMailAndNotices fills, with notices and their users (sIINotifications, sIINotificationsUsers),
+-- from the queries of its configuration rows (sMAILNotices); the documents a mail's attach codes name
+-- (flxITfD_Document, flxOrderDetail); sofUser -> rSES_USERID (flxSettingsUsers); cron triggers
+-- (sysCronTrigger); the processes and their Quartz job rows.
+-- A queued mail or SMS is pending while bProcesado = 1 and it is neither sent (dSent) nor failed (sError).
+
+drop table if exists sIINotificationsAttachments, flxEmail, flxSMS, sIINotificationsUsers, sIINotifications, sMAILNotices,
+    flxITfD_Document, flxOrderDetail, flxSettingsUsers, sysCronTrigger;
+
+create table flxEmail (
+    id serial primary key,
+    rCAM_ID text,
+    omEmailDest text not null,
+    omOrigen text,
+    omSubject text,
+    omContent text,
+    omBody text,
+    sofLanguage text,
+    rSES_USERID text,
+    _rOBJ_ID text,
+    signature text,
+    uLOG_USER text,
+    uLOG_TIME timestamp,
+    bProcesado int not null default 0,
+    dSent timestamp,
+    sError text
+);
+
+create table sIINotificationsAttachments (
+    id serial primary key,
+    infoid int not null references flxEmail on delete cascade,
+    path text not null,
+    object text
+);
+
+create table flxSMS (
+    id serial primary key,
+    nTelephone text not null,
+    nMessage text not null,
+    rSES_USERID text,
+    _rOBJ_ID text,
+    uLOG_USER text,
+    uLOG_TIME timestamp,
+    bProcesado int not null default 0,
+    dSent timestamp,
+    sError text
+);
+
+create table sIINotifications (
+    sIINoticesID serial primary key,
+    nInfos text not null,
+    rNCT_ID text not null,
+    dDate timestamp not null,
+    dShow timestamp not null,
+    bIsMail int not null,
+    bProcessed int not null,
+    sTitle text not null,
+    rMOB_ID text, rRSD_ID text, rINS_ID text, rHSD_ID text, rGRS_ID text,
+    bGenerateNotices int,
+    rCLI_ID text, rEMP_ID text, rPRO_ID text, rDOC_ID text, rTAR_ID text,
+    uLOG_USER text,
+    uLOG_TIME timestamp,
+    sUrl text,
+    sIcon text,
+    sObjectName text,
+    sObjectWhere text,
+    sDefaults text,
+    dExpiration timestamp,
+    II_Entrydate timestamp
+);
+
+create table sIINotificationsUsers (
+    id serial primary key,
+    sIINoticesID int not null references sIINotifications on delete cascade,
+    sofUser text,
+    rSES_USERID text
+);
+
+-- One row per source of mails, notices and SMS: sofConnection is the connection the queries run on;
+-- sFuncSelect* give the rows to queue, sFuncUsersNotice the users of the notices, sFuncSelect*Ok mark
+-- the source rows as handled (in the same transaction).
+create table sMAILNotices (
+    token text primary key,
+    sofConnection text not null default '',
+    sFuncSelect text not null default '',
+    sFuncSelectOk text not null default '',
+    sFuncSelectNotice text not null default '',
+    sFuncUsersNotice text not null default '',
+    sFuncSelectNoticeOk text not null default '',
+    sFuncSelectSms text not null default '',
+    sFuncSelectSmsOk text not null default ''
+);
+
+create table flxOrderDetail (
+    fLG_ID int primary key,
+    oldFileName text
+);
+
+create table flxITfD_Document (
+    TK_CODHAS text primary key,
+    TK_FilePath text not null,
+    _fLG_ID int references flxOrderDetail
+);
+
+create table flxSettingsUsers (
+    UserID text primary key,
+    rSES_USERID text not null
+);
+
+create table sysCronTrigger (
+    TriggerName text primary key,
+    oCronExpression text not null
+);
+
+-- The pending mails, then their attachments: two result sets. The procedures the code calls with dbo. stand in schema dbo.
+create or replace function dbo.spsPendingMails() returns setof refcursor language plpgsql as $$
+declare
+    mails refcursor := 'mails';
+    attachments refcursor := 'attachments';
+begin
+    open mails for select id, omEmailDest, omContent, omBody, rCAM_ID, signature, omOrigen, sofLanguage, omSubject
+        from flxEmail where bProcesado = 1 and dSent is null and sError is null order by id;
+    return next mails;
+    open attachments for select a.infoid as MailId, a.path as fullpath, a.object
+        from sIINotificationsAttachments a join flxEmail m on m.id = a.infoid
+        where m.bProcesado = 1 and m.dSent is null and m.sError is null order by a.id;
+    return next attachments;
+end $$;
+
+-- rows: the ids sent, separated by '|'.
+create or replace function dbo.spsPendingMailsEnd(rows text) returns void language sql as $$
+    update flxEmail set dSent = localtimestamp where id::text = any (string_to_array($1, '|'))
+$$;
+
+create or replace function spsPendingMailsErr(id text, error text) returns void language sql as $$
+    update flxEmail set sError = $2 where flxEmail.id::text = $1
+$$;
+
+create or replace function spsPendingSms() returns table (id int, nTelephone text, nMessage text) language sql as $$
+    select id, nTelephone, nMessage from flxSMS where bProcesado = 1 and dSent is null and sError is null order by id
+$$;
+
+create or replace function dbo.spsPendingSmsEnd(rows text) returns void language sql as $$
+    update flxSMS set dSent = localtimestamp where id::text = any (string_to_array($1, '|'))
+$$;
+
+create or replace function spsPendingSmsErr(id text, error text) returns void language sql as $$
+    update flxSMS set sError = $2 where flxSMS.id::text = $1
+$$;
+
+delete from sysObject where ObjectName in ('flxEmail', 'sIINotificationsAttachments', 'flxSMS', 'sIINotifications', 'sIINotificationsUsers', 'sMAILNotices', 'sysCronTrigger');
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection) values
+    ('flxEmail', 'flxEmail', 'id', 'id', 'ConfConnectionString', false),
+    ('sIINotificationsAttachments', 'sIINotificationsAttachments', 'id', 'id', 'ConfConnectionString', false),
+    ('flxSMS', 'flxSMS', 'id', 'id', 'ConfConnectionString', false),
+    ('sIINotifications', 'sIINotifications', 'sIINoticesID', 'sIINoticesID', 'ConfConnectionString', false),
+    ('sIINotificationsUsers', 'sIINotificationsUsers', 'id', 'id', 'ConfConnectionString', false),
+    ('sMAILNotices', 'sMAILNotices', 'token', null, 'ConfConnectionString', true),
+    ('sysCronTrigger', 'sysCronTrigger', 'TriggerName', null, 'ConfConnectionString', false);
+
+delete from sysProcess where ProcessName in ('cronSendMails', 'cronSendSms', 'cronBuildMailAndNotices', 'sysCheckCronExpression', 'sysInsertCronTrigger', 'sysUpdateCronTrigger');
+insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
+    ('cronSendMails', 'OBRIVIA.Processes', 'OBRIVIA.CronProcesses', 'SendMails'),
+    ('cronSendSms', 'OBRIVIA.Processes', 'OBRIVIA.CronProcesses', 'SendSms'),
+    ('cronBuildMailAndNotices', 'OBRIVIA.Processes', 'OBRIVIA.CronProcesses', 'BuildMailAndNotices'),
+    ('sysCheckCronExpression', 'OBRIVIA.Processes', 'OBRIVIA.CronProcesses', 'CheckCronExpression'),
+    ('sysInsertCronTrigger', 'OBRIVIA.Processes', 'OBRIVIA.CronProcesses', 'InsertCronTrigger'),
+    ('sysUpdateCronTrigger', 'OBRIVIA.Processes', 'OBRIVIA.CronProcesses', 'UpdateCronTrigger');
+
+-- The cron processes' jobs, every minute, as admin.
+delete from QUARTZ_SCHEDULER_JOBS where objgroup = 'cron';
+insert into QUARTZ_SCHEDULER_JOBS (objidr, objgroup, objProcessName, objObjectName, objUser, objcronexpression) values
+    ('SendMails', 'cron', 'cronSendMails', null, 'admin', '0 * * * * ?'),
+    ('SendSms', 'cron', 'cronSendSms', null, 'admin', '0 * * * * ?'),
+    ('BuildMailAndNotices', 'cron', 'cronBuildMailAndNotices', 'sMAILNotices', 'admin', '0 * * * * ?');
+
+delete from sysProcess where ProcessName in ('sysGetImportSettings', 'sysExcelToJSON', 'sysDownloadTemplate');
+insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
+    ('sysGetImportSettings', 'OBRIVIA.Processes', 'OBRIVIA.SysImports', 'GetImportSettings'),
+    ('sysExcelToJSON', 'OBRIVIA.Processes', 'OBRIVIA.SysImports', 'ExcelToJSON'),
+    ('sysDownloadTemplate', 'OBRIVIA.Processes', 'OBRIVIA.SysImports', 'DownloadTemplate');
