@@ -2,10 +2,13 @@ using OBRIVIA.Configuration.Tokens;
 
 namespace OBRIVIA
 {
-    public static class Constants
+    public static partial class Constants
     {
         public const string INTERNAL_CONNECTION = ConfToken.ConfConnStringIdDefault;
         public const string ID = "id";
         public const string VERSION = "version";
+        /// <summary>The filter of FLEXIWEB_CHARTSETTINGS on a setting's name, followed by the name as a literal.</summary>
+        public const string CHART_SETTING_NAME = "ChartSettingName = ";
+        public const string QUOTES = "'";
     }
 }

@@ -9,7 +9,6 @@ using OBRIVIA.Data;
 using OBRIVIA.Objects;
 using OBRIVIA.Processing;
 using OBRIVIA.Stubs.Sms;
-using OBRIVIA.Stubs.Smtp;
 using OBRIVIA.Utilities.General;
 using Quartz;
 using Quartz.Impl;
@@ -20,8 +19,6 @@ namespace OBRIVIA.Tests
     [TestClass]
     public class CronProcessesTests
     {
-        private const string MailFolder = "/tmp/obrivia-mail-cron";
-
         private static DataManager Db => new DataManager("ConfConnectionString");
 
         /// <summary>Fires the job of that job row now (JobScheduler.TriggerJob reads the config file, which System.Web holds once a test has made an HTTP context).</summary>
@@ -44,32 +41,30 @@ namespace OBRIVIA.Tests
         [TestMethod]
         public void SendMailsSendsThePendingMailsWithTheirAttachmentsAndRecordsAMissingFile()
         {
-            if (Directory.Exists(MailFolder)) Directory.Delete(MailFolder, true);
+            MailPickup.Start();
+            DateTime started = DateTime.Now.AddSeconds(-1);
             string file = Path.Combine(Path.GetTempPath(), "cron-factura.txt");
             File.WriteAllText(file, "factura 7");
-            using (new SmtpStandIn(2525, MailFolder))
-            {
-                Db.ExecuteSql("insert into flxEmail (id, omEmailDest, omContent, omBody, rCAM_ID, signature, omOrigen, sofLanguage, omSubject, bProcesado) values " +
-                    "(-11, 'ana@example.com', 'Factura cron', '<p>Adjunta</p>', 'c1', '<p>-- Obrivia</p>', '', 'es', 'Factura', 1), " +
-                    "(-12, 'luis@example.com', 'Aviso cron', '<p>Hola</p>', 'c1', '', '', 'es', 'Aviso', 1), " +
-                    "(-13, 'eva@example.com', 'Perdido cron', '<p>Sin fichero</p>', 'c1', '', '', 'es', 'Perdido', 1), " +
-                    "(-14, 'no@example.com', 'Borrador cron', '<p>No</p>', 'c1', '', '', 'es', 'Borrador', 0)");
-                Db.ExecuteSql("insert into sIINotificationsAttachments (infoid, path, object) values (-11, @Path, 'factura.txt'), (-13, '/tmp/no-such-file.pdf', 'x.pdf')",
-                    new BaseCollection { { "@Path", file } });
+            Db.ExecuteSql("insert into flxEmail (id, omEmailDest, omContent, omBody, rCAM_ID, signature, omOrigen, sofLanguage, omSubject, bProcesado) values " +
+                "(-11, 'ana@example.com', 'Factura cron', '<p>Adjunta</p>', 'c1', '<p>-- Obrivia</p>', '', 'es', 'Factura', 1), " +
+                "(-12, 'luis@example.com', 'Aviso cron', '<p>Hola</p>', 'c1', '', '', 'es', 'Aviso', 1), " +
+                "(-13, 'eva@example.com', 'Perdido cron', '<p>Sin fichero</p>', 'c1', '', '', 'es', 'Perdido', 1), " +
+                "(-14, 'no@example.com', 'Borrador cron', '<p>No</p>', 'c1', '', '', 'es', 'Borrador', 0)");
+            Db.ExecuteSql("insert into sIINotificationsAttachments (infoid, path, object) values (-11, @Path, 'factura.txt'), (-13, '/tmp/no-such-file.pdf', 'x.pdf')",
+                new BaseCollection { { "@Path", file } });
 
-                // The job's SmtpClient reads the App.config's SMTP settings: the scheduler fires it under that config system.
-                ExportTests.WithAppConfig(() =>
-                {
-                    TriggerJob("SendMails");
-                    WaitFor("select count(*) from flxEmail where id in (-11, -12, -13) and (dSent is not null or sError is not null)", 3);
-                    return true;
-                });
-            }
+            // The job's SmtpClient reads the App.config's SMTP settings: the scheduler fires it under that config system.
+            MailPickup.WithAppConfig(() =>
+            {
+                TriggerJob("SendMails");
+                WaitFor("select count(*) from flxEmail where id in (-11, -12, -13) and (dSent is not null or sError is not null)", 3);
+                return true;
+            });
 
             DataTable mails = Db.DataTable("select id, dSent is not null as sent, sError from flxEmail where id < -10 order by id desc");
             Assert.AreEqual("-11 True |-12 True |-13 False Could not find file \"/tmp/no-such-file.pdf\"|-14 False ",
                 string.Join("|", mails.Rows.Cast<DataRow>().Select(r => $"{r["id"]} {r["sent"]} {r["sError"]}")));
-            string[] sent = Directory.GetFiles(MailFolder).Select(File.ReadAllText).ToArray();
+            string[] sent = Directory.GetFiles(MailPickup.Folder).Where(f => File.GetLastWriteTime(f) >= started).Select(File.ReadAllText).Where(m => m.Contains(" cron")).ToArray();
             Assert.AreEqual(2, sent.Length);
             string invoice = sent.Single(m => m.Contains("Subject: Factura cron"));
             StringAssert.Contains(invoice, "ana@example.com");

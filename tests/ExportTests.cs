@@ -1,53 +1,30 @@
 using System;
-using System.Configuration;
 using System.IO;
 using System.Linq;
-using System.Reflection;
 using Microsoft.VisualStudio.TestTools.UnitTesting;
 using OBRIVIA.Objects;
 using OBRIVIA.Processing;
-using OBRIVIA.Stubs.Smtp;
 using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>003's iCalendar and vCard exports (db/87_exports.sql), mailed through the SMTP stand-in to the pickup folder of App.config.</summary>
+    /// <summary>
+    /// 003's iCalendar and vCard exports (db/87_exports.sql) and 005's payment receipts (db/76_reports.sql), mailed through
+    /// the SMTP stand-in to the pickup folder of App.config.
+    /// </summary>
     [TestClass]
     public class ExportTests
     {
-        private const string MailFolder = "/tmp/obrivia-mail";
-        private static SmtpStandIn smtp;
+        private const string MailFolder = MailPickup.Folder;
 
         [ClassInitialize]
-        public static void StartSmtp(TestContext context) => smtp = new SmtpStandIn(2525, MailFolder);
-
-        [ClassCleanup]
-        public static void StopSmtp() => smtp.Dispose();
+        public static void StartSmtp(TestContext context) => MailPickup.Start();
 
         private static ProcessManager.ProcessHelper Send(string processName, string objectName, string where, string email)
         {
             var confToken = Session.LogIn("admin");
             var values = new[] { new KeyValuePairs("email", email) };
-            return WithAppConfig(() => new ProcessManager(processName, confToken).run(where == null ? null : new EntityObject(objectName, where, confToken), ref values));
-        }
-
-        /// <summary>
-        /// Under Mono, System.Web takes the config system over once a test has made an HTTP context, and SmtpClient reads its
-        /// SMTP host and port through it on each construction: the sends run under the App.config's own config system.
-        /// </summary>
-        internal static T WithAppConfig<T>(Func<T> send)
-        {
-            MethodInfo change = typeof(ConfigurationManager).GetMethod("ChangeConfigurationSystem", BindingFlags.Static | BindingFlags.NonPublic);
-            object client = Activator.CreateInstance(typeof(ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), true);
-            object web = change.Invoke(null, new[] { client });
-            try
-            {
-                return send();
-            }
-            finally
-            {
-                change.Invoke(null, new[] { web });
-            }
+            return MailPickup.WithAppConfig(() => new ProcessManager(processName, confToken).run(where == null ? null : new EntityObject(objectName, where, confToken), ref values));
         }
 
         [TestMethod]
@@ -96,6 +73,32 @@ namespace OBRIVIA.Tests
 
             Assert.IsFalse(ret.Success);
             Assert.AreEqual("hidden string oi.nb is not part of the project", ret.LastException.Message);
+        }
+    
+        /// <summary>A payment's follow-up (as 005's Actuaciones.AddSeguimientoCobro makes it) gets its receipt mailed as a PDF that lists the follow-up.</summary>
+        [TestMethod]
+        public void APaymentsReceiptIsMailedAsAPdfListingItsFollowUp()
+        {
+            string folder = Path.Combine(Path.GetTempPath(), "obrivia-receipts");
+            var confToken = Session.LogIn("admin");
+            var data = new Data.DataManager("DataConnectionString");
+            object id = data.GetValue("insert into Seguimiento (Clave, Descrip, IdCliente, Pcrm_Cobro, Pcrm_ImporteCobrado) values ('COB', 'Pago (enero)', 'ACT', true, 200) returning IdSeguimiento");
+            foreach (string old in Directory.GetFiles(MailFolder, "*.eml").Where(f => File.ReadAllText(f).Contains("cobros@example.com")))
+            {
+                File.Delete(old);
+            }
+
+            MailPickup.WithAppConfig(() => DataTasks.Mail.CobroEnviarJustificante(new EntityObject("crm_Actuacion", "IdSeguimiento = " + id, confToken), new ProcessManager.ProcessHelper { ConfToken = confToken },
+                "crm_JustificanteCobro", "cobros@example.com", "Justificante", "<p>Adjunto</p>", folder, "Justificante_" + id + ".pdf", ""));
+
+            data.ExecuteSql("delete from Seguimiento where IdSeguimiento = " + id);
+            string mail = Directory.GetFiles(MailFolder, "*.eml").Select(File.ReadAllText).Single(m => m.Contains("cobros@example.com"));
+            string attachment = mail.Substring(mail.IndexOf("application/pdf"));
+            attachment = attachment.Substring(attachment.IndexOf("\r\n\r\n") + 4);
+            string pdf = System.Text.Encoding.GetEncoding("ISO-8859-1").GetString(Convert.FromBase64String(attachment.Substring(0, attachment.IndexOf("--")).Replace("\r\n", "")));
+            StringAssert.StartsWith(pdf, "%PDF-1.4");
+            StringAssert.Contains(pdf, "(" + id + " | ACT | Pago \\(enero\\) | 200.00) Tj", "the follow-up's row, parentheses escaped");
+            Assert.IsTrue(File.Exists(Path.Combine(folder, "Justificante_" + id + ".pdf")));
         }
     }
 }

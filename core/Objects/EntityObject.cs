@@ -8,6 +8,7 @@ using OBRIVIA.Data;
 using OBRIVIA.Environment;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Objects.Settings;
+using OBRIVIA.Processing;
 using OBRIVIA.Utilities.General;
 using static OBRIVIA.Objects.Settings.ObjectSettings;
 
@@ -30,14 +31,21 @@ namespace OBRIVIA.Objects
 
         public string ObjectName => Configuration.ObjectName;
         public string Name => ObjectName;
+        /// <summary>The row's title: the object's description with the row's {Column} values, or the object's name.</summary>
+        public string Description => ParseString(Configuration.Description ?? ObjectName, false);
         public string TableName => Configuration.TableName;
         /// <summary>The name of the connection the object's table is on.</summary>
         public string ConnectionKey => Configuration.ConnStringId;
         public bool IsNew => Row.RowState == DataRowState.Added;
+        public bool IsCollection => false;
         public bool CanInsert => Configuration.CanInsert;
         public bool CanUpdate => Configuration.CanUpdate;
         public bool CanDelete => Configuration.CanDelete;
         public bool CanView => Configuration.CanView;
+        /// <summary>Whether the user may list the object's rows: the right to view them.</summary>
+        public bool CanViewCollection => CanView;
+        /// <summary>What the processes of the last insert, update or delete handed back.</summary>
+        public ProcessManager.ProcessHelper LastReturnvalues { get; } = new ProcessManager.ProcessHelper();
         /// <summary>The row's key values by key field.</summary>
         public BaseCollection KeyCollection
         {
@@ -85,10 +93,10 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>The rows of the object's table that match where, every column free to be set.</summary>
-        internal static DataTable Select(IEntity entity, string where)
+        internal static DataTable Select(IEntity entity, string where, string orderBy = null)
         {
             var settings = entity.ConfToken.ObjectsConfiguration[entity.ObjectName];
-            DataTable table = entity.DataManager.DataTable("select * from " + settings.TableName + (Util.IsBlank(where) ? "" : " where " + where))
+            DataTable table = entity.DataManager.DataTable("select * from " + settings.TableName + (Util.IsBlank(where) ? "" : " where " + where) + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy))
                 ?? throw entity.DataManager.LastException;
             table.PrimaryKey = null;
             table.Constraints.Clear();
@@ -142,7 +150,7 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>A SQL filter on the row's key, e.g. "sysTestItem.ItemId = 5".</summary>
-        public string KeyWhereString => string.Join(" and ", Configuration.KeyFields.Select(key => TableName + "." + key + " = " + Literal(Row[key])));
+        public string KeyWhereString => string.Join(" and ", Configuration.KeyFields.Cast<string>().Select(key => TableName + "." + key + " = " + Literal(Row[key])));
 
         private static string Literal(object value)
         {
