@@ -6,6 +6,8 @@
 drop table if exists crm_Listas, crm_Listas_Contactos, crm_Listas_Bajas, MailChimp_Settings, MailChimp_Lists, MailChimp_Contacts, MailChimp_Object_Contact, Objects_Views, Modules, Objects_Templates;
 
 alter table Contactos add column if not exists Bloqueado int not null default 0;
+-- The account's main contact, whose e-mail the lists send to MailChimp.
+alter table Clientes_Datos add column if not exists IdContactoG int;
 
 create table crm_Listas (
     IdLista serial primary key,
@@ -64,10 +66,11 @@ returns void language sql as $$
 $$;
 
 delete from sysObject where ObjectName in ('crm_Contacto', 'crm_Lista', 'crm_Lista_Contacto', 'crm_Listas_Contactos', 'sysMailChimp_Setting', 'sysMailChimp_List',
-    'sysMailChimp_Object_Contact', 'sysMailChimp_Contact', 'sysMailChimp_Contacts', 'crm_Contactos');
+    'sysMailChimp_Object_Contact', 'sysMailChimp_Contact', 'sysMailChimp_Contacts', 'crm_Contactos', 'crm_Clientes');
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild) values
     ('crm_Contacto', 'Contactos', 'IdContacto', 'IdContacto', 'DataConnectionString', false, null),
     ('crm_Contactos', 'crm_Clientes_Contactos', 'IdContacto', null, 'DataConnectionString', true, 'crm_Contacto'),
+    ('crm_Clientes', 'Clientes_Datos', 'IdCliente', null, 'DataConnectionString', true, 'crm_Cliente'),
     ('crm_Lista', 'crm_Listas', 'IdLista', 'IdLista', 'DataConnectionString', false, null),
     ('crm_Lista_Contacto', 'crm_Listas_Contactos', 'IdDoc', null, 'DataConnectionString', false, null),
     ('crm_Listas_Contactos', 'crm_Listas_Contactos', 'IdDoc', null, 'DataConnectionString', true, 'crm_Lista_Contacto'),

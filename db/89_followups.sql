@@ -2,7 +2,7 @@
 -- users the integrations look up by employee (AspNetUsers), the CRM rows queued for Google, the objects and processes.
 
 alter table Seguimiento
-    add column if not exists IdOportunidad int, add column if not exists IdOferta int,
+    add column if not exists IdOportunidad int, add column if not exists IdOferta int, add column if not exists FechaCreacion timestamp,
     add column if not exists Pendiente int not null default 1, add column if not exists ClasificacionCRM int,
     add column if not exists Observaciones text, add column if not exists Ubicacion text,
     add column if not exists HoraFin text, add column if not exists FechaFin date,

@@ -33,6 +33,7 @@ namespace OBRIVIA.Stubs.SqlServer
         static readonly Regex createTempRx = new Regex(@"\bCREATE\s+TABLE\s+(?=""#)", RegexOptions.IgnoreCase);
         static readonly Regex updateRx = new Regex(@"^\s*UPDATE\s+([\w.""]+)\s+SET\b", RegexOptions.IgnoreCase);
         static readonly Regex deleteRx = new Regex(@"^\s*DELETE\s+(?!FROM\b)([\w.""]+)\s+(?=FROM\b)", RegexOptions.IgnoreCase);
+        static readonly Regex literalRx = new Regex(@"^\s*(?:\u0001+|-?\d+(?:\.\d+)?|NULL)\s*$", RegexOptions.IgnoreCase);
         static readonly Regex fromRx = new Regex(@"\bFROM\b", RegexOptions.IgnoreCase);
         static readonly Regex setItemRx = new Regex(@"^\s*(?:[\w""]+\.)?([\w""]+)\s*=(.*)$", RegexOptions.Singleline);
         static readonly string[] starts = { "INSERT", "UPDATE", "DELETE", "ALTER", "CREATE", "DROP", "DECLARE", "EXEC", "EXECUTE", "TRUNCATE", "SELECT" };
@@ -175,9 +176,10 @@ namespace OBRIVIA.Stubs.SqlServer
                         values.Add(item.Groups[2].Value.Trim());
                         i = j + 1;
                     }
+                // A literal stays in the SET, where PostgreSQL types it by its column.
                 return "WITH update_source AS (SELECT " + target + ".ctid AS update_ctid"
-                    + string.Concat(values.Select((v, n) => ", (" + v + ") AS update_value" + n)) + " " + sql.Substring(from.Index)
-                    + ") UPDATE " + table + " SET " + string.Join(", ", columns.Select((c, n) => c + " = update_source.update_value" + n))
+                    + string.Concat(values.Select((v, n) => literalRx.IsMatch(Mask(v)) ? "" : ", (" + v + ") AS update_value" + n)) + " " + sql.Substring(from.Index)
+                    + ") UPDATE " + table + " SET " + string.Join(", ", columns.Select((c, n) => c + " = " + (literalRx.IsMatch(Mask(values[n])) ? values[n] : "update_source.update_value" + n)))
                     + " FROM update_source WHERE " + table + ".ctid = update_source.update_ctid";
             }
             var delete = deleteRx.Match(m);

@@ -19,7 +19,7 @@ Namespace BrireZaUnitTest
         <TestCleanup()> Public Sub Limpiar()
             _datos.ExecuteSql("delete from crm_Office_Eventos where IdUsuario = @Id; delete from crm_Google_Eventos where IdUsuario = @Id;
                 delete from AspNetUsers_Integrations where Id = @Id; delete from AspNetUsers_Tokens where Id = @Id;
-                delete from Seguimiento where IdCliente = 'ACT' or IdOportunidad = -21", Params())
+                delete from Objetos_Seguimientos where IdDocObjeto = -21; delete from Seguimiento where IdCliente = 'ACT' or IdOportunidad = -21", Params())
             _datos.Close()
         End Sub
 
@@ -61,6 +61,41 @@ Namespace BrireZaUnitTest
             lSeg("IdOportunidad") = -21
             Ejecutar("crm_Actuacion_Insert", lSeg)
             Assert.AreEqual("ACT/-21", CStr(Valor("select IdCliente || '/' || IdContacto from Seguimiento where IdOportunidad = -21")))
+        End Sub
+
+        ''' <summary>Created for an employee whose Office calendar integration is on: the follow-up is queued for Office.</summary>
+        <TestMethod()> Public Sub ActuacionCreadaEnColaParaOffice()
+            Integrar("office", "crm_Office_Eventos", -999, 1)
+            Dim lSeg As New EntityObject("crm_Actuacion", Me._conftoken)
+            lSeg("Clave") = "VIS"
+            lSeg("Descrip") = "Llamada"
+            lSeg("IdEmpleado") = 1
+            lSeg("IdOportunidad") = -21
+            Ejecutar("crm_Actuacion_Insert", lSeg)
+            Assert.AreEqual("0", CStr(Valor("select string_agg(e.ActualizadoOffice::text, ',') from crm_Office_Eventos e join Seguimiento s on s.IdSeguimiento = e.IdCrmSeguimiento where s.IdOportunidad = -21")))
+        End Sub
+
+        ''' <summary>Moved as a copy: the copy is pending at the new date, with the follow-up's linked objects; the original is done.</summary>
+        <TestMethod()> Public Sub ActuacionCopiadaAOtraFecha()
+            Dim lId = Nueva()
+            _datos.ExecuteSql($"update Seguimiento set Pcrm_Cobro = true where IdSeguimiento = {lId}; insert into Objetos_Seguimientos (Objeto, IdDocObjeto, IdSeguimiento) values ('Oportunidad', -21, {lId})")
+            Ejecutar("crm_Actuacion_CambiarFechas", New EntityObject("crm_Actuacion", "IdSeguimiento=" & lId, Me._conftoken),
+                     New KeyValuePairs("IdEmpleado", 1), New KeyValuePairs("NuevaFecha", #2030-02-04#), New KeyValuePairs("NuevaHora", #2030-02-04 16:30#),
+                     New KeyValuePairs("Avisar", False), New KeyValuePairs("NuevaFechaAviso", #2030-02-04#), New KeyValuePairs("NuevaHoraAviso", #2030-02-04 16:00#), New KeyValuePairs("Copiar", True))
+            Assert.AreEqual(0, CInt(Valor("select Pendiente from Seguimiento where IdSeguimiento=" & lId)))
+            Assert.AreEqual("2030-02-04 16:30 1 Oportunidad", CStr(Valor($"select to_char(s.Fecha, 'YYYY-MM-DD ') || s.Hora || ' ' || s.Pendiente || ' ' || o.Objeto from Seguimiento s join Objetos_Seguimientos o on o.IdSeguimiento = s.IdSeguimiento where s.IdCliente = 'ACT' and s.IdSeguimiento <> {lId} and s.FechaCreacion is not null")))
+        End Sub
+
+        ''' <summary>The classification of the selected payments due is changed.</summary>
+        <TestMethod()> Public Sub ClasificacionDeCobrosCambiada()
+            _datos.ExecuteSql("insert into Clientes_Efectos (IdDoc, IdFactura, IdEfecto, IdCliente, Importe) values (-51, -51, 1, 'ACT', 10), (-52, -51, 2, 'ACT', 20);
+                insert into Conf_Clientes_Efectos (IdFactura, IdEfecto) values (-51, 1), (-51, 2)")
+            Try
+                Ejecutar("crm_Actuacion_CobrosUpdateClasificacion", New EntityCollection("crm_ERP_CobroPdte", "IdDoc = -52", Me._conftoken), New KeyValuePairs("IdClasificacionCobro", 2))
+                Assert.AreEqual("1:,2:2", CStr(Valor("select string_agg(IdEfecto || ':' || coalesce(Pcrm_IdClasificacion::text, ''), ',' order by IdEfecto) from Conf_Clientes_Efectos where IdFactura = -51")))
+            Finally
+                _datos.ExecuteSql("delete from Conf_Clientes_Efectos where IdFactura = -51; delete from Clientes_Efectos where IdFactura = -51")
+            End Try
         End Sub
 
         <TestMethod()> Public Sub ActuacionRealizada()

@@ -16,7 +16,7 @@ Namespace BrireZaUnitTest
         Dim _datos As New DataManager("DataConnectionString")
 
         <TestCleanup()> Public Sub LimpiarListas()
-            _datos.ExecuteSql("delete from crm_Listas_Contactos where IdLista in (-11, -12); update crm_Listas set MailChimpListId = null where IdLista = -12; update MailChimp_Settings set Value = null")
+            _datos.ExecuteSql("delete from crm_Listas_Bajas where IdContacto in (-11, -12); delete from crm_Listas_Contactos where IdLista in (-11, -12); update crm_Listas set MailChimpListId = null where IdLista = -12; update MailChimp_Settings set Value = null")
             _datos.Close()
         End Sub
 
@@ -53,6 +53,36 @@ Namespace BrireZaUnitTest
             Dim lRet = New ProcessManager("crm_Lista_AnadirContactos", Me._conftoken).run(New EntityCollection("crm_Contactos", "IdContacto in (-11, -12)", Me._conftoken), {New KeyValuePairs("IdLista", -11)}, False)
             Assert.IsTrue(lRet.Success, lRet.WarningMessage)
             Assert.AreEqual(2, CInt(_datos.GetValue("select count(*) from crm_Listas_Contactos where IdLista = -11")))
+        End Sub
+
+        <TestMethod()> Public Sub ContactosQuitadosDeLista()
+            Dim lContactos As New EntityCollection("crm_Contactos", "IdContacto in (-11, -12)", Me._conftoken)
+            Assert.IsTrue(New ProcessManager("crm_Lista_AnadirContactos", Me._conftoken).run(lContactos, {New KeyValuePairs("IdLista", -11)}, False).Success)
+            Assert.IsTrue(Anadir(-11, -12).Success)
+            Dim lRet = New ProcessManager("crm_Lista_QuitarContactos", Me._conftoken).run(lContactos, {New KeyValuePairs("IdLista", -11), New KeyValuePairs("Todas", False)}, False)
+            Assert.IsTrue(lRet.Success, lRet.WarningMessage)
+            ' Only list -11 loses them.
+            Assert.AreEqual("-12:-11", CStr(_datos.GetValue("select string_agg(IdLista || ':' || IdContacto, ',') from crm_Listas_Contactos where IdLista in (-11, -12)")))
+        End Sub
+
+        <TestMethod()> Public Sub ContactosDadosDeBajaYReadmitidos()
+            Dim lContactos As New EntityCollection("crm_Contactos", "IdContacto in (-11, -12)", Me._conftoken)
+            Assert.IsTrue(New ProcessManager("crm_Lista_AnadirABajas", Me._conftoken).run(lContactos, {New KeyValuePairs("IdMotivo", Nothing)}, False).Success)
+            Assert.AreEqual(2, CInt(_datos.GetValue("select count(*) from crm_Listas_Bajas where IdContacto in (-11, -12)")))
+            Dim lRet = New ProcessManager("crm_Lista_QuitarDeBajas", Me._conftoken).run(New EntityCollection("crm_Contactos", "IdContacto = -11", Me._conftoken))
+            Assert.IsTrue(lRet.Success, lRet.WarningMessage)
+            Assert.AreEqual("-12", CStr(_datos.GetValue("select string_agg(IdContacto::text, ',') from crm_Listas_Bajas where IdContacto in (-11, -12)")))
+        End Sub
+
+        ''' <summary>Linking a list to a MailChimp list sends all of the list's contacts to it.</summary>
+        <TestMethod()> Public Sub ListaVinculadaAMailChimp()
+            Dim lListId As String = Nothing
+            Dim lCuenta = ConectarMailChimp(lListId)
+            Assert.IsTrue(_datos.ExecuteSql("update crm_Listas set MailChimpListId = null where IdLista = -12; insert into crm_Listas_Contactos (IdDoc, IdLista, IdContacto) values (-901, -12, -11), (-902, -12, -12)"))
+            Dim lRet = Ejecutar("crm_Lista_VincularMailChimp", New EntityObject("crm_Lista", "IdLista=-12", Me._conftoken), New KeyValuePairs("MailChimpListId", lListId))
+            Assert.IsTrue(lRet.Success, If(lRet.LastException?.ToString(), lRet.WarningMessage))
+            Assert.IsTrue(lCuenta.Members.ExistsAsync(lListId, "ana.lista@example.com").Result)
+            Assert.IsTrue(lCuenta.Members.ExistsAsync(lListId, "blas.lista@example.com").Result)
         End Sub
 
         <TestMethod()> Public Sub ContactoLlegaAMailChimp()

@@ -43,6 +43,40 @@ Namespace BrireZaUnitTest
             Assert.AreEqual(0, CInt(lRow("ActualizadoOffice")))
         End Sub
 
+        ''' <summary>Connecting the account activates both integrations, also one that was switched off.</summary>
+        <TestMethod()> Public Sub CuentaConectada()
+            Dim lData As New DataManager("ConfConnectionString")
+            Dim lParams As New BaseCollection From {{"@Id", Me._conftoken.UserSecurity.UserId}}
+            Try
+                lData.ExecuteSql("delete from AspNetUsers_Integrations where Id = @Id; insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, 'office-calendar', 0)", lParams)
+                Dim lRet = New ProcessManager("crm_Office_Conectar", Me._conftoken).run(Nothing)
+                Assert.IsTrue(lRet.Success, lRet.LastException?.ToString())
+                Assert.AreEqual("office-calendar,office-contacts", CStr(lData.GetValue("select string_agg(TokenType, ',' order by TokenType) from AspNetUsers_Integrations where Id = @Id and Active = 1", lParams)))
+            Finally
+                lData.ExecuteSql("delete from AspNetUsers_Integrations where Id = @Id", lParams)
+                lData.Close()
+            End Try
+        End Sub
+
+        ''' <summary>A contact added to Office is queued once; adding it again queues the same row for the next sync.</summary>
+        <TestMethod()> Public Sub ContactoEnColaParaOffice()
+            Dim lData As New DataManager("ConfConnectionString")
+            Dim lParams As New BaseCollection From {{"@Id", Me._conftoken.UserSecurity.UserId}}
+            Dim lClean = "delete from AspNetUsers_Integrations where Id = @Id; delete from crm_Office_Contactos where IdUsuario = @Id;"
+            Try
+                lData.ExecuteSql(lClean & "insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, 'office-contacts', 1)", lParams)
+                Dim lContacto As New OBRIVIA.Objects.EntityObject("crm_Contacto", "IdContacto = -1", Me._conftoken)
+                Assert.IsTrue(New ProcessManager("crm_Office_AnadirContacto", Me._conftoken).run(lContacto).Success)
+                lData.ExecuteSql("update crm_Office_Contactos set ActualizadoOffice = 1 where IdUsuario = @Id", lParams)
+                Dim lRet = New ProcessManager("crm_Office_AnadirContacto", Me._conftoken).run(lContacto)
+                Assert.IsTrue(lRet.Success, lRet.LastException?.ToString())
+                Assert.AreEqual("-1:0", CStr(lData.GetValue("select string_agg(IdCrmContacto || ':' || ActualizadoOffice, ',') from crm_Office_Contactos where IdUsuario = @Id", lParams)))
+            Finally
+                lData.ExecuteSql(lClean, lParams)
+                lData.Close()
+            End Try
+        End Sub
+
         ''' <summary>
         ''' Queues CRM row -1 in the table for the user, with an active integration and a token that
         ''' expires at pExpiry, runs the job's process and returns the queue row with the token's expiry.
