@@ -3,6 +3,7 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Data;
 using OBRIVIA.Data;
+using OBRIVIA.flxDataManager;
 using OBRIVIA.Environment;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Utilities.SQL;

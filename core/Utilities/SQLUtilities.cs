@@ -5,6 +5,7 @@ using System.Globalization;
 using System.Text.RegularExpressions;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
+using OBRIVIA.flxDataManager;
 using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Utilities.SQL
@@ -102,6 +103,9 @@ namespace OBRIVIA.Utilities.SQL
             }
             return quoted ? quote + text + quote : text;
         }
+
+        /// <summary>A value as a SQL literal of its own type.</summary>
+        public static string FormatField(object value, eDBType dbType) => FormatField(value == null ? typeof(string) : value.GetType(), value, dbType);
 
         private static readonly Regex Clause = new Regex(@"\G(where|group\s+by|having|order\s+by)\b", RegexOptions.IgnoreCase);
 

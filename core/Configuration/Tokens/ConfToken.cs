@@ -1,6 +1,7 @@
 using System;
 using System.Data;
 using OBRIVIA.Data;
+using OBRIVIA.flxDataManager;
 using OBRIVIA.Environment;
 using OBRIVIA.Objects.Settings;
 using OBRIVIA.Utilities.General;
@@ -69,6 +70,8 @@ namespace OBRIVIA.Configuration.Tokens
         public string AppFullPath => ResolveUrl("~/");
 
         /// <summary>An application-relative address ("~/a") as an address on the server ("/app/a").</summary>
+        public string ResolveUrlFullPath(string url) => Web.GlobalVars.GetPath() + url.TrimStart('~', '/');
+
         public string ResolveUrl(string url) => url.StartsWith("~") ? (System.Web.HttpRuntime.AppDomainAppVirtualPath ?? "").TrimEnd('/') + url.Substring(1) : url;
     }
 }

@@ -35,6 +35,20 @@ namespace OBRIVIA.Objects.Settings
         public string IconClass { get; }
         /// <summary>The object's title; {Column} markers give a row's own.</summary>
         public string Description { get; }
+        /// <summary>The description, its {Column} markers to be parsed.</summary>
+        public string ParsedDescription => Description;
+        /// <summary>The processes run before and after an insert, update and delete, and the chains that hold the step itself.</summary>
+        public string BeforeInsert { get; }
+        public string AfterInsert { get; }
+        public string BeforeUpdate { get; }
+        public string AfterUpdate { get; }
+        public string BeforeDelete { get; }
+        public string AfterDelete { get; }
+        public string InsertProcessName { get; }
+        public string UpdateProcessName { get; }
+        public string DeleteProcessName { get; }
+        public eUpdateType InsertType { get; }
+        public eUpdateType UpdateType { get; }
         /// <summary>The key fields, in key order.</summary>
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
         /// <summary>The (first) key field, which identifies a row.</summary>
@@ -44,7 +58,8 @@ namespace OBRIVIA.Objects.Settings
         {
             DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
             var name = new BaseCollection { { "@ObjectName", objectName } };
-            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild, IconClass, Description from sysObject where ObjectName = @ObjectName", name)
+            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild, IconClass, Description, BeforeInsert, AfterInsert, BeforeUpdate, AfterUpdate, BeforeDelete, AfterDelete, "
+                + "InsertProcessName, UpdateProcessName, DeleteProcessName, InsertType, UpdateType from sysObject where ObjectName = @ObjectName", name)
                 ?? throw dm.LastException;
             if (obj.Rows.Count == 0)
             {
@@ -64,6 +79,17 @@ namespace OBRIVIA.Objects.Settings
             DefaultChild = row["DefaultChild"] as string;
             IconClass = row["IconClass"] as string;
             Description = row["Description"] as string;
+            BeforeInsert = row["BeforeInsert"] as string;
+            AfterInsert = row["AfterInsert"] as string;
+            BeforeUpdate = row["BeforeUpdate"] as string;
+            AfterUpdate = row["AfterUpdate"] as string;
+            BeforeDelete = row["BeforeDelete"] as string;
+            AfterDelete = row["AfterDelete"] as string;
+            InsertProcessName = row["InsertProcessName"] as string;
+            UpdateProcessName = row["UpdateProcessName"] as string;
+            DeleteProcessName = row["DeleteProcessName"] as string;
+            InsertType = (eUpdateType)Convert.ToInt32(row["InsertType"]);
+            UpdateType = (eUpdateType)Convert.ToInt32(row["UpdateType"]);
 
             foreach (DataRow property in dm.DataTable("select PropertyName, DataType from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {
@@ -149,5 +175,14 @@ namespace OBRIVIA.Objects.Settings
         }
 
         public ObjectSettings Objects(string objectName) => this[objectName];
+
+        /// <summary>Forgets the object's settings (of the area named, e.g. its QuickSettings), so they are read again on next use.</summary>
+        public void Reload(string area, string objectName)
+        {
+            lock (loaded)
+            {
+                loaded.Remove(objectName);
+            }
+        }
     }
 }
