@@ -221,7 +221,7 @@ namespace OBRIVIA.Data
         }
 
         /// <summary>Fills a table of the result for each result set, named in order by the comma-separated names.</summary>
-        public bool ExecuteStoredResult(string procedureName, object parameters, ref DataSet result, string tableName)
+        public bool ExecuteStoredResult(string procedureName, object parameters, ref DataSet result, string tableName = "Table")
         {
             DataSet set = result;
             return Try(() => Run(procedureName, parameters, CommandType.StoredProcedure, cmd => FillSet(cmd, set, tableName)), null) != null;
@@ -244,6 +244,11 @@ namespace OBRIVIA.Data
                 }
             }
             return set;
+        }
+
+        /// <summary>Procedure parameters are passed by name on each call, never derived and kept, so there is no cache to clear.</summary>
+        public void ClearParamsCache(string connString)
+        {
         }
 
         public void BeginTrans()
