@@ -54,7 +54,7 @@ namespace OBRIVIA.Tests
 
             var map = Network.GetData("sysTestProject", "ProjectId = -1", null, false, 0, 10, null, null);
 
-            CollectionAssert.AreEqual(new[] { "11 Projects sysTestProject", "12 Tasks tasks", "13 Namesakes namesakes" },
+            CollectionAssert.AreEqual(new[] { "11 Projects sysTestProject", "12 Tasks sysTestTask", "13 Namesakes namesakes" },
                 map.Nodes.Select(n => n[BaseModule.KEY_ID] + " " + n["DESCRIPCION"] + " " + n["NOMBREOBJETO"]).ToArray());
             Assert.IsTrue(map.Nodes.All(n => (string)n["WHEREOBJETO"] == "ProjectId = -1"));
             CollectionAssert.AreEqual(new[] { "11-12", "11-13" }, map.Edges.Select(e => e["DESDE"] + "-" + e["HASTA"]).ToArray());
@@ -65,7 +65,7 @@ namespace OBRIVIA.Tests
         {
             Session.LogIn("admin");
 
-            var map = Network.GetData("tasks", null, null, true, 12, 13, "sysTestProject", "ProjectId = -1");
+            var map = Network.GetData("sysTestTask", null, null, true, 12, 13, "sysTestProject", "ProjectId = -1");
 
             CollectionAssert.AreEqual(new[] { "14 Task Plan sysTestTask sysTestTask.TaskId = -1", "15 Task Build sysTestTask sysTestTask.TaskId = -2", "16 Task Test sysTestTask sysTestTask.TaskId = -3" },
                 map.Nodes.Select(n => n[BaseModule.KEY_ID] + " " + n["DESCRIPCION"] + " " + n["NOMBREOBJETO"] + " " + n["WHEREOBJETO"]).OrderBy(n => n).ToArray());

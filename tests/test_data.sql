@@ -140,16 +140,17 @@ create table sysTestProject (ProjectId int primary key, Name text);
 create table sysTestTask (TaskId int primary key, ProjectId int, Title text, Status text, Position int, Resource text, StartDate timestamp, EndDate timestamp);
 insert into sysObject (ObjectName, TableName, KeyFields, Description) values ('sysTestProject', 'sysTestProject', 'ProjectId', 'Projects'), ('sysTestTask', 'sysTestTask', 'TaskId', 'Task {Title}');
 insert into sysObjectRelation (ObjectName, RelationName, RelatedObject, Description, ParentFields, ChildFields, MenuOrder) values
-    ('sysTestProject', 'tasks', 'sysTestTask', 'Tasks', 'ProjectId', 'ProjectId', 1), ('sysTestProject', 'namesakes', 'sysTestProject', 'Namesakes', 'Name', 'Name', 2);
+    ('sysTestProject', 'sysTestTask', 'sysTestTask', 'Tasks', 'ProjectId', 'ProjectId', 1), ('sysTestProject', 'namesakes', 'sysTestProject', 'Namesakes', 'Name', 'Name', 2);
 insert into sysTestProject values (-1, 'Alpha'), (-2, 'Beta');
 insert into sysTestTask values (-1, -1, 'Plan', 'todo', 2, 'ann', '2030-05-06 09:00', '2030-05-06 11:00'), (-2, -1, 'Build', 'todo', 1, 'bob', '2030-05-07 09:00', '2030-05-08 18:00'),
-    (-3, -1, 'Test', 'done', 1, 'ann', '2030-05-09 09:00', '2030-05-09 12:00'), (-4, -2, 'Ship', 'todo', 1, 'bob', '2030-05-10 09:00', '2030-05-10 10:00');
+    (-3, -1, 'Test', 'done', 1, 'ann', '2030-05-09 09:00', '2030-05-09 12:00'), (-4, -2, 'Ship', 'todo', 1, 'bob', '2030-05-10 09:00', '2030-05-10 10:00'),
+    (-5, -2, 'Polish', 'todo', 2, null, null, null);
 insert into FLEXIWEB_CHARTSETTINGS (ChartSettingName, LegendPosition, Stacked) values ('testChart', 'bottom', true);
 insert into sysModule (ModuleName, ObjectFilter, SQLSentence, ChartSettingName, ChartTypeId, Labels, ChartValues, Series, Title, ToolbarId) values
     ('testChart', 'ItemId < -1', 'select Name, Quantity, ''q'' as Serie, ''red'' as backgroundColor from sysTestItem order by ItemId desc', 'testChart', 'bar', 'Name', 'Quantity', 'Serie', 'Items', 'testBar'),
     ('testChartNoSql', null, null, 'testChart', 'bar', 'Name', 'Quantity', 'Serie', 'None', null);
 insert into sysModule (ModuleName, SQLSentence, ChartSettingName, ChartTypeId, Labels, ChartValues, Series, MixedChartTypes, MixedChartLabels, ChartLineFill) values
-    ('testMixedChart', 'select Title, Position from sysTestTask where ProjectId = -1 order by TaskId desc;select Title, Position * 10 as Position from sysTestTask where ProjectId = -2',
+    ('testMixedChart', 'select Title, Position from sysTestTask where ProjectId = -1 order by TaskId desc;select Title, Position * 10 as Position from sysTestTask where TaskId = -4',
      'Default', 'bar', 'Title', 'Position', 'Status', 'line|bar', 'Alpha|Beta', true);
 
 -- Payments and their receipts (db/76_reports.sql): bills due of the account 'ACT' and one of another account.
@@ -164,3 +165,38 @@ on conflict do nothing;
 insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
     ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);
+
+-- A Kanban board of each project: its columns (a view of the project), the cards of its tasks (a view of the tasks) by
+-- position, a saved card order for project -1, and the process a card's move runs.
+insert into sysObjectDataView (ObjectName, ViewName, SQLSentence) values
+    ('sysTestProject', 'statusColumns', 'select ProjectId, ''todo'' as ColumnId, ''To do'' as Descrip from sysTestProject union all select ProjectId, ''done'', ''Done'' from sysTestProject'),
+    ('sysTestTask', 'taskCards', 'select TaskId, ProjectId, Status, Position, upper(Title) as Caption from sysTestTask');
+insert into flxApp_KanbanSettings (flxApp_KanbanSettings_Name, flxApp_KanbanSettings_BoardTitleTemplate, flxApp_KanbanSettings_BoardDescripTemplate, flxApp_KanbanSettings_ColumnViewName,
+    flxApp_KanbanSettings_ColumnDescripField, flxApp_KanbanSettings_ColumnIdField, flxApp_KanbanSettings_CardObjectName, flxApp_KanbanSettings_CardViewName, flxApp_KanbanSettings_CardIdField,
+    flxApp_KanbanSettings_CardColumnIdField, flxApp_KanbanSettings_CardDescripField, flxApp_KanbanSettings_CardContentTemplate, flxApp_KanbanSettings_onChangeColumnProcess, flxApp_KanbanSettings_EndBoxText)
+values ('testBoard', 'Board {Name}', 'Project {ProjectId}', 'statusColumns', 'Descrip', 'ColumnId', 'sysTestTask', 'taskCards', 'TaskId', 'Status', 'Caption', '<b>{Caption}</b>', 'sysTestTaskMove', 'Done');
+insert into flxApp_KanbanSettingsOrders values ('testBoard', 'Position', 1, 'asc'), ('testBoard', 'TaskId', 2, 'desc');
+insert into flxApp_Kanban values ('testBoard', '-1', '-2,-1,-3');
+insert into sysModule (ModuleName, ObjectName, ObjectFilter, KanbanSettingsName, ToolbarId) values ('testKanban', '$self', '$record', 'testBoard', 'testBar'), ('testKanbanNone', '$self', '$record', null, null);
+insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestTaskMove', 1, 'systesttask_move');
+insert into sysProcessParam (ProcessName, ParamName, PropertyOrder) values ('sysTestTaskMove', 'TaskId', 1), ('sysTestTaskMove', 'Status', 2);
+create or replace function systesttask_move(taskid int, status text) returns void language sql as $$
+    update sysTestTask set Status = systesttask_move.status where TaskId = systesttask_move.taskid $$;
+
+-- A planner of the tasks by resource (sysTestResource), a week at a time; the tasks without a date are its draggable cards.
+drop table if exists sysTestResource;
+create table sysTestResource (ResourceId text primary key, Name text);
+insert into sysTestResource values ('ann', 'Ann'), ('bob', 'Bob'), ('cy', 'Cy');
+insert into sysObject (ObjectName, TableName, KeyFields, Description) values ('sysTestResource', 'sysTestResource', 'ResourceId', 'Resources');
+insert into sysObjectDataView (ObjectName, ViewName, SQLSentence) values
+    ('sysTestResource', 'resourceRows', 'select ResourceId, Name from sysTestResource'),
+    ('sysTestTask', 'plannerCards', 'select TaskId, Title, Resource, StartDate, EndDate, ProjectId from sysTestTask'),
+    ('sysTestTask', 'unplanned', 'select TaskId, Title from sysTestTask where StartDate is null');
+insert into flxApp_Planner values ('testPlanner', 'Tasks', 'byResource', false), ('testPlannerEmpty', 'Nothing', null, false);
+insert into flxApp_PlannerModes (ModeId, PlannerId, ModeName, ModeTitle, GroupingObject, GroupingView, GroupingId, GroupingTemplate) values
+    ('byResource', 'testPlanner', 'By resource', '{Name}', 'sysTestResource', 'resourceRows', 'ResourceId', '<b>{name}</b>');
+insert into flxApp_PlannerModesCards (ModeCardId, ModeId, CardObjectName, CardView, CardRowId, CardDate, CardBody, CardOrder, Draggable, DraggableObjectName, DraggableView,
+    DraggableObjectId, DraggableBody, DraggableTitle, DraggableRows, Editable, EditableTarget)
+values ('taskCard', 'byResource', 'sysTestTask', 'plannerCards', 'Resource', 'StartDate', '{title}', 1, true, 'sysTestTask', 'unplanned', 'TaskId', '{title}', 'To plan', 10, true, 'main');
+insert into sysModule (ModuleName, ObjectName, ObjectFilter, PlannerSettings, ToolbarId) values ('testPlanner', 'sysTestTask', null, 'testPlanner', 'testBar'),
+    ('testPlannerEmpty', 'sysTestTask', null, 'testPlannerEmpty', null);

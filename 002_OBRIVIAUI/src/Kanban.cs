@@ -317,7 +317,7 @@ namespace OBRIVIA.UI
 
                 helper.SavedSearches = List.LoadUserSavedSearches(EntityCollection.Name);
 
-                helper.Cards = SQLUtilities.DataTableToList(EntityCollection.GetDataView(helper.KanbanSettings.CardViewName, 0, 5000, sWhere, ""), GlobalVars.ConfToken);
+                helper.Cards = SQLUtilities.DataTableToList(EntityCollection.GetDataView(helper.KanbanSettings.CardViewName, 0, 5000, sWhere, order), GlobalVars.ConfToken);
 
                 // Defaults
                 helper.Defaults = EntityCollection.ParentDefaults;

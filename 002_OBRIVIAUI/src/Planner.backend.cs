@@ -436,7 +436,7 @@ namespace OBRIVIA.UI
             try
             {
                 DataManager columnDataManager = null;
-                EntityObject PlannerMode = new EntityObject(PlannerTypes.PlannerModesEntity, PlannerTypes.PlannerModesFieldId + "'" + EscapeSqlValue(PlannerModeId) + "'", GlobalVars.ConfToken);
+                EntityObject PlannerMode = new EntityObject(PlannerTypes.PlannerModesEntity, PlannerTypes.PlannerModesFieldId + " = '" + EscapeSqlValue(PlannerModeId) + "'", GlobalVars.ConfToken);
                 var column = new EntityObject((string)PlannerMode[PlannerTypes.ModesGroupingObject], GlobalVars.ConfToken);
                 EntityCollection columNames = new EntityCollection(GlobalVars.ConfToken.ObjectsConfiguration.Objects((string)PlannerMode[PlannerTypes.ModesGroupingObject]).ParentName, GlobalVars.ConfToken);
                 var column_connstringId = GlobalVars.ConfToken.ObjectsConfiguration.Objects((string)PlannerMode[PlannerTypes.ModesGroupingObject]).ConnStringId;
@@ -603,7 +603,7 @@ namespace OBRIVIA.UI
             DataManager dataManager = new DataManager(GlobalVars.ConfToken.ConnStringId);
             try
             {
-                EntityObject cardMode = new EntityObject(PlannerTypes.ModesCardsEntity, PlannerTypes.PlannerModesCardsFieldId + "'" + EscapeSqlValue(ModeCardId) + "'", GlobalVars.ConfToken);
+                EntityObject cardMode = new EntityObject(PlannerTypes.ModesCardsEntity, PlannerTypes.PlannerModesCardsFieldId + " = '" + EscapeSqlValue(ModeCardId) + "'", GlobalVars.ConfToken);
                 CardsData cardsData = new CardsData();
                 if ((bool)cardMode[PlannerTypes.CardDraggable])
                 {

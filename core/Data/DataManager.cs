@@ -204,14 +204,38 @@ namespace OBRIVIA.Data
             return Try(() => Run(sql, parameters, CommandType.Text, cmd => FillSet(cmd, set, "Table")), null);
         }
 
+        /// <summary>The tables of the batch, each holding maxRecords of its rows from the startRecord-th (from 0), as a data adapter fills them.</summary>
+        public DataSet DataSet(string sql, int startRecord, int maxRecords)
+        {
+            DataSet set = DataSet(sql);
+            if (set == null)
+            {
+                return null;
+            }
+            foreach (DataTable table in set.Tables)
+            {
+                for (int i = table.Rows.Count - 1; i >= 0; i--)
+                {
+                    if (i < startRecord || i >= startRecord + maxRecords)
+                    {
+                        table.Rows.RemoveAt(i);
+                    }
+                }
+                table.AcceptChanges();
+            }
+            return set;
+        }
+
         public bool ExecuteStored(string procedureName, object parameters = null)
         {
             return Try(() => { Run(procedureName, parameters, CommandType.StoredProcedure, cmd => cmd.ExecuteNonQuery()); return true; }, false);
         }
 
+        /// <summary>The rows of a stored procedure, or of a statement given in its place.</summary>
         public bool ExecuteStoredResult(string procedureName, object parameters, ref DataTable result)
         {
-            DataTable table = Try(() => Run(procedureName, parameters, CommandType.StoredProcedure, Fill), null);
+            CommandType type = procedureName.Trim().Contains(" ") ? CommandType.Text : CommandType.StoredProcedure;
+            DataTable table = Try(() => Run(procedureName, parameters, type, Fill), null);
             if (table == null)
             {
                 return false;

@@ -49,6 +49,14 @@ namespace OBRIVIA.Environment
         public bool ChartLineFill { get; }
         /// <summary>How long the browser may keep the module's data, in seconds.</summary>
         public int Cache { get; }
+        /// <summary>The Kanban board (flxApp_KanbanSettings), planner (flxApp_Planner) or timeline (cgTimelineSetting) the module shows.</summary>
+        public string KanbanSettingsName { get; }
+        public string PlannerSettings { get; }
+        public string TimelineSettingName { get; }
+        /// <summary>Whether the module shows who else is viewing it.</summary>
+        public bool ModuleViewers { get; }
+        /// <summary>The rows the module shows at a time (0: its default).</summary>
+        public int PageSize { get; }
 
         public ModuleDefinition(DataRow module, DataTable pageFilters, ConfToken confToken)
         {
@@ -82,6 +90,11 @@ namespace OBRIVIA.Environment
             ChartLineBorderDash = Util.StrToBool(module["ChartLineBorderDash"]);
             ChartLineFill = Util.StrToBool(module["ChartLineFill"]);
             Cache = Util.IsBlank(module["Cache"]) ? 0 : System.Convert.ToInt32(module["Cache"]);
+            KanbanSettingsName = Util.ObjectToStr(module["KanbanSettingsName"]);
+            PlannerSettings = Util.ObjectToStr(module["PlannerSettings"]);
+            TimelineSettingName = Util.ObjectToStr(module["TimelineSettingName"]);
+            ModuleViewers = Util.StrToBool(module["ModuleViewers"]);
+            PageSize = Util.IsBlank(module["PageSize"]) ? 0 : System.Convert.ToInt32(module["PageSize"]);
             if (!Util.IsBlank(module["ToolbarId"]))
             {
                 Toolbar = new ModuleToolbar((string)module["ToolbarId"], confToken.ConfConnString, confToken.ConfDBType, confToken.UserSecurity);

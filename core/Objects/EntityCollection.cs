@@ -5,6 +5,7 @@ using System.Data;
 using System.Linq;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
+using OBRIVIA.Environment;
 using OBRIVIA.Objects.Settings;
 using OBRIVIA.Utilities.General;
 
@@ -52,16 +53,65 @@ namespace OBRIVIA.Objects
             }
         }
 
-        /// <summary>The collection's rows that addWhere also selects, ordered by orderBy: page (from 0) of pageSize rows. The callers in the build configure no view.</summary>
+        /// <summary>The rows of the collection's view (its table when it has no view of that name) that addWhere also selects, ordered by orderBy: page (from 0) of pageSize rows.</summary>
         public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy = null)
         {
-            DataTable table = EntityObject.Select(this, Util.IsBlank(Where) ? addWhere : Util.IsBlank(addWhere) ? Where : "(" + Where + ") and (" + addWhere + ")", orderBy);
+            DataTable table = EntityObject.Select(this, Util.IsBlank(Where) ? addWhere : Util.IsBlank(addWhere) ? Where : "(" + Where + ") and (" + addWhere + ")", orderBy, ViewSettings(viewName).ViewSource(viewName));
             DataTable rows = table.Clone();
             foreach (DataRow row in table.Rows.Cast<DataRow>().Skip(page * pageSize).Take(pageSize))
             {
                 rows.ImportRow(row);
             }
             return rows;
+        }
+
+        /// <summary>The connection the collection's rows are read on.</summary>
+        public UserConnection UserConnectionString => DataManager.Connection;
+
+        /// <summary>The settings that hold the view: the collection's own, else those of the object that stands for its rows.</summary>
+        private ObjectSettings ViewSettings(string viewName) => Configuration.DataViews.Contains(viewName) ? Configuration : ChildConfiguration;
+
+        /// <summary>
+        /// The SQL of the view (of the table when there is no view of that name) filtered by where and ordered by orderBy; its own
+        /// {Name} markers stay for the caller to fill, but with parseUserVars the user's variables ({UserId}, ...) are filled.
+        /// </summary>
+        public string buildSQLViewSentence(string viewName, string where, string orderBy = "", bool parseUserVars = false)
+        {
+            string sentence = "select * from " + ViewSettings(viewName).ViewSource(viewName);
+            if (!Util.IsBlank(where))
+            {
+                sentence = Utilities.SQL.SQLUtilities.AddWhere(sentence, where, true);
+            }
+            if (!Util.IsBlank(orderBy))
+            {
+                sentence += " order by " + orderBy;
+            }
+            return parseUserVars ? ConfToken.UserSecurity.ParseDefaultVars(sentence) : sentence;
+        }
+
+        /// <summary>The SQL that reads the collection's rows from the table of the object of that name.</summary>
+        public string SQLDataSentence(string objectName) => "select * from " + ConfToken.ObjectsConfiguration[objectName].TableName + (Util.IsBlank(Where) ? "" : " where " + Where);
+
+        /// <summary>The text with each {Column} replaced by the value a new row takes from its parent row, then the user's variables.</summary>
+        public string ParseString(string text)
+        {
+            text = System.Text.RegularExpressions.Regex.Replace(text, @"(?<!\\)\{(\w+)\}", m => ParentDefaults.TryGetValue(m.Groups[1].Value, out object value) ? Util.ObjectToStr(value) : m.Value);
+            return ConfToken.UserSecurity.ParseDefaultVars(text);
+        }
+
+        /// <summary>The toolbar's buttons for the collection: their texts parsed with the user's variables.</summary>
+        public ModuleToolbar GetToolBar(ModuleToolbar toolbar)
+        {
+            if (toolbar == null)
+            {
+                return null;
+            }
+            var buttons = new ModuleToolbar();
+            foreach (ToolbarButton button in toolbar.Values)
+            {
+                buttons.Add(button.ButtonName, new ToolbarButton { ButtonName = button.ButtonName, TypeId = button.TypeId, Text = ConfToken.UserSecurity.ParseDefaultVars(button.Text), ProcessName = button.ProcessName });
+            }
+            return buttons;
         }
 
         /// <summary>The collection's filter: its conditions joined with and.</summary>

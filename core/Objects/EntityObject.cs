@@ -93,10 +93,10 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>The rows of the object's table that match where, every column free to be set.</summary>
-        internal static DataTable Select(IEntity entity, string where, string orderBy = null)
+        internal static DataTable Select(IEntity entity, string where, string orderBy = null, string source = null)
         {
             var settings = entity.ConfToken.ObjectsConfiguration[entity.ObjectName];
-            DataTable table = entity.DataManager.DataTable("select * from " + settings.TableName + (Util.IsBlank(where) ? "" : " where " + where) + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy))
+            DataTable table = entity.DataManager.DataTable("select * from " + (source ?? settings.TableName) + (Util.IsBlank(where) ? "" : " where " + where) + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy))
                 ?? throw entity.DataManager.LastException;
             table.PrimaryKey = null;
             table.Constraints.Clear();
@@ -134,12 +134,12 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>
-        /// The rows of the object's table that the entity's filter and addWhere select, ordered by orderBy: page (from 0) of pageSize rows.
-        /// The callers in the build name no view and pass no connection, value or options.
+        /// The rows of the object's view (its table when it has no view of that name) that the entity's filter and addWhere select,
+        /// ordered by orderBy: page (from 0) of pageSize rows. The callers in the build pass no connection, value or options.
         /// </summary>
-        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy, string connection = null, object value = null, object options = null, bool cached = false)
+        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere = null, string orderBy = null, string connection = null, object value = null, object options = null, bool cached = false)
         {
-            DataTable table = DataManager.DataTable("select * from " + TableName + " where (" + (Where ?? "1 = 0") + ")" + (Util.IsBlank(addWhere) ? "" : " and (" + addWhere + ")")
+            DataTable table = DataManager.DataTable("select * from " + Configuration.ViewSource(viewName) + " where (" + (Where ?? "1 = 0") + ")" + (Util.IsBlank(addWhere) ? "" : " and (" + addWhere + ")")
                 + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy)) ?? throw DataManager.LastException;
             DataTable rows = table.Clone();
             foreach (DataRow row in table.Rows.Cast<DataRow>().Skip(page * pageSize).Take(pageSize))

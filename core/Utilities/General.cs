@@ -119,6 +119,12 @@ namespace OBRIVIA.Utilities.General
             return ex.Message + (ex.InnerException == null ? "" : System.Environment.NewLine + "---------" + System.Environment.NewLine + ReadInnerExceptions(ex.InnerException));
         }
 
+        /// <summary>The text with each {Name} of the values replaced by its value.</summary>
+        public static string ParseString(string text, BaseCollection values)
+        {
+            return System.Text.RegularExpressions.Regex.Replace(text, @"\{(\w+)\}", m => values.TryGetValue(m.Groups[1].Value, out object value) ? ObjectToStr(value) : m.Value);
+        }
+
         /// <summary>Appends a dated line to the file at path.</summary>
         public static void LogError(string message, string path)
         {

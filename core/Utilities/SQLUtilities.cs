@@ -12,6 +12,12 @@ namespace OBRIVIA.Utilities.SQL
 {
     public static class SQLUtilities
     {
+        /// <summary>A module's object and filter that stand for the caller's own.</summary>
+        public const string CollectionPlaceHolder = "#object#";
+        public const string FilterPlaceHolder = "#where#";
+        /// <summary>A date as PostgreSQL reads it.</summary>
+        public const string DateFormatPostgre = "yyyy-MM-dd";
+
         /// <summary>Name and value pairs as a table of Key and Value, for a table-valued parameter.</summary>
         public static DataTable ArrayToDatatable(this KeyValuePairs[] pairs)
         {

@@ -57,6 +57,13 @@ namespace OBRIVIA.Configuration.Tokens
             return true;
         }
 
+        /// <summary>Whether the user may insert, update or delete rows of the object: the user's rights on it (ObjectSettings); no row's filter or values narrow them.</summary>
+        public bool CanInsertObject(Objects.Settings.ObjectSettings settings, string where, BaseCollection values, DataManager dm) => settings.CanInsert;
+
+        public bool CanUpdateObject(Objects.Settings.ObjectSettings settings, string where, DataManager dm) => settings.CanUpdate;
+
+        public bool CanDeleteObject(Objects.Settings.ObjectSettings settings, string where, DataManager dm) => settings.CanDelete;
+
         /// <summary>The text with each {UserId}, {UserName}, {Email}, {Reference}, {RoleId} and {RoleName} (or @#UserId#@, ...) replaced by the user's value; \{ escapes a brace.</summary>
         public string ParseDefaultVars(string text)
         {

@@ -53,6 +53,11 @@ namespace OBRIVIA.Objects.Settings
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
         /// <summary>The (first) key field, which identifies a row.</summary>
         public string UniqueIdentifier => (string)KeyFields[0];
+        /// <summary>The object's data views by name (sysObjectDataView).</summary>
+        public ObjectDataViewCollection DataViews { get; } = new ObjectDataViewCollection();
+
+        /// <summary>What a select of the view reads from: the view's sentence under the table's name, or the table when the object has no such view.</summary>
+        public string ViewSource(string viewName) => DataViews.Contains(viewName) ? "(" + DataViews[viewName].SQLSentence + ") " + TableName : TableName;
 
         public ObjectSettings(string objectName, ConfToken confToken)
         {
@@ -94,6 +99,11 @@ namespace OBRIVIA.Objects.Settings
             foreach (DataRow property in dm.DataTable("select PropertyName, DataType from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {
                 Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"]) { DataType = (string)property["DataType"] });
+            }
+
+            foreach (DataRow view in dm.DataTable("select ViewName, SQLSentence, ConnStringId from sysObjectDataView where ObjectName = @ObjectName", name).Rows)
+            {
+                DataViews.Add((string)view["ViewName"], new ObjectDataViewSettings { ViewName = (string)view["ViewName"], SQLSentence = (string)view["SQLSentence"], ConnStringId = view["ConnStringId"] as string ?? ConnStringId });
             }
 
             ParentName = dm.GetValue("select ObjectName from sysObject where DefaultChild = @ObjectName", name) as string ?? ObjectName;

@@ -1,0 +1,26 @@
+using System;
+using System.Collections.Generic;
+
+namespace OBRIVIA.Objects.Settings
+{
+    /// <summary>A data view of an object (a row of sysObjectDataView): a SQL sentence that gives the object's rows with the columns a UI view shows.</summary>
+    [Serializable]
+    public class ObjectDataViewSettings
+    {
+        public string ViewName { get; set; }
+        public string SQLSentence { get; set; }
+        /// <summary>The connection the sentence runs on: the object's own unless the view names one.</summary>
+        public string ConnStringId { get; set; }
+    }
+
+    /// <summary>An object's data views by name; names are compared without case.</summary>
+    [Serializable]
+    public class ObjectDataViewCollection : Dictionary<string, ObjectDataViewSettings>
+    {
+        public ObjectDataViewCollection() : base(StringComparer.OrdinalIgnoreCase) { }
+
+        protected ObjectDataViewCollection(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) { }
+
+        public bool Contains(string viewName) => viewName != null && ContainsKey(viewName);
+    }
+}
