@@ -2,7 +2,7 @@ namespace OBRIVIA.Interfaces.SignalR.Events
 {
     public enum eEventClass { Process, Push }
 
-    public enum eEventType { Executed, Updated, Notify }
+    public enum eEventType { Executed, Updated, Info, Notify }
 
     /// <summary>An event pushed to the browsers: its kind, and what it is about (master and detail).</summary>
     public class EventHelper
