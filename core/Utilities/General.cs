@@ -58,6 +58,9 @@ namespace OBRIVIA.Utilities.General
 
         public static bool IsNull(object value) => value == null || value == DBNull.Value;
 
+        /// <summary>Not blank (IsBlank).</summary>
+        public static bool HasValue(object value) => !IsBlank(value);
+
         public static System.Xml.XmlDocument GetXMLFromUrl(string url)
         {
             var document = new System.Xml.XmlDocument();
@@ -90,6 +93,8 @@ namespace OBRIVIA.Utilities.General
             return System.Text.RegularExpressions.Regex.Replace(text, System.Text.RegularExpressions.Regex.Escape(find), m => replacement, System.Text.RegularExpressions.RegexOptions.IgnoreCase);
         }
 
+        public static string FormatedReplace(string text, string find, string replacement) => ReplaceStr(text, find, replacement);
+
         /// <summary>True for a true Boolean, a number other than zero, and the texts true, on, yes, si and s (any case).</summary>
         public static bool StrToBool(object value)
         {
@@ -117,6 +122,12 @@ namespace OBRIVIA.Utilities.General
         public static string ReadInnerExceptions(Exception ex)
         {
             return ex.Message + (ex.InnerException == null ? "" : System.Environment.NewLine + "---------" + System.Environment.NewLine + ReadInnerExceptions(ex.InnerException));
+        }
+
+        /// <summary>The text with each {Name} of the values replaced by its value.</summary>
+        public static string ParseString(string text, BaseCollection values)
+        {
+            return System.Text.RegularExpressions.Regex.Replace(text, @"\{(\w+)\}", m => values.TryGetValue(m.Groups[1].Value, out object value) ? ObjectToStr(value) : m.Value);
         }
 
         /// <summary>Appends a dated line to the file at path.</summary>

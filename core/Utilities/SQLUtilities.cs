@@ -12,6 +12,12 @@ namespace OBRIVIA.Utilities.SQL
 {
     public static class SQLUtilities
     {
+        /// <summary>A module's object and filter that stand for the caller's own.</summary>
+        public const string CollectionPlaceHolder = "#object#";
+        public const string FilterPlaceHolder = "#where#";
+        /// <summary>A date as PostgreSQL reads it.</summary>
+        public const string DateFormatPostgre = "yyyy-MM-dd";
+
         /// <summary>Name and value pairs as a table of Key and Value, for a table-valued parameter.</summary>
         public static DataTable ArrayToDatatable(this KeyValuePairs[] pairs)
         {
@@ -21,6 +27,22 @@ namespace OBRIVIA.Utilities.SQL
             foreach (KeyValuePairs pair in pairs)
             {
                 table.Rows.Add(pair.Key, pair.Value ?? DBNull.Value);
+            }
+            return table;
+        }
+
+        /// <summary>Items as a table of their public properties, one row an item, for a table-valued parameter.</summary>
+        public static DataTable ArrayToDatatable<T>(T[] items)
+        {
+            var table = new DataTable();
+            var properties = typeof(T).GetProperties();
+            foreach (var property in properties)
+            {
+                table.Columns.Add(property.Name, typeof(object));
+            }
+            foreach (T item in items)
+            {
+                table.Rows.Add(Array.ConvertAll(properties, property => property.GetValue(item) ?? DBNull.Value));
             }
             return table;
         }

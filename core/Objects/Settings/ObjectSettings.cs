@@ -10,7 +10,7 @@ namespace OBRIVIA.Objects.Settings
 {
     /// <summary>An object's row of sysObject, its properties and the rights of the token's user on it.</summary>
     [Serializable]
-    public class ObjectSettings
+    public class ObjectSettings : IObjectSettings
     {
         public enum eUpdateType { Standard, ERPStoredProcedure }
 
@@ -33,6 +33,8 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>The object that stands for a collection's rows.</summary>
         public string DefaultChild { get; }
         public string IconClass { get; }
+        /// <summary>The object's image, beside its icon.</summary>
+        public string ImagePath { get; }
         /// <summary>The object's title; {Column} markers give a row's own.</summary>
         public string Description { get; }
         /// <summary>The description, its {Column} markers to be parsed.</summary>
@@ -61,6 +63,11 @@ namespace OBRIVIA.Objects.Settings
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
         /// <summary>The (first) key field, which identifies a row.</summary>
         public string UniqueIdentifier => (string)KeyFields[0];
+        /// <summary>The object's data views by name (sysObjectDataView).</summary>
+        public ObjectDataViewCollection DataViews { get; } = new ObjectDataViewCollection();
+
+        /// <summary>What a select of the view reads from: the view's sentence under the table's name, or the table when the object has no such view.</summary>
+        public string ViewSource(string viewName) => DataViews.Contains(viewName) ? "(" + DataViews[viewName].SQLSentence + ") " + TableName : TableName;
 
         public ObjectSettings(string objectName, ConfToken confToken) : this(objectName, confToken.GetDataManager(confToken.ConnStringId), confToken.UserSecurity) { }
 
@@ -116,7 +123,13 @@ namespace OBRIVIA.Objects.Settings
                 ProcessCollection.Add((string)process["ProcessName"], new ObjectProcess { ProcessName = (string)process["ProcessName"], ObjectName = ObjectName });
             }
 
+            foreach (DataRow view in dm.DataTable("select ViewName, SQLSentence, ConnStringId from sysObjectDataView where ObjectName = @ObjectName", name).Rows)
+            {
+                DataViews.Add((string)view["ViewName"], new ObjectDataViewSettings { ViewName = (string)view["ViewName"], SQLSentence = (string)view["SQLSentence"], ConnStringId = view["ConnStringId"] as string ?? ConnStringId });
+            }
+
             ParentName = dm.GetValue("select ObjectName from sysObject where DefaultChild = @ObjectName", name) as string ?? ObjectName;
+            ImagePath = dm.GetValue("select ImagePath from sysObject where ObjectName = @ObjectName", name) as string;
 
             name.Add("@RoleId", user?.RoleId ?? 0);
             DataTable rights = dm.DataTable("select CanInsert, CanUpdate, CanDelete from sysObjectRight where ObjectName = @ObjectName and RoleId = @RoleId", name);
@@ -203,6 +216,28 @@ namespace OBRIVIA.Objects.Settings
             {
                 loaded.Remove(objectName);
             }
+        }
+
+        /// <summary>Every configured object, its settings loaded on first use.</summary>
+        public AllObjectsCollection AllObjects() => new AllObjectsCollection(this, Objects());
+
+        /// <summary>The configured objects by name; an object's settings are loaded when read.</summary>
+        public class AllObjectsCollection
+        {
+            private readonly ObjectSettingsCollection settings;
+            private readonly HashSet<string> names;
+
+            internal AllObjectsCollection(ObjectSettingsCollection settings, HashSet<string> names)
+            {
+                this.settings = settings;
+                this.names = names;
+            }
+
+            public bool ContainsKey(string objectName) => names.Contains(objectName);
+
+            public ObjectSettings this[string objectName] => settings[objectName];
+
+            public IEnumerable<string> Keys => names;
         }
     }
 }
