@@ -1,8 +1,11 @@
 -- The REST API's definition (002 WA_ApiDefinition.cs): what the Web API offers of each object (insert, view a row,
--- edit, delete, view the collection); a process's own flag is sysProcess.WebApiCanView.
+-- edit, delete, view the collection) and of each data view; a process's own flag is sysProcess.WebApiCanView. A data view
+-- may be the one its object shows when none is named (sysObjectDataView.IsDefault: 002 Sys.GetView).
 
 alter table sysObject add column if not exists WebAPICanInsert boolean not null default false,
     add column if not exists WebAPICanView boolean not null default false,
     add column if not exists WebAPICanEdit boolean not null default false,
     add column if not exists WebAPICanDelete boolean not null default false,
     add column if not exists WebAPICanViewCollection boolean not null default false;
+alter table sysObjectDataView add column if not exists IsDefault boolean not null default false,
+    add column if not exists WebApiCanView boolean not null default false;

@@ -7,10 +7,14 @@ namespace OBRIVIA.Objects.Settings
     [Serializable]
     public class ObjectDataViewSettings
     {
-        public string ViewName { get; set; }
+        public string Name { get; set; }
         public string SQLSentence { get; set; }
         /// <summary>The connection the sentence runs on: the object's own unless the view names one.</summary>
         public string ConnStringId { get; set; }
+        /// <summary>The view an object shows when none is named.</summary>
+        public bool IsDefault { get; set; }
+        /// <summary>Whether the Web API offers the view.</summary>
+        public bool WebApiCanView { get; set; }
     }
 
     /// <summary>An object's data views by name; names are compared without case.</summary>

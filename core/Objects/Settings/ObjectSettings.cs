@@ -123,9 +123,16 @@ namespace OBRIVIA.Objects.Settings
                 ProcessCollection.Add((string)process["ProcessName"], new ObjectProcess { ProcessName = (string)process["ProcessName"], ObjectName = ObjectName });
             }
 
-            foreach (DataRow view in dm.DataTable("select ViewName, SQLSentence, ConnStringId from sysObjectDataView where ObjectName = @ObjectName", name).Rows)
+            foreach (DataRow view in dm.DataTable("select ViewName, SQLSentence, ConnStringId, IsDefault, WebApiCanView from sysObjectDataView where ObjectName = @ObjectName", name).Rows)
             {
-                DataViews.Add((string)view["ViewName"], new ObjectDataViewSettings { ViewName = (string)view["ViewName"], SQLSentence = (string)view["SQLSentence"], ConnStringId = view["ConnStringId"] as string ?? ConnStringId });
+                DataViews.Add((string)view["ViewName"], new ObjectDataViewSettings
+                {
+                    Name = (string)view["ViewName"],
+                    SQLSentence = (string)view["SQLSentence"],
+                    ConnStringId = view["ConnStringId"] as string ?? ConnStringId,
+                    IsDefault = (bool)view["IsDefault"],
+                    WebApiCanView = (bool)view["WebApiCanView"]
+                });
             }
 
             ParentName = dm.GetValue("select ObjectName from sysObject where DefaultChild = @ObjectName", name) as string ?? ObjectName;
