@@ -289,5 +289,6 @@ namespace nu
         public static string ly() => Hidden(nameof(ly));
         public static string lz() => Hidden(nameof(lz));
         public static string nU() => Hidden(nameof(nU));
+        public static string @as() => Hidden(nameof(@as));
     }
 }

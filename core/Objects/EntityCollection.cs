@@ -53,8 +53,8 @@ namespace OBRIVIA.Objects
             }
         }
 
-        /// <summary>The rows of the collection's view (its table when it has no view of that name) that addWhere also selects, ordered by orderBy: page (from 0) of pageSize rows.</summary>
-        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy = null)
+        /// <summary>The rows of the collection's view (its table when it has no view of that name) that addWhere also selects, ordered by orderBy: page (from 0) of pageSize rows, in a data set of their own.</summary>
+        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy = null, object value = null)
         {
             DataTable table = EntityObject.Select(this, Util.IsBlank(Where) ? addWhere : Util.IsBlank(addWhere) ? Where : "(" + Where + ") and (" + addWhere + ")", orderBy, ViewSettings(viewName).ViewSource(viewName));
             DataTable rows = table.Clone();
@@ -62,6 +62,7 @@ namespace OBRIVIA.Objects
             {
                 rows.ImportRow(row);
             }
+            new DataSet().Tables.Add(rows);
             return rows;
         }
 

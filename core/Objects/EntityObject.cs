@@ -156,6 +156,7 @@ namespace OBRIVIA.Objects
             {
                 rows.ImportRow(row);
             }
+            new DataSet().Tables.Add(rows);
             return rows;
         }
 

@@ -180,7 +180,7 @@ namespace OBRIVIA.Utilities.SQL
         }
 
         /// <summary>Each row as a collection of its columns; DBNull reads as null.</summary>
-        public static List<BaseCollection> DataTableToList(this DataTable table, ConfToken confToken)
+        public static List<BaseCollection> DataTableToList(this DataTable table, ConfToken confToken, bool formatted = false)
         {
             var rows = new List<BaseCollection>();
             foreach (DataRow row in table.Rows)
