@@ -613,7 +613,7 @@ namespace OBRIVIA
             ParamApi parameter;
             var blobName = FileName;
             var blobType = "BlockBlob";
-            var releaseDate = dt.GetDateTimeFormats()[125];
+            var releaseDate = dt.GetDateTimeFormats('R')[0];
             var version = "2011-08-18";
             // The canonical resource escapes '&' in the blob name as %26, while the request URL
             // uses the name unescaped.
@@ -621,7 +621,7 @@ namespace OBRIVIA
             // The canonical x-ms headers are listed lowercase and in alphabetical order
             // (blob-type, date, version), one per line. Their values must match the headers added
             // below exactly.
-            var heatherResource = $"x-ms-blob-type:{blobType}{Environment.NewLine}x-ms-date:{releaseDate}{Environment.NewLine}x-ms-version:{version}";
+            var heatherResource = $"x-ms-blob-type:{blobType}{System.Environment.NewLine}x-ms-date:{releaseDate}{System.Environment.NewLine}x-ms-version:{version}";
             header = new HeaderApi { Name = "x-ms-blob-type", Value = blobType };
             headers.Add(header);
             header = new HeaderApi { Name = "x-ms-date", Value = releaseDate };
@@ -657,12 +657,12 @@ namespace OBRIVIA
             HeaderApi header;
             List<ParamApi> parameters = new List<ParamApi>();
             var blobName = FileName;
-            var releaseDate = dt.GetDateTimeFormats()[125];
+            var releaseDate = dt.GetDateTimeFormats('R')[0];
             var version = "2011-08-18";
             var urlResource = "/" + StorageName + "/" + ContainerName + "/" + Regex.Replace(blobName, "&", "%26");
             // The canonical headers are in alphabetical order: date, delete-snapshots, version.
             // The delete-snapshots header is signed as well as sent, so both must change together.
-            var heatherResource = $"x-ms-date:{releaseDate}{Environment.NewLine}x-ms-delete-snapshots:include{Environment.NewLine}x-ms-version:{version}";
+            var heatherResource = $"x-ms-date:{releaseDate}{System.Environment.NewLine}x-ms-delete-snapshots:include{System.Environment.NewLine}x-ms-version:{version}";
             header = new HeaderApi { Name = "x-ms-date", Value = releaseDate };
             headers.Add(header);
             header = new HeaderApi { Name = "x-ms-version", Value = version };
@@ -694,13 +694,13 @@ namespace OBRIVIA
             List<ParamApi> parameters = new List<ParamApi>();
             try
             {
-                var releaseDate = dt.GetDateTimeFormats()[125];
+                var releaseDate = dt.GetDateTimeFormats('R')[0];
                 var version = "2011-08-18";
                 // For a list request, the canonical resource ends with the query parameters as
                 // name:value lines sorted by name (comp before restype). These must match the
                 // query string in the URL below.
-                var urlResource = "/" + StorageName + "/" + ContainerName + Environment.NewLine + "comp:list" + Environment.NewLine + "restype:container";
-                var heatherResource = $"x-ms-date:{releaseDate}{Environment.NewLine}x-ms-version:{version}";
+                var urlResource = "/" + StorageName + "/" + ContainerName + System.Environment.NewLine + "comp:list" + System.Environment.NewLine + "restype:container";
+                var heatherResource = $"x-ms-date:{releaseDate}{System.Environment.NewLine}x-ms-version:{version}";
                 header = new HeaderApi { Name = "x-ms-date", Value = releaseDate };
                 headers.Add(header);
                 header = new HeaderApi { Name = "x-ms-version", Value = version };
@@ -741,12 +741,12 @@ namespace OBRIVIA
             List<ParamApi> parameters = new List<ParamApi>();
             try
             {
-                var releaseDate = dt.GetDateTimeFormats()[125];
+                var releaseDate = dt.GetDateTimeFormats('R')[0];
                 var version = "2011-08-18";
                 // The account-level list is signed against the account root followed by the
                 // comp:list line, matching the ?comp=list query below.
-                var urlResource = "/" + StorageName + "/" + Environment.NewLine + "comp:list";
-                var heatherResource = $"x-ms-date:{releaseDate}{Environment.NewLine}x-ms-version:{version}";
+                var urlResource = "/" + StorageName + "/" + System.Environment.NewLine + "comp:list";
+                var heatherResource = $"x-ms-date:{releaseDate}{System.Environment.NewLine}x-ms-version:{version}";
                 header = new HeaderApi { Name = "x-ms-date", Value = releaseDate };
                 headers.Add(header);
                 header = new HeaderApi { Name = "x-ms-version", Value = version };
@@ -789,10 +789,10 @@ namespace OBRIVIA
             try
             {
                 var blobType = "BlockBlob";
-                var releaseDate = dt.GetDateTimeFormats()[125];
+                var releaseDate = dt.GetDateTimeFormats('R')[0];
                 var version = "2011-08-18";
                 var urlResource = "/" + StorageName + "/" + ContainerName + "/" + Regex.Replace(BlobName, "&", "%26");
-                var heatherResource = $"x-ms-blob-type:{blobType}{Environment.NewLine}x-ms-date:{releaseDate}{Environment.NewLine}x-ms-version:{version}";
+                var heatherResource = $"x-ms-blob-type:{blobType}{System.Environment.NewLine}x-ms-date:{releaseDate}{System.Environment.NewLine}x-ms-version:{version}";
                 header = new HeaderApi { Name = "x-ms-blob-type", Value = blobType };
                 headers.Add(header);
                 header = new HeaderApi { Name = "x-ms-date", Value = releaseDate };
@@ -851,11 +851,11 @@ namespace OBRIVIA
             // resource. Each field stays in place even when empty, so dropping or adding one
             // separator changes the signature and the request is rejected. A blank length or type
             // becomes an empty field rather than being left out.
-            return Method + Environment.NewLine + Environment.NewLine + Environment.NewLine +
-            (Util.IsBlank(ContentLength) ? "" : ContentLength.ToString()) + Environment.NewLine + Environment.NewLine +
-            (Util.IsBlank(ContentType) ? "" : ContentType.ToString()) + Environment.NewLine + Environment.NewLine +
-            Environment.NewLine + Environment.NewLine + Environment.NewLine + Environment.NewLine + Environment.NewLine +
-            (Util.IsBlank(HeaderResource) ? "" : HeaderResource.ToString()) + Environment.NewLine + UrlResource;
+            return Method + System.Environment.NewLine + System.Environment.NewLine + System.Environment.NewLine +
+            (Util.IsBlank(ContentLength) ? "" : ContentLength.ToString()) + System.Environment.NewLine + System.Environment.NewLine +
+            (Util.IsBlank(ContentType) ? "" : ContentType.ToString()) + System.Environment.NewLine + System.Environment.NewLine +
+            System.Environment.NewLine + System.Environment.NewLine + System.Environment.NewLine + System.Environment.NewLine + System.Environment.NewLine +
+            (Util.IsBlank(HeaderResource) ? "" : HeaderResource.ToString()) + System.Environment.NewLine + UrlResource;
         }
 
         /** Codigo para convertir el Storage y Container en Sas token **/

@@ -10,18 +10,9 @@ using OBRIVIA.Processing;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Utilities.General;
 using OBRIVIA;
-using OBRIVIA.Utilities.Xml;
 using OBRIVIA.Localization;
 using OBRIVIA.Security;
-using OBRIVIA.Processing.Objects;
-using OBRIVIA.Processing.AHJson;
-using OBRIVIA.DataManager.Engines;
-using OBRIVIA.Objects.Query;
-using Passbook.Model;
-using Passbook.Generator;
 using System.Net.Http;
-using OBRIVIA.DataManager.Interfaces;
-using OBRIVIA.Objects.Interfaces;
 
 namespace OBRIVIA
 {

@@ -120,6 +120,14 @@ namespace OBRIVIA.Processing
                     }
                 }
             }
+            // What the method hands back through its other ByRef parameters (a service's response, ...) goes back to the caller in Data.
+            for (int i = 0; i < parameters.Length; i++)
+            {
+                if (parameters[i].ParameterType.IsByRef && !(args[i] is ProcessHelper) && !(args[i] is IEntity))
+                {
+                    helper.Data[parameters[i].Name] = args[i];
+                }
+            }
             return !(returned is bool ok) || ok;
         }
 
@@ -129,6 +137,11 @@ namespace OBRIVIA.Processing
             if (type.IsInstanceOfType(value))
             {
                 return value;
+            }
+            // A JSON object or array, or a base64 text given for bytes.
+            if (value is Newtonsoft.Json.Linq.JToken || value is string && type == typeof(byte[]))
+            {
+                return Newtonsoft.Json.Linq.JToken.FromObject(value).ToObject(type);
             }
             if (Util.IsBlank(value) && type != typeof(string))
             {

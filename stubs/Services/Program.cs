@@ -1,21 +1,28 @@
 // Stand-in launcher: starts, on 127.0.0.1, the stand-ins of the outside services that Web.config points
-// the web start at (Microsoft Graph, SMTP), and serves until killed.
+// the web start at (Microsoft Graph, SMTP, Azure Blob Storage and Form Recognizer, Sendinblue), and serves
+// until killed.
 using System;
 using System.Threading;
+using OBRIVIA.Stubs.Azure;
 using OBRIVIA.Stubs.Graph;
+using OBRIVIA.Stubs.Sendinblue;
 using OBRIVIA.Stubs.Smtp;
 
 namespace OBRIVIA.Stubs.Services
 {
     public static class Program
     {
-        /// <summary>Usage: OBRIVIA.Services.exe graphPrefix smtpPort mailFolder</summary>
+        /// <summary>Usage: OBRIVIA.Services.exe graphPrefix smtpPort mailFolder blobPrefix formRecognizerPrefix sendinbluePrefix</summary>
         public static void Main(string[] args)
         {
             using (new GraphStandIn(args[0]))
             using (new SmtpStandIn(int.Parse(args[1]), args[2]))
+            using (var storage = new BlobStorageStandIn(args[3]))
+            using (new FormRecognizerStandIn(args[4], storage))
+            using (new SendinblueStandIn(args[5]))
             {
-                Console.WriteLine("Stand-ins listening: Graph on " + args[0] + ", SMTP on port " + args[1]);
+                Console.WriteLine("Stand-ins listening: Graph on " + args[0] + ", SMTP on port " + args[1] + ", Blob Storage on " + args[3]
+                    + ", Form Recognizer on " + args[4] + ", Sendinblue on " + args[5]);
                 Thread.Sleep(Timeout.Infinite);
             }
         }

@@ -2,11 +2,19 @@ namespace OBRIVIA.Interfaces.SignalR.Events
 {
     public enum eEventClass { Process, Push }
 
-    public enum eEventType { Executed, Updated }
+    public enum eEventType { Executed, Updated, Notify }
 
     /// <summary>An event pushed to the browsers: its kind, and what it is about (master and detail).</summary>
     public class EventHelper
     {
+        public EventHelper() { }
+
+        public EventHelper(eEventClass eventClass, eEventType eventType)
+        {
+            EventClass = eventClass;
+            EventType = eventType;
+        }
+
         public eEventClass EventClass { get; set; }
         public eEventType EventType { get; set; }
         public string masterIdentity { get; set; }
