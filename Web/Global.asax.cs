@@ -5,6 +5,7 @@ using System.Web.Hosting;
 using OBRIVIA.Data;
 using OBRIVIA.Interfaces.SignalR.Events;
 using OBRIVIA.QuartzSheduler;
+using OBRIVIA.Stubs.Routing;
 using OBRIVIA.Stubs.SignalR;
 
 namespace OBRIVIA.WebStart
@@ -16,6 +17,7 @@ namespace OBRIVIA.WebStart
             RuntimeHelpers.RunClassConstructor(typeof(Config).TypeHandle);
             ServiceProvider.Provider.AddService(typeof(ICurrent), new Current());
             ServiceProvider.Provider.AddService(typeof(ISignalRProvider), new InMemorySignalRProvider());
+            StandInRoute.Register();
             JobScheduler.AsyncHelper.Sync(() => JobScheduler.Start(new DataManager("CORE")));
         }
     }

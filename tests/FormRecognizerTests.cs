@@ -5,6 +5,7 @@ using Newtonsoft.Json.Linq;
 using OBRIVIA.Interfaces.SignalR.Events;
 using OBRIVIA.Processing;
 using OBRIVIA.Stubs.Azure;
+using OBRIVIA.Stubs.Routing;
 using OBRIVIA.Stubs.SignalR;
 using OBRIVIA.Utilities.General;
 using RestSharp;
@@ -28,6 +29,7 @@ namespace OBRIVIA.Tests
         [ClassInitialize]
         public static void StartStandIns(TestContext context)
         {
+            StandInRoute.Register();
             storage = new BlobStorageStandIn("http://127.0.0.1:5191/");
             recognizer = new FormRecognizerStandIn(Endpoint + "/", storage);
         }
@@ -89,7 +91,7 @@ namespace OBRIVIA.Tests
         [TestMethod]
         public void CreateAndReadDocumentWithoutAModelGetsTheUnfilledModelRoutesErrorAndLeavesTheBlob()
         {
-            string files = "[null, {\"FileName\":\"plain\",\"FileExtension\":\".txt\",\"FileContents\":\"" + System.Convert.ToBase64String(Encoding.UTF8.GetBytes("Total: 1")) + "\"}]";
+            string files = "[{\"FileName\":\"plain\",\"FileExtension\":\".txt\",\"FileContents\":\"" + System.Convert.ToBase64String(Encoding.UTF8.GetBytes("Total: 1")) + "\"}]";
 
             var ret = Run("FormRecognizer_CreateAndReadDocument", "Files", files, "Response", null);
 

@@ -56,7 +56,7 @@ namespace OBRIVIA.Stubs.Azure
             var response = context.Response;
             var body = new MemoryStream();
             request.InputStream.CopyTo(body);
-            string[] path = WebUtility.UrlDecode(request.Url.AbsolutePath).Trim('/').Split(new[] { '/' }, 3);
+            string[] path = Uri.UnescapeDataString(request.Url.AbsolutePath).Trim('/').Split(new[] { '/' }, 3);
             byte[] answer = null;
             lock (blobs)
             {

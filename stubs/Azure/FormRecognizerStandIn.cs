@@ -39,7 +39,7 @@ namespace OBRIVIA.Stubs.Azure
             listener.BeginGetContext(Serve, null);
             var request = context.Request;
             string body = new StreamReader(request.InputStream, Encoding.UTF8).ReadToEnd();
-            string path = WebUtility.UrlDecode(request.Url.AbsolutePath).TrimEnd('/');
+            string path = Uri.UnescapeDataString(request.Url.AbsolutePath).TrimEnd('/');
             string v3 = request.QueryString["api-version"];
             KeyValuePair<int, JToken> answer;
             try
@@ -133,7 +133,7 @@ namespace OBRIVIA.Stubs.Azure
         {
             string address = Regex.Replace(url ?? "", "^https?://", "").Split('?')[0];
             var parts = address.Split(new[] { '/' }, 3);
-            return new[] { parts[0].Split('.')[0] }.Concat(parts.Skip(1).Select(WebUtility.UrlDecode)).ToArray();
+            return new[] { parts[0].Split('.')[0] }.Concat(parts.Skip(1).Select(Uri.UnescapeDataString)).ToArray();
         }
 
         /// <summary>The "Name: Value" lines of a document's text, by name.</summary>

@@ -70,7 +70,7 @@ namespace OBRIVIA.Stubs.Sendinblue
                     Account account = Of(key);
                     lock (account)
                     {
-                        answer = Run(account, request.HttpMethod, request.Url.AbsolutePath.Substring(4).Trim('/').Split('/').Select(WebUtility.UrlDecode).ToArray(),
+                        answer = Run(account, request.HttpMethod, request.Url.AbsolutePath.Substring(4).Trim('/').Split('/').Select(Uri.UnescapeDataString).ToArray(),
                             body.Trim() == "" ? new JObject() : JObject.Parse(body), request.QueryString);
                     }
                 }
@@ -182,7 +182,7 @@ namespace OBRIVIA.Stubs.Sendinblue
             if (string.IsNullOrWhiteSpace(email) || !email.Contains("@")) return Error(400, "invalid_parameter", "Invalid email address");
             var contact = FindContact(account, email);
             int status = 204;
-            if (contact != null && !(bool?)body["updateEnabled"] == true) return Error(400, "duplicate_parameter", "Contact already exist");
+            if (contact != null && (bool?)body["updateEnabled"] != true) return Error(400, "duplicate_parameter", "Contact already exist");
             if (contact == null)
             {
                 int id = ++account.LastId;
