@@ -8,6 +8,7 @@ using OBRIVIA.Data;
 using OBRIVIA.Environment;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Objects.Settings;
+using OBRIVIA.Processing;
 using OBRIVIA.Utilities.General;
 using static OBRIVIA.Objects.Settings.ObjectSettings;
 
@@ -41,6 +42,10 @@ namespace OBRIVIA.Objects
         public bool CanUpdate => Configuration.CanUpdate;
         public bool CanDelete => Configuration.CanDelete;
         public bool CanView => Configuration.CanView;
+        /// <summary>Whether the user may list the object's rows: the right to view them.</summary>
+        public bool CanViewCollection => CanView;
+        /// <summary>What the processes of the last insert, update or delete handed back.</summary>
+        public ProcessManager.ProcessHelper LastReturnvalues { get; } = new ProcessManager.ProcessHelper();
         /// <summary>The row's key values by key field.</summary>
         public BaseCollection KeyCollection
         {
@@ -61,18 +66,26 @@ namespace OBRIVIA.Objects
         public EntityObject(string objectName, ConfToken confToken, DataManager dataManager = null)
             : this(objectName, null, confToken, dataManager) { }
 
-        /// <summary>The row that matches where (a SQL filter on the object's table), or a new row if none does.</summary>
+        /// <summary>
+        /// The row that matches where (a SQL filter on the object's table, or a bare value of its first key
+        /// field, e.g. "APP_WEB_API_ENABLED"), or a new row if none does, holding that key value.
+        /// </summary>
         public EntityObject(string objectName, string where, ConfToken confToken, DataManager dataManager = null)
         {
             ConfToken = confToken;
             Configuration = confToken.ObjectsConfiguration[objectName];
             DataManager = dataManager ?? confToken.GetDataManager(Configuration.ConnStringId);
-            Where = where;
+            string keyValue = !Util.IsBlank(where) && where.IndexOfAny(new[] { '=', '<', '>', ' ', '(' }) < 0 ? where : null;
+            Where = keyValue == null ? where : Configuration.UniqueIdentifier + " = " + Literal(keyValue);
             data = new DataSet();
-            data.Tables.Add(Select(this, Util.IsBlank(where) ? "1 = 0" : where));
+            data.Tables.Add(Select(this, Util.IsBlank(Where) ? "1 = 0" : Where));
             if (data.Tables[0].Rows.Count == 0)
             {
                 data.Tables[0].Rows.Add(data.Tables[0].NewRow());
+                if (keyValue != null)
+                {
+                    Row[Configuration.UniqueIdentifier] = keyValue;
+                }
             }
         }
 
@@ -88,10 +101,10 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>The rows of the object's table that match where, every column free to be set.</summary>
-        internal static DataTable Select(IEntity entity, string where, string orderBy = null)
+        internal static DataTable Select(IEntity entity, string where, string orderBy = null, string source = null)
         {
             var settings = entity.ConfToken.ObjectsConfiguration[entity.ObjectName];
-            DataTable table = entity.DataManager.DataTable("select * from " + settings.TableName + (Util.IsBlank(where) ? "" : " where " + where) + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy))
+            DataTable table = entity.DataManager.DataTable("select * from " + (source ?? settings.TableName) + (Util.IsBlank(where) ? "" : " where " + where) + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy))
                 ?? throw entity.DataManager.LastException;
             table.PrimaryKey = null;
             table.Constraints.Clear();
@@ -129,12 +142,12 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>
-        /// The rows of the object's table that the entity's filter and addWhere select, ordered by orderBy: page (from 0) of pageSize rows.
-        /// The callers in the build name no view and pass no connection, value or options.
+        /// The rows of the object's view (its table when it has no view of that name) that the entity's filter and addWhere select,
+        /// ordered by orderBy: page (from 0) of pageSize rows. The callers in the build pass no connection, value or options.
         /// </summary>
-        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy, string connection = null, object value = null, object options = null, bool cached = false)
+        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere = null, string orderBy = null, string connection = null, object value = null, object options = null, bool cached = false)
         {
-            DataTable table = DataManager.DataTable("select * from " + TableName + " where (" + (Where ?? "1 = 0") + ")" + (Util.IsBlank(addWhere) ? "" : " and (" + addWhere + ")")
+            DataTable table = DataManager.DataTable("select * from " + Configuration.ViewSource(viewName) + " where (" + (Where ?? "1 = 0") + ")" + (Util.IsBlank(addWhere) ? "" : " and (" + addWhere + ")")
                 + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy)) ?? throw DataManager.LastException;
             DataTable rows = table.Clone();
             foreach (DataRow row in table.Rows.Cast<DataRow>().Skip(page * pageSize).Take(pageSize))
@@ -145,7 +158,7 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>A SQL filter on the row's key, e.g. "sysTestItem.ItemId = 5".</summary>
-        public string KeyWhereString => string.Join(" and ", Configuration.KeyFields.Select(key => TableName + "." + key + " = " + Literal(Row[key])));
+        public string KeyWhereString => string.Join(" and ", Configuration.KeyFields.Cast<string>().Select(key => TableName + "." + key + " = " + Literal(Row[key])));
 
         private static string Literal(object value)
         {

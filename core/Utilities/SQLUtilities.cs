@@ -5,12 +5,19 @@ using System.Globalization;
 using System.Text.RegularExpressions;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
+using OBRIVIA.flxDataManager;
 using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Utilities.SQL
 {
     public static class SQLUtilities
     {
+        /// <summary>A module's object and filter that stand for the caller's own.</summary>
+        public const string CollectionPlaceHolder = "#object#";
+        public const string FilterPlaceHolder = "#where#";
+        /// <summary>A date as PostgreSQL reads it.</summary>
+        public const string DateFormatPostgre = "yyyy-MM-dd";
+
         /// <summary>Name and value pairs as a table of Key and Value, for a table-valued parameter.</summary>
         public static DataTable ArrayToDatatable(this KeyValuePairs[] pairs)
         {
@@ -102,6 +109,9 @@ namespace OBRIVIA.Utilities.SQL
             }
             return quoted ? quote + text + quote : text;
         }
+
+        /// <summary>A value as a SQL literal of its own type.</summary>
+        public static string FormatField(object value, eDBType dbType) => FormatField(value == null ? typeof(string) : value.GetType(), value, dbType);
 
         private static readonly Regex Clause = new Regex(@"\G(where|group\s+by|having|order\s+by)\b", RegexOptions.IgnoreCase);
 

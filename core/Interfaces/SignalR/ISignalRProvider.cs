@@ -2,11 +2,17 @@ namespace OBRIVIA.Interfaces.SignalR.Events
 {
     public enum eEventClass { Process, Push }
 
-    public enum eEventType { Executed, Updated, Notify }
+    public enum eEventType { Executed, Updated, Info, Notify }
 
     /// <summary>An event pushed to the browsers: its kind, and what it is about (master and detail).</summary>
     public class EventHelper
     {
+        public eEventClass EventClass { get; set; }
+        public eEventType EventType { get; set; }
+        public string masterIdentity { get; set; }
+        public string detailIdentity { get; set; }
+        public object sender { get; set; }
+
         public EventHelper() { }
 
         public EventHelper(eEventClass eventClass, eEventType eventType)
@@ -14,12 +20,6 @@ namespace OBRIVIA.Interfaces.SignalR.Events
             EventClass = eventClass;
             EventType = eventType;
         }
-
-        public eEventClass EventClass { get; set; }
-        public eEventType EventType { get; set; }
-        public string masterIdentity { get; set; }
-        public string detailIdentity { get; set; }
-        public object sender { get; set; }
     }
 
     /// <summary>Pushes events to the users' browsers; the host registers it in ServiceProvider.</summary>

@@ -16,7 +16,8 @@ namespace OBRIVIA.Objects.Settings
 
         public string ObjectName { get; }
         public string TableName { get; }
-        public string[] KeyFields { get; }
+        /// <summary>The key columns, in key order (strings).</summary>
+        public System.Collections.ArrayList KeyFields { get; }
         public string IdentityField { get; }
         public string ConnStringId { get; }
         public ObjectPropertyCollection Properties { get; } = new ObjectPropertyCollection();
@@ -34,16 +35,36 @@ namespace OBRIVIA.Objects.Settings
         public string IconClass { get; }
         /// <summary>The object's title; {Column} markers give a row's own.</summary>
         public string Description { get; }
+        /// <summary>The description, its {Column} markers to be parsed.</summary>
+        public string ParsedDescription => Description;
+        /// <summary>The processes run before and after an insert, update and delete, and the chains that hold the step itself.</summary>
+        public string BeforeInsert { get; }
+        public string AfterInsert { get; }
+        public string BeforeUpdate { get; }
+        public string AfterUpdate { get; }
+        public string BeforeDelete { get; }
+        public string AfterDelete { get; }
+        public string InsertProcessName { get; }
+        public string UpdateProcessName { get; }
+        public string DeleteProcessName { get; }
+        public eUpdateType InsertType { get; }
+        public eUpdateType UpdateType { get; }
         /// <summary>The key fields, in key order.</summary>
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
         /// <summary>The (first) key field, which identifies a row.</summary>
-        public string UniqueIdentifier => KeyFields[0];
+        public string UniqueIdentifier => (string)KeyFields[0];
+        /// <summary>The object's data views by name (sysObjectDataView).</summary>
+        public ObjectDataViewCollection DataViews { get; } = new ObjectDataViewCollection();
+
+        /// <summary>What a select of the view reads from: the view's sentence under the table's name, or the table when the object has no such view.</summary>
+        public string ViewSource(string viewName) => DataViews.Contains(viewName) ? "(" + DataViews[viewName].SQLSentence + ") " + TableName : TableName;
 
         public ObjectSettings(string objectName, ConfToken confToken)
         {
             DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
             var name = new BaseCollection { { "@ObjectName", objectName } };
-            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild, IconClass, Description from sysObject where ObjectName = @ObjectName", name)
+            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild, IconClass, Description, BeforeInsert, AfterInsert, BeforeUpdate, AfterUpdate, BeforeDelete, AfterDelete, "
+                + "InsertProcessName, UpdateProcessName, DeleteProcessName, InsertType, UpdateType from sysObject where ObjectName = @ObjectName", name)
                 ?? throw dm.LastException;
             if (obj.Rows.Count == 0)
             {
@@ -52,7 +73,7 @@ namespace OBRIVIA.Objects.Settings
             DataRow row = obj.Rows[0];
             ObjectName = (string)row["ObjectName"];
             TableName = (string)row["TableName"];
-            KeyFields = ((string)row["KeyFields"]).Replace(" ", "").Split(',');
+            KeyFields = new System.Collections.ArrayList(((string)row["KeyFields"]).Replace(" ", "").Split(','));
             foreach (string key in KeyFields)
             {
                 Keys.Add(key, new ObjectProperty(key));
@@ -63,10 +84,26 @@ namespace OBRIVIA.Objects.Settings
             DefaultChild = row["DefaultChild"] as string;
             IconClass = row["IconClass"] as string;
             Description = row["Description"] as string;
+            BeforeInsert = row["BeforeInsert"] as string;
+            AfterInsert = row["AfterInsert"] as string;
+            BeforeUpdate = row["BeforeUpdate"] as string;
+            AfterUpdate = row["AfterUpdate"] as string;
+            BeforeDelete = row["BeforeDelete"] as string;
+            AfterDelete = row["AfterDelete"] as string;
+            InsertProcessName = row["InsertProcessName"] as string;
+            UpdateProcessName = row["UpdateProcessName"] as string;
+            DeleteProcessName = row["DeleteProcessName"] as string;
+            InsertType = (eUpdateType)Convert.ToInt32(row["InsertType"]);
+            UpdateType = (eUpdateType)Convert.ToInt32(row["UpdateType"]);
 
             foreach (DataRow property in dm.DataTable("select PropertyName, DataType from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {
                 Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"]) { DataType = (string)property["DataType"] });
+            }
+
+            foreach (DataRow view in dm.DataTable("select ViewName, SQLSentence, ConnStringId from sysObjectDataView where ObjectName = @ObjectName", name).Rows)
+            {
+                DataViews.Add((string)view["ViewName"], new ObjectDataViewSettings { ViewName = (string)view["ViewName"], SQLSentence = (string)view["SQLSentence"], ConnStringId = view["ConnStringId"] as string ?? ConnStringId });
             }
 
             ParentName = dm.GetValue("select ObjectName from sysObject where DefaultChild = @ObjectName", name) as string ?? ObjectName;
@@ -148,5 +185,14 @@ namespace OBRIVIA.Objects.Settings
         }
 
         public ObjectSettings Objects(string objectName) => this[objectName];
+
+        /// <summary>Forgets the object's settings (of the area named, e.g. its QuickSettings), so they are read again on next use.</summary>
+        public void Reload(string area, string objectName)
+        {
+            lock (loaded)
+            {
+                loaded.Remove(objectName);
+            }
+        }
     }
 }
