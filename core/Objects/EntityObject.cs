@@ -42,6 +42,8 @@ namespace OBRIVIA.Objects
         public bool CanUpdate => Configuration.CanUpdate;
         public bool CanDelete => Configuration.CanDelete;
         public bool CanView => Configuration.CanView;
+        /// <summary>The collection object whose rows this object stands for, or the object itself.</summary>
+        public string ParentName => Configuration.ParentName;
         /// <summary>Whether the user may list the object's rows: the right to view them.</summary>
         public bool CanViewCollection => CanView;
         /// <summary>What the processes of the last insert, update or delete handed back.</summary>
@@ -101,10 +103,10 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>The rows of the object's table that match where, every column free to be set.</summary>
-        internal static DataTable Select(IEntity entity, string where, string orderBy = null)
+        internal static DataTable Select(IEntity entity, string where, string orderBy = null, string source = null)
         {
             var settings = entity.ConfToken.ObjectsConfiguration[entity.ObjectName];
-            DataTable table = entity.DataManager.DataTable("select * from " + settings.TableName + (Util.IsBlank(where) ? "" : " where " + where) + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy))
+            DataTable table = entity.DataManager.DataTable("select * from " + (source ?? settings.TableName) + (Util.IsBlank(where) ? "" : " where " + where) + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy))
                 ?? throw entity.DataManager.LastException;
             table.PrimaryKey = null;
             table.Constraints.Clear();
@@ -142,12 +144,12 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>
-        /// The rows of the object's table that the entity's filter and addWhere select, ordered by orderBy: page (from 0) of pageSize rows.
-        /// The callers in the build name no view and pass no connection, value or options.
+        /// The rows of the object's view (its table when it has no view of that name) that the entity's filter and addWhere select,
+        /// ordered by orderBy: page (from 0) of pageSize rows. The callers in the build pass no connection, value or options.
         /// </summary>
-        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy, string connection = null, object value = null, object options = null, bool cached = false)
+        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere = null, string orderBy = null, string connection = null, object value = null, object options = null, bool cached = false)
         {
-            DataTable table = DataManager.DataTable("select * from " + TableName + " where (" + (Where ?? "1 = 0") + ")" + (Util.IsBlank(addWhere) ? "" : " and (" + addWhere + ")")
+            DataTable table = DataManager.DataTable("select * from " + Configuration.ViewSource(viewName) + " where (" + (Where ?? "1 = 0") + ")" + (Util.IsBlank(addWhere) ? "" : " and (" + addWhere + ")")
                 + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy)) ?? throw DataManager.LastException;
             DataTable rows = table.Clone();
             foreach (DataRow row in table.Rows.Cast<DataRow>().Skip(page * pageSize).Take(pageSize))
@@ -170,6 +172,17 @@ namespace OBRIVIA.Objects
                 case bool _:
                 case Guid _: return "'" + value.ToString().Replace("'", "''") + "'";
                 default: return Convert.ToString(value, CultureInfo.InvariantCulture);
+            }
+        }
+
+        /// <summary>Logs that the user viewed the row (sysObjectViewLog).</summary>
+        public void LogView()
+        {
+            DataManager dm = ConfToken.GetDataManager(ConfToken.ConnStringId);
+            if (!dm.ExecuteSql("insert into sysObjectViewLog (UserName, ObjectName, ObjectWhere, ViewDate) values (@UserName, @ObjectName, @ObjectWhere, @ViewDate)",
+                new BaseCollection { { "@UserName", ConfToken.UserSecurity.UserName }, { "@ObjectName", ObjectName }, { "@ObjectWhere", KeyWhereString }, { "@ViewDate", DateTime.Now } }))
+            {
+                throw dm.LastException;
             }
         }
 
