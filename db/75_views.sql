@@ -1,4 +1,5 @@
--- The UI's chart, network, Kanban and planner modules (002 Chart.cs, Network.cs, Kanban.cs, Planner.backend.cs), after 72_ui.sql.
+-- The UI's chart, network, Kanban, planner and timeline modules (002 Chart.cs, Network.cs, Kanban.cs, Planner.backend.cs,
+-- Timeline.cs), after 72_ui.sql.
 -- sysModule, a chart: ChartSettingName (its FLEXIWEB_CHARTSETTINGS row), ChartTypeId (bar, line, pie, ...), the columns
 --   of its SQLSentence that give each point's label (Labels), value (ChartValues) and series (Series), its colours;
 --   several sentences separated by ; give several series, typed by MixedChartTypes and labelled by MixedChartLabels
@@ -15,6 +16,10 @@
 -- Planner (sysModule.PlannerSettings): flxApp_Planner, its modes (flxApp_PlannerModes: the first column's groups from a
 --   view of GroupingObject) and each mode's cards (flxApp_PlannerModesCards: a view of CardObjectName placed in the group
 --   of CardRowId on the day of CardDate; draggable cards from a view of DraggableObjectName), see 002 PlannerTypes.
+-- Timeline (sysModule.TimelineSettingName): cgTimelineSetting, read through cgGetTimelineSetting on the common database
+--   (connection "Common"): the object whose rows are the items, their start, end and group properties; an advanced one
+--   reads its items and groups from views of the object (ItemViewName, GroupViewName; {_Where} in the latter takes the
+--   record's filter); ItemContentTemplate and CustomOptions go to the browser, MaxItems bounds the items (5000 if null).
 -- CONFIG_NODOS_MAPA_RED: a row's network map: the row (ID = MAXID + 1) and its relations (sysObjectRelation) as nodes,
 --   a link from the row to each; a relation's node names the relation and the row's filter (Network's details).
 
@@ -30,6 +35,7 @@ alter table sysModule add column if not exists KanbanSettingsName text, add colu
     add column if not exists PageSize int not null default 0;
 
 drop view if exists flxv_PlannerModesCards;
+drop table if exists cgTimelineSetting cascade;
 drop table if exists sysObjectDataView, flxApp_KanbanSettingsOrders, flxApp_KanbanSettings, flxApp_Kanban, flxApp_PlannerModesCards, flxApp_PlannerModes, flxApp_Planner;
 create table sysObjectDataView (
     ObjectName text collate ci not null,
@@ -113,6 +119,23 @@ insert into sysObject (ObjectName, TableName, KeyFields, ConnStringId) values ('
     ('flxApp_PlannerModes', 'flxApp_PlannerModes', 'ModeId', 'ConfConnectionString'),
     ('flxApp_PlannerModesCards', 'flxApp_PlannerModesCards', 'ModeCardId', 'ConfConnectionString'),
     ('flxv_PlannerModesCards', 'flxv_PlannerModesCards', 'ModeCardId', 'ConfConnectionString');
+
+create table cgTimelineSetting (
+    TimelineSettingName text collate ci primary key,
+    TimelineSettingDescrip text not null default '',
+    ObjectName text not null,
+    Advanced boolean not null default false, Editable boolean not null default false, EventPageTypeId text,
+    WithGroups boolean not null default false, ShowItemsWithoutGroup boolean not null default true, TitleItemsWithoutGroup text not null default '',
+    LayoutName text, DefaultRangeName text, ShowControls boolean not null default true, OnInsertOpenNewWithDefaults boolean not null default false,
+    PropertyDescrip text, PropertyStartDate text not null, PropertyEndDate text, PropertyGroup text,
+    GroupViewName text, GroupIdField text, GroupDescripField text, GroupClassNameField text, GroupStyleField text, GroupContentTemplate text,
+    ItemViewName text, ItemDescripField text, ItemStartDateField text, ItemEndDateField text, ItemGroupField text, ItemEditableField text,
+    ItemClassNameField text, ItemStyleField text, ItemTypeField text, ItemContentTemplate text not null default '', ItemVisibleFrameTemplate text not null default '',
+    OnMovingFunction text, OnMoveFunction text, OnDropObjectOnItemFunction text, OnDeleteFunction text, OnAddFunction text,
+    CustomOptions text not null default '', DefaultTime int not null default 0, MaxItems int
+);
+create or replace function cgGetTimelineSetting(TimelineSettingName text) returns setof cgTimelineSetting language sql as $$
+    select * from cgTimelineSetting t where t.TimelineSettingName = cgGetTimelineSetting.TimelineSettingName $$;
 
 create or replace function CONFIG_NODOS_MAPA_RED(NOMBREOBJETO text, WHEREOBJETO text, MAXID int) returns setof refcursor as $$
 declare

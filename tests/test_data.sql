@@ -214,3 +214,10 @@ insert into sysPageModule (PageName, ModuleName, ModuleOrder, TabName, SQLEnable
     ('testItemView', 'testItemBig', 1, null, 'select count(*) from sysTestItem where ItemId = {ItemId} and Quantity > 2', null, 'flx-form', true),
     ('testItemView', 'testItemNotes', 2, null, null, null, 'flx-form', false);
 insert into sysPageRight values ('testPage', 2);
+
+-- A timeline of a project's tasks, grouped by resource.
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values ('sysTestTask', 'Resource', 'System.String', 1);
+insert into cgTimelineSetting (TimelineSettingName, TimelineSettingDescrip, ObjectName, Editable, WithGroups, PropertyDescrip, PropertyStartDate, PropertyEndDate, PropertyGroup,
+    GroupIdField, ItemContentTemplate, OnMoveFunction, CustomOptions, DefaultTime, MaxItems)
+values ('testTimeline', 'Tasks', 'sysTestTask', true, true, 'Title', 'StartDate', 'EndDate', 'Resource', 'Resource', '<b>{Title}</b>', 'moveTask', '{"owner": "{UserName}"}', 60, 100);
+insert into sysModule (ModuleName, ObjectName, ObjectFilter, TimelineSettingName, ToolbarId) values ('testTimeline', '#object#', '#where#', 'testTimeline', 'testBar');

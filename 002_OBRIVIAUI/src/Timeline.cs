@@ -14,11 +14,9 @@ using OBRIVIA.Web;
 using OBRIVIA.Utilities.SQL;
 using OBRIVIA.Objects.Settings;
 using OBRIVIA.Utilities.Cryptography;
-using OBRIVIA.SysReports;
 using OBRIVIA.Objects;
 using OBRIVIA.Environment;
 using OBRIVIA.Utilities;
-using OBRIVIA.Mail;
 
 namespace OBRIVIA.UI
 {

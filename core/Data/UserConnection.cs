@@ -40,5 +40,12 @@ namespace OBRIVIA.Data
                 this[name] = UserConnection.FromConfig(name) ?? throw new ConfigurationErrorsException("Connection string " + name + " is not configured.");
             }
         }
+
+        /// <summary>The user's connection of that name, else the config file's (e.g. the common database's, "Common").</summary>
+        public new UserConnection this[string name]
+        {
+            get => TryGetValue(name, out UserConnection connection) ? connection : UserConnection.FromConfig(name) ?? throw new KeyNotFoundException("Connection string " + name + " is not configured.");
+            set => base[name] = value;
+        }
     }
 }

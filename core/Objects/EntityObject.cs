@@ -273,47 +273,18 @@ namespace OBRIVIA.Objects
                     }
                 }
                 string sql = "insert into " + tableName + " (" + string.Join(", ", columns) + ") values (" + string.Join(", ", values.Keys) + ")";
-                var keys = new BaseCollection();
-                string filter;
                 if (Configuration.IdentityField == null)
                 {
-                    if (!DataManager.ExecuteSql(sql, values))
-                    {
-                        return false;
-                    }
-                    filter = KeyFilter(keys);
+                    return DataManager.ExecuteSql(sql, values);
                 }
-                else
+                object identity = DataManager.GetValue(sql + "; select scope_identity()", values);
+                if (identity == null)
                 {
-                    object identity = DataManager.GetValue(sql + "; select scope_identity()", values);
-                    if (identity == null)
-                    {
-                        return false;
-                    }
-                    Row[Configuration.IdentityField] = identity;
-                    filter = " where " + Configuration.IdentityField + " = @k0";
-                    keys.Add("@k0", identity);
+                    return false;
                 }
-                ReadBack(tableName, filter, keys);
+                Row[Configuration.IdentityField] = identity;
                 return true;
             });
-        }
-
-        /// <summary>Reads the inserted row back, with the values that the database's defaults and triggers set.</summary>
-        private void ReadBack(string tableName, string filter, BaseCollection keys)
-        {
-            DataTable inserted = DataManager.DataTable("select * from " + tableName + filter, keys);
-            if (inserted?.Rows.Count != 1)
-            {
-                return;
-            }
-            foreach (DataColumn column in inserted.Columns)
-            {
-                if (Row.Table.Columns.Contains(column.ColumnName))
-                {
-                    Row[column.ColumnName] = inserted.Rows[0][column];
-                }
-            }
         }
 
         /// <summary>Updates the columns changed since the row was read; a new row is inserted.</summary>

@@ -75,6 +75,9 @@ namespace OBRIVIA.Configuration.Tokens
 
         public bool CanDeleteObject(Objects.Settings.ObjectSettings settings, string where, DataManager dm) => settings.CanDelete;
 
+        /// <summary>Whether the user may change the object's property: an administrator, or a role that may update the object.</summary>
+        public bool CanEditProperty(string objectName, string propertyName) => IsAdministrator || ObjectSecurity.TryGetValue(objectName, out Objects.Security.UserObjectSecurity security) && security._CanUpdate;
+
         /// <summary>The text with each {UserId}, {UserName}, {Email}, {Reference}, {RoleId}, {RoleName} or other context variable (or @#UserId#@, ...) replaced by its value; \{ escapes a brace.</summary>
         public string ParseDefaultVars(string text)
         {
