@@ -62,3 +62,73 @@ insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
     ('sysEnableWebApi', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'EnableWebApi'),
     ('sysEnableOfflineRequirements', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'EnableOfflineRequirements'),
     ('sysGetPowerBISettings', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'GetPowerBISettings');
+
+-- A property's drop-down: the SQL that lists its values and the column holding the value (form logic sets both).
+alter table sysObjectProperty add column if not exists SQLSentence text;
+alter table sysObjectProperty add column if not exists SQLValueField text;
+
+-- The connection's own schema (SQL Server's schema_name()), which DataManager.InnerSchema reads.
+create or replace function schema_name() returns text language sql as $$ select current_schema()::text $$;
+
+-- SysProcess.7: import settings (a folder of files to import) and the users' local storage (a value kept for a user).
+drop table if exists sysImportSetting, sysLocalStorage;
+create table sysImportSetting (
+    ImportSettingId serial primary key,
+    Name text,
+    Folder text
+);
+create table sysLocalStorage (
+    StorageId serial primary key,
+    UserId int,
+    StorageKey text,
+    StorageValue text
+);
+
+delete from sysObject where ObjectName in ('sysImportSetting', 'sysLocalStorage');
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, ConnStringId) values
+    ('sysImportSetting', 'sysImportSetting', 'ImportSettingId', 'ImportSettingId', 'ConfConnectionString'),
+    ('sysLocalStorage', 'sysLocalStorage', 'StorageId', 'StorageId', 'ConfConnectionString');
+
+delete from sysProcess where ProcessName in ('sysProcessDependeciesConnString', 'sysChangePhoto', 'sysUpdateUser', 'sysInsertImportSetting', 'sysUpdateImportSetting',
+    'sysDeleteImportSetting', 'sysUpdateLocalStorage', 'sysDeleteLocalStorage', 'sysProcessDependeciesTimeline');
+insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
+    ('sysProcessDependeciesConnString', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'ProcessDependeciesConnString'),
+    ('sysChangePhoto', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'ChangePhoto'),
+    ('sysUpdateUser', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'UpdateUser'),
+    ('sysInsertImportSetting', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'InsertImportSetting'),
+    ('sysUpdateImportSetting', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'UpdateImportSetting'),
+    ('sysDeleteImportSetting', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'DeleteImportSetting'),
+    ('sysUpdateLocalStorage', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'UpdateLocalStorage'),
+    ('sysDeleteLocalStorage', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'DeleteLocalStorage'),
+    ('sysProcessDependeciesTimeline', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'ProcessDependeciesTimeline');
+
+-- The auditing plan form (SysProcess.FormLogic's ProcessDependeciesTimeline): a plan's company and the views it
+-- evaluates. AuditioningPlan's selects list a company's departments, people and forms; AuditingTable's column
+-- selects take their items from a view's columns (SQLValueField: the item's value column).
+drop table if exists AuditingPlan;
+create table AuditingPlan (
+    PlanId serial primary key,
+    Company text,
+    Department text,
+    Evaluatee text,
+    Evaluator text,
+    FormName text,
+    Selected boolean not null default false,
+    Placeholder text
+);
+
+delete from sysObject where ObjectName in ('AuditioningPlan', 'AuditingTable');
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, ConnStringId) values
+    ('AuditioningPlan', 'AuditingPlan', 'PlanId', 'PlanId', 'ConfConnectionString'),
+    ('AuditingTable', 'AuditingPlan', 'PlanId', 'PlanId', 'ConfConnectionString');
+insert into sysObjectProperty (ObjectName, PropertyName, SQLSentence, SQLValueField) values
+    ('AuditioningPlan', 'DepartmentSelect', 'select distinct Department from AuditingPlan [AuditingPlan]', 'Department'),
+    ('AuditioningPlan', 'EvaluateeSelect', 'select distinct Evaluatee from AuditingPlan [AuditingPlan]', 'Evaluatee'),
+    ('AuditioningPlan', 'EvaluatorSelect', 'select distinct Evaluator from AuditingPlan [AuditingPlan]', 'Evaluator'),
+    ('AuditioningPlan', 'SelectedFormsSelect', 'select FormName from AuditingPlan [AuditingPlan] where Selected', 'FormName'),
+    ('AuditioningPlan', 'UnSelectedFormsSelect', 'select FormName from AuditingPlan [AuditingPlan] where not Selected', 'FormName'),
+    ('AuditioningPlan', 'HoverPlaceholdersSelect', 'select distinct Placeholder from AuditingPlan [AuditingPlan]', 'Placeholder');
+insert into sysObjectProperty (ObjectName, PropertyName, SQLValueField)
+    select 'AuditingTable', p, 'ColumnName' from unnest(array['EvaluatorFilterSelect', 'EvaluatorAscColumnSelect', 'EvaluatorDescColumnSelect', 'EvaluatorDefaultColumnSelect',
+        'EvaluateeFilterSelect', 'EvaluateeAscColumnSelect', 'EvaluateeDescColumnSelect', 'EvaluateeDefaultColumnSelect', 'EvaluateeLocationColumnSelect',
+        'EvaluateeLocationAscColumnSelect', 'EvaluateeLocationDescColumnSelect', 'EvaluateeLocationDefaultColumnSelect']) p;

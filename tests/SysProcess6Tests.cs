@@ -32,6 +32,7 @@ namespace OBRIVIA.Tests
             Assert.AreEqual("sysTestProject", Value("select TableName from sysObject where ObjectName = 'sp6Clone'"));
             Assert.AreEqual("sp6Clone", Value("select DefaultChild from sysObject where ObjectName = 'sp6Clones' and IsCollection"));
             Assert.AreEqual("Name,ProjectId", Value("select string_agg(PropertyName, ',' order by PropertyName) from sysObjectProperty where ObjectName = 'sp6Clone'"));
+            Assert.IsNotNull(Web.GlobalVars.ConfToken, "the session is cleared, the user stays logged in");
         }
 
         [TestMethod]

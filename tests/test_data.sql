@@ -164,3 +164,10 @@ on conflict do nothing;
 insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
     ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);
+
+-- SysProcess.7 and FormLogic (tests/SysProcess7Tests.cs, db/93_sysprocess.sql): a view of the test projects that the
+-- auditing plan form lists the columns of; an import setting and a user's stored value.
+delete from Objects_Views where ObjectName = 'sysTestProject';
+insert into Objects_Views values ('sysTestProject', 'ByName', 'select Name, ProjectId from sysTestProject');
+insert into sysImportSetting (ImportSettingId, Name, Folder) values (-1, 'Prices', '~/imports/prices'), (-2, 'Stock', '~/imports/stock');
+insert into sysLocalStorage (StorageId, UserId, StorageKey, StorageValue) values (-1, 1, 'theme', 'dark'), (-2, 1, 'rows', '25');

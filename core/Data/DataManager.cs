@@ -23,6 +23,8 @@ namespace OBRIVIA.Data
         public string ConnectString => Connection.ConnString;
         public bool InTrans => transaction != null;
         public bool ParseLinkedServers { get; set; } = true;
+        /// <summary>The connection's own schema, where its unqualified names resolve.</summary>
+        public string InnerSchema => Convert.ToString(GetValue("select schema_name()"));
 
         private readonly bool useContext;
         private DbProviderFactory factory;

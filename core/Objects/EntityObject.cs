@@ -157,6 +157,20 @@ namespace OBRIVIA.Objects
             return rows;
         }
 
+        /// <summary>The columns of the object's view of that name (Objects_Views), or of its table when none is named: each as {valueField: column}.</summary>
+        public List<BaseCollection> GetViewColumnsNames(string viewName, string valueField)
+        {
+            string sql = "select * from " + TableName;
+            if (!Util.IsBlank(viewName))
+            {
+                DataManager dm = ConfToken.GetDataManager(ConfToken.ConnStringId);
+                sql = dm.GetValue("select SQLSentence from Objects_Views where ObjectName = @ObjectName and ViewName = @ViewName", new BaseCollection { { "@ObjectName", ObjectName }, { "@ViewName", viewName } }) as string
+                    ?? throw new LocalizedException("View " + viewName + " of " + ObjectName + " is not configured.");
+            }
+            DataTable columns = DataManager.DataTable("select * from (" + sql + ") v where 1 = 0") ?? throw DataManager.LastException;
+            return columns.Columns.Cast<DataColumn>().Select(column => new BaseCollection { { valueField, column.ColumnName } }).ToList();
+        }
+
         /// <summary>A SQL filter on the row's key, e.g. "sysTestItem.ItemId = 5".</summary>
         public string KeyWhereString => string.Join(" and ", Configuration.KeyFields.Cast<string>().Select(key => TableName + "." + key + " = " + Literal(Row[key])));
 

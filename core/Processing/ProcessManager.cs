@@ -287,6 +287,8 @@ namespace OBRIVIA.Processing
             public string newLabel { get; set; }
             public bool changeSQL { get; set; }
             public string newSQL { get; set; }
+            /// <summary>The drop-down's new items, each a row of its values by column.</summary>
+            public System.Collections.Generic.List<BaseCollection> newSqlItems { get; set; }
         }
     }
 }

@@ -58,6 +58,9 @@ namespace OBRIVIA.Utilities.General
 
         public static bool IsNull(object value) => value == null || value == DBNull.Value;
 
+        /// <summary>True when the program runs under Visual Studio (which sets VisualStudioVersion for what it starts).</summary>
+        public static bool IsRunningInVisualStudio() => System.Environment.GetEnvironmentVariable("VisualStudioVersion") != null;
+
         public static System.Xml.XmlDocument GetXMLFromUrl(string url)
         {
             var document = new System.Xml.XmlDocument();

@@ -48,9 +48,15 @@ namespace OBRIVIA.Web
             HttpContext.Current.Session[key] = value;
         }
 
+        /// <summary>Clears what the session keeps, but its user's token: the user stays logged in.</summary>
         public static void Clear()
         {
+            object confToken = Get("ConfToken");
             HttpContext.Current?.Session?.Clear();
+            if (confToken != null)
+            {
+                Set("ConfToken", confToken);
+            }
         }
 
         private static readonly ConcurrentDictionary<string, ConcurrentDictionary<string, object>> userSessions = new ConcurrentDictionary<string, ConcurrentDictionary<string, object>>();

@@ -91,9 +91,14 @@ namespace OBRIVIA.Objects.Settings
             InsertType = (eUpdateType)Convert.ToInt32(row["InsertType"]);
             UpdateType = (eUpdateType)Convert.ToInt32(row["UpdateType"]);
 
-            foreach (DataRow property in dm.DataTable("select PropertyName, DataType from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
+            foreach (DataRow property in dm.DataTable("select PropertyName, DataType, SQLSentence, SQLValueField from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {
-                Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"]) { DataType = (string)property["DataType"] });
+                Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"])
+                {
+                    DataType = (string)property["DataType"],
+                    SQLSentence = property["SQLSentence"] as string,
+                    SQLValueField = property["SQLValueField"] as string
+                });
             }
 
             ParentName = dm.GetValue("select ObjectName from sysObject where DefaultChild = @ObjectName", name) as string ?? ObjectName;
@@ -114,6 +119,11 @@ namespace OBRIVIA.Objects.Settings
     {
         public string Name { get; set; }
         public string DataType { get; set; } = "string";
+        /// <summary>The SQL that gives the property's values to choose from (a drop-down's items), or null.</summary>
+        public string SQLSentence { get; set; }
+        public string _SQlSentence => SQLSentence;
+        /// <summary>The column of SQLSentence's rows that holds the value.</summary>
+        public string SQLValueField { get; set; }
         public bool DetachedFromDB { get; set; }
         /// <summary>The value a parameter takes when none is given.</summary>
         public string DefaultValue { get; set; }
