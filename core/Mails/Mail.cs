@@ -14,14 +14,15 @@ namespace OBRIVIA.Mails
         }
 
         /// <summary>
-        /// Sends the mail with its attachments, copied to cc (comma-separated) when given. The callers in the build
-        /// pass none of the seventh to tenth and the last three values.
+        /// Sends the mail with its attachments; the signature, when given, closes the HTML body and a copy goes
+        /// to the cc addresses (separated by ',' or ';'). The campaign, language and the unnamed arguments that
+        /// the callers leave empty are not used by this sender.
         /// </summary>
         public static bool SendTemplateMail(string mailTo, string subject, string body, string plainBody, string from, List<Attachment> attachments,
-            object value7, object value8, object value9, object value10, string cc, string value12, object value13, object value14)
+            string campaignId, object arg8, object arg9, string signature, string cc, string language, string templateSubject, object arg14, object arg15 = null)
         {
             using (var client = new SmtpClient())
-            using (var message = new MailMessage { Subject = subject, Body = body, IsBodyHtml = true })
+            using (var message = new MailMessage { Subject = subject, Body = body + (Util.IsBlank(signature) ? "" : signature), IsBodyHtml = true })
             {
                 if (!Util.IsBlank(from))
                 {
@@ -30,7 +31,7 @@ namespace OBRIVIA.Mails
                 message.To.Add(mailTo);
                 if (!Util.IsBlank(cc))
                 {
-                    message.CC.Add(cc);
+                    message.CC.Add(cc.Replace(';', ','));
                 }
                 if (!Util.IsBlank(plainBody))
                 {

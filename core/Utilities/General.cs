@@ -61,6 +61,9 @@ namespace OBRIVIA.Utilities.General
         /// <summary>True when the program runs under Visual Studio (which sets VisualStudioVersion for what it starts).</summary>
         public static bool IsRunningInVisualStudio() => System.Environment.GetEnvironmentVariable("VisualStudioVersion") != null;
 
+        /// <summary>Not blank (IsBlank).</summary>
+        public static bool HasValue(object value) => !IsBlank(value);
+
         public static System.Xml.XmlDocument GetXMLFromUrl(string url)
         {
             var document = new System.Xml.XmlDocument();
@@ -120,6 +123,12 @@ namespace OBRIVIA.Utilities.General
         public static string ReadInnerExceptions(Exception ex)
         {
             return ex.Message + (ex.InnerException == null ? "" : System.Environment.NewLine + "---------" + System.Environment.NewLine + ReadInnerExceptions(ex.InnerException));
+        }
+
+        /// <summary>The text with each {Name} of the values replaced by its value.</summary>
+        public static string ParseString(string text, BaseCollection values)
+        {
+            return System.Text.RegularExpressions.Regex.Replace(text, @"\{(\w+)\}", m => values.TryGetValue(m.Groups[1].Value, out object value) ? ObjectToStr(value) : m.Value);
         }
 
         /// <summary>Appends a dated line to the file at path.</summary>
