@@ -93,10 +93,10 @@ namespace OBRIVIA.Objects
         public string SQLDataSentence(string objectName) => "select * from " + ConfToken.ObjectsConfiguration[objectName].TableName + (Util.IsBlank(Where) ? "" : " where " + Where);
 
         /// <summary>The text with each {Column} replaced by the value a new row takes from its parent row, then the user's variables.</summary>
-        public string ParseString(string text)
+        public string ParseString(string text, bool parseDefaultVars = true)
         {
             text = System.Text.RegularExpressions.Regex.Replace(text, @"(?<!\\)\{(\w+)\}", m => ParentDefaults.TryGetValue(m.Groups[1].Value, out object value) ? Util.ObjectToStr(value) : m.Value);
-            return ConfToken.UserSecurity.ParseDefaultVars(text);
+            return parseDefaultVars ? ConfToken.UserSecurity.ParseDefaultVars(text) : text;
         }
 
         /// <summary>The toolbar's buttons for the collection: their texts parsed with the user's variables.</summary>

@@ -42,6 +42,8 @@ namespace OBRIVIA.Objects
         public bool CanUpdate => Configuration.CanUpdate;
         public bool CanDelete => Configuration.CanDelete;
         public bool CanView => Configuration.CanView;
+        /// <summary>The collection object whose rows this object stands for, or the object itself.</summary>
+        public string ParentName => Configuration.ParentName;
         /// <summary>Whether the user may list the object's rows: the right to view them.</summary>
         public bool CanViewCollection => CanView;
         /// <summary>What the processes of the last insert, update or delete handed back.</summary>
@@ -187,6 +189,17 @@ namespace OBRIVIA.Objects
             }
         }
 
+        /// <summary>Logs that the user viewed the row (sysObjectViewLog).</summary>
+        public void LogView()
+        {
+            DataManager dm = ConfToken.GetDataManager(ConfToken.ConnStringId);
+            if (!dm.ExecuteSql("insert into sysObjectViewLog (UserName, ObjectName, ObjectWhere, ViewDate) values (@UserName, @ObjectName, @ObjectWhere, @ViewDate)",
+                new BaseCollection { { "@UserName", ConfToken.UserSecurity.UserName }, { "@ObjectName", ObjectName }, { "@ObjectWhere", KeyWhereString }, { "@ViewDate", DateTime.Now } }))
+            {
+                throw dm.LastException;
+            }
+        }
+
         /// <summary>The text with each {Column} replaced by the row's value, then (by default) the user's variables; \{ escapes a brace.</summary>
         public string ParseString(string text, bool parseDefaultVars = true)
         {
@@ -274,18 +287,47 @@ namespace OBRIVIA.Objects
                     }
                 }
                 string sql = "insert into " + tableName + " (" + string.Join(", ", columns) + ") values (" + string.Join(", ", values.Keys) + ")";
+                var keys = new BaseCollection();
+                string filter;
                 if (Configuration.IdentityField == null)
                 {
-                    return DataManager.ExecuteSql(sql, values);
+                    if (!DataManager.ExecuteSql(sql, values))
+                    {
+                        return false;
+                    }
+                    filter = KeyFilter(keys);
                 }
-                object identity = DataManager.GetValue(sql + "; select scope_identity()", values);
-                if (identity == null)
+                else
                 {
-                    return false;
+                    object identity = DataManager.GetValue(sql + "; select scope_identity()", values);
+                    if (identity == null)
+                    {
+                        return false;
+                    }
+                    Row[Configuration.IdentityField] = identity;
+                    filter = " where " + Configuration.IdentityField + " = @k0";
+                    keys.Add("@k0", identity);
                 }
-                Row[Configuration.IdentityField] = identity;
+                ReadBack(tableName, filter, keys);
                 return true;
             });
+        }
+
+        /// <summary>Reads the inserted row back, with the values that the database's defaults and triggers set.</summary>
+        private void ReadBack(string tableName, string filter, BaseCollection keys)
+        {
+            DataTable inserted = DataManager.DataTable("select * from " + tableName + filter, keys);
+            if (inserted?.Rows.Count != 1)
+            {
+                return;
+            }
+            foreach (DataColumn column in inserted.Columns)
+            {
+                if (Row.Table.Columns.Contains(column.ColumnName))
+                {
+                    Row[column.ColumnName] = inserted.Rows[0][column];
+                }
+            }
         }
 
         /// <summary>Updates the columns changed since the row was read; a new row is inserted.</summary>
