@@ -65,6 +65,9 @@ namespace OBRIVIA.Objects
             return rows;
         }
 
+        /// <summary>A page (from 0) of pageSize of the collection's rows that filter also selects, ordered by orderBy. No property in the build lists values, so withDescrips adds no descriptions.</summary>
+        public DataTable GetPageData(int page, int pageSize, string filter, bool withDescrips, string orderBy = null) => GetDataView(null, page, pageSize, filter, orderBy);
+
         /// <summary>The connection the collection's rows are read on.</summary>
         public UserConnection UserConnectionString => DataManager.Connection;
 
@@ -93,10 +96,10 @@ namespace OBRIVIA.Objects
         public string SQLDataSentence(string objectName) => "select * from " + ConfToken.ObjectsConfiguration[objectName].TableName + (Util.IsBlank(Where) ? "" : " where " + Where);
 
         /// <summary>The text with each {Column} replaced by the value a new row takes from its parent row, then the user's variables.</summary>
-        public string ParseString(string text)
+        public string ParseString(string text, bool parseDefaultVars = true)
         {
             text = System.Text.RegularExpressions.Regex.Replace(text, @"(?<!\\)\{(\w+)\}", m => ParentDefaults.TryGetValue(m.Groups[1].Value, out object value) ? Util.ObjectToStr(value) : m.Value);
-            return ConfToken.UserSecurity.ParseDefaultVars(text);
+            return parseDefaultVars ? ConfToken.UserSecurity.ParseDefaultVars(text) : text;
         }
 
         /// <summary>The toolbar's buttons for the collection: their texts parsed with the user's variables.</summary>

@@ -42,6 +42,8 @@ namespace OBRIVIA.Objects
         public bool CanUpdate => Configuration.CanUpdate;
         public bool CanDelete => Configuration.CanDelete;
         public bool CanView => Configuration.CanView;
+        /// <summary>The collection object whose rows this object stands for, or the object itself.</summary>
+        public string ParentName => Configuration.ParentName;
         /// <summary>Whether the user may list the object's rows: the right to view them.</summary>
         public bool CanViewCollection => CanView;
         /// <summary>What the processes of the last insert, update or delete handed back.</summary>
@@ -157,6 +159,20 @@ namespace OBRIVIA.Objects
             return rows;
         }
 
+        /// <summary>The columns of the object's view of that name (Objects_Views), or of its table when none is named: each as {valueField: column}.</summary>
+        public List<BaseCollection> GetViewColumnsNames(string viewName, string valueField)
+        {
+            string sql = "select * from " + TableName;
+            if (!Util.IsBlank(viewName))
+            {
+                DataManager dm = ConfToken.GetDataManager(ConfToken.ConnStringId);
+                sql = dm.GetValue("select SQLSentence from Objects_Views where ObjectName = @ObjectName and ViewName = @ViewName", new BaseCollection { { "@ObjectName", ObjectName }, { "@ViewName", viewName } }) as string
+                    ?? throw new LocalizedException("View " + viewName + " of " + ObjectName + " is not configured.");
+            }
+            DataTable columns = DataManager.DataTable("select * from (" + sql + ") v where 1 = 0") ?? throw DataManager.LastException;
+            return columns.Columns.Cast<DataColumn>().Select(column => new BaseCollection { { valueField, column.ColumnName } }).ToList();
+        }
+
         /// <summary>A SQL filter on the row's key, e.g. "sysTestItem.ItemId = 5".</summary>
         public string KeyWhereString => string.Join(" and ", Configuration.KeyFields.Cast<string>().Select(key => TableName + "." + key + " = " + Literal(Row[key])));
 
@@ -170,6 +186,17 @@ namespace OBRIVIA.Objects
                 case bool _:
                 case Guid _: return "'" + value.ToString().Replace("'", "''") + "'";
                 default: return Convert.ToString(value, CultureInfo.InvariantCulture);
+            }
+        }
+
+        /// <summary>Logs that the user viewed the row (sysObjectViewLog).</summary>
+        public void LogView()
+        {
+            DataManager dm = ConfToken.GetDataManager(ConfToken.ConnStringId);
+            if (!dm.ExecuteSql("insert into sysObjectViewLog (UserName, ObjectName, ObjectWhere, ViewDate) values (@UserName, @ObjectName, @ObjectWhere, @ViewDate)",
+                new BaseCollection { { "@UserName", ConfToken.UserSecurity.UserName }, { "@ObjectName", ObjectName }, { "@ObjectWhere", KeyWhereString }, { "@ViewDate", DateTime.Now } }))
+            {
+                throw dm.LastException;
             }
         }
 
