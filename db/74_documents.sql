@@ -122,3 +122,95 @@ insert into sysDocCategory (CategoryId, Category) values (1, 'General'), (2, 'Co
 -- An opportunity's documents: office files up to 5 MB, in ~/Documents/Oportunidades/{IdOportunidad}/.
 insert into sysDocObjectConfig (ObjectName, KeyField, MaxSizeMB, RootPath, DefaultCategoryId, ExtensionId)
 values ('crm_Oportunidad', 'IdOportunidad', 5, '~/Oportunidades', '1', 'office');
+
+-- Chatter (002 Chatter.cs): which objects have messages (SConfiguration_L: the key column, whether users may be
+-- mentioned and mailed, the mention candidates' object and columns), the messages (the view adds each one's author,
+-- avatar and count of attachments, which DocumentManager keeps under the object TelnovikInternal_Message), the
+-- chatter entries and notifications of mentions, and the mail template ({title}, {description_one}, {msg},
+-- {chatter}, {action}; its images by cid).
+drop view if exists TelnovikInternal_Message, TelnovikInternal_Users;
+drop table if exists SConfiguration_L, TelnovikInternal_MessageData, TelnovikInternal_GenericChatterNotification,
+    TelnovikInternal_GenericChatter, TelnovikInternal_Setting;
+
+create table SConfiguration_L (
+    ObjectName text collate ci primary key,
+    PK text not null,
+    AllowMenUsers boolean not null default false,
+    AllowMentEmails boolean not null default false,
+    CustomFieldItemDescriptionWithoutTags text,
+    MentDataSource text,
+    MentMapping text,
+    MentCustomOptions text
+);
+
+create table TelnovikInternal_MessageData (
+    id uuid primary key,
+    DestinationObjectName text collate ci,
+    DestinationObjectId text,
+    DestinationParentMessage uuid references TelnovikInternal_MessageData on delete cascade,
+    ParentMessage uuid,
+    UserOwner int,
+    LoginOwner text,
+    InsertionDate timestamp not null default now(),
+    Content text,
+    ContentMarked text
+);
+
+create view TelnovikInternal_Message as
+select m.*, (select u.UserName from sysUser u where u.UserId = m.UserOwner) as InternalAuthor, null::text as InternalAvatar,
+       (select count(*) from sysDocReference r where r.ObjectName = 'TelnovikInternal_Message' and r.ObjectId = m.id::text)::int as AttachmentsCount
+from TelnovikInternal_MessageData m;
+
+create view TelnovikInternal_Users as
+select UserId::text as id, UserName as Name, Email, null::text as Avatar from sysUser;
+
+create table TelnovikInternal_GenericChatter (
+    MessageId text primary key,
+    CustomFieldItemDescriptionWithoutTags text,
+    Content text,
+    CreationDate timestamp,
+    ExpirationDate timestamp,
+    Icon text,
+    Status int,
+    StatusDate timestamp,
+    DestinationUser text,
+    DestinationObjectName text,
+    DestinationTableId text,
+    DestinationChatterMessage text,
+    DestinationNotificationMessage text,
+    Defaults text
+);
+
+create table TelnovikInternal_GenericChatterNotification (
+    MessageId text not null references TelnovikInternal_GenericChatter on delete cascade,
+    UserTo text not null,
+    primary key (MessageId, UserTo)
+);
+
+create table TelnovikInternal_Setting (
+    ItemId text primary key,
+    ItemValue text
+);
+
+delete from sysObject where ObjectName in ('SConfiguration', 'TelnovikInternal_Message', 'TelnovikInternal_Users', 'TelnovikInternal_GenericChatter', 'TelnovikInternal_GenericChatterNotification');
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField) values
+    ('SConfiguration', 'SConfiguration_L', 'ObjectName', null),
+    ('TelnovikInternal_Message', 'TelnovikInternal_Message', 'id', 'id'),
+    ('TelnovikInternal_Users', 'TelnovikInternal_Users', 'id', null),
+    ('TelnovikInternal_GenericChatter', 'TelnovikInternal_GenericChatter', 'MessageId', null),
+    ('TelnovikInternal_GenericChatterNotification', 'TelnovikInternal_GenericChatterNotification', 'MessageId,UserTo', null);
+insert into sysObjectRight (ObjectName, RoleId, CanInsert, CanUpdate, CanDelete) values
+    ('SConfiguration', 2, false, false, false),
+    ('TelnovikInternal_Message', 2, true, true, true),
+    ('TelnovikInternal_Users', 2, false, false, false),
+    ('TelnovikInternal_GenericChatter', 2, true, false, false),
+    ('TelnovikInternal_GenericChatterNotification', 2, true, false, false);
+
+insert into TelnovikInternal_Setting (ItemId, ItemValue) values
+    ('MessageTemplate', '<h3>{title}</h3><p><img src="cid:avatar_img"> {description_one}</p><blockquote>{msg}</blockquote><p>{chatter} {action}</p>'),
+    ('Telnovik_ToChatterImg', '~/Images/Icons/ToChatter.png');
+-- Messages on opportunities, users mentioned and mailed; a message's attachments in ~/Documents/Chatter/{id}/.
+insert into SConfiguration_L (ObjectName, PK, AllowMenUsers, AllowMentEmails, CustomFieldItemDescriptionWithoutTags, MentDataSource, MentMapping)
+values ('crm_Oportunidad', 'IdOportunidad', true, true, 'Descrip', 'TelnovikInternal_Users', 'id,Name,Email,Avatar');
+insert into sysDocObjectConfig (ObjectName, KeyField, MaxSizeMB, RootPath, ExtensionId)
+values ('TelnovikInternal_Message', 'id', 10, '~/Chatter', 'all');

@@ -13,7 +13,6 @@ using System.Drawing;
 using OBRIVIA.Objects.Settings;
 using OBRIVIA.Localization;
 using OBRIVIA.Mails;
-using OBRIVIA.Data.Types;
 using OBRIVIA.Caching;
 
 namespace OBRIVIA.UI

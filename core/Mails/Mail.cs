@@ -13,6 +13,32 @@ namespace OBRIVIA.Mails
             return SendTemplateMail(mailTo, subject, body, plainBody, from, null, null, null, null, null, null, null, null, null);
         }
 
+        public static bool Send(string mailTo, string subject, string body, string plainBody, string from)
+        {
+            return SendTemplateMail(mailTo, subject, body, plainBody, from);
+        }
+
+        /// <summary>Sends the HTML mail with its images (base64 by content id, shown as cid:id; an empty one is left out).</summary>
+        public static bool Send(string mailTo, string subject, string body, Dictionary<string, string> inlineImages)
+        {
+            using (var client = new SmtpClient())
+            using (var message = new MailMessage { Subject = subject, Body = body, IsBodyHtml = true })
+            {
+                message.To.Add(mailTo);
+                AlternateView html = AlternateView.CreateAlternateViewFromString(body, null, "text/html");
+                foreach (var image in inlineImages ?? new Dictionary<string, string>())
+                {
+                    if (!Util.IsBlank(image.Value))
+                    {
+                        html.LinkedResources.Add(new LinkedResource(new System.IO.MemoryStream(System.Convert.FromBase64String(image.Value)), "image/png") { ContentId = image.Key });
+                    }
+                }
+                message.AlternateViews.Add(html);
+                client.Send(message);
+            }
+            return true;
+        }
+
         /// <summary>
         /// Sends the mail with its attachments, copied to cc (comma-separated) when given. The callers in the build
         /// pass none of the seventh to tenth and the last three values.

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Globalization;
 using System.Linq;
+using System.Text.RegularExpressions;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
 using OBRIVIA.Environment;
@@ -96,6 +97,13 @@ namespace OBRIVIA.Objects
         internal static DataTable Select(IEntity entity, string where, string orderBy = null)
         {
             var settings = entity.ConfToken.ObjectsConfiguration[entity.ObjectName];
+            if (!Util.IsBlank(where) && Regex.IsMatch(where, @"^\s*select\s", RegexOptions.IgnoreCase))
+            {
+                // A whole query of the object's rows.
+                return entity.DataManager.DataTable(where) ?? throw entity.DataManager.LastException;
+            }
+            // A filter may name the table first ("Table WHERE ...").
+            where = Util.IsBlank(where) ? where : Regex.Replace(where, @"^\s*" + Regex.Escape(settings.TableName) + @"\s+where\s+", "", RegexOptions.IgnoreCase);
             DataTable table = entity.DataManager.DataTable("select * from " + settings.TableName + (Util.IsBlank(where) ? "" : " where " + where) + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy))
                 ?? throw entity.DataManager.LastException;
             table.PrimaryKey = null;
@@ -134,12 +142,12 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>
-        /// The rows of the object's table that the entity's filter and addWhere select, ordered by orderBy: page (from 0) of pageSize rows.
+        /// The rows of the object's table that the entity's filter (none for a new row) and addWhere select, ordered by orderBy: page (from 0) of pageSize rows.
         /// The callers in the build name no view and pass no connection, value or options.
         /// </summary>
         public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy, string connection = null, object value = null, object options = null, bool cached = false)
         {
-            DataTable table = DataManager.DataTable("select * from " + TableName + " where (" + (Where ?? "1 = 0") + ")" + (Util.IsBlank(addWhere) ? "" : " and (" + addWhere + ")")
+            DataTable table = DataManager.DataTable("select * from " + TableName + " where (" + (Where ?? "1 = 1") + ")" + (Util.IsBlank(addWhere) ? "" : " and (" + addWhere + ")")
                 + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy)) ?? throw DataManager.LastException;
             DataTable rows = table.Clone();
             foreach (DataRow row in table.Rows.Cast<DataRow>().Skip(page * pageSize).Take(pageSize))
@@ -168,7 +176,7 @@ namespace OBRIVIA.Objects
         /// <summary>The text with each {Column} replaced by the row's value, then (by default) the user's variables; \{ escapes a brace.</summary>
         public string ParseString(string text, bool parseDefaultVars = true)
         {
-            text = System.Text.RegularExpressions.Regex.Replace(text, @"(?<!\\)\{(\w+)\}", m => Row.Table.Columns.Contains(m.Groups[1].Value) ? Convert.ToString(Row[m.Groups[1].Value], CultureInfo.InvariantCulture) : m.Value);
+            text = Regex.Replace(text, @"(?<!\\)\{(\w+)\}", m => Row.Table.Columns.Contains(m.Groups[1].Value) ? Convert.ToString(Row[m.Groups[1].Value], CultureInfo.InvariantCulture) : m.Value);
             return parseDefaultVars ? ConfToken.UserSecurity.ParseDefaultVars(text) : text;
         }
 
@@ -236,23 +244,28 @@ namespace OBRIVIA.Objects
         public bool Delete(bool closeConnection = true, string lastProcessName = null, string lastAfterProcessName = null)
             => DeleteProcess(TableName);
 
-        /// <summary>Inserts the row's non-empty columns into tableName; an identity key then holds its new value.</summary>
+        /// <summary>Inserts the row's non-empty columns into tableName; an identity key then holds its new value (a new guid for a guid key).</summary>
         public bool InsertProcess(string tableName, eUpdateType updateType = eUpdateType.Standard, string caller = null)
         {
             return Run(CanInsert, "insert", () =>
             {
                 var values = new BaseCollection();
                 var columns = new List<string>();
+                bool guidKey = Configuration.IdentityField != null && Row.Table.Columns[Configuration.IdentityField].DataType == typeof(Guid);
+                if (guidKey && Row[Configuration.IdentityField] == DBNull.Value)
+                {
+                    Row[Configuration.IdentityField] = Guid.NewGuid();
+                }
                 foreach (DataColumn column in Row.Table.Columns)
                 {
-                    if (Row[column] != DBNull.Value && !column.ColumnName.Equals(Configuration.IdentityField, StringComparison.OrdinalIgnoreCase))
+                    if (Row[column] != DBNull.Value && (guidKey || !column.ColumnName.Equals(Configuration.IdentityField, StringComparison.OrdinalIgnoreCase)))
                     {
                         columns.Add(column.ColumnName);
                         values.Add("@p" + values.Count, Row[column]);
                     }
                 }
                 string sql = "insert into " + tableName + " (" + string.Join(", ", columns) + ") values (" + string.Join(", ", values.Keys) + ")";
-                if (Configuration.IdentityField == null)
+                if (Configuration.IdentityField == null || guidKey)
                 {
                     return DataManager.ExecuteSql(sql, values);
                 }

@@ -99,6 +99,12 @@ namespace OBRIVIA.Utilities.General
 
         public static bool ConvertToBoolean(object value) => StrToBool(value);
 
+        /// <summary>The file's bytes as base64; empty when there is no such file.</summary>
+        public static string imgPathToB64(string path)
+        {
+            return System.IO.File.Exists(path) ? Convert.ToBase64String(System.IO.File.ReadAllBytes(path)) : "";
+        }
+
         /// <summary>Copies a folder, its files and its sub-folders into another (made if missing).</summary>
         public static void DirCopy(System.IO.DirectoryInfo source, System.IO.DirectoryInfo target)
         {
