@@ -166,6 +166,12 @@ insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sy
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
     ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);
 
+-- SysProcess.7 and FormLogic (tests/SysProcess7Tests.cs, db/93_sysprocess.sql): a view of the test projects that the
+-- auditing plan form lists the columns of; an import setting and a user's stored value.
+delete from Objects_Views where ObjectName = 'sysTestProject';
+insert into Objects_Views values ('sysTestProject', 'ByName', 'select Name, ProjectId from sysTestProject');
+insert into sysImportSetting (ImportSettingId, Name, Folder) values (-1, 'Prices', '~/imports/prices'), (-2, 'Stock', '~/imports/stock');
+insert into sysLocalStorage (StorageId, UserId, StorageKey, StorageValue) values (-1, 1, 'theme', 'dark'), (-2, 1, 'rows', '25');
 -- A Kanban board of each project: its columns (a view of the project), the cards of its tasks (a view of the tasks) by
 -- position, a saved card order for project -1, and the process a card's move runs.
 insert into sysObjectDataView (ObjectName, ViewName, SQLSentence) values
@@ -203,3 +209,14 @@ insert into sysModule (ModuleName, ObjectName, ObjectFilter, PlannerSettings, To
 
 -- 003's services (tests/CronProcessesTests.cs, db/95_services.sql): sofUser -> rSES_USERID.
 insert into flxSettingsUsers (UserID, rSES_USERID) values ('admin', 'SES-ADMIN'), ('user', 'SES-USER');
+insert into sysPage (PageName, Descrip, PageType, ObjectName, Script) values
+    ('testPage', 'Items', null, null, 'start();'), ('testItemView', '[[-Empty-]]', 'view', 'sysTestItem', null);
+insert into sysPageModule (PageName, ModuleName, ModuleOrder, TabName, SQLEnabled, ConnStringID, WebComponent, ShowWhenNew) values
+    ('testPage', 'testPageGrid', 1, null, null, null, 'flx-grid', true),
+    ('testPage', 'testPageOff', 2, null, 'select 0', 'DataConnectionString', 'flx-grid', true),
+    ('testPage', 'testPageTabs', 3, null, null, null, 'flx-tab', true),
+    ('testPage', 'testPageTabA', 4, 'testPageTabs', null, null, 'flx-grid', true),
+    ('testPage', 'testPageTabB', 5, 'testPageTabs', 'select count(*) from sysTestItem where ItemId = -99', 'DataConnectionString', 'flx-grid', false),
+    ('testItemView', 'testItemBig', 1, null, 'select count(*) from sysTestItem where ItemId = {ItemId} and Quantity > 2', null, 'flx-form', true),
+    ('testItemView', 'testItemNotes', 2, null, null, null, 'flx-form', false);
+insert into sysPageRight values ('testPage', 2);

@@ -58,6 +58,9 @@ namespace OBRIVIA.Utilities.General
 
         public static bool IsNull(object value) => value == null || value == DBNull.Value;
 
+        /// <summary>True when the program runs under Visual Studio (which sets VisualStudioVersion for what it starts).</summary>
+        public static bool IsRunningInVisualStudio() => System.Environment.GetEnvironmentVariable("VisualStudioVersion") != null;
+
         /// <summary>Not blank (IsBlank).</summary>
         public static bool HasValue(object value) => !IsBlank(value);
 
@@ -92,6 +95,8 @@ namespace OBRIVIA.Utilities.General
         {
             return System.Text.RegularExpressions.Regex.Replace(text, System.Text.RegularExpressions.Regex.Escape(find), m => replacement, System.Text.RegularExpressions.RegexOptions.IgnoreCase);
         }
+
+        public static string FormatedReplace(string text, string find, string replacement) => ReplaceStr(text, find, replacement);
 
         /// <summary>True for a true Boolean, a number other than zero, and the texts true, on, yes, si and s (any case).</summary>
         public static bool StrToBool(object value)

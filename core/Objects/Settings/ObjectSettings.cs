@@ -10,7 +10,7 @@ namespace OBRIVIA.Objects.Settings
 {
     /// <summary>An object's row of sysObject, its properties and the rights of the token's user on it.</summary>
     [Serializable]
-    public class ObjectSettings
+    public class ObjectSettings : IObjectSettings
     {
         public enum eUpdateType { Standard, ERPStoredProcedure }
 
@@ -33,6 +33,8 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>The object that stands for a collection's rows.</summary>
         public string DefaultChild { get; }
         public string IconClass { get; }
+        /// <summary>The object's image, beside its icon.</summary>
+        public string ImagePath { get; }
         /// <summary>The object's title; {Column} markers give a row's own.</summary>
         public string Description { get; }
         /// <summary>The description, its {Column} markers to be parsed.</summary>
@@ -96,9 +98,14 @@ namespace OBRIVIA.Objects.Settings
             InsertType = (eUpdateType)Convert.ToInt32(row["InsertType"]);
             UpdateType = (eUpdateType)Convert.ToInt32(row["UpdateType"]);
 
-            foreach (DataRow property in dm.DataTable("select PropertyName, DataType from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
+            foreach (DataRow property in dm.DataTable("select PropertyName, DataType, SQLSentence, SQLValueField from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {
-                Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"]) { DataType = (string)property["DataType"] });
+                Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"])
+                {
+                    DataType = (string)property["DataType"],
+                    SQLSentence = property["SQLSentence"] as string,
+                    SQLValueField = property["SQLValueField"] as string
+                });
             }
 
             foreach (DataRow view in dm.DataTable("select ViewName, SQLSentence, ConnStringId from sysObjectDataView where ObjectName = @ObjectName", name).Rows)
@@ -107,6 +114,7 @@ namespace OBRIVIA.Objects.Settings
             }
 
             ParentName = dm.GetValue("select ObjectName from sysObject where DefaultChild = @ObjectName", name) as string ?? ObjectName;
+            ImagePath = dm.GetValue("select ImagePath from sysObject where ObjectName = @ObjectName", name) as string;
 
             name.Add("@RoleId", confToken.UserSecurity.RoleId);
             DataTable rights = dm.DataTable("select CanInsert, CanUpdate, CanDelete from sysObjectRight where ObjectName = @ObjectName and RoleId = @RoleId", name);
@@ -124,6 +132,11 @@ namespace OBRIVIA.Objects.Settings
     {
         public string Name { get; set; }
         public string DataType { get; set; } = "string";
+        /// <summary>The SQL that gives the property's values to choose from (a drop-down's items), or null.</summary>
+        public string SQLSentence { get; set; }
+        public string _SQlSentence => SQLSentence;
+        /// <summary>The column of SQLSentence's rows that holds the value.</summary>
+        public string SQLValueField { get; set; }
         public bool DetachedFromDB { get; set; }
         /// <summary>The value a parameter takes when none is given.</summary>
         public string DefaultValue { get; set; }
@@ -193,6 +206,28 @@ namespace OBRIVIA.Objects.Settings
             {
                 loaded.Remove(objectName);
             }
+        }
+
+        /// <summary>Every configured object, its settings loaded on first use.</summary>
+        public AllObjectsCollection AllObjects() => new AllObjectsCollection(this, Objects());
+
+        /// <summary>The configured objects by name; an object's settings are loaded when read.</summary>
+        public class AllObjectsCollection
+        {
+            private readonly ObjectSettingsCollection settings;
+            private readonly HashSet<string> names;
+
+            internal AllObjectsCollection(ObjectSettingsCollection settings, HashSet<string> names)
+            {
+                this.settings = settings;
+                this.names = names;
+            }
+
+            public bool ContainsKey(string objectName) => names.Contains(objectName);
+
+            public ObjectSettings this[string objectName] => settings[objectName];
+
+            public IEnumerable<string> Keys => names;
         }
     }
 }
