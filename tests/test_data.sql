@@ -166,6 +166,12 @@ insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sy
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
     ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);
 
+-- SysProcess.7 and FormLogic (tests/SysProcess7Tests.cs, db/93_sysprocess.sql): a view of the test projects that the
+-- auditing plan form lists the columns of; an import setting and a user's stored value.
+delete from Objects_Views where ObjectName = 'sysTestProject';
+insert into Objects_Views values ('sysTestProject', 'ByName', 'select Name, ProjectId from sysTestProject');
+insert into sysImportSetting (ImportSettingId, Name, Folder) values (-1, 'Prices', '~/imports/prices'), (-2, 'Stock', '~/imports/stock');
+insert into sysLocalStorage (StorageId, UserId, StorageKey, StorageValue) values (-1, 1, 'theme', 'dark'), (-2, 1, 'rows', '25');
 -- A Kanban board of each project: its columns (a view of the project), the cards of its tasks (a view of the tasks) by
 -- position, a saved card order for project -1, and the process a card's move runs.
 insert into sysObjectDataView (ObjectName, ViewName, SQLSentence) values
@@ -214,3 +220,10 @@ insert into sysPageModule (PageName, ModuleName, ModuleOrder, TabName, SQLEnable
     ('testItemView', 'testItemBig', 1, null, 'select count(*) from sysTestItem where ItemId = {ItemId} and Quantity > 2', null, 'flx-form', true),
     ('testItemView', 'testItemNotes', 2, null, null, null, 'flx-form', false);
 insert into sysPageRight values ('testPage', 2);
+
+-- A timeline of a project's tasks, grouped by resource.
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values ('sysTestTask', 'Resource', 'System.String', 1);
+insert into cgTimelineSetting (TimelineSettingName, TimelineSettingDescrip, ObjectName, Editable, WithGroups, PropertyDescrip, PropertyStartDate, PropertyEndDate, PropertyGroup,
+    GroupIdField, ItemContentTemplate, OnMoveFunction, CustomOptions, DefaultTime, MaxItems)
+values ('testTimeline', 'Tasks', 'sysTestTask', true, true, 'Title', 'StartDate', 'EndDate', 'Resource', 'Resource', '<b>{Title}</b>', 'moveTask', '{"owner": "{UserName}"}', 60, 100);
+insert into sysModule (ModuleName, ObjectName, ObjectFilter, TimelineSettingName, ToolbarId) values ('testTimeline', '#object#', '#where#', 'testTimeline', 'testBar');

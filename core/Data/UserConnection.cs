@@ -45,5 +45,12 @@ namespace OBRIVIA.Data
         /// <summary>The configuration database's connection: the first one given.</summary>
         public string ConfConnString => this.First().Value.ConnString;
         public eDBType ConfConnDbType => this.First().Value.DBType;
+
+        /// <summary>The user's connection of that name, else the config file's (e.g. the common database's, "Common").</summary>
+        public new UserConnection this[string name]
+        {
+            get => TryGetValue(name, out UserConnection connection) ? connection : UserConnection.FromConfig(name) ?? throw new KeyNotFoundException("Connection string " + name + " is not configured.");
+            set => base[name] = value;
+        }
     }
 }
