@@ -132,3 +132,10 @@ insert into sysObjectProperty (ObjectName, PropertyName, SQLValueField)
     select 'AuditingTable', p, 'ColumnName' from unnest(array['EvaluatorFilterSelect', 'EvaluatorAscColumnSelect', 'EvaluatorDescColumnSelect', 'EvaluatorDefaultColumnSelect',
         'EvaluateeFilterSelect', 'EvaluateeAscColumnSelect', 'EvaluateeDescColumnSelect', 'EvaluateeDefaultColumnSelect', 'EvaluateeLocationColumnSelect',
         'EvaluateeLocationAscColumnSelect', 'EvaluateeLocationDescColumnSelect', 'EvaluateeLocationDefaultColumnSelect']) p;
+
+-- SysProcess.5: a table's changes since a date, a plain mail, and the form logic that unlocks a new record's key fields.
+delete from sysProcess where ProcessName in ('sysGetTableChanges', 'sysSendMail', 'sysUnlockKeyFieldsLoadProcess');
+insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
+    ('sysGetTableChanges', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'GetTableChanges'),
+    ('sysSendMail', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'SendMail'),
+    ('sysUnlockKeyFieldsLoadProcess', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'UnlockKeyFieldsLoadProcess');

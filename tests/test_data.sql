@@ -220,3 +220,10 @@ insert into sysPageModule (PageName, ModuleName, ModuleOrder, TabName, SQLEnable
     ('testItemView', 'testItemBig', 1, null, 'select count(*) from sysTestItem where ItemId = {ItemId} and Quantity > 2', null, 'flx-form', true),
     ('testItemView', 'testItemNotes', 2, null, null, null, 'flx-form', false);
 insert into sysPageRight values ('testPage', 2);
+
+-- SysProcess.5 (tests/SysProcess5Tests.cs): two tables whose rows carry the date they changed.
+drop table if exists sp5Prices, sp5Stock;
+create table sp5Prices (PriceId int primary key, Item text, ModifiedDate timestamp);
+create table sp5Stock (StockId int primary key, Item text, ModifiedDate timestamp);
+insert into sp5Prices values (1, 'bolt', '2030-01-05'), (2, 'nut', '2030-02-01'), (3, 'gear', '2029-12-01');
+insert into sp5Stock values (1, 'bolt', '2029-06-01');

@@ -86,9 +86,9 @@ namespace OBRIVIA
                             else
                             {
                                 oStr.Append(l);
-                                oStr.Append(Environment.NewLine);
+                                oStr.Append(System.Environment.NewLine);
                                 oStr.Append(Constants.END_PROCESS_LINE);
-                                oStr.Append(Environment.NewLine);
+                                oStr.Append(System.Environment.NewLine);
                             }
                         }
                         else if (l.Contains(Constants.SYSPROCESS_HEAD_CONFIGURATION_PATH))
@@ -102,7 +102,7 @@ namespace OBRIVIA
                                 {
                                     if (oMatchCollection.Count > 0)
                                     {
-                                        first_line = first_line.Insert(index - 1, Constants.SYSPROCESS_HEAD_PARAM_SEPARATOR + Environment.NewLine + Constants.SINGLE_QUOTATION_MARK + oMatch.Value.Replace(Constants.SENTENCE_REM_DELIMITER, Constants.SINGLE_QUOTATION_MARK));
+                                        first_line = first_line.Insert(index - 1, Constants.SYSPROCESS_HEAD_PARAM_SEPARATOR + System.Environment.NewLine + Constants.SINGLE_QUOTATION_MARK + oMatch.Value.Replace(Constants.SENTENCE_REM_DELIMITER, Constants.SINGLE_QUOTATION_MARK));
                                     }
                                     else
                                     {
@@ -112,45 +112,45 @@ namespace OBRIVIA
                                 else
                                 {
                                     oStr.Append(l);
-                                    oStr.Append(Environment.NewLine);
+                                    oStr.Append(System.Environment.NewLine);
                                     oStr.Append(Constants.END_PROCESS_LINE);
-                                    oStr.Append(Environment.NewLine);
+                                    oStr.Append(System.Environment.NewLine);
                                 }
                             }
                             else
                             {
                                 oStr.Append(l);
-                                oStr.Append(Environment.NewLine);
+                                oStr.Append(System.Environment.NewLine);
                                 oStr.Append(Constants.END_PROCESS_LINE);
-                                oStr.Append(Environment.NewLine);
+                                oStr.Append(System.Environment.NewLine);
                             }
                         }
                         else
                         {
                             oStr.Append(l);
-                            oStr.Append(Environment.NewLine);
+                            oStr.Append(System.Environment.NewLine);
                             oStr.Append(Constants.END_PROCESS_LINE);
-                            oStr.Append(Environment.NewLine);
+                            oStr.Append(System.Environment.NewLine);
                         }
                     }
                     else if (l.StartsWith(Constants.SYSPROCESS_HEAD_EXEC) && l.Contains(Constants.SYSPROCESS_HEAD_SP))
                     {
                         oStr.Append(Regex.Replace(l, head_grant_options, Constants.STRING_EMPTY));
-                        oStr.Append(Environment.NewLine);
+                        oStr.Append(System.Environment.NewLine);
                         oStr.Append(Constants.END_PROCESS_LINE);
-                        oStr.Append(Environment.NewLine);
+                        oStr.Append(System.Environment.NewLine);
                     }
                     else
                     {
                         oStr.Append(l);
-                        oStr.Append(Environment.NewLine);
+                        oStr.Append(System.Environment.NewLine);
                         oStr.Append(Constants.END_PROCESS_LINE);
-                        oStr.Append(Environment.NewLine);
+                        oStr.Append(System.Environment.NewLine);
                     }
                 }
             }
 
-            File.WriteAllText(Path.Combine(sessionFolder, sp_name + Constants.SQL_FILE_EXTENSION), first_line + Constants.END_PROCESS_LINE + Environment.NewLine + oStr.ToString());
+            File.WriteAllText(Path.Combine(sessionFolder, sp_name + Constants.SQL_FILE_EXTENSION), first_line + Constants.END_PROCESS_LINE + System.Environment.NewLine + oStr.ToString());
         }
 
         private static void ModifyFunctionHeaders(StringCollection function_code, string function_name, string sessionFolder)
@@ -161,9 +161,9 @@ namespace OBRIVIA
                 if (!(l.StartsWith(Constants.SYSPROCESS_HEAD_USE) || l.StartsWith(Constants.SYSPROCESS_HEAD_GO) || l.StartsWith(Constants.SYSPROCESS_HEAD_REM)))
                 {
                     oStr.Append(l);
-                    oStr.Append(Environment.NewLine);
+                    oStr.Append(System.Environment.NewLine);
                     oStr.Append(Constants.END_PROCESS_LINE);
-                    oStr.Append(Environment.NewLine);  
+                    oStr.Append(System.Environment.NewLine);  
                 }
             }
 
