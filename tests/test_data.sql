@@ -227,3 +227,9 @@ create table sp5Prices (PriceId int primary key, Item text, ModifiedDate timesta
 create table sp5Stock (StockId int primary key, Item text, ModifiedDate timestamp);
 insert into sp5Prices values (1, 'bolt', '2030-01-05'), (2, 'nut', '2030-02-01'), (3, 'gear', '2029-12-01');
 insert into sp5Stock values (1, 'bolt', '2029-06-01');
+-- A timeline of a project's tasks, grouped by resource.
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values ('sysTestTask', 'Resource', 'System.String', 1);
+insert into cgTimelineSetting (TimelineSettingName, TimelineSettingDescrip, ObjectName, Editable, WithGroups, PropertyDescrip, PropertyStartDate, PropertyEndDate, PropertyGroup,
+    GroupIdField, ItemContentTemplate, OnMoveFunction, CustomOptions, DefaultTime, MaxItems)
+values ('testTimeline', 'Tasks', 'sysTestTask', true, true, 'Title', 'StartDate', 'EndDate', 'Resource', 'Resource', '<b>{Title}</b>', 'moveTask', '{"owner": "{UserName}"}', 60, 100);
+insert into sysModule (ModuleName, ObjectName, ObjectFilter, TimelineSettingName, ToolbarId) values ('testTimeline', '#object#', '#where#', 'testTimeline', 'testBar');
