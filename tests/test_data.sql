@@ -233,3 +233,16 @@ insert into cgTimelineSetting (TimelineSettingName, TimelineSettingDescrip, Obje
     GroupIdField, ItemContentTemplate, OnMoveFunction, CustomOptions, DefaultTime, MaxItems)
 values ('testTimeline', 'Tasks', 'sysTestTask', true, true, 'Title', 'StartDate', 'EndDate', 'Resource', 'Resource', '<b>{Title}</b>', 'moveTask', '{"owner": "{UserName}"}', 60, 100);
 insert into sysModule (ModuleName, ObjectName, ObjectFilter, TimelineSettingName, ToolbarId) values ('testTimeline', '#object#', '#where#', 'testTimeline', 'testBar');
+
+-- Reports of tests/ReportTests.cs (db/76_reports.sql): over the items -2 to -4, a DevExpress sheet, a Crystal card, a sheet
+-- naming a column the items lack, and Excel exports.
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection, DefaultChild) values ('sysTestReportItems', 'sysTestItem', 'ItemId', 'ItemId', true, 'sysTestItem');
+insert into sysObjectReport (ObjectName, ReportName, ReportDescrip) values ('sysTestReportItems', 'itemSheet', 'Sheet'), ('sysTestItem', 'itemCard', 'Card');
+insert into sysReport (ReportName, Description, ReportTypeId, PreWhere, Layout) values
+    ('itemSheet', 'Sheet of {Name}', '1', 1, '<Report Title="Items"><Parameter Name="Owner" Value="nobody" /><Field Name="Name" Caption="Item" /><Field Name="Quantity" Caption="Qty" /></Report>'),
+    ('itemCard', 'Card of {Name}', '2', 0, '<Report Title="Card"><Parameter Name="Owner" /><Field Name="Name" /></Report>'),
+    ('itemBroken', 'Broken', '1', 0, '<Report Title="Broken"><Field Name="Colour" /></Report>');
+insert into sysReportParam (ReportName, ParamName, DefaultValue) values ('itemSheet', 'Owner', '{Name}');
+insert into sysObjectDataView (ObjectName, ViewName, SQLSentence) values ('sysTestItem', 'doubled', 'select ItemId, Name, Quantity * 2 as Doubled from sysTestItem');
+insert into Aux_ObjectsSilverlightMap (AuxCode, Description, ExecProc) values ('itemsXls', 'items of {Name}', 'doubled');
+insert into Rpt_ExcelExport (Id, Title, EntityType, ConnId, SQLQuery) values ('testItemsXls', 'Items', 'Entity', 'DataConnectionString', 'select ItemId, Name, Quantity from sysTestItem');

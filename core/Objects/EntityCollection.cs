@@ -45,9 +45,9 @@ namespace OBRIVIA.Objects
             ConfToken = confToken;
             Configuration = confToken.ObjectsConfiguration[objectName];
             DataManager = dataManager ?? confToken.GetDataManager(Configuration.ConnStringId);
-            Where = where;
+            Where = Utilities.SQL.SQLUtilities.WithoutKeyword(where);
             Name = Configuration.ObjectName;
-            foreach (DataRow row in EntityObject.Select(this, where).Rows)
+            foreach (DataRow row in EntityObject.Select(this, Where).Rows)
             {
                 items.Add(new EntityObject(this, row));
             }

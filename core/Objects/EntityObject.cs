@@ -78,6 +78,7 @@ namespace OBRIVIA.Objects
             ConfToken = confToken;
             Configuration = confToken.ObjectsConfiguration[objectName];
             DataManager = dataManager ?? confToken.GetDataManager(Configuration.ConnStringId);
+            where = Utilities.SQL.SQLUtilities.WithoutKeyword(where);
             string keyValue = !Util.IsBlank(where) && where.IndexOfAny(new[] { '=', '<', '>', ' ', '(' }) < 0 ? where : null;
             Where = keyValue == null ? where : Configuration.UniqueIdentifier + " = " + Literal(keyValue);
             data = new DataSet();

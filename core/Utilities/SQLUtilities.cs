@@ -47,13 +47,20 @@ namespace OBRIVIA.Utilities.SQL
             return table;
         }
 
+        /// <summary>A filter as callers write it, with or without a leading where ("WHERE Id = 1" or "Id = 1"), without it.</summary>
+        internal static string WithoutKeyword(string where)
+        {
+            return Util.IsBlank(where) ? where : Regex.Replace(where, @"^\s*where\s+", "", RegexOptions.IgnoreCase);
+        }
+
         /// <summary>
         /// The sentence with the filter added to its own where clause (its last outside parentheses and
         /// quotes), or as a new where clause before any group by, having or order by. With parenthesize,
-        /// the existing condition and the filter are each put in parentheses.
+        /// the existing condition and the filter are each put in parentheses. The filter may begin with where.
         /// </summary>
         public static string AddWhere(string sql, string where, bool parenthesize = false)
         {
+            where = WithoutKeyword(where);
             int depth = 0, wherePos = -1, endPos = sql.Length;
             for (int i = 0; i < sql.Length; i++)
             {
