@@ -3,6 +3,8 @@ using System.Collections.Generic;
 using System.Configuration;
 using System.Data;
 using System.Data.Common;
+using System.Linq;
+using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA
 {
@@ -56,7 +58,8 @@ namespace OBRIVIA
     }
 
     /// <summary>Settings by name; a name that is not set reads as an empty value.</summary>
-    public class AppSettingCollection : Dictionary<string, KeyValueConfigurationElement>
+    /// <summary>The settings by name, without case; also readable as ISetting values (Rss.GetVersionInfo reads them so).</summary>
+    public class AppSettingCollection : Dictionary<string, KeyValueConfigurationElement>, IDictionary<string, ISetting>
     {
         public AppSettingCollection() : base(StringComparer.OrdinalIgnoreCase) { }
 
@@ -67,6 +70,43 @@ namespace OBRIVIA
         }
 
         public bool Contains(string key) => ContainsKey(key);
+
+        /// <summary>A setting as ISetting: its value.</summary>
+        private sealed class Setting : ISetting
+        {
+            private readonly KeyValueConfigurationElement element;
+
+            public Setting(KeyValueConfigurationElement element)
+            {
+                this.element = element;
+            }
+
+            public string Value => element.Value;
+        }
+
+        private IEnumerable<KeyValuePair<string, ISetting>> Settings => Keys.Select(key => new KeyValuePair<string, ISetting>(key, new Setting(this[key])));
+
+        ISetting IDictionary<string, ISetting>.this[string key]
+        {
+            get { return new Setting(this[key]); }
+            set { this[key] = new KeyValueConfigurationElement(key, value.Value); }
+        }
+
+        ICollection<string> IDictionary<string, ISetting>.Keys => Keys;
+        ICollection<ISetting> IDictionary<string, ISetting>.Values => Settings.Select(pair => pair.Value).ToList();
+        bool ICollection<KeyValuePair<string, ISetting>>.IsReadOnly => false;
+        void IDictionary<string, ISetting>.Add(string key, ISetting value) => Add(key, new KeyValueConfigurationElement(key, value.Value));
+        void ICollection<KeyValuePair<string, ISetting>>.Add(KeyValuePair<string, ISetting> item) => Add(item.Key, new KeyValueConfigurationElement(item.Key, item.Value.Value));
+        bool ICollection<KeyValuePair<string, ISetting>>.Contains(KeyValuePair<string, ISetting> item) => ContainsKey(item.Key);
+        bool ICollection<KeyValuePair<string, ISetting>>.Remove(KeyValuePair<string, ISetting> item) => Remove(item.Key);
+        void ICollection<KeyValuePair<string, ISetting>>.CopyTo(KeyValuePair<string, ISetting>[] array, int index) => Settings.ToList().CopyTo(array, index);
+        IEnumerator<KeyValuePair<string, ISetting>> IEnumerable<KeyValuePair<string, ISetting>>.GetEnumerator() => Settings.GetEnumerator();
+
+        bool IDictionary<string, ISetting>.TryGetValue(string key, out ISetting value)
+        {
+            value = ContainsKey(key) ? new Setting(this[key]) : null;
+            return value != null;
+        }
 
         /// <summary>Reads the rows of the Settings table over the settings, as a saved setting takes effect.</summary>
         public void Reload()

@@ -50,6 +50,21 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void AnInvitationToItsOwnOrganizerComesFromTheConfiguredAccount()
+        {
+            foreach (string old in Directory.GetFiles(MailFolder, "*.eml").Where(f => File.ReadAllText(f).Contains("MAILTO:ana@example.com")))
+            {
+                File.Delete(old);
+            }
+
+            var ret = Send("sysSendVcalendar", "sysCalendarEvent", "EventId = -1", "ana@example.com");
+
+            Assert.IsTrue(ret.Success, ret.LastException?.Message);
+            string mail = Directory.GetFiles(MailFolder, "*.eml").Select(File.ReadAllText).Single(m => m.Contains("MAILTO:ana@example.com"));
+            StringAssert.Contains(mail, "ORGANIZER:CN=\"Ana Org\":MAILTO:agenda@obrivia.local");
+        }
+
+        [TestMethod]
         public void AnEventWithoutDatesFailsTheSend()
         {
             var ret = Send("sysSendVcalendar", "sysCalendarEvent", "EventId = -2", "nobody@example.com");

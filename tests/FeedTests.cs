@@ -1,4 +1,6 @@
 using System.IO;
+using System.Linq;
+using Newtonsoft.Json.Linq;
 using Microsoft.VisualStudio.TestTools.UnitTesting;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Stubs.Rss;
@@ -19,6 +21,22 @@ namespace OBRIVIA.Tests
                 var rss = Rss.GetHTML(null, null, "testRss", null);
 
                 StringAssert.Contains(rss.Html, "<item><title>First news</title></item><item><title>Second news</title></item>");
+            }
+        }
+
+        [TestMethod]
+        public void VersionInfoListsTheProductsNewestVersionsFromTheModulesPath()
+        {
+            Session.LogIn("admin");
+            using (var feed = new RssStandIn("http://127.0.0.1:18093/"))
+            {
+                feed.AddVersions("CRM", "1.2.0", "1.10.0", "1.9.1");
+
+                var info = Rss.GetVersionInfo(null, null, "testRss", null);
+
+                Assert.AreEqual("obrivia.ms-pro,CRM", string.Join(",", info.Products.Select(p => p.Id)));
+                Assert.IsNull(info.Products[0].Versions, "a product without versions.json has none");
+                Assert.AreEqual("1.10.0,1.9.1,1.2.0", string.Join(",", JArray.Parse((string)info.Products[1].Versions).Select(v => (string)v["StringValue"])));
             }
         }
 

@@ -237,7 +237,7 @@ namespace OBRIVIA
         /// CountOfficeContacts
         /// </summary>
         /// <returns></returns>
-        public static bool CountOfficeContacts(EntityObject Entity, ref ProcessHelper Ret, RestResponse response = null, object userId = null)
+        public static bool CountOfficeContacts(EntityObject Entity, ref ProcessHelper Ret, ref RestResponse response, object userId = null)
         {
             bool bRet = true;
 
@@ -293,15 +293,15 @@ namespace OBRIVIA
             {
                 if (ReadToken(ConfGeneral.GetConf().eToken_Office_Contacts, userId, ref errorMsg, ref token, Ret.ConfToken))
                 {
-                    CountOfficeContacts(Entity, ref Ret, content, userId);
+                    CountOfficeContacts(Entity, ref Ret, ref response, userId);
 
-                    content = content.Content;
+                    content = response.Content;
 
                     if (!Util.IsBlank(content))
                     {
                         dynamic countResult = Newtonsoft.Json.JsonConvert.DeserializeObject(content);
-                        dynamic total = !Util.IsBlank(countResult(ConfGeneral.GetConf().Office_Api_ResponseParamCount))
-                                            ? countResult(ConfGeneral.GetConf().Office_Api_ResponseParamCount)
+                        dynamic total = !Util.IsBlank(countResult[ConfGeneral.GetConf().Office_Api_ResponseParamCount])
+                                            ? countResult[ConfGeneral.GetConf().Office_Api_ResponseParamCount]
                                             : 0;
 
                         if (total > 0)

@@ -30,7 +30,7 @@ namespace OBRIVIA.Utilities.General
 
         string Graph => Setting("OfficeGraphUrl", "https://graph.microsoft.com/v1.0");
         public string Office_Api_Batch_User_Url => Graph + "/$batch";
-        public string Office_Api_Contact_Count_String => Graph + "/me/contacts/$count";
+        public string Office_Api_Contact_Count_String => Graph + "/me/contacts?$count=true&$top=1";
         public string Office_Api_Contact_User_String => Graph + "/me/contacts?$top={0}";
         public string Office_Api_Contact_User_String_WithSkip => Graph + "/me/contacts?$top={0}&$skip={1}";
         public string Office_Api_Calendar_User_String => Graph + "/me/events";

@@ -1,6 +1,6 @@
 // Stand-in for Microsoft Graph and its login (Microsoft identity platform), which can't be reached here:
 // an HttpListener on 127.0.0.1 that issues tokens (POST {tenant}/oauth2/v2.0/token), keeps contacts and
-// events in memory for the holders of those tokens (v1.0/me/contacts, v1.0/me/contacts/$count,
+// events in memory for the holders of those tokens (v1.0/me/contacts, with @odata.count for $count=true,
 // v1.0/me/events) and answers v1.0/$batch by running each sub-request (POST, PATCH, DELETE by id).
 using System;
 using System.Collections.Generic;
@@ -89,17 +89,18 @@ namespace OBRIVIA.Stubs.Graph
             return new KeyValuePair<int, JToken>(200, new JObject { ["responses"] = responses });
         }
 
-        /// <summary>One call on /me/{contacts|events}[/{id}|/$count]; path starts after /v1.0.</summary>
+        /// <summary>One call on /me/{contacts|events}[/{id}]; path starts after /v1.0. A list with $count=true holds @odata.count.</summary>
         private KeyValuePair<int, JToken> Run(string method, string path, JObject body, NameValueCollection query)
         {
             var parts = path.Trim('/').Split('/');
             if (parts.Length < 2 || parts[0] != "me" || !items.TryGetValue(parts[1], out var store)) return Error(404, "Resource not found");
             string id = parts.Length > 2 ? parts[2] : null;
-            if (method == "GET" && id == "$count") return new KeyValuePair<int, JToken>(200, store.Count);
             if (method == "GET" && id == null)
             {
                 int skip = int.TryParse(query["$skip"], out var s) ? s : 0, top = int.TryParse(query["$top"], out var t) ? t : 10;
-                return new KeyValuePair<int, JToken>(200, new JObject { ["value"] = new JArray(store.Values.Skip(skip).Take(top)) });
+                var list = new JObject { ["value"] = new JArray(store.Values.Skip(skip).Take(top)) };
+                if (query["$count"] == "true") list["@odata.count"] = store.Count;
+                return new KeyValuePair<int, JToken>(200, list);
             }
             if (method == "POST" && id == null)
             {

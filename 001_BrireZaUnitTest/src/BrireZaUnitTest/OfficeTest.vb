@@ -43,6 +43,24 @@ Namespace BrireZaUnitTest
             Assert.AreEqual(0, CInt(lRow("ActualizadoOffice")))
         End Sub
 
+        ''' <summary>The user's Office contacts (one synced first) are counted, read and handed to the page.</summary>
+        <TestMethod()> Public Sub ContactosDeOfficeLeidos()
+            Sync("contacts", "crm_Office_Contactos", "IdCrmContacto", DateTime.Now.AddHours(-1), "crm_office_contactos", True)
+            Dim lData As New DataManager("ConfConnectionString")
+            Dim lParams As New BaseCollection From {{"@Id", Me._conftoken.UserSecurity.UserId}}
+            Try
+                lData.ExecuteSql("insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, 'office-contacts', 1);
+                    insert into AspNetUsers_Tokens (Id, TokenType, AccessToken, RefreshToken, ExpiryDate) values (@Id, 'office-contacts', 'not-issued', 'refresh', now() - interval '1 hour')", lParams)
+                Dim lRet = New ProcessManager("sysOffice_GetContacts", Me._conftoken).run(Nothing)
+                Assert.IsTrue(lRet.Success, lRet.LastException?.ToString())
+                StringAssert.StartsWith(lRet.JSCode, "obrivia.crm.showOfficeContacts(")
+                StringAssert.Contains(lRet.JSCode, "Ana Office")
+            Finally
+                lData.ExecuteSql("delete from AspNetUsers_Tokens where Id = @Id; delete from AspNetUsers_Integrations where Id = @Id", lParams)
+                lData.Close()
+            End Try
+        End Sub
+
         ''' <summary>Connecting the account activates both integrations, also one that was switched off.</summary>
         <TestMethod()> Public Sub CuentaConectada()
             Dim lData As New DataManager("ConfConnectionString")
