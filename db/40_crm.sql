@@ -3,7 +3,7 @@
 
 drop table if exists Parametros, Lornevan_configuracion, Ceesi_configuracion, Ahora_Sesion, conta_ejercicios, Moneda,
     Listas_Precios_Cli, Empleados_Datos, Clientes_Datos_Economicos, Clientes_Datos_Comerciales, Clientes_Datos,
-    Articulos, crm_Oportunidades, crm_Oportunidades_a_Seguir, Ofertas_Cli_Lineas, Ofertas_Cli_Cabecera cascade;
+    Articulos, crm_Oportunidades, crm_Oportunidades_a_Seguir, Ofertas_Cli_Lineas, Ofertas_Cli_Cabecera, Clientes_Series cascade;
 create schema if not exists dbo;
 create schema if not exists sys;
 
@@ -204,9 +204,10 @@ $$;
 create or replace function dbo.funTblParametroActivo(p text) returns table (Activo int) language sql as $$
     select dbo.StrToBool(dbo.Valor_Parametro(p, 'dbo'))
 $$;
--- The client's own series for a document type: none here, so -1 (the parameter's series applies).
+-- A client's own series for a document type (Objeto: 'Oferta', ...); without one, -1 (the parameter's series applies).
+create table Clientes_Series (IdCliente text not null, Objeto text not null, Serie text not null, primary key (IdCliente, Objeto));
 create or replace function dbo.funDameSerie_Clientes(objeto text, idcliente text) returns text language sql as $$
-    select '-1'
+    select coalesce((select Serie from Clientes_Series where Objeto = $1 and IdCliente = $2), '-1')
 $$;
 create or replace function dbo.funDameIdDocSesion() returns int language sql as $$
     select max(IdDoc) from Ahora_Sesion where Usuario = session_user

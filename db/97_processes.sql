@@ -16,7 +16,7 @@ delete from sysProcess where ProcessName in ('crm_Actuacion_CobrosUpdateClasific
     'crm_Oportunidades_AsignarEmpleado', 'crm_Oportunidad_CambiarEstado', 'crm_Oportunidad_Update', 'crm_Oportunidad_Delete',
     'crm_Oportunidad_CrearOfertaLite', 'crm_Objetivo_CopiarRestoTipos', 'sysOffice_AddRedirectURIs', 'sysOffice_GetConsent',
     'sysOffice_CountContacts', 'sysOffice_GetContacts', 'sysOffice_GetCalendar', 'sysGoogle_GetConsent',
-    'sysGoogle_GetContacts', 'sysGoogle_GetCalendar');
+    'sysGoogle_GetContacts', 'sysGoogle_GetCalendar', 'sysCreateERPEmployee');
 insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
     ('crm_Actuacion_CobrosUpdateClasificacion', 'BrireZa', 'BrireZa.Actuaciones', 'CobrosUpdateClasificacion'),
     ('crm_Actuacion_AddSeguimientoCobro', 'BrireZa', 'BrireZa.Actuaciones', 'AddSeguimientoCobro'),
@@ -76,4 +76,5 @@ insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
     ('sysOffice_GetCalendar', 'OBRIVIA.Processes', 'OBRIVIA.Office', 'GetOfficeCalendar'),
     ('sysGoogle_GetConsent', 'OBRIVIA.Processes', 'OBRIVIA.Google', 'GetConsent'),
     ('sysGoogle_GetContacts', 'OBRIVIA.Processes', 'OBRIVIA.Google', 'GetGoogleContacts'),
-    ('sysGoogle_GetCalendar', 'OBRIVIA.Processes', 'OBRIVIA.Google', 'GetGoogleCalendar');
+    ('sysGoogle_GetCalendar', 'OBRIVIA.Processes', 'OBRIVIA.Google', 'GetGoogleCalendar'),
+    ('sysCreateERPEmployee', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'CreateERPEmployee');

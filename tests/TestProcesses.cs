@@ -4,7 +4,7 @@ using static OBRIVIA.Processing.ProcessManager;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>The .NET processes of db/30_objects.sql's test rows (sysTestRename, sysTestRenameByVal, sysTestFail).</summary>
+    /// <summary>The .NET processes of tests/test_data.sql's rows (sysTestRename, sysTestRenameByVal, sysTestFail).</summary>
     public static class TestProcesses
     {
         public static bool Rename(ref ProcessHelper Ret, string Name, EntityObject Entity)
@@ -12,6 +12,12 @@ namespace OBRIVIA.Tests
             Entity["Name"] = Name;
             Ret.SuccessMessage = "renamed";
             return Entity.Update();
+        }
+
+        /// <summary>An overload that sysTestRename's parameters don't fit (no data manager is given): never run.</summary>
+        public static bool Rename(ref ProcessHelper Ret, OBRIVIA.Data.DataManager dm, EntityObject Entity)
+        {
+            throw new InvalidOperationException("the overload that the parameters don't fit ran");
         }
 
         public static bool RenameByVal(int Quantity, EntityObject Entity, string Name, ProcessHelper Ret)

@@ -287,18 +287,47 @@ namespace OBRIVIA.Objects
                     }
                 }
                 string sql = "insert into " + tableName + " (" + string.Join(", ", columns) + ") values (" + string.Join(", ", values.Keys) + ")";
+                var keys = new BaseCollection();
+                string filter;
                 if (Configuration.IdentityField == null)
                 {
-                    return DataManager.ExecuteSql(sql, values);
+                    if (!DataManager.ExecuteSql(sql, values))
+                    {
+                        return false;
+                    }
+                    filter = KeyFilter(keys);
                 }
-                object identity = DataManager.GetValue(sql + "; select scope_identity()", values);
-                if (identity == null)
+                else
                 {
-                    return false;
+                    object identity = DataManager.GetValue(sql + "; select scope_identity()", values);
+                    if (identity == null)
+                    {
+                        return false;
+                    }
+                    Row[Configuration.IdentityField] = identity;
+                    filter = " where " + Configuration.IdentityField + " = @k0";
+                    keys.Add("@k0", identity);
                 }
-                Row[Configuration.IdentityField] = identity;
+                ReadBack(tableName, filter, keys);
                 return true;
             });
+        }
+
+        /// <summary>Reads the inserted row back, with the values that the database's defaults and triggers set.</summary>
+        private void ReadBack(string tableName, string filter, BaseCollection keys)
+        {
+            DataTable inserted = DataManager.DataTable("select * from " + tableName + filter, keys);
+            if (inserted?.Rows.Count != 1)
+            {
+                return;
+            }
+            foreach (DataColumn column in inserted.Columns)
+            {
+                if (Row.Table.Columns.Contains(column.ColumnName))
+                {
+                    Row[column.ColumnName] = inserted.Rows[0][column];
+                }
+            }
         }
 
         /// <summary>Updates the columns changed since the row was read; a new row is inserted.</summary>

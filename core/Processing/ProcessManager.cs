@@ -100,10 +100,30 @@ namespace OBRIVIA.Processing
             return Util.IsBlank(fromProcessName) ? new ProcessHelper { ConfToken = ConfToken } : new ProcessManager(fromProcessName, ConfToken).runProcessChain(Entity, Params, untilProcessName);
         }
 
+        /// <summary>
+        /// The process's public static method; of several overloads, one whose parameters the values fit (each is Entity, Ret,
+        /// a value's name or optional), the one that takes the most of the values.
+        /// </summary>
+        private MethodInfo Method(Type type, KeyValuePairs[] values)
+        {
+            bool Given(ParameterInfo parameter)
+            {
+                return values.Any(p => string.Equals(p.Key, parameter.Name, StringComparison.OrdinalIgnoreCase));
+            }
+            MethodInfo[] methods = type.GetMethods(BindingFlags.Public | BindingFlags.Static).Where(m => m.Name == Config.MethodName).ToArray();
+            if (methods.Length < 2)
+            {
+                return methods.FirstOrDefault();
+            }
+            return methods
+                .Where(m => m.GetParameters().All(p => Given(p) || p.HasDefaultValue || p.Name.Equals("Entity", StringComparison.OrdinalIgnoreCase) || p.Name.Equals("Ret", StringComparison.OrdinalIgnoreCase)))
+                .OrderByDescending(m => m.GetParameters().Count(Given))
+                .FirstOrDefault();
+        }
+
         private bool RunMethod(IEntity entity, KeyValuePairs[] values, ref ProcessHelper helper)
         {
-            MethodInfo method = Assembly.Load(Config.File).GetType(Config.ClassName, true)
-                .GetMethod(Config.MethodName, BindingFlags.Public | BindingFlags.Static)
+            MethodInfo method = Method(Assembly.Load(Config.File).GetType(Config.ClassName, true), values)
                 ?? throw new MissingMethodException(Config.ClassName, Config.MethodName);
             ParameterInfo[] parameters = method.GetParameters();
             var args = new object[parameters.Length];
@@ -176,7 +196,7 @@ namespace OBRIVIA.Processing
             {
                 string file = System.IO.Path.Combine(binPath ?? "", Config.File + ".dll");
                 Assembly assembly = System.IO.File.Exists(file) ? Assembly.LoadFrom(file) : Assembly.Load(Config.File);
-                MethodInfo method = assembly.GetType(Config.ClassName, true).GetMethod(Config.MethodName, BindingFlags.Public | BindingFlags.Static);
+                MethodInfo method = Method(assembly.GetType(Config.ClassName, true), new KeyValuePairs[0]);
                 if (method == null)
                 {
                     return false;

@@ -1,3 +1,4 @@
+Imports OBRIVIA.Data
 Imports OBRIVIA.Configuration
 Imports OBRIVIA.Objects
 Imports OBRIVIA.Processing
@@ -82,6 +83,28 @@ Namespace BrireZaUnitTest
             Catch ex As Exception
                 Assert.Fail(Me.FormatException(ex))
             Finally
+                LimpiarEscenario()
+            End Try
+        End Sub
+        ''' <summary>
+        ''' With series per client on, the quote takes the client's own series; the number the database gives the
+        ''' quote is read back into its description.
+        ''' </summary>
+        <TestCategory("Oportunidad")>
+        <TestMethod()> Public Sub OfertaConLaSerieDelCliente()
+            Dim lDatos As New DataManager("DataConnectionString")
+            Try
+                DadoUnaOportunidadEnUnEstado()
+                Dim lCliente As New BaseCollection From {{"@IdCliente", Me.NuevaOportunidad.Cliente.Item("IdCliente")}}
+                Assert.IsTrue(lDatos.ExecuteSql("update Parametros set Valor = '1' where Parametro = 'SERIE_PEDIDOxCLIENTE' and Usuario = 'dbo';
+                    insert into Clientes_Series (IdCliente, Objeto, Serie) values (@IdCliente, 'Oferta', 'B')", lCliente), lDatos.LastException?.Message)
+                CuandoEjecuteElProcesoDeCrearOfertaDesdeOportunidad()
+                EntoncesObtendreUnaOfertaAsociada()
+                Assert.AreEqual("B", Me.NuevaOferta("SerieOferta"))
+                StringAssert.EndsWith(Me.NuevaOferta("Descrip"), " #" & Me.NuevaOferta("NumOferta").ToString())
+            Finally
+                lDatos.ExecuteSql("update Parametros set Valor = '0' where Parametro = 'SERIE_PEDIDOxCLIENTE' and Usuario = 'dbo'; delete from Clientes_Series")
+                lDatos.Close()
                 LimpiarEscenario()
             End Try
         End Sub
