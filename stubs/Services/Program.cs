@@ -1,8 +1,11 @@
 // Stand-in launcher: starts, on 127.0.0.1, the stand-ins of the outside services that Web.config points
-// the web start at (Microsoft Graph, SMTP, the SMS gateway), and serves until killed.
+// the web start at (Microsoft Graph, SMTP, the SMS gateway, Azure Blob Storage and Form Recognizer,
+// Sendinblue), and serves until killed.
 using System;
 using System.Threading;
+using OBRIVIA.Stubs.Azure;
 using OBRIVIA.Stubs.Graph;
+using OBRIVIA.Stubs.Sendinblue;
 using OBRIVIA.Stubs.Smtp;
 using OBRIVIA.Stubs.Sms;
 
@@ -10,14 +13,18 @@ namespace OBRIVIA.Stubs.Services
 {
     public static class Program
     {
-        /// <summary>Usage: OBRIVIA.Services.exe graphPrefix smtpPort mailFolder smsPrefix</summary>
+        /// <summary>Usage: OBRIVIA.Services.exe graphPrefix smtpPort mailFolder smsPrefix blobPrefix formRecognizerPrefix sendinbluePrefix</summary>
         public static void Main(string[] args)
         {
             using (new GraphStandIn(args[0]))
             using (new SmtpStandIn(int.Parse(args[1]), args[2]))
             using (new SmsStandIn(args[3]))
+            using (var storage = new BlobStorageStandIn(args[4]))
+            using (new FormRecognizerStandIn(args[5], storage))
+            using (new SendinblueStandIn(args[6]))
             {
-                Console.WriteLine("Stand-ins listening: Graph on " + args[0] + ", SMTP on port " + args[1] + ", SMS on " + args[3]);
+                Console.WriteLine("Stand-ins listening: Graph on " + args[0] + ", SMTP on port " + args[1] + ", SMS on " + args[3]
+                    + ", Blob Storage on " + args[4] + ", Form Recognizer on " + args[5] + ", Sendinblue on " + args[6]);
                 Thread.Sleep(Timeout.Infinite);
             }
         }
