@@ -23,6 +23,8 @@ namespace OBRIVIA.Data
         public string ConnectString => Connection.ConnString;
         public bool InTrans => transaction != null;
         public bool ParseLinkedServers { get; set; } = true;
+        /// <summary>The connection's own schema, where its unqualified names resolve.</summary>
+        public string InnerSchema => Convert.ToString(GetValue("select schema_name()"));
 
         private readonly bool useContext;
         private DbProviderFactory factory;
@@ -195,6 +197,18 @@ namespace OBRIVIA.Data
         public DataTable DataTable(string sql, object parameters = null)
         {
             return Try(() => Run(sql, parameters, CommandType.Text, Fill), null);
+        }
+
+        /// <summary>Runs the sentence to test it: true, with its result's columns (no rows) in schema; false, with LastException.</summary>
+        public bool TestSql(string sql, ref DataTable schema)
+        {
+            DataTable result = DataTable(sql);
+            if (result == null)
+            {
+                return false;
+            }
+            schema = result.Clone();
+            return true;
         }
 
         /// <summary>A table for each result set of the batch: Table, Table1, ... as a data adapter names them.</summary>

@@ -23,6 +23,9 @@ namespace OBRIVIA.Web
 
         public static bool IsLoggedIn => ConfToken != null;
 
+        /// <summary>The application's version (the core's assembly version).</summary>
+        public static string VersionStr => typeof(GlobalVars).Assembly.GetName().Version.ToString();
+
         /// <summary>The application's base URL (ending in /) in a request, else empty.</summary>
         public static string GetPath()
         {
@@ -54,9 +57,15 @@ namespace OBRIVIA.Web
             HttpContext.Current.Session[key] = value;
         }
 
+        /// <summary>Clears what the session keeps, but its user's token: the user stays logged in.</summary>
         public static void Clear()
         {
+            object confToken = Get("ConfToken");
             HttpContext.Current?.Session?.Clear();
+            if (confToken != null)
+            {
+                Set("ConfToken", confToken);
+            }
         }
 
         private static readonly ConcurrentDictionary<string, ConcurrentDictionary<string, object>> userSessions = new ConcurrentDictionary<string, ConcurrentDictionary<string, object>>();

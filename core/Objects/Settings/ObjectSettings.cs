@@ -51,6 +51,14 @@ namespace OBRIVIA.Objects.Settings
         public string DeleteProcessName { get; }
         public eUpdateType InsertType { get; }
         public eUpdateType UpdateType { get; }
+        /// <summary>What the Web API offers of the object: insert, view a row, edit, delete, view the collection.</summary>
+        public bool WebAPICanInsert { get; }
+        public bool WebAPICanView { get; }
+        public bool WebAPICanEdit { get; }
+        public bool WebAPICanDelete { get; }
+        public bool WebAPICanViewCollection { get; }
+        /// <summary>The processes of the object's menu (sysObjectProcess), by process name, in menu order.</summary>
+        public Dictionary<string, ObjectProcess> ProcessCollection { get; } = new Dictionary<string, ObjectProcess>(StringComparer.OrdinalIgnoreCase);
         /// <summary>The key fields, in key order.</summary>
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
         /// <summary>The (first) key field, which identifies a row.</summary>
@@ -61,12 +69,14 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>What a select of the view reads from: the view's sentence under the table's name, or the table when the object has no such view.</summary>
         public string ViewSource(string viewName) => DataViews.Contains(viewName) ? "(" + DataViews[viewName].SQLSentence + ") " + TableName : TableName;
 
-        public ObjectSettings(string objectName, ConfToken confToken)
+        public ObjectSettings(string objectName, ConfToken confToken) : this(objectName, confToken.GetDataManager(confToken.ConnStringId), confToken.UserSecurity) { }
+
+        /// <summary>The object's settings read through dm, with the user's rights; without a user, as the system sees them (every right).</summary>
+        internal ObjectSettings(string objectName, DataManager dm, UserSecurity user)
         {
-            DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
             var name = new BaseCollection { { "@ObjectName", objectName } };
             DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild, IconClass, Description, BeforeInsert, AfterInsert, BeforeUpdate, AfterUpdate, BeforeDelete, AfterDelete, "
-                + "InsertProcessName, UpdateProcessName, DeleteProcessName, InsertType, UpdateType from sysObject where ObjectName = @ObjectName", name)
+                + "InsertProcessName, UpdateProcessName, DeleteProcessName, InsertType, UpdateType, WebAPICanInsert, WebAPICanView, WebAPICanEdit, WebAPICanDelete, WebAPICanViewCollection from sysObject where ObjectName = @ObjectName", name)
                 ?? throw dm.LastException;
             if (obj.Rows.Count == 0)
             {
@@ -97,23 +107,45 @@ namespace OBRIVIA.Objects.Settings
             DeleteProcessName = row["DeleteProcessName"] as string;
             InsertType = (eUpdateType)Convert.ToInt32(row["InsertType"]);
             UpdateType = (eUpdateType)Convert.ToInt32(row["UpdateType"]);
+            WebAPICanInsert = (bool)row["WebAPICanInsert"];
+            WebAPICanView = (bool)row["WebAPICanView"];
+            WebAPICanEdit = (bool)row["WebAPICanEdit"];
+            WebAPICanDelete = (bool)row["WebAPICanDelete"];
+            WebAPICanViewCollection = (bool)row["WebAPICanViewCollection"];
 
-            foreach (DataRow property in dm.DataTable("select PropertyName, DataType from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
+            foreach (DataRow property in dm.DataTable("select PropertyName, DataType, SQLSentence, SQLValueField from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {
-                Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"]) { DataType = (string)property["DataType"] });
+                Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"])
+                {
+                    DataType = (string)property["DataType"],
+                    SQLSentence = property["SQLSentence"] as string,
+                    SQLValueField = property["SQLValueField"] as string
+                });
             }
 
-            foreach (DataRow view in dm.DataTable("select ViewName, SQLSentence, ConnStringId from sysObjectDataView where ObjectName = @ObjectName", name).Rows)
+            foreach (DataRow process in dm.DataTable("select ProcessName from sysObjectProcess where ObjectName = @ObjectName order by MenuOrder", name).Rows)
             {
-                DataViews.Add((string)view["ViewName"], new ObjectDataViewSettings { ViewName = (string)view["ViewName"], SQLSentence = (string)view["SQLSentence"], ConnStringId = view["ConnStringId"] as string ?? ConnStringId });
+                ProcessCollection.Add((string)process["ProcessName"], new ObjectProcess { ProcessName = (string)process["ProcessName"], ObjectName = ObjectName });
+            }
+
+            foreach (DataRow view in dm.DataTable("select ViewName, SQLSentence, ConnStringId, IsDefault, WebApiCanView from sysObjectDataView where ObjectName = @ObjectName", name).Rows)
+            {
+                DataViews.Add((string)view["ViewName"], new ObjectDataViewSettings
+                {
+                    Name = (string)view["ViewName"],
+                    SQLSentence = (string)view["SQLSentence"],
+                    ConnStringId = view["ConnStringId"] as string ?? ConnStringId,
+                    IsDefault = (bool)view["IsDefault"],
+                    WebApiCanView = (bool)view["WebApiCanView"]
+                });
             }
 
             ParentName = dm.GetValue("select ObjectName from sysObject where DefaultChild = @ObjectName", name) as string ?? ObjectName;
             ImagePath = dm.GetValue("select ImagePath from sysObject where ObjectName = @ObjectName", name) as string;
 
-            name.Add("@RoleId", confToken.UserSecurity.RoleId);
+            name.Add("@RoleId", user?.RoleId ?? 0);
             DataTable rights = dm.DataTable("select CanInsert, CanUpdate, CanDelete from sysObjectRight where ObjectName = @ObjectName and RoleId = @RoleId", name);
-            bool admin = confToken.UserSecurity.IsAdministrator, granted = rights.Rows.Count > 0;
+            bool admin = user == null || user.IsAdministrator, granted = rights.Rows.Count > 0;
             CanInsert = admin || granted && (bool)rights.Rows[0]["CanInsert"];
             CanUpdate = admin || granted && (bool)rights.Rows[0]["CanUpdate"];
             CanDelete = admin || granted && (bool)rights.Rows[0]["CanDelete"];
@@ -127,6 +159,11 @@ namespace OBRIVIA.Objects.Settings
     {
         public string Name { get; set; }
         public string DataType { get; set; } = "string";
+        /// <summary>The SQL that gives the property's values to choose from (a drop-down's items), or null.</summary>
+        public string SQLSentence { get; set; }
+        public string _SQlSentence => SQLSentence;
+        /// <summary>The column of SQLSentence's rows that holds the value.</summary>
+        public string SQLValueField { get; set; }
         public bool DetachedFromDB { get; set; }
         /// <summary>The value a parameter takes when none is given.</summary>
         public string DefaultValue { get; set; }
