@@ -246,3 +246,7 @@ insert into sysReportParam (ReportName, ParamName, DefaultValue) values ('itemSh
 insert into sysObjectDataView (ObjectName, ViewName, SQLSentence) values ('sysTestItem', 'doubled', 'select ItemId, Name, Quantity * 2 as Doubled from sysTestItem');
 insert into Aux_ObjectsSilverlightMap (AuxCode, Description, ExecProc) values ('itemsXls', 'items of {Name}', 'doubled');
 insert into Rpt_ExcelExport (Id, Title, EntityType, ConnId, SQLQuery) values ('testItemsXls', 'Items', 'Entity', 'DataConnectionString', 'select ItemId, Name, Quantity from sysTestItem');
+
+-- Sys's tests (tests/SysTests.cs): the Desktop interface's skin and its variables (db/76_skins.sql).
+update config_interfaz set skin = 'testSkin' where interfaz = 'Desktop';
+insert into sysSkinVariable (SkinId, VarName, VarValue) values ('testSkin', 'PrimaryColor', '#00f'), ('testSkin', 'FontSize', '14px');

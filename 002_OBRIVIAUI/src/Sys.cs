@@ -10,6 +10,7 @@ using OBRIVIA.Caching;
 using OBRIVIA.Data;
 using OBRIVIA.Environment;
 using OBRIVIA.Exceptions;
+using OBRIVIA.Filtering;
 using OBRIVIA.Objects.Settings;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Utilities.SQL;
@@ -142,7 +143,7 @@ namespace OBRIVIA.UI
                     }
 
                     OBRIVIA.Caching.MyCache.Clear();
-                    OBRIVIA.Caching.MySession.Clear();
+                    OBRIVIA.Web.MySession.Clear();
 
                     return SQLUtilities.DataTableToList(Result, GlobalVars.ConfToken);
                 }
@@ -346,7 +347,7 @@ namespace OBRIVIA.UI
                     if (Data.ExecuteStored(oc.ax(), NewParamCol))
                     {
                         OBRIVIA.Caching.MyCache.Clear();
-                        OBRIVIA.Caching.MySession.Clear();
+                        OBRIVIA.Web.MySession.Clear();
 
                         return true;
                     }
@@ -511,7 +512,7 @@ namespace OBRIVIA.UI
                 if (GlobalVars.ConfToken.UserSecurity.IsDesigner)
                 {
                     OBRIVIA.Caching.MyCache.Clear();
-                    OBRIVIA.Caching.MySession.Clear();
+                    OBRIVIA.Web.MySession.Clear();
                     Reports.clearSchemas();
                     return true;
                 }

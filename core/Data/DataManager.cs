@@ -23,6 +23,9 @@ namespace OBRIVIA.Data
         public string ConnectString => Connection.ConnString;
         public bool InTrans => transaction != null;
         public bool ParseLinkedServers { get; set; } = true;
+        /// <summary>The marks a name is quoted with in the connection's SQL.</summary>
+        public string OpenQuote => Type == eDBType.postgre ? "\"" : "[";
+        public string CloseQuote => Type == eDBType.postgre ? "\"" : "]";
         /// <summary>The connection's own schema, where its unqualified names resolve.</summary>
         public string InnerSchema => Convert.ToString(GetValue("select schema_name()"));
 
@@ -197,6 +200,23 @@ namespace OBRIVIA.Data
         public DataTable DataTable(string sql, object parameters = null)
         {
             return Try(() => Run(sql, parameters, CommandType.Text, Fill), null);
+        }
+
+        /// <summary>A name quoted: "[name]".</summary>
+        public string QuoteName(string name) => OpenQuote + name + CloseQuote;
+
+        /// <summary>A table's name, quoted and under its schema when it has one: "[schema].[table]". Every connection's names are quoted alike.</summary>
+        public string QuoteName(string tableName, string schema, string connStringId) => (Util.IsBlank(schema) ? "" : QuoteName(schema) + ".") + QuoteName(tableName);
+
+        /// <summary>A table's column, quoted: "[schema].[table].[field]".</summary>
+        public string QuoteName(string tableName, string fieldName, string schema, string connStringId) => QuoteName(tableName, schema, connStringId) + "." + QuoteName(fieldName);
+
+        /// <summary>
+        /// Makes the sentence's linked servers (other servers that a SQL Server reaches by name) those of this connection's server.
+        /// The stand-in database has no linked servers: the sentence stays as it is.
+        /// </summary>
+        public void ProcessLinkedServers(ref string sql)
+        {
         }
 
         /// <summary>Runs the sentence to test it: true, with its result's columns (no rows) in schema; false, with LastException.</summary>

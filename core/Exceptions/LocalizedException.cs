@@ -38,6 +38,12 @@ namespace OBRIVIA.Exceptions
             Severity = SeverityTypes.Error;
         }
 
+        /// <summary>A message whose markers ___1, ___2, ... are replaced by the arguments in order.</summary>
+        public LocalizedException(string message, params object[] args)
+            : this(message, SeverityTypes.Error, args)
+        {
+        }
+
         public LocalizedException(string message, SeverityTypes severity, params object[] args)
             : base(Format(message, args))
         {

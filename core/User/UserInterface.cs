@@ -16,6 +16,8 @@ namespace OBRIVIA.Configuration.Tokens
     {
         public string NavigateId { get; private set; }
         public string MainNavigateId { get; private set; }
+        /// <summary>The skin (theme) of the interface (config_interfaz.skin).</summary>
+        public string Skin { get; private set; }
         public NavigationNodes NavigationNodes { get; private set; } = new NavigationNodes();
         public NavigationNodes MainNavigationNodes { get; private set; } = new NavigationNodes();
 
@@ -23,7 +25,7 @@ namespace OBRIVIA.Configuration.Tokens
         {
             var dm = new DataManager();
             var values = new BaseCollection { { "@Interfaz", InterfaceName }, { "@RoleId", userSecurity.RoleId } };
-            DataTable roots = dm.DataTable("select codigo_nodo, codigo_nodo_principal from config_interfaz where interfaz = @Interfaz", values) ?? throw dm.LastException;
+            DataTable roots = dm.DataTable("select codigo_nodo, codigo_nodo_principal, skin from config_interfaz where interfaz = @Interfaz", values) ?? throw dm.LastException;
             DataTable rows = dm.DataTable("select codigo_nodo, codigo_nodo_padre, nombre, url, sentencia_sql from config_nodos where roleid is null or roleid = @RoleId order by orden", values) ?? throw dm.LastException;
             var nodes = new Dictionary<string, NavigationNode>();
             foreach (DataRow row in rows.Rows)
@@ -47,6 +49,7 @@ namespace OBRIVIA.Configuration.Tokens
             }
             NavigateId = roots.Rows.Count == 0 ? null : (string)roots.Rows[0]["codigo_nodo"];
             MainNavigateId = roots.Rows.Count == 0 ? null : (string)roots.Rows[0]["codigo_nodo_principal"];
+            Skin = roots.Rows.Count == 0 ? null : roots.Rows[0]["skin"] as string;
             NavigationNodes = Tree(nodes, NavigateId);
             MainNavigationNodes = Tree(nodes, MainNavigateId);
             return true;

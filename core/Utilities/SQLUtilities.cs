@@ -186,6 +186,25 @@ namespace OBRIVIA.Utilities.SQL
             return item;
         }
 
+        /// <summary>Each row as a T, each of its properties set from the column of its name (DBNull leaves it unset).</summary>
+        public static List<T> DataTableToTypedList<T>(DataTable table) where T : new()
+        {
+            var items = new List<T>();
+            foreach (DataRow row in table.Rows)
+            {
+                var item = new T();
+                foreach (System.Reflection.PropertyInfo property in typeof(T).GetProperties())
+                {
+                    if (table.Columns.Contains(property.Name) && row[property.Name] != DBNull.Value)
+                    {
+                        property.SetValue(item, Convert.ChangeType(row[property.Name], Nullable.GetUnderlyingType(property.PropertyType) ?? property.PropertyType, CultureInfo.InvariantCulture));
+                    }
+                }
+                items.Add(item);
+            }
+            return items;
+        }
+
         /// <summary>Each row as a collection of its columns; DBNull reads as null.</summary>
         public static List<BaseCollection> DataTableToList(this DataTable table, ConfToken confToken, bool formatted = false)
         {

@@ -23,6 +23,9 @@ namespace OBRIVIA.Web
 
         public static bool IsLoggedIn => ConfToken != null;
 
+        /// <summary>The UI's skins, as the application holds them (changed values are kept until saved).</summary>
+        public static Environment.SkinCollection Skins { get; } = new Environment.SkinCollection();
+
         /// <summary>The application's version (the core's assembly version).</summary>
         public static string VersionStr => typeof(GlobalVars).Assembly.GetName().Version.ToString();
 

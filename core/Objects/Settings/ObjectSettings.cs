@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
+using System.Linq;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
 using OBRIVIA.Exceptions;
@@ -57,6 +58,8 @@ namespace OBRIVIA.Objects.Settings
         public bool WebAPICanEdit { get; }
         public bool WebAPICanDelete { get; }
         public bool WebAPICanViewCollection { get; }
+        /// <summary>The object's relations to the rows of other objects (sysObjectRelation), by related object.</summary>
+        public ObjectRelationsSettingsCollection RelatedObjects { get; } = new ObjectRelationsSettingsCollection();
         /// <summary>The processes of the object's menu (sysObjectProcess), by process name, in menu order.</summary>
         public Dictionary<string, ObjectProcess> ProcessCollection { get; } = new Dictionary<string, ObjectProcess>(StringComparer.OrdinalIgnoreCase);
         /// <summary>The key fields, in key order.</summary>
@@ -68,6 +71,9 @@ namespace OBRIVIA.Objects.Settings
 
         /// <summary>What a select of the view reads from: the view's sentence under the table's name, or the table when the object has no such view.</summary>
         public string ViewSource(string viewName) => DataViews.Contains(viewName) ? "(" + DataViews[viewName].SQLSentence + ") " + TableName : TableName;
+
+        /// <summary>Whether the object is the parent of the other: it has a relation to the other's rows.</summary>
+        public bool AreParents(string objectName) => RelatedObjects.ContainsKey(objectName);
 
         public ObjectSettings(string objectName, ConfToken confToken) : this(objectName, confToken.GetDataManager(confToken.ConnStringId), confToken.UserSecurity) { }
 
@@ -121,6 +127,18 @@ namespace OBRIVIA.Objects.Settings
                     SQLSentence = property["SQLSentence"] as string,
                     SQLValueField = property["SQLValueField"] as string
                 });
+            }
+
+            foreach (DataRow relation in dm.DataTable("select RelationName, RelatedObject, Description, ParentFields, ChildFields from sysObjectRelation where ObjectName = @ObjectName order by MenuOrder", name).Rows)
+            {
+                string[] parentFields = ((string)relation["ParentFields"]).Replace(" ", "").Split(','), childFields = ((string)relation["ChildFields"]).Replace(" ", "").Split(',');
+                RelatedObjects[(string)relation["RelatedObject"]] = new ObjectRelationSettings
+                {
+                    RelationName = (string)relation["RelationName"],
+                    ObjectName = (string)relation["RelatedObject"],
+                    Description = relation["Description"] as string,
+                    Relation = string.Join("|", parentFields.Select((field, i) => field + "=" + childFields[i]))
+                };
             }
 
             foreach (DataRow process in dm.DataTable("select ProcessName from sysObjectProcess where ObjectName = @ObjectName order by MenuOrder", name).Rows)
