@@ -14,6 +14,7 @@ namespace OBRIVIA.WebStart
         protected void Application_Start(object sender, EventArgs e)
         {
             RuntimeHelpers.RunClassConstructor(typeof(Config).TypeHandle);
+            System.IO.Directory.CreateDirectory(Config.AppSettings["ImagesPath"].Value);
             ServiceProvider.Provider.AddService(typeof(ICurrent), new Current());
             ServiceProvider.Provider.AddService(typeof(ISignalRProvider), new InMemorySignalRProvider());
             JobScheduler.AsyncHelper.Sync(() => JobScheduler.Start(new DataManager("CORE")));

@@ -42,3 +42,32 @@ update sysUser set Reference = '1' where UserName = 'admin';
 
 insert into Ahora_Sesion (IdEmpresa, IdDepartamento, IdDelegacion, IdEmpleado)
 select 0, 0, 0, 1 where not exists (select 1 from Ahora_Sesion);
+
+-- The opportunity's form (db/73_forms.sql): its title, properties, lists, defaults and dependencies, and its
+-- form-logic process, which locks the client of an opportunity that exists and shows the reason of one won or lost.
+update sysObject set Description = 'Opportunity {IdOportunidad}: {Descrip}', LoadProcessName = 'crm_oportunidad_form_load' where ObjectName = 'crm_Oportunidad';
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder, Label, DefaultValue, ControlType, IsRequired, Locked, Hide, SQLSentence, ConnStringId) values
+    ('crm_Oportunidad', 'IdOportunidad', 'System.Int32', 0, 'Id', null, 'textbox', false, true, false, null, null),
+    ('crm_Oportunidad', 'IdCliente', 'System.String', 1, 'Client', null, 'dropdown', true, false, false, 'select IdCliente as Value, Cliente as Text from Clientes_Datos order by Cliente', 'DataConnectionString'),
+    ('crm_Oportunidad', 'Descrip', 'System.String', 2, 'Description', null, 'textbox', true, false, false, null, null),
+    ('crm_Oportunidad', 'IdEstado', 'System.Int32', 3, 'State', '0', 'dropdown', false, false, false, 'select 0 as Value, ''Open'' as Text union all select 1, ''Won'' union all select 2, ''Lost''', 'DataConnectionString'),
+    ('crm_Oportunidad', 'MotivoEstado', 'System.String', 4, 'Reason', null, 'textarea', false, false, true, null, null),
+    ('crm_Oportunidad', 'ImporteProbable', 'System.Decimal', 5, 'Probable amount', null, 'textbox', false, false, false, null, null),
+    ('crm_Oportunidad', 'ImporteMejor', 'System.Decimal', 6, 'Best amount', null, 'textbox', false, false, false, null, null),
+    ('crm_Oportunidad', 'FechaEstamadCierre', 'System.DateTime', 7, 'Estimated close', '@today', 'date', false, false, false, null, null),
+    ('crm_Oportunidad', 'AssignadoaId', 'System.Int32', 8, 'Assigned to', '{Reference}', 'dropdown', false, false, false, 'select IdEmpleado as Value, Nombre as Text from Empleados_Datos', 'DataConnectionString');
+insert into sysObjectPropertyDependency (ObjectName, PropertyName, DependantPropertyName, VisibleValues, RequiredValues, NotRequiredValues, SQLValue) values
+    ('crm_Oportunidad', 'IdEstado', 'MotivoEstado', '1|2', '2', '0|1', null),
+    ('crm_Oportunidad', 'ImporteProbable', 'ImporteMejor', null, null, null, 'select {ImporteProbable} * 1.2');
+insert into sysProcess (ProcessName, ProcessType, ProcedureName, ProcessDescrip) values ('crm_oportunidad_form_load', 1, 'crm_oportunidad_form_load', 'Opportunity form')
+on conflict (ProcessName) do update set ProcessType = excluded.ProcessType, ProcedureName = excluded.ProcedureName;
+create or replace function crm_oportunidad_form_load(xml text, contextvars text)
+returns table (PropertyName text, changeEnabled boolean, newEnabled boolean, changeVisibility boolean, newVisibility boolean) language sql as $$
+    with form as (
+        select (xpath('/xml/property[@name="IdOportunidad"]/@value', xml::xml))[1]::text as id,
+               (xpath('/xml/property[@name="IdEstado"]/@value', xml::xml))[1]::text as state
+    )
+    select 'IdCliente', true, coalesce(id, '') = '', false, false from form
+    union all
+    select 'MotivoEstado', false, false, true, coalesce(state, '0') in ('1', '2') from form
+$$;

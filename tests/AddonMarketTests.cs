@@ -53,7 +53,7 @@ namespace OBRIVIA.Tests
 
                 Assert.IsTrue(AddonMarket.DownloadAddon("testMarket", "mktCrm", "1.1"));
 
-                CollectionAssert.AreEqual(new byte[] { 80, 75, 5, 6 }, File.ReadAllBytes(GlobalVars.ConfToken.MapPath("App_Data/Addons/mktCrm-1.1.zip")));
+                CollectionAssert.AreEqual(new byte[] { 80, 75, 5, 6 }, System.IO.File.ReadAllBytes(GlobalVars.ConfToken.MapPath("App_Data/Addons/mktCrm-1.1.zip")));
             }
         }
 

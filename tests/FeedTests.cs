@@ -26,7 +26,7 @@ namespace OBRIVIA.Tests
         public void SQLFeedTransformsTheFilteredRowsWithItsParams()
         {
             Session.LogIn("admin");
-            File.WriteAllText(GlobalVars.ConfToken.MapPath("~/testFeed.xsl"), "<xsl:stylesheet version=\"1.0\" xmlns:xsl=\"http://www.w3.org/1999/XSL/Transform\"><xsl:output method=\"text\"/><xsl:param name=\"Label\"/>"
+            System.IO.File.WriteAllText(GlobalVars.ConfToken.MapPath("~/testFeed.xsl"), "<xsl:stylesheet version=\"1.0\" xmlns:xsl=\"http://www.w3.org/1999/XSL/Transform\"><xsl:output method=\"text\"/><xsl:param name=\"Label\"/>"
                 + "<xsl:template match=\"/\"><xsl:value-of select=\"$Label\"/>:<xsl:for-each select=\"/*/*\"><xsl:text> </xsl:text><xsl:value-of select=\"*[1]\"/></xsl:for-each></xsl:template></xsl:stylesheet>");
 
             var feed = SQLFeed.GetHTML(null, null, "testSqlFeed", null);

@@ -81,7 +81,7 @@ namespace OBRIVIA.UI
                                             Directory.CreateDirectory(GlobalVars.ConfToken.MapPath(rootpath));
                                         }
                                         var newfilename = FileName;
-                                        while (File.Exists(GlobalVars.ConfToken.MapPath(rootpath + newfilename)))
+                                        while (System.IO.File.Exists(GlobalVars.ConfToken.MapPath(rootpath + newfilename)))
                                         {
                                             attempt++;
                                             newfilename = FileName.Substring(0, FileName.LastIndexOf(".")) + "_" + attempt.ToString() + FileName.Substring(FileName.LastIndexOf(".")).ToLower();
@@ -94,7 +94,7 @@ namespace OBRIVIA.UI
                                             Directory.CreateDirectory(GlobalVars.ConfToken.MapImagePath(rootpath));
                                         }
                                         var newimgfilename = FileName;
-                                        while (File.Exists(GlobalVars.ConfToken.MapImagePath(rootpath + newimgfilename)))
+                                        while (System.IO.File.Exists(GlobalVars.ConfToken.MapImagePath(rootpath + newimgfilename)))
                                         {
                                             attempt++;
                                             newimgfilename = FileName.Substring(0, FileName.LastIndexOf(".")) + "_" + attempt.ToString() + FileName.Substring(FileName.LastIndexOf(".")).ToLower();
@@ -108,7 +108,7 @@ namespace OBRIVIA.UI
                                             Directory.CreateDirectory(GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(rootpath));
                                         }
                                         var newfilename2 = FileName;
-                                        while (File.Exists(GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(rootpath) + newfilename2))
+                                        while (System.IO.File.Exists(GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(rootpath) + newfilename2))
                                         {
                                             attempt++;
                                             newfilename2 = FileName.Substring(0, FileName.LastIndexOf(".")) + "_" + attempt.ToString() + FileName.Substring(FileName.LastIndexOf(".")).ToLower();
@@ -133,21 +133,21 @@ namespace OBRIVIA.UI
                         switch (conf.RootPathType)
                         {
                             case "virtualResourcesPath":
-                                File.WriteAllBytes(GlobalVars.ConfToken.MapPath(ret.Value), Image);
+                                System.IO.File.WriteAllBytes(GlobalVars.ConfToken.MapPath(ret.Value), Image);
                                 ret.Text = ret.Value;
                                 break;
                             case "virtualImagesPath":
-                                File.WriteAllBytes(GlobalVars.ConfToken.MapImagePath(ret.Value), Image);
+                                System.IO.File.WriteAllBytes(GlobalVars.ConfToken.MapImagePath(ret.Value), Image);
                                 var xd = new Download { Path = GlobalVars.ConfToken.MapImagePath(ret.Value), DeleteAfterDownload = false, ExpiredDate = DateTime.Now.AddHours(1) };
                                 ret.Text = xd.GetLink(false, null);
                                 break;
                             case "physicalResourcesPath":
-                                File.WriteAllBytes(GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(rootpath) + ret.Value, Image);
+                                System.IO.File.WriteAllBytes(GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(rootpath) + ret.Value, Image);
                                 var xdd = new Download { Path = GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(rootpath) + ret.Value, DeleteAfterDownload = false, ExpiredDate = DateTime.Now.AddHours(1) };
                                 ret.Text = xdd.GetLink(false, null);
                                 break;
                             case "physicalResourcesPathRelative":
-                                File.WriteAllBytes(ret.Value, Image);
+                                System.IO.File.WriteAllBytes(ret.Value, Image);
                                 var xddd = new Download { Path = ret.Value, DeleteAfterDownload = false, ExpiredDate = DateTime.Now.AddHours(1) };
                                 ret.Text = xddd.GetLink(false, null);
                                 break;

@@ -4,12 +4,14 @@ using OBRIVIA.Web;
 using System.Collections.Generic;
 using OBRIVIA.Environment;
 using System.Collections;
-using OBRIVIA.UI.Security;
+using static OBRIVIA.UI.Security;
 using System.Security.Principal;
 using OBRIVIA.Utilities;
 using OBRIVIA.Processing;
 using static OBRIVIA.Processing.ProcessManager;
 using OBRIVIA.Utilities.General;
+using General = OBRIVIA.Utilities.General;
+using OBRIVIA.Exceptions;
 using OBRIVIA.Objects.Settings;
 using OBRIVIA.Data;
 using System.Linq;
@@ -131,7 +133,7 @@ namespace OBRIVIA.UI
 					foreach (BasicProperty objProp in Ret.Template.Data.Values)
 						globals.Add(objProp.Name, objProp.Value);
 
-                    action = Edit.RunFormAction(GlobalVars.ConfToken.ObjectsConfiguration[Ret.ObjectName].LoadProcessName, new FormSender
+                    action = Edit.ProcessDependencies(GlobalVars.ConfToken.ObjectsConfiguration[Ret.ObjectName].LoadProcessName, new FormSender
 					{
 						Entity = EntBase,
 						FormValues = globals,

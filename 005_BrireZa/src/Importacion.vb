@@ -183,7 +183,7 @@ Public Class Importacion
             ' The uploaded file is removed on every exit, including success. An error here sets
             ' Success to False even after a successful load.
             Try
-                If File.Exists(pahAux) Then File.Delete(pahAux)
+                If IO.File.Exists(pahAux) Then IO.File.Delete(pahAux)
                 im.undoImpersonation()
             Catch ex As Exception
                 Ret.Success = False

@@ -22,6 +22,10 @@ namespace OBRIVIA.Data
         public string ConnectString => Connection.ConnString;
         public bool InTrans => transaction != null;
         public bool ParseLinkedServers { get; set; } = true;
+        /// <summary>The prefix of a parameter's name in SQL.</summary>
+        public string ParameterNamePrefix => "@";
+        /// <summary>Makes the provider's own parameters.</summary>
+        public DataManager _connector => this;
 
         private readonly bool useContext;
         private DbProviderFactory factory;
@@ -194,6 +198,39 @@ namespace OBRIVIA.Data
         public DataTable DataTable(string sql, object parameters = null)
         {
             return Try(() => Run(sql, parameters, CommandType.Text, Fill), null);
+        }
+
+        /// <summary>A page of the rows (pages counted from 1; 0 also reads the first) of rows rows each.</summary>
+        public DataTable DataTable(string sql, int page, int rows, List<DbParameter> parameters)
+        {
+            DataTable table = DataTable(sql, parameters);
+            if (table == null)
+            {
+                return null;
+            }
+            DataTable paged = table.Clone();
+            for (int i = (Math.Max(page, 1) - 1) * rows; i < table.Rows.Count && i < Math.Max(page, 1) * rows; i++)
+            {
+                paged.ImportRow(table.Rows[i]);
+            }
+            return paged;
+        }
+
+        /// <summary>A parameter of the connection's provider.</summary>
+        public DbParameter GetDbParameter(string name, DbType type, int size)
+        {
+            DbParameter parameter = Config.GetFactory(Connection.ProviderName).CreateParameter();
+            parameter.ParameterName = name;
+            parameter.DbType = type;
+            parameter.Size = size;
+            return parameter;
+        }
+
+        /// <summary>Adds the column to its table.</summary>
+        public bool AddColumnToTable(FieldSettings field)
+        {
+            string table = (Util.IsBlank(field.Schema) ? "" : field.Schema + ".") + field.TableName;
+            return ExecuteSql("alter table " + table + " add " + field.FieldName + " " + field.SqlType() + (field.AllowNull ? " null" : " not null"));
         }
 
         public DataSet DataSet(string sql, object parameters = null)

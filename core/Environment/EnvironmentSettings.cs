@@ -18,7 +18,11 @@ namespace OBRIVIA.Environment
         public EnvironmentSettings(ConfToken confToken)
         {
             this.confToken = confToken;
+            DefaultTemplates = new DefaultTemplateCollection(confToken);
         }
+
+        /// <summary>The system's templates by name (sysDefaultTemplate).</summary>
+        public DefaultTemplateCollection DefaultTemplates { get; }
 
         /// <summary>A copy of the module's definition, which the caller may change.</summary>
         public ModuleDefinition GetModule(string moduleName, KeyValuePairs[] defaults = null)

@@ -34,6 +34,10 @@ namespace OBRIVIA.Environment
         public string TransformFilePath { get; }
         /// <summary>XSLT parameters: "name=value name=value".</summary>
         public string Params { get; }
+        /// <summary>The template the module's form shows, or empty for the object's own.</summary>
+        public string TemplateId { get; }
+        /// <summary>Whether the module's form shows who else is viewing the row.</summary>
+        public bool ModuleViewers { get; }
 
         public ModuleDefinition(DataRow module, DataTable pageFilters, ConfToken confToken)
         {
@@ -55,6 +59,8 @@ namespace OBRIVIA.Environment
             Path = Util.ObjectToStr(module["Path"]);
             TransformFilePath = Util.ObjectToStr(module["TransformFilePath"]);
             Params = Util.ObjectToStr(module["Params"]);
+            TemplateId = Util.ObjectToStr(module["TemplateId"]);
+            ModuleViewers = (bool)module["ModuleViewers"];
             if (!Util.IsBlank(module["ToolbarId"]))
             {
                 Toolbar = new ModuleToolbar((string)module["ToolbarId"], confToken.ConfConnString, confToken.ConfDBType, confToken.UserSecurity);

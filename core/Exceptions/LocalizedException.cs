@@ -33,6 +33,18 @@ namespace OBRIVIA.Exceptions
             Severity = SeverityTypes.Error;
         }
 
+        public LocalizedException(string message, string[] args)
+            : base(Format(message, args))
+        {
+            Severity = SeverityTypes.Error;
+        }
+
+        public LocalizedException(Exception inner, SeverityTypes severity, params object[] args)
+            : base(inner.Message, inner)
+        {
+            Severity = severity;
+        }
+
         public LocalizedException(string message, SeverityTypes severity, params object[] args)
             : base(Format(message, args))
         {

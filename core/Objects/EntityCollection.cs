@@ -51,8 +51,8 @@ namespace OBRIVIA.Objects
             }
         }
 
-        /// <summary>The collection's rows that addWhere also selects: page (from 0) of pageSize rows. The callers in the build configure no view.</summary>
-        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere)
+        /// <summary>The collection's rows that addWhere also selects: page (from 0) of pageSize rows. The callers in the build configure no view, order or value.</summary>
+        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy = null, object value = null)
         {
             DataTable table = EntityObject.Select(this, Util.IsBlank(Where) ? addWhere : Util.IsBlank(addWhere) ? Where : "(" + Where + ") and (" + addWhere + ")");
             DataTable rows = table.Clone();

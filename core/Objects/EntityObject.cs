@@ -179,6 +179,122 @@ namespace OBRIVIA.Objects
             return buttons;
         }
 
+        /// <summary>The collection object whose rows this object stands for, or the object itself.</summary>
+        public string ParentName => Configuration.ParentName;
+
+        /// <summary>The row's title: the object's Description with the row's values, or the object's name.</summary>
+        public string Description => Util.IsBlank(Configuration.Description) ? ObjectName : ParseString(Configuration.Description);
+
+        /// <summary>
+        /// The object's properties, each a copy the caller may change: those configured (sysObjectProperty),
+        /// then the table's other columns, without a definition.
+        /// </summary>
+        public ObjectPropertyCollection Properties()
+        {
+            var properties = new ObjectPropertyCollection();
+            foreach (ObjectProperty configured in Configuration.Properties.Values)
+            {
+                var property = new ObjectProperty();
+                property.CloneFrom(configured);
+                properties.Add(property);
+            }
+            foreach (DataColumn column in Row.Table.Columns)
+            {
+                if (!properties.Contains(column.ColumnName))
+                {
+                    properties.Add(new ObjectProperty(column.ColumnName) { ObjectName = ObjectName, DataType = column.DataType.FullName });
+                }
+            }
+            return properties;
+        }
+
+        /// <summary>A default value's value: @today and @now give the date, {Column} and the user's variables are replaced.</summary>
+        public object ParseDefaultValues(string value)
+        {
+            switch (value.Trim().ToLowerInvariant())
+            {
+                case "@today": return DateTime.Today;
+                case "@now": return DateTime.Now;
+                default: return ParseString(value);
+            }
+        }
+
+        public string Parsevalue(string value) => Convert.ToString(ParseDefaultValues(value), CultureInfo.InvariantCulture);
+
+        /// <summary>
+        /// The row's values by property (only propertyName's when given), each with its text; a new row shows
+        /// each property's default value. The callers in the build ask for no formatted texts.
+        /// </summary>
+        public BasicPropertyCollection BasicProperties(string propertyName, bool formatted)
+        {
+            var values = new BasicPropertyCollection();
+            foreach (ObjectProperty property in Properties().Values)
+            {
+                if (!Util.IsBlank(propertyName) && !property.Name.Equals(propertyName, StringComparison.OrdinalIgnoreCase))
+                {
+                    continue;
+                }
+                object value = Row.Table.Columns.Contains(property.Name) ? Row[property.Name] : DBNull.Value;
+                if (IsNew && value == DBNull.Value && !Util.IsBlank(property.DefaultValue))
+                {
+                    value = ParseDefaultValues(property.DefaultValue);
+                }
+                values.Add(property.Name, new BasicProperty { Name = property.Name, Value = value, Text = value });
+            }
+            return values;
+        }
+
+        /// <summary>The object's templates of that mode ("eo" a form, "view"), by id: their descriptions.</summary>
+        public BaseCollection GetBasicTemplateList(string mode)
+        {
+            var list = new BaseCollection();
+            foreach (DataRow row in Templates(mode, null).Rows)
+            {
+                list.Add((string)row["TemplateId"], Util.ObjectToStr(row["Description"]));
+            }
+            return list;
+        }
+
+        /// <summary>The object's default template of that mode, or the system's.</summary>
+        public Template GetTemplateType(string mode, KeyValuePairs[] defaults)
+        {
+            DataRow row = Templates(mode, null).Select("IsDefault = true").FirstOrDefault();
+            return row == null ? GetDefaultTemplate(mode) : ToTemplate(row);
+        }
+
+        /// <summary>The system's template of that mode, with the row's values.</summary>
+        public Template GetDefaultTemplate(string mode)
+        {
+            DefaultTemplate template = ConfToken.EnvironmentSettings.DefaultTemplates[mode];
+            return new Template
+            {
+                Id = mode, ObjectName = ObjectName, TemplateType = template.TemplateType, Header = template.Header, Body = template.Body, Footer = template.Footer,
+                Description = template.Description, Data = BasicProperties(string.Empty, false)
+            };
+        }
+
+        /// <summary>The object's template of that id, with the row's values.</summary>
+        public Template GetTemplate(string templateId, KeyValuePairs[] defaults)
+        {
+            DataRow row = Templates(null, templateId).Rows.Cast<DataRow>().FirstOrDefault()
+                ?? throw new LocalizedException("Template " + templateId + " of " + ObjectName + " is not configured.");
+            return ToTemplate(row);
+        }
+
+        private DataTable Templates(string mode, string templateId)
+        {
+            DataManager dm = ConfToken.GetDataManager(ConfToken.ConnStringId);
+            return dm.DataTable("select * from sysObjectTemplate where ObjectName = @ObjectName and (Mode = @Mode or TemplateId = @TemplateId) order by TemplateId",
+                new BaseCollection { { "@ObjectName", ObjectName }, { "@Mode", mode ?? "" }, { "@TemplateId", templateId ?? "" } }) ?? throw dm.LastException;
+        }
+
+        private Template ToTemplate(DataRow row)
+        {
+            var template = new Template { Id = (string)row["TemplateId"], ObjectName = ObjectName, Data = BasicProperties(string.Empty, false) };
+            ObjectProperty.Fill(template, row);
+            return template;
+        }
+
         /// <summary>The rows of each object related to this row (sysObjectRelation), by relation name.</summary>
         public Dictionary<string, EntityCollection> RelatedObjects() => Relations(false);
 

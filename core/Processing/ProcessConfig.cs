@@ -32,6 +32,12 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>The process that follows this one in its chain, or null.</summary>
         public string NextProcessName { get; }
         public ProcessParamCollection Params { get; } = new ProcessParamCollection();
+        public string ProcessDescrip { get; }
+        /// <summary>The form-logic process run when the process's parameters form opens.</summary>
+        public string LoadProcessName { get; }
+        public string RunButtonText { get; }
+        public string RunButtonIconName { get; }
+        public string JSforParams { get; }
 
         public ProcessConfig(string processName) : this(processName, GlobalVars.ConfToken) { }
 
@@ -55,6 +61,11 @@ namespace OBRIVIA.Objects.Settings
             SyrovoParams = (bool)row["SyrovoParams"];
             WebApiCanView = (bool)row["WebApiCanView"];
             NextProcessName = row["NextProcessName"] as string;
+            ProcessDescrip = row["ProcessDescrip"] as string;
+            LoadProcessName = row["LoadProcessName"] as string;
+            RunButtonText = row["RunButtonText"] as string;
+            RunButtonIconName = row["RunButtonIconName"] as string;
+            JSforParams = row["JSforParams"] as string;
             foreach (DataRow param in dm.DataTable("select ParamName, DataType, DetachedFromDB from sysProcessParam where ProcessName = @ProcessName order by PropertyOrder", name).Rows)
             {
                 Params.Add((string)param["ParamName"], new ProcessParam((string)param["ParamName"]) { DataType = (string)param["DataType"], DetachedFromDB = (bool)param["DetachedFromDB"] });

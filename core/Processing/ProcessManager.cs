@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Data;
 using System.Globalization;
 using System.Linq;
@@ -162,6 +163,13 @@ namespace OBRIVIA.Processing
             return true;
         }
 
+        /// <summary>Records an action done outside a process (e.g. a designer's change) in sysActionLog.</summary>
+        public static void LogExternalAction(ConfToken confToken, DateTime startTime, DateTime endTime, string source, string action, string level, string message)
+        {
+            confToken.GetDataManager(confToken.ConnStringId).ExecuteSql("insert into sysActionLog (UserName, StartTime, EndTime, Source, Action, LogLevel, Message) values (@UserName, @StartTime, @EndTime, @Source, @Action, @LogLevel, @Message)",
+                new BaseCollection { { "@UserName", confToken.UserSecurity.UserName }, { "@StartTime", startTime }, { "@EndTime", endTime }, { "@Source", source }, { "@Action", action }, { "@LogLevel", level }, { "@Message", message } });
+        }
+
         /// <summary>What a process gives back: success, messages, script for the page and data.</summary>
         public class ProcessHelper
         {
@@ -179,6 +187,8 @@ namespace OBRIVIA.Processing
         public class FormSender
         {
             public EntityObject Entity { get; set; }
+            public EntityCollection Collection { get; set; }
+            public KeyValuePairs[] Defaults { get; set; }
             public string ObjectName { get; set; }
             public string ProcessName { get; set; }
             public string ReportName { get; set; }
@@ -207,6 +217,12 @@ namespace OBRIVIA.Processing
             public string newLabel { get; set; }
             public bool changeSQL { get; set; }
             public string newSQL { get; set; }
+            public List<BaseCollection> newSqlItems { get; set; }
+            public bool changeCustomProperty { get; set; }
+            public ObjectProperty newCustomProperty { get; set; }
+            /// <summary>Whether the browser re-evaluates the dependencies of the changed property.</summary>
+            public bool cascadeDependencies { get; set; }
+            public List<DependencyError> dependencyErrors { get; set; } = new List<DependencyError>();
         }
     }
 }

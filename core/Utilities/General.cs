@@ -105,6 +105,34 @@ namespace OBRIVIA.Utilities.General
             return ex.Message + (ex.InnerException == null ? "" : System.Environment.NewLine + "---------" + System.Environment.NewLine + ReadInnerExceptions(ex.InnerException));
         }
 
+        /// <summary>The pairs as a collection (a name given twice is an error); null gives an empty one.</summary>
+        public static BaseCollection KeyValuePairsToCollection(KeyValuePairs[] pairs)
+        {
+            var collection = new BaseCollection();
+            foreach (KeyValuePairs pair in pairs ?? new KeyValuePairs[0])
+            {
+                collection.Add(pair.Key, pair.Value);
+            }
+            return collection;
+        }
+
+        /// <summary>The pairs as a collection, the last value of a name given twice kept.</summary>
+        public static BaseCollection KeyValuePairsToUniqueKeyCollection(KeyValuePairs[] pairs)
+        {
+            var collection = new BaseCollection();
+            foreach (KeyValuePairs pair in pairs ?? new KeyValuePairs[0])
+            {
+                collection[pair.Key] = pair.Value;
+            }
+            return collection;
+        }
+
+        /// <summary>The text with each {Name} of the values replaced by its value.</summary>
+        public static string ParseString(string text, BaseCollection values)
+        {
+            return System.Text.RegularExpressions.Regex.Replace(text, @"\{(\w+)\}", m => values.TryGetValue(m.Groups[1].Value, out object value) ? ObjectToStr(value) : m.Value);
+        }
+
         /// <summary>Appends a dated line to the file at path.</summary>
         public static void LogError(string message, string path)
         {

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
+using System.Globalization;
 using System.Text.RegularExpressions;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Utilities.General;
@@ -68,6 +69,52 @@ namespace OBRIVIA.Utilities.SQL
             return (sql.Substring(0, wherePos) + " " + (parenthesize ? "(" + condition + ")" : condition) + " and " + filter + " " + sql.Substring(endPos)).TrimEnd();
         }
 
+        /// <summary>Each item as a row of its public properties, for a table-valued parameter.</summary>
+        public static DataTable ArrayToDatatable<T>(this T[] items)
+        {
+            var table = new DataTable();
+            var properties = typeof(T).GetProperties();
+            foreach (var property in properties)
+            {
+                table.Columns.Add(property.Name, Nullable.GetUnderlyingType(property.PropertyType) ?? property.PropertyType);
+            }
+            foreach (T item in items)
+            {
+                table.Rows.Add(Array.ConvertAll(properties, property => property.GetValue(item) ?? DBNull.Value));
+            }
+            return table;
+        }
+
+        /// <summary>
+        /// The value as the .NET type named (e.g. system.int32; blank gives DBNull); quoted, as a SQL literal
+        /// (texts, dates and ids in quotes).
+        /// </summary>
+        public static object ParseSQLValue(object value, string dataType, bool quoted = false)
+        {
+            if (Util.IsBlank(value))
+            {
+                return quoted ? (object)"null" : DBNull.Value;
+            }
+            Type type = Type.GetType(dataType, false, true) ?? typeof(string);
+            object typed = type == typeof(Guid) ? Guid.Parse(value.ToString())
+                : type == typeof(TimeSpan) ? TimeSpan.Parse(value.ToString(), CultureInfo.InvariantCulture)
+                : type == typeof(bool) ? Util.StrToBool(value)
+                : Convert.ChangeType(value, type, CultureInfo.InvariantCulture);
+            if (!quoted)
+            {
+                return typed;
+            }
+            switch (typed)
+            {
+                case bool flag: return flag ? "1" : "0";
+                case DateTime date: return "'" + date.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
+                case string _:
+                case Guid _:
+                case TimeSpan _: return "'" + typed.ToString().Replace("'", "''") + "'";
+                default: return Convert.ToString(typed, CultureInfo.InvariantCulture);
+            }
+        }
+
         private static readonly Regex Clause = new Regex(@"\G(where|group\s+by|having|order\s+by)\b", RegexOptions.IgnoreCase);
 
         /// <summary>A row as a collection of its columns; DBNull reads as null.</summary>
@@ -82,7 +129,7 @@ namespace OBRIVIA.Utilities.SQL
         }
 
         /// <summary>Each row as a collection of its columns; DBNull reads as null.</summary>
-        public static List<BaseCollection> DataTableToList(this DataTable table, ConfToken confToken)
+        public static List<BaseCollection> DataTableToList(this DataTable table, ConfToken confToken = null)
         {
             var rows = new List<BaseCollection>();
             foreach (DataRow row in table.Rows)

@@ -17,6 +17,9 @@ namespace OBRIVIA.Web
 
         public static bool IsLoggedIn => ConfToken != null;
 
+        /// <summary>The name of the connection to the configuration shared by all (the designer's changes go there).</summary>
+        public static string CommonConfigDatabaseId => ConnStringConfig;
+
         /// <summary>The application's base URL (ending in /) in a request, else empty.</summary>
         public static string GetPath()
         {

@@ -62,6 +62,20 @@ namespace OBRIVIA.Configuration.Tokens
             return System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, path.TrimStart('~', '/', '\\').Replace('\\', System.IO.Path.DirectorySeparatorChar));
         }
 
+        /// <summary>The file path of a path in the images folder (setting ImagesPath: a folder, or one under the application's "~/...").</summary>
+        public string MapImagePath(string path)
+        {
+            string root = Config.AppSettings["ImagesPath"].Value;
+            root = root.StartsWith("~") ? MapPath(root) : root;
+            return System.IO.Path.Combine(root, path.TrimStart('~', '/', '\\').Replace('\\', System.IO.Path.DirectorySeparatorChar));
+        }
+
+        /// <summary>The image an image property shows when it has none (setting EmptyImage).</summary>
+        public string EmptyImg => Config.AppSettings["EmptyImage"].Value;
+
+        /// <summary>The configuration database's connection.</summary>
+        public UserConnection Connection() => UserSecurity.ConnectionStrings[ConnStringId];
+
         /// <summary>The file path of a path in the application's public documents folder.</summary>
         public string MapDocumentPath(string path) => MapPath("~/Documents/" + path.TrimStart('~', '/', '\\'));
 

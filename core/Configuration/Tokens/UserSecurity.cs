@@ -57,10 +57,52 @@ namespace OBRIVIA.Configuration.Tokens
             return true;
         }
 
+        /// <summary>The user's variables as XML, for stored procedures: &lt;vars&gt;&lt;var name="UserId" value="..."/&gt;...&lt;/vars&gt;.</summary>
+        public string ContextVarsToXML()
+        {
+            var vars = new System.Xml.Linq.XElement("vars");
+            foreach (var pair in Vars())
+            {
+                vars.Add(new System.Xml.Linq.XElement("var", new System.Xml.Linq.XAttribute("name", pair.Key), new System.Xml.Linq.XAttribute("value", Convert.ToString(pair.Value))));
+            }
+            return vars.ToString(System.Xml.Linq.SaveOptions.DisableFormatting);
+        }
+
+        /// <summary>The SQL filter of the object's rows that the user sees: all for an administrator, none without rights, else the role's VisibleFilter.</summary>
+        public string GetCollectionVisibleFilter(string objectName)
+        {
+            if (IsAdministrator)
+            {
+                return "1 = 1";
+            }
+            if (!ObjectSecurity.TryGetValue(objectName, out Objects.Security.UserObjectSecurity security) || !security._Visible)
+            {
+                return "1 = 0";
+            }
+            return Util.IsBlank(security._VisibleFilter) ? "1 = 1" : ParseDefaultVars(security._VisibleFilter);
+        }
+
+        /// <summary>Whether the user sees the object's row that where selects (a new row: whether the user sees the object).</summary>
+        public bool CanViewObject(Objects.Settings.ObjectSettings settings, string where, DataManager dm)
+        {
+            if (!settings.CanView)
+            {
+                return false;
+            }
+            if (IsAdministrator || Util.IsBlank(where))
+            {
+                return true;
+            }
+            object count = dm.GetValue("select count(*) from " + settings.TableName + " where (" + where + ") and (" + GetCollectionVisibleFilter(settings.ObjectName) + ")");
+            return Convert.ToInt32(count ?? throw dm.LastException) > 0;
+        }
+
+        private BaseCollection Vars() => new BaseCollection { { "UserId", UserId }, { "UserName", UserName }, { "Email", Email }, { "Reference", Reference }, { "RoleId", RoleId }, { "RoleName", RoleName } };
+
         /// <summary>The text with each {UserId}, {UserName}, {Email}, {Reference}, {RoleId} and {RoleName} (or @#UserId#@, ...) replaced by the user's value; \{ escapes a brace.</summary>
         public string ParseDefaultVars(string text)
         {
-            var vars = new BaseCollection { { "UserId", UserId }, { "UserName", UserName }, { "Email", Email }, { "Reference", Reference }, { "RoleId", RoleId }, { "RoleName", RoleName } };
+            var vars = Vars();
             return System.Text.RegularExpressions.Regex.Replace(text, @"(?<!\\)\{(\w+)\}|@#(\w+)#@", m => vars.TryGetValue(m.Groups[1].Value + m.Groups[2].Value, out object value) ? Convert.ToString(value) : m.Value);
         }
     }
@@ -83,5 +125,7 @@ namespace OBRIVIA.Configuration.Tokens
     public partial class UserInterface
     {
         public string InterfaceName { get; set; }
+        /// <summary>The rows a list (combo) shows per page.</summary>
+        public int DefaultDropDownRows { get; set; } = 20;
     }
 }

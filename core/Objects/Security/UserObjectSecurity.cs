@@ -11,6 +11,11 @@ namespace OBRIVIA.Objects.Security
     public class UserObjectSecurity
     {
         public bool _CanUpdate;
+        public bool _CanInsert;
+        /// <summary>Whether the role sees the object's rows (it has a rights row).</summary>
+        public bool _Visible;
+        /// <summary>The SQL filter of the rows the role sees, with the user's variables; empty for all.</summary>
+        public string _VisibleFilter;
     }
 
     /// <summary>The user's rights by object name: the objects that have a sysObjectRight row for the user's role.</summary>
@@ -19,11 +24,11 @@ namespace OBRIVIA.Objects.Security
     {
         public UserObjectSecurityCollection(DataManager dm, int roleId) : base(StringComparer.OrdinalIgnoreCase)
         {
-            DataTable rights = dm.DataTable("select ObjectName, CanUpdate from sysObjectRight where RoleId = @RoleId", new BaseCollection { { "@RoleId", roleId } })
+            DataTable rights = dm.DataTable("select ObjectName, CanUpdate, CanInsert, VisibleFilter from sysObjectRight where RoleId = @RoleId", new BaseCollection { { "@RoleId", roleId } })
                 ?? throw dm.LastException;
             foreach (DataRow row in rights.Rows)
             {
-                this[(string)row["ObjectName"]] = new UserObjectSecurity { _CanUpdate = (bool)row["CanUpdate"] };
+                this[(string)row["ObjectName"]] = new UserObjectSecurity { _CanUpdate = (bool)row["CanUpdate"], _CanInsert = (bool)row["CanInsert"], _Visible = true, _VisibleFilter = Util.ObjectToStr(row["VisibleFilter"]) };
             }
         }
 

@@ -1,10 +1,15 @@
 using System;
+using System.Collections;
 using System.Collections.Generic;
 using System.Data;
+using System.Globalization;
+using System.Reflection;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
 using OBRIVIA.Exceptions;
+using OBRIVIA.Utilities.Cryptography;
 using OBRIVIA.Utilities.General;
+using OBRIVIA.Utilities.SQL;
 
 namespace OBRIVIA.Objects.Settings
 {
@@ -13,6 +18,8 @@ namespace OBRIVIA.Objects.Settings
     public class ObjectSettings
     {
         public enum eUpdateType { Standard, ERPStoredProcedure }
+        /// <summary>What a reload of an object's settings refreshes: in this core, the whole object each time.</summary>
+        public enum eReloadType { All, Properties, FilterPropertiesDesign }
 
         public string ObjectName { get; }
         public string TableName { get; }
@@ -32,6 +39,13 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>The object that stands for a collection's rows.</summary>
         public string DefaultChild { get; }
         public string IconClass { get; }
+        /// <summary>The form-logic process run when the object's form opens.</summary>
+        public string LoadProcessName { get; }
+        /// <summary>The object's title, its row's values as {Column}.</summary>
+        public string Description { get; }
+        public bool Offline { get; }
+        /// <summary>The database schema of the object's table.</summary>
+        public string Schema { get; }
         /// <summary>The key fields, in key order.</summary>
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
         /// <summary>The (first) key field, which identifies a row.</summary>
@@ -41,7 +55,7 @@ namespace OBRIVIA.Objects.Settings
         {
             DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
             var name = new BaseCollection { { "@ObjectName", objectName } };
-            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild, IconClass from sysObject where ObjectName = @ObjectName", name)
+            DataTable obj = dm.DataTable("select * from sysObject where ObjectName = @ObjectName", name)
                 ?? throw dm.LastException;
             if (obj.Rows.Count == 0)
             {
@@ -60,10 +74,23 @@ namespace OBRIVIA.Objects.Settings
             IsCollection = (bool)row["IsCollection"];
             DefaultChild = row["DefaultChild"] as string;
             IconClass = row["IconClass"] as string;
+            LoadProcessName = row["LoadProcessName"] as string;
+            Description = row["Description"] as string;
+            Offline = (bool)row["Offline"];
+            Schema = row["SchemaName"] as string;
 
-            foreach (DataRow property in dm.DataTable("select PropertyName, DataType from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
+            foreach (DataRow property in dm.DataTable("select * from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {
-                Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"]) { DataType = (string)property["DataType"] });
+                Properties.Add((string)property["PropertyName"], ObjectProperty.FromRow<ObjectProperty>(property));
+            }
+            foreach (DataRow dependency in dm.DataTable("select * from sysObjectPropertyDependency where ObjectName = @ObjectName", name).Rows)
+            {
+                var depending = new ObjectDependantProperty();
+                ObjectProperty.Fill(depending, dependency);
+                if (Properties.TryGetValue(depending.PropertyName, out ObjectProperty property))
+                {
+                    property.DependingProperties.Add(depending);
+                }
             }
 
             ParentName = dm.GetValue("select ObjectName from sysObject where DefaultChild = @ObjectName", name) as string ?? ObjectName;
@@ -83,8 +110,54 @@ namespace OBRIVIA.Objects.Settings
     public class ObjectProperty
     {
         public string Name { get; set; }
+        public string ObjectName { get; set; }
         public string DataType { get; set; } = "string";
         public bool DetachedFromDB { get; set; }
+        public string Label { get; set; }
+        public string DefaultValue { get; set; }
+        public string ControlType { get; set; }
+        public string CssClass { get; set; }
+        public bool IsRequired { get; set; }
+        public bool Locked { get; set; }
+        public bool Hide { get; set; }
+        public bool ClientReadOnly { get; set; }
+        public bool CanView { get; set; } = true;
+        public bool CanEdit { get; set; } = true;
+        public bool CauseRefresh { get; set; }
+        /// <summary>Whether the property has a row of sysObjectProperty (not only a column of the table).</summary>
+        public bool HasDefinition { get; set; }
+        public int PositionX { get; set; }
+        public int PositionY { get; set; }
+        public int Height { get; set; } = 1;
+        /// <summary>The list's SQL as configured (encrypted for the browser in SQLSentence).</summary>
+        public string _SQlSentence { get; set; }
+        public string _SQLEditSentence { get; set; }
+        /// <summary>The list's SQL as the browser gets it: encrypted.</summary>
+        public string SQLSentence { get; set; }
+        public string SQLValueField { get; set; }
+        public string SQLValidator { get; set; }
+        public string ConnStringId { get; set; }
+        public int DropDownRows { get; set; }
+        public List<BaseCollection> DropDownValues { get; set; }
+        public string OnChangeProcessName { get; set; }
+        public string WebComponent { get; set; }
+        public string Separator { get; set; }
+        public string ObjNameLink { get; set; }
+        public string SecurityObject { get; set; }
+        public string AllowNewObject { get; set; }
+        public string ComboAllowSave_Object { get; set; }
+        public bool CanView_ComboObject { get; set; } = true;
+        public bool CanEdit_ComboObject { get; set; } = true;
+        public bool CanInsert_ComboObject { get; set; } = true;
+        public bool ComboAllowSave_CanInsert { get; set; } = true;
+        /// <summary>The extensions a file or image property takes: a name of OBRIVIA_Configurations.</summary>
+        public string ExtensionId { get; set; }
+        public string RootPath { get; set; }
+        public string RootPathType { get; set; }
+        /// <summary>Whether a change to the property re-evaluates the dependencies of the properties it changes.</summary>
+        public bool CascadeDependencies { get; set; }
+        /// <summary>The properties whose state depends on this one's value (ObjectDependantProperty).</summary>
+        public ArrayList DependingProperties { get; set; } = new ArrayList();
 
         public ObjectProperty() { }
 
@@ -92,12 +165,83 @@ namespace OBRIVIA.Objects.Settings
         {
             Name = name;
         }
+
+        /// <summary>Sets each property of target that the row holds a column of, by name.</summary>
+        internal static void Fill(object target, DataRow row)
+        {
+            foreach (DataColumn column in row.Table.Columns)
+            {
+                PropertyInfo property = target.GetType().GetProperty(column.ColumnName, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
+                if (property != null && property.CanWrite && row[column] != DBNull.Value)
+                {
+                    property.SetValue(target, Convert.ChangeType(row[column], property.PropertyType, CultureInfo.InvariantCulture));
+                }
+            }
+        }
+
+        /// <summary>The property of that row of sysObjectProperty: its list's SQL (SQLSentence, SQLEditSentence) in _SQlSentence and _SQLEditSentence, and encrypted for the browser in SQLSentence.</summary>
+        internal static T FromRow<T>(DataRow row) where T : ObjectProperty, new()
+        {
+            var property = new T { HasDefinition = true };
+            Fill(property, row);
+            property.Name = (string)row["PropertyName"];
+            property._SQLEditSentence = row.Table.Columns.Contains("SQLEditSentence") ? Util.ObjectToStr(row["SQLEditSentence"]) : null;
+            if (!Util.IsBlank(property.SQLSentence))
+            {
+                property._SQlSentence = property.SQLSentence;
+                property.SQLSentence = new Encryption().Encrypt(property._SQlSentence);
+            }
+            return property;
+        }
+
+        /// <summary>Loads the list's rows (its SQL on its connection, the user's variables parsed).</summary>
+        public void LoadListvalues(ConfToken confToken)
+        {
+            if (Util.IsBlank(SQLSentence) || Util.IsBlank(ConnStringId))
+            {
+                return;
+            }
+            DataManager dm = confToken.GetDataManager(ConnStringId);
+            DataTable rows = dm.DataTable(confToken.UserSecurity.ParseDefaultVars(new Encryption().DeCrypt(SQLSentence))) ?? throw dm.LastException;
+            DropDownValues = rows.DataTableToList(confToken);
+        }
+
+        /// <summary>Takes the settings of another definition (a custom property) for this one.</summary>
+        public void SetNewvalues(ObjectProperty custom)
+        {
+            MergeValues(this, custom);
+        }
+
+        /// <summary>Copies every setting of source.</summary>
+        public void CloneFrom(ObjectProperty source)
+        {
+            foreach (PropertyInfo property in typeof(ObjectProperty).GetProperties())
+            {
+                property.SetValue(this, property.GetValue(source));
+            }
+        }
+
+        /// <summary>This takes baseProperty's settings, then each setting that custom gives (not empty), its name aside.</summary>
+        public void MergeValues(ObjectProperty baseProperty, ObjectProperty custom)
+        {
+            var blank = new ObjectProperty();
+            foreach (PropertyInfo property in typeof(ObjectProperty).GetProperties())
+            {
+                object value = property.GetValue(custom);
+                bool given = property.Name != "Name" && !Equals(value, property.GetValue(blank)) && !(value is ArrayList list && list.Count == 0);
+                property.SetValue(this, given ? value : property.GetValue(baseProperty));
+            }
+        }
     }
 
     [Serializable]
     public class ObjectPropertyCollection : Dictionary<string, ObjectProperty>
     {
         public ObjectPropertyCollection() : base(StringComparer.OrdinalIgnoreCase) { }
+
+        public bool Contains(string name) => ContainsKey(name);
+
+        public void Add(ObjectProperty property) => Add(property.Name, property);
 
         protected ObjectPropertyCollection(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) { }
     }
@@ -143,5 +287,14 @@ namespace OBRIVIA.Objects.Settings
         }
 
         public ObjectSettings Objects(string objectName) => this[objectName];
+
+        /// <summary>Forgets the object's settings: they are read again on next use.</summary>
+        public void Reload(string objectName, ObjectSettings.eReloadType reloadType = ObjectSettings.eReloadType.All)
+        {
+            lock (loaded)
+            {
+                loaded.Remove(objectName);
+            }
+        }
     }
 }

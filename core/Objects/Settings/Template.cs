@@ -8,6 +8,11 @@ namespace OBRIVIA.Objects.Settings
     [Serializable]
     public class Template
     {
+        public string Id { get; set; }
+        public string ObjectName { get; set; }
+        public string Description { get; set; }
+        /// <summary>The row's values by property, as the template shows them.</summary>
+        public BasicPropertyCollection Data { get; set; } = new BasicPropertyCollection();
         public string TemplateType { get; set; }
         public string Header { get; set; }
         public string Body { get; set; }

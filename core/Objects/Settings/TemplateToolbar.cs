@@ -1,0 +1,13 @@
+using System;
+using OBRIVIA.Environment;
+
+namespace OBRIVIA.Objects.Settings
+{
+    /// <summary>A toolbar that a template names ({{FY_TOOLBAR|id}}), with its buttons.</summary>
+    [Serializable]
+    public class TemplateToolbar
+    {
+        public string ToolbarId { get; set; }
+        public ModuleToolbar Toolbar { get; set; }
+    }
+}

@@ -1,0 +1,126 @@
+-- The UI's forms (002's Edit, View, File, Image, Upload), after 72_ui.sql.
+-- An object's form: sysObject.LoadProcessName (a form-logic process run when the form opens: a stored
+--   procedure given the form as <xml objName=""><property name="" value=""/>...</xml> (Xml) and the user's
+--   variables (ContextVars), answering one row per FormAction: PropertyName, changeValue, newValue, ...),
+--   Description (the title, {Column} for the row's values), SchemaName, Offline.
+-- Its properties (sysObjectProperty): DataType a .NET type name (System.String, System.Int32, ...), Label,
+--   DefaultValue (@today, @now, {Column}, {UserId}, ...), ControlType (textbox, dropdown, autocomplete, modal,
+--   textarea, file, image), IsRequired, Locked, Hide, CssClass, SQLSentence (a list: Value and Text columns) on
+--   ConnStringId, OnChangeProcessName (a form-logic process run when the property changes), SQLValidator, and
+--   for files and images ExtensionId (a NAME of OBRIVIA_Configurations: extensions .a|.b, or *), RootPath and
+--   RootPathType (files: FisicalServer = a folder of the application, FisicalPublic = of its Documents folder,
+--   FisicalDatabase[FullPath] = a folder of the server; images: virtualResourcesPath = of the application,
+--   virtualImagesPath = of the ImagesPath setting's folder, physicalResourcesPath[Relative] = of the server).
+-- A property's dependencies (sysObjectPropertyDependency): how DependantPropertyName follows PropertyName's value,
+--   by SQL on ConnStringId ({Property} for the form's values) or by value lists separated by |.
+-- Templates: the system's by name (sysDefaultTemplate: eo = a form, view, blank, blocks) and an object's own by
+--   mode (sysObjectTemplate: Mode eo or view, IsDefault).
+-- Reports' parameters forms: sysReport and sysReportParam. Designer changes are logged in sysActionLog.
+-- A module may name the template its form shows (TemplateId) and show who else views a row (ModuleViewers).
+-- A role's visible rows of an object: sysObjectRight.VisibleFilter (SQL, with the user's variables).
+
+alter table sysObject add column if not exists LoadProcessName text, add column if not exists Description text,
+    add column if not exists Offline boolean not null default false, add column if not exists SchemaName text;
+alter table sysObjectProperty add column if not exists DetachedFromDB boolean not null default false,
+    add column if not exists Label text, add column if not exists DefaultValue text, add column if not exists ControlType text,
+    add column if not exists CssClass text, add column if not exists IsRequired boolean not null default false,
+    add column if not exists Locked boolean not null default false, add column if not exists Hide boolean not null default false,
+    add column if not exists ClientReadOnly boolean not null default false, add column if not exists CanView boolean not null default true,
+    add column if not exists CanEdit boolean not null default true, add column if not exists CauseRefresh boolean not null default false,
+    add column if not exists PositionX int not null default 0, add column if not exists PositionY int not null default 0,
+    add column if not exists Height int not null default 1, add column if not exists SQLSentence text, add column if not exists SQLEditSentence text,
+    add column if not exists SQLValueField text, add column if not exists SQLValidator text, add column if not exists ConnStringId text,
+    add column if not exists DropDownRows int not null default 0, add column if not exists OnChangeProcessName text,
+    add column if not exists WebComponent text, add column if not exists Separator text, add column if not exists ObjNameLink text,
+    add column if not exists SecurityObject text, add column if not exists AllowNewObject text, add column if not exists ComboAllowSave_Object text,
+    add column if not exists ExtensionId text, add column if not exists RootPath text, add column if not exists RootPathType text,
+    add column if not exists CascadeDependencies boolean not null default false;
+alter table sysObjectRight add column if not exists VisibleFilter text;
+alter table sysProcess add column if not exists ProcessDescrip text, add column if not exists LoadProcessName text,
+    add column if not exists RunButtonText text, add column if not exists RunButtonIconName text, add column if not exists JSforParams text;
+alter table sysModule add column if not exists TemplateId text, add column if not exists ModuleViewers boolean not null default false;
+
+drop table if exists sysObjectPropertyDependency, sysDefaultTemplate, sysObjectTemplate, sysReport, sysReportParam, sysActionLog, OBRIVIA_Configurations;
+
+create table sysObjectPropertyDependency (
+    ObjectName text collate ci not null,
+    PropertyName text not null,
+    DependantPropertyName text not null,
+    ConnStringId text not null default 'DataConnectionString',
+    SQLCustomProperty text, PropertyValue text, CusPropName text,
+    SQLEnabled text, EnabledValues text, DisabledValues text,
+    SQLVisible text, VisibleValues text, HiddenValues text,
+    SQLRequired text, RequiredValues text, NotRequiredValues text,
+    SQLComboSentence text, SQLComboFilter text, SQLValue text, SQLClass text, SQLLabel text,
+    primary key (ObjectName, PropertyName, DependantPropertyName)
+);
+
+create table sysDefaultTemplate (
+    TemplateName text collate ci primary key,
+    TemplateType text,
+    Header text,
+    Body text,
+    Footer text,
+    Description text
+);
+
+create table sysObjectTemplate (
+    ObjectName text collate ci not null,
+    TemplateId text collate ci not null,
+    Mode text collate ci not null default 'eo',
+    IsDefault boolean not null default false,
+    Description text,
+    TemplateType text,
+    Header text,
+    Body text,
+    Footer text,
+    primary key (ObjectName, TemplateId)
+);
+
+create table sysReport (
+    ReportName text collate ci primary key,
+    ReportDescrip text,
+    LoadProcessName text
+);
+
+create table sysReportParam (
+    ReportName text collate ci not null references sysReport on delete cascade,
+    PropertyName text not null,
+    DataType text not null default 'System.String',
+    Label text,
+    DefaultValue text,
+    ControlType text,
+    IsRequired boolean not null default false,
+    SQLSentence text,
+    ConnStringId text,
+    PropertyOrder int not null default 0,
+    primary key (ReportName, PropertyName)
+);
+
+create table sysActionLog (
+    LogId serial primary key,
+    UserName text,
+    StartTime timestamp,
+    EndTime timestamp,
+    Source text,
+    Action text,
+    LogLevel text,
+    Message text
+);
+
+create table OBRIVIA_Configurations (
+    NAME text collate ci primary key,
+    VALUE text
+);
+
+insert into OBRIVIA_Configurations (NAME, VALUE) values
+    ('UploadExtensions', '.pdf|.txt|.csv|.png|.jpg'),
+    ('UploadExtensionsUsers', '.pdf|.txt|.csv'),
+    ('DocumentExtensions', '.pdf|.txt|.doc|.docx'),
+    ('ImageExtensions', '.png|.jpg|.jpeg|.gif');
+
+insert into sysDefaultTemplate (TemplateName, TemplateType, Header, Body, Footer, Description) values
+    ('eo', 'FORM', '<h1>{{FY_TITLE}}</h1>', '{{FY_FIELDS}}', '{{FY_TOOLBAR|main}}', 'Form'),
+    ('view', 'VIEW', '<h1>{{FY_TITLE}}</h1>', '{{FY_FIELDS}}', '', 'View'),
+    ('blank', 'FORM', '', '{{FY_FIELDS}}', '', 'Parameters'),
+    ('blocks', 'BLOCKS', '', '{{FY_FIELDS}}', '', 'Blocks');
