@@ -15,7 +15,8 @@
 --   by SQL on ConnStringId ({Property} for the form's values) or by value lists separated by |.
 -- Templates: the system's by name (sysDefaultTemplate: eo = a form, view, blank, blocks) and an object's own by
 --   mode (sysObjectTemplate: Mode eo or view, IsDefault).
--- Reports' parameters forms: sysReport and sysReportParam. Designer changes are logged in sysActionLog.
+-- Designer changes are logged in sysActionLog; a report's parameters form may run a form-logic process
+--   (sysReport.LoadProcessName, db/76_reports.sql).
 -- A module may name the template its form shows (TemplateId) and show who else views a row (ModuleViewers).
 -- A role's visible rows of an object: sysObjectRight.VisibleFilter (SQL, with the user's variables).
 
@@ -40,7 +41,7 @@ alter table sysProcess add column if not exists ProcessDescrip text, add column 
     add column if not exists RunButtonText text, add column if not exists RunButtonIconName text, add column if not exists JSforParams text;
 alter table sysModule add column if not exists TemplateId text, add column if not exists ModuleViewers boolean not null default false;
 
-drop table if exists sysObjectPropertyDependency, sysDefaultTemplate, sysObjectTemplate, sysReport, sysReportParam, sysActionLog, OBRIVIA_Configurations;
+drop table if exists sysObjectPropertyDependency, sysDefaultTemplate, sysObjectTemplate, sysActionLog, OBRIVIA_Configurations;
 
 create table sysObjectPropertyDependency (
     ObjectName text collate ci not null,
@@ -75,26 +76,6 @@ create table sysObjectTemplate (
     Body text,
     Footer text,
     primary key (ObjectName, TemplateId)
-);
-
-create table sysReport (
-    ReportName text collate ci primary key,
-    ReportDescrip text,
-    LoadProcessName text
-);
-
-create table sysReportParam (
-    ReportName text collate ci not null references sysReport on delete cascade,
-    PropertyName text not null,
-    DataType text not null default 'System.String',
-    Label text,
-    DefaultValue text,
-    ControlType text,
-    IsRequired boolean not null default false,
-    SQLSentence text,
-    ConnStringId text,
-    PropertyOrder int not null default 0,
-    primary key (ReportName, PropertyName)
 );
 
 create table sysActionLog (

@@ -30,10 +30,13 @@ namespace OBRIVIA.Objects
 
         public string ObjectName => Configuration.ObjectName;
         public string Name => ObjectName;
+        /// <summary>The row's title: the object's description with the row's {Column} values, or the object's name.</summary>
+        public string Description => ParseString(Configuration.Description ?? ObjectName, false);
         public string TableName => Configuration.TableName;
         /// <summary>The name of the connection the object's table is on.</summary>
         public string ConnectionKey => Configuration.ConnStringId;
         public bool IsNew => Row.RowState == DataRowState.Added;
+        public bool IsCollection => false;
         public bool CanInsert => Configuration.CanInsert;
         public bool CanUpdate => Configuration.CanUpdate;
         public bool CanDelete => Configuration.CanDelete;
@@ -85,10 +88,10 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>The rows of the object's table that match where, every column free to be set.</summary>
-        internal static DataTable Select(IEntity entity, string where)
+        internal static DataTable Select(IEntity entity, string where, string orderBy = null)
         {
             var settings = entity.ConfToken.ObjectsConfiguration[entity.ObjectName];
-            DataTable table = entity.DataManager.DataTable("select * from " + settings.TableName + (Util.IsBlank(where) ? "" : " where " + where))
+            DataTable table = entity.DataManager.DataTable("select * from " + settings.TableName + (Util.IsBlank(where) ? "" : " where " + where) + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy))
                 ?? throw entity.DataManager.LastException;
             table.PrimaryKey = null;
             table.Constraints.Clear();
@@ -181,9 +184,6 @@ namespace OBRIVIA.Objects
 
         /// <summary>The collection object whose rows this object stands for, or the object itself.</summary>
         public string ParentName => Configuration.ParentName;
-
-        /// <summary>The row's title: the object's Description with the row's values, or the object's name.</summary>
-        public string Description => Util.IsBlank(Configuration.Description) ? ObjectName : ParseString(Configuration.Description);
 
         /// <summary>
         /// The object's properties, each a copy the caller may change: those configured (sysObjectProperty),

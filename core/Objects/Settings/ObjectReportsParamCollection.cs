@@ -2,12 +2,9 @@ using System;
 
 namespace OBRIVIA.Objects.Settings
 {
-    /// <summary>The parameters of a report, by name.</summary>
+    /// <summary>A report's parameters, by name.</summary>
     [Serializable]
     public class ObjectReportsParamCollection : ObjectPropertyCollection
     {
-        public ObjectReportsParamCollection() { }
-
-        protected ObjectReportsParamCollection(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) { }
     }
 }

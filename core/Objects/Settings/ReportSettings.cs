@@ -1,5 +1,6 @@
 using System;
 using System.Data;
+using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Utilities.General;
@@ -7,31 +8,41 @@ using OBRIVIA.Web;
 
 namespace OBRIVIA.Objects.Settings
 {
-    /// <summary>A report's row of sysReport and its parameters (sysReportParam, configured as an object's properties).</summary>
+    /// <summary>A report's row of sysReport: its definition (the reporting engine's layout) and its parameters (sysReportParam).</summary>
     [Serializable]
     public class ReportSettings
     {
         public string ReportName { get; }
-        public string ReportDescrip { get; }
+        public string Description { get; }
+        /// <summary>"1": a DevExpress report; anything else: a Crystal report.</summary>
+        public string ReportTypeId { get; }
+        public string Layout { get; }
+        public string ReportDescrip => Description;
+        /// <summary>The form-logic process run when the report's parameters form opens.</summary>
         public string LoadProcessName { get; }
         public ObjectReportsParamCollection Params { get; } = new ObjectReportsParamCollection();
 
-        public ReportSettings(string reportName)
+        /// <summary>The report of that name, read for the session's user.</summary>
+        public ReportSettings(string reportName) : this(reportName, GlobalVars.ConfToken) { }
+
+        public ReportSettings(string reportName, ConfToken confToken)
         {
-            var confToken = GlobalVars.ConfToken;
             DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
             var name = new BaseCollection { { "@ReportName", reportName } };
-            DataTable report = dm.DataTable("select ReportName, ReportDescrip, LoadProcessName from sysReport where ReportName = @ReportName", name) ?? throw dm.LastException;
+            DataTable report = dm.DataTable("select ReportName, Description, ReportTypeId, Layout, LoadProcessName from sysReport where ReportName = @ReportName", name)
+                ?? throw dm.LastException;
             if (report.Rows.Count == 0)
             {
                 throw new LocalizedException("Report " + reportName + " is not configured.");
             }
             ReportName = (string)report.Rows[0]["ReportName"];
-            ReportDescrip = Util.ObjectToStr(report.Rows[0]["ReportDescrip"]);
+            Description = Util.ObjectToStr(report.Rows[0]["Description"]);
+            ReportTypeId = Util.ObjectToStr(report.Rows[0]["ReportTypeId"]);
+            Layout = Util.ObjectToStr(report.Rows[0]["Layout"]);
             LoadProcessName = Util.ObjectToStr(report.Rows[0]["LoadProcessName"]);
-            foreach (DataRow row in dm.DataTable("select * from sysReportParam where ReportName = @ReportName order by PropertyOrder", name).Rows)
+            foreach (DataRow param in dm.DataTable("select ParamName, DataType, DefaultValue from sysReportParam where ReportName = @ReportName order by ParamOrder", name).Rows)
             {
-                Params.Add((string)row["PropertyName"], ObjectProperty.FromRow<ObjectReportsParam>(row));
+                Params.Add((string)param["ParamName"], new ObjectReportsParam { Name = (string)param["ParamName"], DataType = (string)param["DataType"], DefaultValue = Util.ObjectToStr(param["DefaultValue"]) });
             }
         }
     }
