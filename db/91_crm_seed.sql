@@ -56,6 +56,11 @@ insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder
     ('crm_Oportunidad', 'ImporteMejor', 'System.Decimal', 6, 'Best amount', null, 'textbox', false, false, false, null, null),
     ('crm_Oportunidad', 'FechaEstamadCierre', 'System.DateTime', 7, 'Estimated close', '@today', 'date', false, false, false, null, null),
     ('crm_Oportunidad', 'AssignadoaId', 'System.Int32', 8, 'Assigned to', '{Reference}', 'dropdown', false, false, false, 'select IdEmpleado as Value, Nombre as Text from Empleados_Datos', 'DataConnectionString');
+-- Its files and images (002's File, Image and Upload): a document under the application's uploads folder and a
+-- photo under the images folder (setting ImagesPath), each in a folder of the opportunity.
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder, Label, ControlType, DetachedFromDB, ExtensionId, RootPath, RootPathType) values
+    ('crm_Oportunidad', 'Documento', 'System.String', 9, 'Document', 'file', true, 'DocumentExtensions', 'uploads/oportunidades/{IdOportunidad}', 'FisicalServer'),
+    ('crm_Oportunidad', 'Foto', 'System.String', 10, 'Photo', 'image', true, 'ImageExtensions', 'oportunidades/{IdOportunidad}', 'virtualImagesPath');
 insert into sysObjectPropertyDependency (ObjectName, PropertyName, DependantPropertyName, VisibleValues, RequiredValues, NotRequiredValues, SQLValue) values
     ('crm_Oportunidad', 'IdEstado', 'MotivoEstado', '1|2', '2', '0|1', null),
     ('crm_Oportunidad', 'ImporteProbable', 'ImporteMejor', null, null, null, 'select {ImporteProbable} * 1.2');
@@ -71,3 +76,19 @@ returns table (PropertyName text, changeEnabled boolean, newEnabled boolean, cha
     union all
     select 'MotivoEstado', false, false, true, coalesce(state, '0') in ('1', '2') from form
 $$;
+-- When the client changes, an opportunity without a description takes the client's name.
+update sysObjectProperty set OnChangeProcessName = 'crm_oportunidad_cliente_change' where ObjectName = 'crm_Oportunidad' and PropertyName = 'IdCliente';
+insert into sysProcess (ProcessName, ProcessType, ProcedureName, ProcessDescrip) values ('crm_oportunidad_cliente_change', 1, 'crm_oportunidad_cliente_change', 'Opportunity client')
+on conflict (ProcessName) do update set ProcessType = excluded.ProcessType, ProcedureName = excluded.ProcedureName;
+create or replace function crm_oportunidad_cliente_change(xml text, contextvars text)
+returns table (PropertyName text, changeValue boolean, newValue text) language sql as $$
+    select 'Descrip', true, c.Cliente || ' opportunity' from Clientes_Datos c
+    where c.IdCliente = (xpath('/xml/property[@name="IdCliente"]/@value', xml::xml))[1]::text
+      and coalesce((xpath('/xml/property[@name="Descrip"]/@value', xml::xml))[1]::text, '') = ''
+$$;
+-- The opportunity's record module (its form and view: the caller's object and filter) and its own templates.
+insert into sysModule (ModuleName, ObjectName, ObjectFilter, ToolbarId) values ('crm_OportunidadFicha', '#object#', '#where#', null)
+on conflict (ModuleName) do nothing;
+insert into sysObjectTemplate (ObjectName, TemplateId, Mode, IsDefault, Description, TemplateType, Header, Body, Footer) values
+    ('crm_Oportunidad', 'compact', 'eo', false, 'Compact', 'FORM', '', '{{FY_FIELDS}}', ''),
+    ('crm_Oportunidad', 'card', 'view', true, 'Card', 'VIEW', '<h2>{{FY_TITLE}}</h2>', '{{FY_FIELDS}}', '');
