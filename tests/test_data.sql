@@ -127,8 +127,10 @@ begin
     open numbers for select n from generate_series(1, Top) n;
     return next numbers;
 end $$;
+
 -- Documents and chatter (tests/DocumentTests.cs, db/74_documents.sql): a file browser over an opportunity's folder.
 insert into sysModule (ModuleName, ObjectName, ObjectFilter, Path) values ('testFiles', '#object#', '#where#', '~/testFiles/{IdOportunidad}');
+insert into crm_Oportunidades (IdOportunidad, IdCliente, Descrip) values (-22, 'ACT', 'Ampliación');
 
 
 -- Charts, network maps, Kanban boards, planners and timelines of tests/ViewTests.cs (db/75_views.sql): two projects,
@@ -158,3 +160,10 @@ insert into Clientes_Efectos (IdDoc, IdFactura, IdEfecto, IdCliente, Importe, Ve
 -- Forms of tests/FormTests.cs (db/73_forms.sql, the opportunity's form in db/91_crm_seed.sql): one won and one open.
 insert into crm_Oportunidades (IdOportunidad, IdCliente, Descrip, IdEstado, MotivoEstado, ImporteProbable) values
     (-91, 'ACT', 'Maintenance', 1, 'Best price', 1000), (-92, 'ACT', 'Training', 0, null, 500);
+-- Searches, saved searches and the record jobs (List, Entity, Page, WA_Entity; tests/RecordTests.cs).
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values
+    ('sysTestItem', 'ItemId', 'System.Int32', 1), ('sysTestItem', 'Name', 'System.String', 2), ('sysTestItem', 'Quantity', 'System.Int32', 3)
+on conflict do nothing;
+insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
+insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
+    ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);

@@ -23,7 +23,8 @@ namespace OBRIVIA.Objects.Settings
 
         public string ObjectName { get; }
         public string TableName { get; }
-        public string[] KeyFields { get; }
+        /// <summary>The key columns, in key order (strings).</summary>
+        public System.Collections.ArrayList KeyFields { get; }
         public string IdentityField { get; }
         public string ConnStringId { get; }
         public ObjectPropertyCollection Properties { get; } = new ObjectPropertyCollection();
@@ -46,10 +47,24 @@ namespace OBRIVIA.Objects.Settings
         public bool Offline { get; }
         /// <summary>The database schema of the object's table.</summary>
         public string Schema { get; }
+        /// <summary>The description, its {Column} markers to be parsed.</summary>
+        public string ParsedDescription => Description;
+        /// <summary>The processes run before and after an insert, update and delete, and the chains that hold the step itself.</summary>
+        public string BeforeInsert { get; }
+        public string AfterInsert { get; }
+        public string BeforeUpdate { get; }
+        public string AfterUpdate { get; }
+        public string BeforeDelete { get; }
+        public string AfterDelete { get; }
+        public string InsertProcessName { get; }
+        public string UpdateProcessName { get; }
+        public string DeleteProcessName { get; }
+        public eUpdateType InsertType { get; }
+        public eUpdateType UpdateType { get; }
         /// <summary>The key fields, in key order.</summary>
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
         /// <summary>The (first) key field, which identifies a row.</summary>
-        public string UniqueIdentifier => KeyFields[0];
+        public string UniqueIdentifier => (string)KeyFields[0];
 
         public ObjectSettings(string objectName, ConfToken confToken)
         {
@@ -64,7 +79,7 @@ namespace OBRIVIA.Objects.Settings
             DataRow row = obj.Rows[0];
             ObjectName = (string)row["ObjectName"];
             TableName = (string)row["TableName"];
-            KeyFields = ((string)row["KeyFields"]).Replace(" ", "").Split(',');
+            KeyFields = new System.Collections.ArrayList(((string)row["KeyFields"]).Replace(" ", "").Split(','));
             foreach (string key in KeyFields)
             {
                 Keys.Add(key, new ObjectProperty(key));
@@ -78,6 +93,17 @@ namespace OBRIVIA.Objects.Settings
             Description = row["Description"] as string;
             Offline = (bool)row["Offline"];
             Schema = row["SchemaName"] as string;
+            BeforeInsert = row["BeforeInsert"] as string;
+            AfterInsert = row["AfterInsert"] as string;
+            BeforeUpdate = row["BeforeUpdate"] as string;
+            AfterUpdate = row["AfterUpdate"] as string;
+            BeforeDelete = row["BeforeDelete"] as string;
+            AfterDelete = row["AfterDelete"] as string;
+            InsertProcessName = row["InsertProcessName"] as string;
+            UpdateProcessName = row["UpdateProcessName"] as string;
+            DeleteProcessName = row["DeleteProcessName"] as string;
+            InsertType = (eUpdateType)Convert.ToInt32(row["InsertType"]);
+            UpdateType = (eUpdateType)Convert.ToInt32(row["UpdateType"]);
 
             foreach (DataRow property in dm.DataTable("select * from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {

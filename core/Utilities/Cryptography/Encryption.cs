@@ -2,46 +2,32 @@ using System;
 using System.IO;
 using System.Security.Cryptography;
 using System.Text;
-using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Utilities.Cryptography
 {
     /// <summary>
-    /// Encrypts the texts the browser carries and hands back (a list's SQL, a record's filter): AES, its key
-    /// from the EncryptionKey setting, or made for the process when none is set; the text is Base64 of the
-    /// IV and the cipher.
+    /// Encrypts the texts the UI hands to the browser and gets back (a list's SQL, a row's filter, a where):
+    /// AES with a key derived from the EncryptionKey setting, written as base64 of the IV and the cipher text.
     /// </summary>
     public class Encryption
     {
-        private static byte[] processKey;
+        private static readonly byte[] Salt = Encoding.UTF8.GetBytes("OBRIVIA.Encryption");
 
-        private static byte[] Key()
+        private readonly byte[] key;
+
+        public Encryption()
         {
-            string setting = Config.AppSettings["EncryptionKey"].Value;
-            if (!Util.IsBlank(setting))
+            using (var derive = new Rfc2898DeriveBytes(Config.AppSettings["EncryptionKey"].Value, Salt, 1000))
             {
-                using (var sha = SHA256.Create())
-                {
-                    return sha.ComputeHash(Encoding.UTF8.GetBytes(setting));
-                }
+                key = derive.GetBytes(32);
             }
-            if (processKey == null)
-            {
-                var key = new byte[32];
-                using (var random = RandomNumberGenerator.Create())
-                {
-                    random.GetBytes(key);
-                }
-                processKey = key;
-            }
-            return processKey;
         }
 
         public string Encrypt(string text)
         {
             using (var aes = Aes.Create())
             {
-                aes.Key = Key();
+                aes.Key = key;
                 aes.GenerateIV();
                 using (var output = new MemoryStream())
                 {
@@ -61,26 +47,35 @@ namespace OBRIVIA.Utilities.Cryptography
             byte[] data = Convert.FromBase64String(text);
             using (var aes = Aes.Create())
             {
-                aes.Key = Key();
-                var iv = new byte[16];
+                aes.Key = key;
+                byte[] iv = new byte[16];
                 Array.Copy(data, iv, 16);
                 aes.IV = iv;
                 using (var decryptor = aes.CreateDecryptor())
                 {
-                    return Encoding.UTF8.GetString(decryptor.TransformFinalBlock(data, 16, data.Length - 16));
+                    byte[] plain = decryptor.TransformFinalBlock(data, 16, data.Length - 16);
+                    return Encoding.UTF8.GetString(plain);
                 }
             }
         }
 
-        /// <summary>Whether the text is one this key encrypted.</summary>
+        /// <summary>Whether the text is one that Encrypt wrote with this key (plain SQL is not).</summary>
         public bool IsEncrypted(string text)
         {
+            if (string.IsNullOrEmpty(text) || text.Length < 44 || text.Length % 4 != 0)
+            {
+                return false;
+            }
             try
             {
                 DeCrypt(text);
                 return true;
             }
-            catch (Exception)
+            catch (FormatException)
+            {
+                return false;
+            }
+            catch (CryptographicException)
             {
                 return false;
             }
