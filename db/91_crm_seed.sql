@@ -86,9 +86,13 @@ returns table (PropertyName text, changeValue boolean, newValue text) language s
     where c.IdCliente = (xpath('/xml/property[@name="IdCliente"]/@value', xml::xml))[1]::text
       and coalesce((xpath('/xml/property[@name="Descrip"]/@value', xml::xml))[1]::text, '') = ''
 $$;
--- The opportunity's record module (its form and view: the caller's object and filter) and its own templates.
-insert into sysModule (ModuleName, ObjectName, ObjectFilter, ToolbarId) values ('crm_OportunidadFicha', '#object#', '#where#', null)
+-- The opportunity's record modules, both on the caller's object and filter: its view (markers #object# and #where#)
+-- and its form (markers @ref); and its own templates.
+insert into sysModule (ModuleName, ObjectName, ObjectFilter, ToolbarId) values
+    ('crm_OportunidadFicha', '#object#', '#where#', null), ('crm_OportunidadEdicion', '@ref', '@ref', 'crm_OportunidadEdicion')
 on conflict (ModuleName) do nothing;
+insert into sysToolbarButton (ToolbarId, ButtonName, TypeId, Text, ProcessName) values ('crm_OportunidadEdicion', 'seguir', 'process', 'Follow {Descrip}', 'crm_oportunidad_Seguir')
+on conflict do nothing;
 insert into sysObjectTemplate (ObjectName, TemplateId, Mode, IsDefault, Description, TemplateType, Header, Body, Footer) values
     ('crm_Oportunidad', 'compact', 'eo', false, 'Compact', 'FORM', '', '{{FY_FIELDS}}', ''),
     ('crm_Oportunidad', 'card', 'view', true, 'Card', 'VIEW', '<h2>{{FY_TITLE}}</h2>', '{{FY_FIELDS}}', '');

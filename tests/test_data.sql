@@ -167,3 +167,15 @@ on conflict do nothing;
 insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
     ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);
+-- A row saved with the object's processes before and after (tests/FormTests.cs): the check refuses a quantity below
+-- zero, the after-insert process logs the row's name.
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, BeforeInsert, AfterInsert) values ('sysTestSaved', 'sysTestItem', 'ItemId', 'ItemId', 'sysTestSavedCheck', 'sysTestSavedLog');
+insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestSavedCheck', 1, 'systestsaved_check'), ('sysTestSavedLog', 1, 'systestsaved_log');
+insert into sysProcessParam (ProcessName, ParamName) values ('sysTestSavedCheck', 'Quantity'), ('sysTestSavedLog', 'Name');
+create or replace function systestsaved_check(quantity int) returns void language plpgsql as $$
+begin
+    if quantity < 0 then raise exception 'Quantity below zero'; end if;
+end $$;
+create or replace function systestsaved_log(name text) returns void language sql as $$
+    insert into sysActionLog (UserName, Source, Action, Message) values ('test', 'AfterInsert', 'insert', name)
+$$;

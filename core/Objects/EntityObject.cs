@@ -341,13 +341,72 @@ namespace OBRIVIA.Objects
         public Dictionary<string, ObjectReport> Reports(string reportName) => ObjectReport.Load(ConfToken, ObjectName, reportName);
 
         public bool Insert(bool closeConnection = true, string lastProcessName = null, string lastAfterProcessName = null, bool runProcesses = true)
-            => InsertProcess(TableName);
+            => Save(runProcesses, Configuration.BeforeInsert, Configuration.AfterInsert, lastProcessName, lastAfterProcessName, () => InsertProcess(TableName));
 
         public bool Update(bool closeConnection = true, string lastProcessName = null, string lastAfterProcessName = null)
-            => UpdateProcess();
+            => Save(true, Configuration.BeforeUpdate, Configuration.AfterUpdate, lastProcessName, lastAfterProcessName, () => UpdateProcess());
 
         public bool Delete(bool closeConnection = true, string lastProcessName = null, string lastAfterProcessName = null)
-            => DeleteProcess(TableName);
+            => Save(true, Configuration.BeforeDelete, Configuration.AfterDelete, lastProcessName, lastAfterProcessName, () => DeleteProcess(TableName));
+
+        /// <summary>
+        /// Runs the object's before processes (a chain), the statement, then its after processes. A process that fails
+        /// stops the save (false, LastException). One that hands back JSCode stops it too, with true: LastReturnvalues
+        /// holds the code and the process (LastProcessName before the statement, LastAfterProcessName after it), and
+        /// the caller saves again from the process after it. Given lastAfterProcessName, the row is saved already.
+        /// </summary>
+        private bool Save(bool runProcesses, string before, string after, string lastProcessName, string lastAfterProcessName, Func<bool> statement)
+        {
+            LastReturnvalues.JSCode = null;
+            LastReturnvalues.LastProcessName = null;
+            LastReturnvalues.LastAfterProcessName = null;
+            if (!runProcesses || Util.IsBlank(lastAfterProcessName))
+            {
+                bool? ran = runProcesses ? RunChain(before, lastProcessName, false) : true;
+                if (ran != true)
+                {
+                    return ran == null;
+                }
+                if (!statement())
+                {
+                    return false;
+                }
+            }
+            return !runProcesses || RunChain(after, lastAfterProcessName, true) != false;
+        }
+
+        /// <summary>Runs the chain from first (or from the process after lastProcessName): true when all ran, false when one failed, null when one handed back JSCode.</summary>
+        private bool? RunChain(string first, string lastProcessName, bool after)
+        {
+            string name = Util.IsBlank(first) ? null : Util.IsBlank(lastProcessName) ? first : new ProcessManager(first, ConfToken).getNextProcess(lastProcessName);
+            while (!Util.IsBlank(name))
+            {
+                var process = new ProcessManager(name, ConfToken);
+                ProcessManager.ProcessHelper result = process.run(this);
+                if (!result.Success)
+                {
+                    LastException = result.LastException ?? new LocalizedException("Process " + name + " did not succeed.");
+                    return false;
+                }
+                LastReturnvalues.WarningMessage = result.WarningMessage ?? LastReturnvalues.WarningMessage;
+                LastReturnvalues.SuccessMessage = result.SuccessMessage ?? LastReturnvalues.SuccessMessage;
+                if (!Util.IsBlank(result.JSCode))
+                {
+                    LastReturnvalues.JSCode = result.JSCode;
+                    if (after)
+                    {
+                        LastReturnvalues.LastAfterProcessName = name;
+                    }
+                    else
+                    {
+                        LastReturnvalues.LastProcessName = name;
+                    }
+                    return null;
+                }
+                name = process.Config.NextProcessName;
+            }
+            return true;
+        }
 
         /// <summary>Inserts the row's non-empty columns into tableName; an identity key then holds its new value.</summary>
         public bool InsertProcess(string tableName, eUpdateType updateType = eUpdateType.Standard, string caller = null)
