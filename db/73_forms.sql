@@ -13,12 +13,10 @@
 --   virtualImagesPath = of the ImagesPath setting's folder, physicalResourcesPath[Relative] = of the server).
 -- A property's dependencies (sysObjectPropertyDependency): how DependantPropertyName follows PropertyName's value,
 --   by SQL on ConnStringId ({Property} for the form's values) or by value lists separated by |.
--- Templates: the system's by name (sysDefaultTemplate: eo = a form, view, blank, blocks) and an object's own by
---   mode (sysObjectTemplate: Mode eo or view, IsDefault).
--- Designer changes are logged in sysActionLog; a report's parameters form may run a form-logic process
---   (sysReport.LoadProcessName, db/76_reports.sql).
--- A module may name the template its form shows (TemplateId) and show who else views a row (ModuleViewers).
--- A role's visible rows of an object: sysObjectRight.VisibleFilter (SQL, with the user's variables).
+-- Templates: the system's (sysDefaultTemplate, db/71_records.sql: eo = a form, view, blank, blocks) and an object's
+--   own by mode (sysObjectTemplate: Mode eo or view, IsDefault). A report's parameters form may run a form-logic
+--   process (sysReport.LoadProcessName, db/76_reports.sql).
+-- A module may name the template its form shows (TemplateId).
 
 alter table sysObject add column if not exists LoadProcessName text, add column if not exists Description text,
     add column if not exists Offline boolean not null default false, add column if not exists SchemaName text;
@@ -36,12 +34,11 @@ alter table sysObjectProperty add column if not exists DetachedFromDB boolean no
     add column if not exists SecurityObject text, add column if not exists AllowNewObject text, add column if not exists ComboAllowSave_Object text,
     add column if not exists ExtensionId text, add column if not exists RootPath text, add column if not exists RootPathType text,
     add column if not exists CascadeDependencies boolean not null default false;
-alter table sysObjectRight add column if not exists VisibleFilter text;
 alter table sysProcess add column if not exists ProcessDescrip text, add column if not exists LoadProcessName text,
     add column if not exists RunButtonText text, add column if not exists RunButtonIconName text, add column if not exists JSforParams text;
-alter table sysModule add column if not exists TemplateId text, add column if not exists ModuleViewers boolean not null default false;
+alter table sysModule add column if not exists TemplateId text;
 
-drop table if exists sysObjectPropertyDependency, sysDefaultTemplate, sysObjectTemplate, sysActionLog, OBRIVIA_Configurations;
+drop table if exists sysObjectPropertyDependency, sysObjectTemplate, OBRIVIA_Configurations;
 
 create table sysObjectPropertyDependency (
     ObjectName text collate ci not null,
@@ -54,15 +51,6 @@ create table sysObjectPropertyDependency (
     SQLRequired text, RequiredValues text, NotRequiredValues text,
     SQLComboSentence text, SQLComboFilter text, SQLValue text, SQLClass text, SQLLabel text,
     primary key (ObjectName, PropertyName, DependantPropertyName)
-);
-
-create table sysDefaultTemplate (
-    TemplateName text collate ci primary key,
-    TemplateType text,
-    Header text,
-    Body text,
-    Footer text,
-    Description text
 );
 
 create table sysObjectTemplate (
@@ -78,17 +66,6 @@ create table sysObjectTemplate (
     primary key (ObjectName, TemplateId)
 );
 
-create table sysActionLog (
-    LogId serial primary key,
-    UserName text,
-    StartTime timestamp,
-    EndTime timestamp,
-    Source text,
-    Action text,
-    LogLevel text,
-    Message text
-);
-
 create table OBRIVIA_Configurations (
     NAME text collate ci primary key,
     VALUE text
@@ -100,8 +77,8 @@ insert into OBRIVIA_Configurations (NAME, VALUE) values
     ('DocumentExtensions', '.pdf|.txt|.doc|.docx'),
     ('ImageExtensions', '.png|.jpg|.jpeg|.gif');
 
-insert into sysDefaultTemplate (TemplateName, TemplateType, Header, Body, Footer, Description) values
-    ('eo', 'FORM', '<h1>{{FY_TITLE}}</h1>', '{{FY_FIELDS}}', '{{FY_TOOLBAR|main}}', 'Form'),
-    ('view', 'VIEW', '<h1>{{FY_TITLE}}</h1>', '{{FY_FIELDS}}', '', 'View'),
-    ('blank', 'FORM', '', '{{FY_FIELDS}}', '', 'Parameters'),
-    ('blocks', 'BLOCKS', '', '{{FY_FIELDS}}', '', 'Blocks');
+insert into sysDefaultTemplate (TemplateType, Description, Header, Body, Footer) values
+    ('eo', 'Form', '<h1>{{FY_TITLE}}</h1>', '{{FY_FIELDS}}', '{{FY_TOOLBAR|main}}'),
+    ('view', 'View', '<h1>{{FY_TITLE}}</h1>', '{{FY_FIELDS}}', ''),
+    ('blank', 'Parameters', '', '{{FY_FIELDS}}', ''),
+    ('blocks', 'Blocks', '', '{{FY_FIELDS}}', '');

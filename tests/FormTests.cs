@@ -144,7 +144,7 @@ namespace OBRIVIA.Tests
             item["Quantity"] = 2;
 
             Assert.IsTrue(item.Insert(), item.LastException?.Message);
-            Assert.AreEqual(1L, new DataManager().GetValue("select count(*) from sysActionLog where Message = @Name", new BaseCollection { { "@Name", item["Name"] } }), "the after-insert process logs the row");
+            Assert.AreEqual(1L, new DataManager().GetValue("select count(*) from sysTestSavedLog where Name = @Name", new BaseCollection { { "@Name", item["Name"] } }), "the after-insert process logs the row");
 
             var negative = new EntityObject("sysTestSaved", confToken);
             negative["Name"] = "negative";

@@ -36,8 +36,6 @@ namespace OBRIVIA.Environment
         public string Params { get; }
         /// <summary>The template the module's form shows, or empty for the object's own.</summary>
         public string TemplateId { get; }
-        /// <summary>Whether the module's form shows who else is viewing the row.</summary>
-        public bool ModuleViewers { get; }
         /// <summary>The chart's settings (FLEXIWEB_CHARTSETTINGS) and the columns of its SQL sentence: label, value and series.</summary>
         public string ChartSettingName { get; }
         public string Labels { get; }
@@ -53,6 +51,14 @@ namespace OBRIVIA.Environment
         public bool ChartLineFill { get; }
         /// <summary>How long the browser may keep the module's data, in seconds.</summary>
         public int Cache { get; }
+        /// <summary>The Kanban board (flxApp_KanbanSettings), planner (flxApp_Planner) or timeline (cgTimelineSetting) the module shows.</summary>
+        public string KanbanSettingsName { get; }
+        public string PlannerSettings { get; }
+        public string TimelineSettingName { get; }
+        /// <summary>Whether the module shows who else is viewing it.</summary>
+        public bool ModuleViewers { get; }
+        /// <summary>The rows the module shows at a time (0: its default).</summary>
+        public int PageSize { get; }
 
         public ModuleDefinition(DataRow module, DataTable pageFilters, ConfToken confToken)
         {
@@ -75,7 +81,6 @@ namespace OBRIVIA.Environment
             TransformFilePath = Util.ObjectToStr(module["TransformFilePath"]);
             Params = Util.ObjectToStr(module["Params"]);
             TemplateId = Util.ObjectToStr(module["TemplateId"]);
-            ModuleViewers = (bool)module["ModuleViewers"];
             ChartSettingName = Util.ObjectToStr(module["ChartSettingName"]);
             Labels = Util.ObjectToStr(module["Labels"]);
             ChartValues = Util.ObjectToStr(module["ChartValues"]);
@@ -88,6 +93,11 @@ namespace OBRIVIA.Environment
             ChartLineBorderDash = Util.StrToBool(module["ChartLineBorderDash"]);
             ChartLineFill = Util.StrToBool(module["ChartLineFill"]);
             Cache = Util.IsBlank(module["Cache"]) ? 0 : System.Convert.ToInt32(module["Cache"]);
+            KanbanSettingsName = Util.ObjectToStr(module["KanbanSettingsName"]);
+            PlannerSettings = Util.ObjectToStr(module["PlannerSettings"]);
+            TimelineSettingName = Util.ObjectToStr(module["TimelineSettingName"]);
+            ModuleViewers = Util.StrToBool(module["ModuleViewers"]);
+            PageSize = Util.IsBlank(module["PageSize"]) ? 0 : System.Convert.ToInt32(module["PageSize"]);
             if (!Util.IsBlank(module["ToolbarId"]))
             {
                 Toolbar = new ModuleToolbar((string)module["ToolbarId"], confToken.ConfConnString, confToken.ConfDBType, confToken.UserSecurity);

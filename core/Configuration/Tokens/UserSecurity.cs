@@ -17,7 +17,9 @@ namespace OBRIVIA.Configuration.Tokens
         public bool IsDesigner { get; }
         public int RoleId { get; }
         public string RoleName { get; }
-        public UserProfile Profile { get; }
+        public UserProfile Profile { get; private set; }
+        /// <summary>The session's context variables by name: the user's own values, and those a process sets.</summary>
+        public BaseCollection DefaultVars { get; }
         public UserConnectionCollection ConnectionStrings { get; }
         private Objects.Security.UserObjectSecurityCollection objectSecurity;
         /// <summary>The user's role's rights by object (sysObjectRight), loaded on first use.</summary>
@@ -37,7 +39,16 @@ namespace OBRIVIA.Configuration.Tokens
             RoleName = Convert.ToString(user["RoleName"]);
             Profile = new UserProfile(Convert.ToString(user["InterfaceName"]));
             ConnectionStrings = connections;
+            DefaultVars = new BaseCollection { { "UserId", UserId }, { "UserName", UserName }, { "Email", Email }, { "Reference", Reference }, { "RoleId", RoleId }, { "RoleName", RoleName } };
             Profile.ActiveInterface().refreshNodes(this);
+        }
+
+        /// <summary>Makes the profile of that name (its interface) the user's for the session, with its navigation.</summary>
+        public void ChangeProfile(string profile)
+        {
+            var changed = new UserProfile(profile);
+            changed.ActiveInterface().refreshNodes(this);
+            Profile = changed;
         }
 
         /// <summary>Sets an item of the security of a row of an object (the security type), by the row's key values, for a security id (sysSecurity).</summary>
@@ -61,25 +72,11 @@ namespace OBRIVIA.Configuration.Tokens
         public string ContextVarsToXML()
         {
             var vars = new System.Xml.Linq.XElement("vars");
-            foreach (var pair in Vars())
+            foreach (var pair in DefaultVars)
             {
                 vars.Add(new System.Xml.Linq.XElement("var", new System.Xml.Linq.XAttribute("name", pair.Key), new System.Xml.Linq.XAttribute("value", Convert.ToString(pair.Value))));
             }
             return vars.ToString(System.Xml.Linq.SaveOptions.DisableFormatting);
-        }
-
-        /// <summary>The SQL filter of the object's rows that the user sees: all for an administrator, none without rights, else the role's VisibleFilter.</summary>
-        public string GetCollectionVisibleFilter(string objectName)
-        {
-            if (IsAdministrator)
-            {
-                return "1 = 1";
-            }
-            if (!ObjectSecurity.TryGetValue(objectName, out Objects.Security.UserObjectSecurity security) || !security._Visible)
-            {
-                return "1 = 0";
-            }
-            return Util.IsBlank(security._VisibleFilter) ? "1 = 1" : ParseDefaultVars(security._VisibleFilter);
         }
 
         /// <summary>Whether the user sees the object's row that where selects (a new row: whether the user sees the object).</summary>
@@ -97,13 +94,69 @@ namespace OBRIVIA.Configuration.Tokens
             return Convert.ToInt32(count ?? throw dm.LastException) > 0;
         }
 
-        private BaseCollection Vars() => new BaseCollection { { "UserId", UserId }, { "UserName", UserName }, { "Email", Email }, { "Reference", Reference }, { "RoleId", RoleId }, { "RoleName", RoleName } };
+        /// <summary>Whether the user may insert, update or delete rows of the object: the user's rights on it (ObjectSettings); no row's filter or values narrow them.</summary>
+        public bool CanInsertObject(Objects.Settings.ObjectSettings settings, string where, BaseCollection values, DataManager dm) => settings.CanInsert;
 
-        /// <summary>The text with each {UserId}, {UserName}, {Email}, {Reference}, {RoleId} and {RoleName} (or @#UserId#@, ...) replaced by the user's value; \{ escapes a brace.</summary>
+        public bool CanUpdateObject(Objects.Settings.ObjectSettings settings, string where, DataManager dm) => settings.CanUpdate;
+
+        public bool CanDeleteObject(Objects.Settings.ObjectSettings settings, string where, DataManager dm) => settings.CanDelete;
+
+        /// <summary>The text with each {UserId}, {UserName}, {Email}, {Reference}, {RoleId}, {RoleName} or other context variable (or @#UserId#@, ...) replaced by its value; \{ escapes a brace.</summary>
         public string ParseDefaultVars(string text)
         {
-            var vars = Vars();
+            var vars = DefaultVars;
             return System.Text.RegularExpressions.Regex.Replace(text, @"(?<!\\)\{(\w+)\}|@#(\w+)#@", m => vars.TryGetValue(m.Groups[1].Value + m.Groups[2].Value, out object value) ? Convert.ToString(value) : m.Value);
+        }
+
+        /// <summary>Whether the user may open the page: an administrator, or a role with a row in sysPageRight.</summary>
+        public bool CanViewPage(string pageName)
+        {
+            return IsAdministrator || HasRow("select count(*) from sysPageRight where PageName = @Name and RoleId = @RoleId", pageName);
+        }
+
+        /// <summary>Whether the user sees the object's rows: an administrator, or a role with a rights row (sysObjectRight).</summary>
+        public bool CanViewCollection(string objectName)
+        {
+            return IsAdministrator || HasRow("select count(*) from sysObjectRight where ObjectName = @Name and RoleId = @RoleId", objectName);
+        }
+
+        /// <summary>Whether a page of the object shows the module: the user sees the rows of the module's own object, if it has one.</summary>
+        public bool CanViewObjectModule(Objects.Settings.IObjectSettings settings, string where, string moduleName)
+        {
+            var dm = new DataManager();
+            object moduleObject = dm.GetValue("select m.ObjectName from sysModule m join sysObject o on o.ObjectName = m.ObjectName where m.ModuleName = @Name", new BaseCollection { { "@Name", moduleName } });
+            return Util.IsBlank(moduleObject) || CanViewCollection((string)moduleObject);
+        }
+
+        /// <summary>Whether the user sees the property of a search: the user sees the property's object.</summary>
+        public bool CanViewFilterProperty(string searchId, string objectName, string propertyName) => CanViewProperty(objectName, propertyName);
+
+        /// <summary>Whether the user sees the property: the user sees its object.</summary>
+        public bool CanViewProperty(string objectName, string propertyName) => CanViewCollection(objectName);
+
+        /// <summary>The filter of the object's rows that the user sees: the role's VisibleFilter (sysObjectRight), all rows without one.</summary>
+        public string GetCollectionVisibleFilter(string objectName)
+        {
+            var dm = new DataManager();
+            object filter = dm.GetValue("select VisibleFilter from sysObjectRight where ObjectName = @Name and RoleId = @RoleId", new BaseCollection { { "@Name", objectName }, { "@RoleId", RoleId } });
+            return IsAdministrator || Util.IsBlank(filter) ? "1 = 1" : ParseDefaultVars((string)filter);
+        }
+
+        /// <summary>The text with each {Key} of the values replaced by its value.</summary>
+        public string ParseKeyPairsValues(string text, KeyValuePairs[] values)
+        {
+            foreach (KeyValuePairs pair in values ?? new KeyValuePairs[0])
+            {
+                text = text.Replace("{" + pair.Key + "}", Convert.ToString(pair.Value));
+            }
+            return text;
+        }
+
+        private bool HasRow(string sql, string name)
+        {
+            var dm = new DataManager();
+            object count = dm.GetValue(sql, new BaseCollection { { "@Name", name }, { "@RoleId", RoleId } }) ?? throw dm.LastException;
+            return Convert.ToInt32(count) > 0;
         }
     }
 
