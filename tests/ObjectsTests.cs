@@ -1,7 +1,9 @@
 using System;
 using System.Linq;
 using Microsoft.VisualStudio.TestTools.UnitTesting;
+using OBRIVIA.Data;
 using OBRIVIA.Objects;
+using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Tests
 {
@@ -63,6 +65,25 @@ namespace OBRIVIA.Tests
             Assert.IsNotNull(item.LastException);
             Assert.AreEqual("cup", new EntityObject("sysTestItem", item.KeyWhereString, confToken)["Name"]);
             Assert.IsFalse(item.Delete());
+        }
+
+        [TestMethod]
+        public void SavingARowRunsTheObjectsProcessesBeforeAndAfter()
+        {
+            var confToken = Session.LogIn("admin");
+            var item = new EntityObject("sysTestSaved", confToken);
+            item["Name"] = "saved " + Guid.NewGuid().ToString("N");
+            item["Quantity"] = 2;
+
+            Assert.IsTrue(item.Insert(), item.LastException?.Message);
+            Assert.AreEqual(1L, new DataManager().GetValue("select count(*) from sysTestSavedLog where Name = @Name", new BaseCollection { { "@Name", item["Name"] } }), "the after-insert process logs the row");
+
+            var negative = new EntityObject("sysTestSaved", confToken);
+            negative["Name"] = "negative";
+            negative["Quantity"] = -1;
+            Assert.IsFalse(negative.Insert());
+            StringAssert.Contains(negative.LastException.Message, "below zero");
+            Assert.AreEqual(0L, new DataManager().GetValue("select count(*) from sysTestItem where Name = 'negative'"));
         }
     }
 }

@@ -168,7 +168,7 @@ on conflict do nothing;
 insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
     ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);
--- A row saved with the object's processes before and after (tests/FormTests.cs): the check refuses a quantity below
+-- A row saved with the object's processes before and after (tests/ObjectsTests.cs): the check refuses a quantity below
 -- zero, the after-insert process logs the row's name.
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, BeforeInsert, AfterInsert) values ('sysTestSaved', 'sysTestItem', 'ItemId', 'ItemId', 'sysTestSavedCheck', 'sysTestSavedLog');
 insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestSavedCheck', 1, 'systestsaved_check'), ('sysTestSavedLog', 1, 'systestsaved_log');
