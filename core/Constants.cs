@@ -9,6 +9,8 @@ namespace OBRIVIA
         public const string VERSION = "version";
         /// <summary>The application as the error log names it.</summary>
         public const string Product = "OBRIVIA";
+        public const string strEmpty = "";
+        public const string strEmptyJson = "{}";
         /// <summary>The filter of FLEXIWEB_CHARTSETTINGS on a setting's name, followed by the name as a literal.</summary>
         public const string CHART_SETTING_NAME = "ChartSettingName = ";
         public const string QUOTES = "'";

@@ -27,6 +27,8 @@ namespace OBRIVIA.Data
         public string ParameterNamePrefix => "@";
         /// <summary>Makes the provider's own parameters.</summary>
         public DataManager _connector => this;
+        /// <summary>The connection's own schema, where its unqualified names resolve.</summary>
+        public string InnerSchema => Convert.ToString(GetValue("select schema_name()"));
 
         private readonly bool useContext;
         private DbProviderFactory factory;

@@ -169,11 +169,12 @@ namespace OBRIVIA.Objects.Settings
         public int PositionX { get; set; }
         public int PositionY { get; set; }
         public int Height { get; set; } = 1;
-        /// <summary>The list's SQL as configured (encrypted for the browser in SQLSentence).</summary>
+        /// <summary>The SQL that gives the property's values to choose from (a drop-down's items), as configured.</summary>
         public string _SQlSentence { get; set; }
         public string _SQLEditSentence { get; set; }
         /// <summary>The list's SQL as the browser gets it: encrypted.</summary>
         public string SQLSentence { get; set; }
+        /// <summary>The column of the list's rows that holds the value.</summary>
         public string SQLValueField { get; set; }
         public string SQLValidator { get; set; }
         public string ConnStringId { get; set; }
