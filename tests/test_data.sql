@@ -238,6 +238,12 @@ insert into sysPageModule (PageName, ModuleName, ModuleOrder, TabName, SQLEnable
     ('testItemView', 'testItemNotes', 2, null, null, null, 'flx-form', false);
 insert into sysPageRight values ('testPage', 2);
 
+-- SysProcess.5 (tests/SysProcess5Tests.cs): two tables whose rows carry the date they changed.
+drop table if exists sp5Prices, sp5Stock;
+create table sp5Prices (PriceId int primary key, Item text, ModifiedDate timestamp);
+create table sp5Stock (StockId int primary key, Item text, ModifiedDate timestamp);
+insert into sp5Prices values (1, 'bolt', '2030-01-05'), (2, 'nut', '2030-02-01'), (3, 'gear', '2029-12-01');
+insert into sp5Stock values (1, 'bolt', '2029-06-01');
 -- A timeline of a project's tasks, grouped by resource.
 insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values ('sysTestTask', 'Resource', 'System.String', 1);
 insert into cgTimelineSetting (TimelineSettingName, TimelineSettingDescrip, ObjectName, Editable, WithGroups, PropertyDescrip, PropertyStartDate, PropertyEndDate, PropertyGroup,
