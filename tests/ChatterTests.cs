@@ -63,8 +63,8 @@ namespace OBRIVIA.Tests
         [TestMethod]
         public void MentionCandidatesAreTheUsersWithTheirMail()
         {
-            CollectionAssert.AreEqual(new[] { "1 admin admin@localhost", "2 user user@localhost" },
-                Chatter.SetMentions("crm_Oportunidad").mentionsResult.Select(m => m.id + " " + m.name + " " + m.email).OrderBy(m => m).ToArray());
+            CollectionAssert.AreEqual(new[] { "1 admin admin@localhost", "2 user user@localhost", "3 empleado empleado@localhost" },
+                Chatter.SetMentions("crm_Oportunidad").mentionsResult.Select(m => m.id + " " + m.name + " " + m.email).OrderBy(m => m.Substring(0, 1)).ToArray());
         }
 
         [TestMethod]

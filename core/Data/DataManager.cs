@@ -277,6 +277,9 @@ namespace OBRIVIA.Data
         {
         }
 
+        /// <summary>Whether the connection opens.</summary>
+        public bool canConnect => Try(() => Open() != null, false);
+
         public void BeginTrans()
         {
             transaction = Open().BeginTransaction();

@@ -222,6 +222,11 @@ namespace OBRIVIA.Processing
         private static object ChangeType(object value, Type type)
         {
             type = Nullable.GetUnderlyingType(type) ?? type;
+            if (value == null && type == typeof(object))
+            {
+                // A value given empty (a form's empty field) reaches an untyped parameter as the database's null.
+                return DBNull.Value;
+            }
             if (type.IsInstanceOfType(value))
             {
                 return value;
