@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Configuration;
+using System.Linq;
 using OBRIVIA.flxDataManager;
 
 namespace OBRIVIA.Data
@@ -40,6 +41,10 @@ namespace OBRIVIA.Data
                 this[name] = UserConnection.FromConfig(name) ?? throw new ConfigurationErrorsException("Connection string " + name + " is not configured.");
             }
         }
+
+        /// <summary>The configuration database's connection: the first one given.</summary>
+        public string ConfConnString => this.First().Value.ConnString;
+        public eDBType ConfConnDbType => this.First().Value.DBType;
 
         /// <summary>The user's connection of that name, else the config file's (e.g. the common database's, "Common").</summary>
         public new UserConnection this[string name]
