@@ -158,6 +158,9 @@ insert into Clientes_Datos (IdCliente, Cliente) values ('CBR', 'Cobros Otro SL')
 insert into Clientes_Efectos (IdDoc, IdFactura, IdEfecto, IdCliente, Importe, Vencimiento) values
     (-31, 310, 1, 'ACT', 120.50, '2030-01-31'), (-32, 310, 2, 'ACT', 79.50, '2030-02-28'), (-33, 330, 1, 'CBR', 50, '2030-01-31');
 
+-- Forms of tests/FormTests.cs (db/73_forms.sql, the opportunity's form in db/91_crm_seed.sql): one won and one open.
+insert into crm_Oportunidades (IdOportunidad, IdCliente, Descrip, IdEstado, MotivoEstado, ImporteProbable) values
+    (-91, 'ACT', 'Maintenance', 1, 'Best price', 1000), (-92, 'ACT', 'Training', 0, null, 500);
 -- Searches, saved searches and the record jobs (List, Entity, Page, WA_Entity; tests/RecordTests.cs).
 insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values
     ('sysTestItem', 'ItemId', 'System.Int32', 1), ('sysTestItem', 'Name', 'System.String', 2), ('sysTestItem', 'Quantity', 'System.Int32', 3)
@@ -165,6 +168,20 @@ on conflict do nothing;
 insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
     ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);
+-- A row saved with the object's processes before and after (tests/ObjectsTests.cs): the check refuses a quantity below
+-- zero, the after-insert process logs the row's name.
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, BeforeInsert, AfterInsert) values ('sysTestSaved', 'sysTestItem', 'ItemId', 'ItemId', 'sysTestSavedCheck', 'sysTestSavedLog');
+insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestSavedCheck', 1, 'systestsaved_check'), ('sysTestSavedLog', 1, 'systestsaved_log');
+insert into sysProcessParam (ProcessName, ParamName) values ('sysTestSavedCheck', 'Quantity'), ('sysTestSavedLog', 'Name');
+create or replace function systestsaved_check(quantity int) returns void language plpgsql as $$
+begin
+    if quantity < 0 then raise exception 'Quantity below zero'; end if;
+end $$;
+drop table if exists sysTestSavedLog;
+create table sysTestSavedLog (Name text);
+create or replace function systestsaved_log(name text) returns void language sql as $$
+    insert into sysTestSavedLog (Name) values (name)
+$$;
 
 -- SysProcess.7 and FormLogic (tests/SysProcess7Tests.cs, db/93_sysprocess.sql): a view of the test projects that the
 -- auditing plan form lists the columns of; an import setting and a user's stored value.
@@ -233,6 +250,9 @@ insert into cgTimelineSetting (TimelineSettingName, TimelineSettingDescrip, Obje
     GroupIdField, ItemContentTemplate, OnMoveFunction, CustomOptions, DefaultTime, MaxItems)
 values ('testTimeline', 'Tasks', 'sysTestTask', true, true, 'Title', 'StartDate', 'EndDate', 'Resource', 'Resource', '<b>{Title}</b>', 'moveTask', '{"owner": "{UserName}"}', 60, 100);
 insert into sysModule (ModuleName, ObjectName, ObjectFilter, TimelineSettingName, ToolbarId) values ('testTimeline', '#object#', '#where#', 'testTimeline', 'testBar');
+
+-- Expenses (001 GastoTest.vb, db/74_gastos.sql): an employee whose reference is a number, as the expense processes write it.
+insert into sysUser (UserName, Email, Reference, RoleId, RoleName) values ('empleado', 'empleado@localhost', '7', 2, 'Users');
 
 -- Reports of tests/ReportTests.cs (db/76_reports.sql): over the items -2 to -4, a DevExpress sheet, a Crystal card, a sheet
 -- naming a column the items lack, and Excel exports.

@@ -133,6 +133,28 @@ namespace OBRIVIA.Utilities.General
             return ex.Message + (ex.InnerException == null ? "" : System.Environment.NewLine + "---------" + System.Environment.NewLine + ReadInnerExceptions(ex.InnerException));
         }
 
+        /// <summary>The pairs as a collection (a name given twice is an error); null gives an empty one.</summary>
+        public static BaseCollection KeyValuePairsToCollection(KeyValuePairs[] pairs)
+        {
+            var collection = new BaseCollection();
+            foreach (KeyValuePairs pair in pairs ?? new KeyValuePairs[0])
+            {
+                collection.Add(pair.Key, pair.Value);
+            }
+            return collection;
+        }
+
+        /// <summary>The pairs as a collection, the last value of a name given twice kept.</summary>
+        public static BaseCollection KeyValuePairsToUniqueKeyCollection(KeyValuePairs[] pairs)
+        {
+            var collection = new BaseCollection();
+            foreach (KeyValuePairs pair in pairs ?? new KeyValuePairs[0])
+            {
+                collection[pair.Key] = pair.Value;
+            }
+            return collection;
+        }
+
         /// <summary>The text with each {Name} of the values replaced by its value.</summary>
         public static string ParseString(string text, BaseCollection values)
         {

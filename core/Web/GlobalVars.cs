@@ -26,6 +26,8 @@ namespace OBRIVIA.Web
         /// <summary>The UI's skins, as the application holds them (changed values are kept until saved).</summary>
         public static Environment.SkinCollection Skins { get; } = new Environment.SkinCollection();
 
+        /// <summary>The name of the connection to the configuration shared by all (the designer's changes go there).</summary>
+        public static string CommonConfigDatabaseId => ConnStringConfig;
         /// <summary>The application's version (the core's assembly version).</summary>
         public static string VersionStr => typeof(GlobalVars).Assembly.GetName().Version.ToString();
 
