@@ -9,3 +9,9 @@ alter table sysObject add column if not exists WebAPICanInsert boolean not null 
     add column if not exists WebAPICanViewCollection boolean not null default false;
 alter table sysObjectDataView add column if not exists IsDefault boolean not null default false,
     add column if not exists WebApiCanView boolean not null default false;
+-- A property in the Web API's definition: left out, its description, the values of its list (the list's rows' value
+-- column SQLValueField and shown column SQLDisplayField).
+alter table sysObjectProperty add column if not exists WebApiHidden boolean not null default false,
+    add column if not exists DescriptionInApi text,
+    add column if not exists ShowValuesInApi boolean not null default false,
+    add column if not exists SQLDisplayField text;

@@ -221,6 +221,14 @@ namespace OBRIVIA.Objects.Settings
         public string SQLSentence { get; set; }
         /// <summary>The column of the list's rows that holds the value.</summary>
         public string SQLValueField { get; set; }
+        /// <summary>The column of the list's rows that the user sees.</summary>
+        public string SQLDisplayField { get; set; }
+        /// <summary>Whether the Web API's definition leaves the property out.</summary>
+        public bool WebApiHidden { get; set; }
+        /// <summary>The property's description in the Web API's definition.</summary>
+        public string DescriptionInApi { get; set; }
+        /// <summary>Whether the Web API's definition lists the values of the property's list.</summary>
+        public bool ShowValuesInApi { get; set; }
         public string SQLValidator { get; set; }
         public string ConnStringId { get; set; }
         public int DropDownRows { get; set; }
@@ -244,6 +252,9 @@ namespace OBRIVIA.Objects.Settings
         public bool CascadeDependencies { get; set; }
         /// <summary>The properties whose state depends on this one's value (ObjectDependantProperty).</summary>
         public ArrayList DependingProperties { get; set; } = new ArrayList();
+
+        /// <summary>Whether the property holds a value of the row: one that is a column of its table.</summary>
+        public bool IsValuableType() => !DetachedFromDB;
 
         public ObjectProperty() { }
 
