@@ -1,4 +1,5 @@
--- 003's services. SysImports: its processes (the import definitions it reads are hidden strings).
+-- 003's services. Addons: the installed add-ons, their log and processes (below).
+-- SysImports: its processes (the import definitions it reads are hidden strings).
 -- CronProcesses: the queues of mails (flxEmail, with attachments in
 -- sIINotificationsAttachments) and SMS (flxSMS) that SendMails and SendSms send, and that
 -- BuildMailAndNotices fills, with notices and their users (sIINotifications, sIINotificationsUsers),
@@ -182,3 +183,53 @@ insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
     ('sysGetImportSettings', 'OBRIVIA.Processes', 'OBRIVIA.SysImports', 'GetImportSettings'),
     ('sysExcelToJSON', 'OBRIVIA.Processes', 'OBRIVIA.SysImports', 'ExcelToJSON'),
     ('sysDownloadTemplate', 'OBRIVIA.Processes', 'OBRIVIA.SysImports', 'DownloadTemplate');
+
+-- Addons: each install's log (Addon_Log: AddonLog opens a row once the add-on's code is deployed,
+-- AddonLogFinish closes it or records a failed attempt), the installed add-ons (Modules: ModuleName, Version,
+-- dont_modify for those that may not be changed), vEntity that InstallAddon checks, and the object Addons
+-- ("Addon.json": the installed version) that UninstallAddon runs on.
+drop view if exists vEntity, vAddons;
+drop table if exists Addon_Log;
+alter table Modules add column if not exists Version text;
+alter table Modules add column if not exists dont_modify boolean not null default false;
+
+create table Addon_Log (
+    id serial primary key,
+    name text not null,
+    var_version text not null,
+    executed int,
+    success int not null default 0,
+    is_non_res int not null default 0,
+    config text,
+    error_message text,
+    log_date timestamp not null default localtimestamp
+);
+
+create view vEntity as select ModuleName as name, dont_modify from Modules;
+create view vAddons as select ModuleName as Name, Version as "Addon.json" from Modules where Version is not null;
+
+create or replace function AddonLog(name text, _backup text) returns void language sql as $$
+    insert into Addon_Log (name, var_version) values ($1, $2)
+$$;
+
+-- Closes the open row of that version (or records the attempt); a success records the version in Modules.
+create or replace function AddonLogFinish(name text, _backup text, executed boolean, success boolean, config text, error_message text)
+returns void language plpgsql as $$
+begin
+    update Addon_Log l set executed = $3::int, success = $4::int, config = $5, error_message = $6
+        where l.id = (select max(o.id) from Addon_Log o where o.name = $1 and o.var_version = $2 and o.executed is null);
+    if not found then
+        insert into Addon_Log (name, var_version, executed, success, config, error_message) values ($1, $2, $3::int, $4::int, $5, $6);
+    end if;
+    if $4 then
+        insert into Modules (ModuleName, Version) values ($1, $2) on conflict (ModuleName) do update set Version = excluded.Version;
+    end if;
+end $$;
+
+delete from sysObject where ObjectName = 'Addons';
+insert into sysObject (ObjectName, TableName, KeyFields, ConnStringId) values ('Addons', 'vAddons', 'Name', 'ConfConnectionString');
+
+delete from sysProcess where ProcessName in ('sysInstallAddon', 'sysUninstallAddon');
+insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
+    ('sysInstallAddon', 'OBRIVIA.Processes', 'OBRIVIA.Addons', 'InstallAddon'),
+    ('sysUninstallAddon', 'OBRIVIA.Processes', 'OBRIVIA.Addons', 'UninstallAddon');

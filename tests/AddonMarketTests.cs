@@ -12,7 +12,7 @@ namespace OBRIVIA.Tests
     [TestClass]
     public class AddonMarketTests
     {
-        private class CrmCurrent : ICurrent
+        internal class CrmCurrent : ICurrent
         {
             public string MapPath(string path) => path;
             public string BaseUrl => "";

@@ -12,10 +12,8 @@ using OBRIVIA.Exceptions;
 using OBRIVIA.Utilities.Extensions;
 using OBRIVIA.Data;
 using OBRIVIA.Localization;
-using OBRIVIA.Localization.Classes;
 using OBRIVIA.Web;
 using OBRIVIA.Utilities.General;
-using OBRIVIA.Classes.Libraries;
 using OBRIVIA.Objects.Settings;
 using Newtonsoft.Json;
 using NuGet.Packaging;
@@ -92,7 +90,7 @@ namespace OBRIVIA
 
         public static bool InstallAddon(IEntity Entity, string nuget, ref ProcessManager.ProcessHelper Ret)
         {
-            string tempExtractPath = GlobalVars.ConfToken.MapPath("");
+            string tempExtractPath = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
             string zipPath = GlobalVars.ConfToken.MapPath(nuget);
             string addonName = "";
             string addonVersion = "";
@@ -715,7 +713,7 @@ namespace OBRIVIA
             try
             {
                 // Define Select SQL
-                string sql = "select var_version from Addon_Log where name = @name and var_version = @version and success = 1";
+                string sql = "select config from Addon_Log where name = @name and var_version = @version and success = 1";
                 List<DbParameter> pars = new List<DbParameter>()
                     { dm._connector.GetDbParameter("@name", System.Data.DbType.String, 256),
                       dm._connector.GetDbParameter("@version", System.Data.DbType.String, 50)
@@ -775,7 +773,7 @@ namespace OBRIVIA
                 pars.Add("_BACKUP", addonVersion);
                 pars.Add("@executed", executed);
                 pars.Add("@success", success);
-                pars.Add("Addon.json", configContent);
+                pars.Add("@config", configContent);
                 pars.Add("@error_message", errorMessage);
                 if (!dm.ExecuteStored("AddonLogFinish", pars))
                     throw dm.LastException;

@@ -25,6 +25,8 @@ namespace OBRIVIA.Data
         public bool ParseLinkedServers { get; set; } = true;
         /// <summary>The connection's own schema, where its unqualified names resolve.</summary>
         public string InnerSchema => Convert.ToString(GetValue("select schema_name()"));
+        /// <summary>The connection's provider, for parameters of its own type.</summary>
+        public DbConnector _connector => new DbConnector(Connection.ProviderName);
 
         private readonly bool useContext;
         private DbProviderFactory factory;

@@ -47,5 +47,8 @@ namespace OBRIVIA.Data
             get => TryGetValue(name, out UserConnection connection) ? connection : UserConnection.FromConfig(name) ?? throw new KeyNotFoundException("Connection string " + name + " is not configured.");
             set => base[name] = value;
         }
+
+        /// <summary>Whether the user has a connection of that name, or the config file does.</summary>
+        public new bool ContainsKey(string name) => base.ContainsKey(name) || UserConnection.FromConfig(name) != null;
     }
 }

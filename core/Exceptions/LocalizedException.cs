@@ -44,11 +44,18 @@ namespace OBRIVIA.Exceptions
             Severity = severity;
         }
 
+        /// <summary>A message whose markers {0}, {1}, ... (or ___1, ___2, ...) are replaced by the arguments in order.</summary>
+        public LocalizedException(string message, params object[] args)
+            : base(Format(message, args))
+        {
+            Severity = SeverityTypes.Error;
+        }
+
         private static string Format(string message, object[] args)
         {
             for (int i = (args?.Length ?? 0) - 1; i >= 0; i--)
             {
-                message = message.Replace("___" + (i + 1), Convert.ToString(args[i]));
+                message = message.Replace("___" + (i + 1), Convert.ToString(args[i])).Replace("{" + i + "}", Convert.ToString(args[i]));
             }
             return message;
         }
