@@ -762,7 +762,7 @@ namespace OBRIVIA.UI
                                                 Directory.CreateDirectory(ConfToken.MapDocumentPath(rootPath));
                                             }
 
-                                            while (File.Exists(ConfToken.MapDocumentPath(rootPath + tempname + extension)))
+                                            while (System.IO.File.Exists(ConfToken.MapDocumentPath(rootPath + tempname + extension)))
                                             {
                                                 if (IgnoreIfExists)
                                                 {
@@ -836,7 +836,7 @@ namespace OBRIVIA.UI
                                         if (DocumentType == Constants.sFileSystem || DocumentType == Constants.sBase64)
                                         {
                                             //We must save the file on the path
-                                            File.WriteAllBytes(ConfToken.MapDocumentPath(ofile), data);
+                                            System.IO.File.WriteAllBytes(ConfToken.MapDocumentPath(ofile), data);
                                         }
 
                                         if (DownloadLink.Contains(Constants.sPointChar))
@@ -1088,7 +1088,7 @@ namespace OBRIVIA.UI
                                                 {
                                                     Directory.CreateDirectory(sDirectory);
                                                 }
-                                                File.WriteAllBytes(sFilePath, data);
+                                                System.IO.File.WriteAllBytes(sFilePath, data);
                                                 return true;
                                             });
                                         }
@@ -1288,13 +1288,13 @@ namespace OBRIVIA.UI
 
                                 string sPath = Convert.ToString(documentContentsEntity.DataManager.GetValue(String.Format(Constants.sSelectOnlyDocumentpathFromDoc_ObjectsWhereGuidEquals, DocGuid)));
 
-                                if (File.Exists(OBRIVIA.Web.GlobalVars.ConfToken.MapDocumentPath(sPath)))
+                                if (System.IO.File.Exists(OBRIVIA.Web.GlobalVars.ConfToken.MapDocumentPath(sPath)))
                                 {
-                                    File.Delete(OBRIVIA.Web.GlobalVars.ConfToken.MapDocumentPath(sPath));
+                                    System.IO.File.Delete(OBRIVIA.Web.GlobalVars.ConfToken.MapDocumentPath(sPath));
 
                                 }
 
-                                if (!File.Exists(OBRIVIA.Web.GlobalVars.ConfToken.MapDocumentPath(sPath)))
+                                if (!System.IO.File.Exists(OBRIVIA.Web.GlobalVars.ConfToken.MapDocumentPath(sPath)))
                                 {
                                     //physically delete the record as theres only one instance of the object
                                     if (!documentContentsEntity.Delete())
@@ -1434,9 +1434,9 @@ namespace OBRIVIA.UI
                                     foreach (DataRow dRow in dtFiles.Rows)
                                     {
                                         string sTempFile = dRow[Constants.sPath].ToString();
-                                        if (!Util.IsBlank(sTempFile) && File.Exists(sTempFile))
+                                        if (!Util.IsBlank(sTempFile) && System.IO.File.Exists(sTempFile))
                                         {
-                                            File.Delete(sTempFile);
+                                            System.IO.File.Delete(sTempFile);
                                         }
                                     }
                                 }
@@ -2018,7 +2018,7 @@ namespace OBRIVIA.UI
                                 if (docref.CanView && targetEntity.CanView)
                                 {
                                     string path = DocumentManager.GetPathFLX(ObjectName, ObjectId, docref[Constants.sObjectReferencesGuid].ToString());
-                                    if (File.Exists(path))
+                                    if (System.IO.File.Exists(path))
                                     {
                                         archive.CreateEntryFromFile(path, Path.GetFileName(path));
                                     }
@@ -2038,10 +2038,10 @@ namespace OBRIVIA.UI
                             Directory.CreateDirectory(sPath);
                         }
 
-                        if (File.Exists(sPath + zipname))
+                        if (System.IO.File.Exists(sPath + zipname))
                         {
                             //Delete file if already exists
-                            File.Delete(sPath + zipname);
+                            System.IO.File.Delete(sPath + zipname);
                         }
 
                         using (var fileStream = new FileStream(sPath + zipname, FileMode.Create))
@@ -2109,7 +2109,7 @@ namespace OBRIVIA.UI
                                 if (docref.CanView && targetEntity.CanView)
                                 {
                                     string path = DocumentManager.GetPath(ObjectName, ObjectId, docref[Constants.sdocument_reference].ToString());
-                                    if (File.Exists(path))
+                                    if (System.IO.File.Exists(path))
                                     {
                                         archive.CreateEntryFromFile(path, Path.GetFileName(path));
                                     }
@@ -2129,10 +2129,10 @@ namespace OBRIVIA.UI
                             Directory.CreateDirectory(sPath);
                         }
 
-                        if (File.Exists(sPath + zipname))
+                        if (System.IO.File.Exists(sPath + zipname))
                         {
                             //Delete file if already exists
-                            File.Delete(sPath + zipname);
+                            System.IO.File.Delete(sPath + zipname);
                         }
 
                         using (var fileStream = new FileStream(sPath + zipname, FileMode.Create))
