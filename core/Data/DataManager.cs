@@ -29,8 +29,6 @@ namespace OBRIVIA.Data
         public DataManager _connector => this;
         /// <summary>The connection's own schema, where its unqualified names resolve.</summary>
         public string InnerSchema => Convert.ToString(GetValue("select schema_name()"));
-        /// <summary>The connection's provider, for parameters of its own type.</summary>
-        public DbConnector _connector => new DbConnector(Connection.ProviderName);
 
         private readonly bool useContext;
         private DbProviderFactory factory;
