@@ -59,6 +59,24 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void CreateDataModelRunsTheInsertsWithTheTablesTriggersOff()
+        {
+            var confToken = Session.LogIn("admin");
+            var values = new[]
+            {
+                new KeyValuePairs("ConnStringId", "DataConnectionString"),
+                new KeyValuePairs("Script", "drop table if exists sp8_rows; create table sp8_rows (id int primary key, name text)"),
+                new KeyValuePairs("Inserts", "insert into sp8_rows values (1, 'one')\ninsert into sp8_rows values (2, 'two')"),
+                new KeyValuePairs("TableNames", "sp8_rows")
+            };
+
+            var ret = new ProcessManager("sysCreateDataModel", confToken).run(null, ref values);
+
+            Assert.IsTrue(ret.Success, ret.LastException?.Message);
+            Assert.AreEqual("one,two", Value("select string_agg(name, ',' order by id) from sp8_rows"));
+        }
+
+        [TestMethod]
         public void CreateDataModelRefusesAUserWhoIsNotADesigner()
         {
             var values = new[] { new KeyValuePairs("Script", "create table sp8_refused (id int)") };
