@@ -46,7 +46,7 @@ namespace OBRIVIA.Tests
             Assert.IsTrue(FileBrowser.AppendToDocument("crm_Oportunidad", Where, "testFiles", "b.txt", "/", B64("three"), true));
 
             CollectionAssert.AreEqual(new[] { "a.txt:1:~/Documents/testFiles/-21/a.txt", "b.txt:1:~/Documents/testFiles/-21/b.txt" }, Browse("Get"));
-            Assert.AreEqual("two,three", File.ReadAllText(Path.Combine(Folder, "b.txt")));
+            Assert.AreEqual("two,three", System.IO.File.ReadAllText(Path.Combine(Folder, "b.txt")));
         }
 
         [TestMethod]

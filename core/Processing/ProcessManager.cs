@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Data;
 using System.Globalization;
 using System.Linq;
@@ -308,6 +309,8 @@ namespace OBRIVIA.Processing
         public class FormSender
         {
             public EntityObject Entity { get; set; }
+            public EntityCollection Collection { get; set; }
+            public KeyValuePairs[] Defaults { get; set; }
             public string ObjectName { get; set; }
             public string ProcessName { get; set; }
             public string ReportName { get; set; }
@@ -336,8 +339,12 @@ namespace OBRIVIA.Processing
             public string newLabel { get; set; }
             public bool changeSQL { get; set; }
             public string newSQL { get; set; }
-            /// <summary>The drop-down's new items, each a row of its values by column.</summary>
-            public System.Collections.Generic.List<BaseCollection> newSqlItems { get; set; }
+            public List<BaseCollection> newSqlItems { get; set; }
+            public bool changeCustomProperty { get; set; }
+            public ObjectProperty newCustomProperty { get; set; }
+            /// <summary>Whether the browser re-evaluates the dependencies of the changed property.</summary>
+            public bool cascadeDependencies { get; set; }
+            public List<DependencyError> dependencyErrors { get; set; } = new List<DependencyError>();
         }
     }
 }

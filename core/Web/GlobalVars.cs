@@ -23,6 +23,8 @@ namespace OBRIVIA.Web
 
         public static bool IsLoggedIn => ConfToken != null;
 
+        /// <summary>The name of the connection to the configuration shared by all (the designer's changes go there).</summary>
+        public static string CommonConfigDatabaseId => ConnStringConfig;
         /// <summary>The application's version (the core's assembly version).</summary>
         public static string VersionStr => typeof(GlobalVars).Assembly.GetName().Version.ToString();
 

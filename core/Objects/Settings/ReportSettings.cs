@@ -17,6 +17,9 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>"1": a DevExpress report; anything else: a Crystal report.</summary>
         public string ReportTypeId { get; }
         public string Layout { get; }
+        public string ReportDescrip => Description;
+        /// <summary>The form-logic process run when the report's parameters form opens.</summary>
+        public string LoadProcessName { get; }
         public ObjectReportsParamCollection Params { get; } = new ObjectReportsParamCollection();
 
         /// <summary>The report of that name, read for the session's user.</summary>
@@ -26,7 +29,7 @@ namespace OBRIVIA.Objects.Settings
         {
             DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
             var name = new BaseCollection { { "@ReportName", reportName } };
-            DataTable report = dm.DataTable("select ReportName, Description, ReportTypeId, Layout from sysReport where ReportName = @ReportName", name)
+            DataTable report = dm.DataTable("select ReportName, Description, ReportTypeId, Layout, LoadProcessName from sysReport where ReportName = @ReportName", name)
                 ?? throw dm.LastException;
             if (report.Rows.Count == 0)
             {
@@ -36,9 +39,10 @@ namespace OBRIVIA.Objects.Settings
             Description = Util.ObjectToStr(report.Rows[0]["Description"]);
             ReportTypeId = Util.ObjectToStr(report.Rows[0]["ReportTypeId"]);
             Layout = Util.ObjectToStr(report.Rows[0]["Layout"]);
+            LoadProcessName = Util.ObjectToStr(report.Rows[0]["LoadProcessName"]);
             foreach (DataRow param in dm.DataTable("select ParamName, DataType, DefaultValue from sysReportParam where ReportName = @ReportName order by ParamOrder", name).Rows)
             {
-                Params.Add((string)param["ParamName"], new ObjectProperty((string)param["ParamName"]) { DataType = (string)param["DataType"], DefaultValue = Util.ObjectToStr(param["DefaultValue"]) });
+                Params.Add((string)param["ParamName"], new ObjectReportsParam { Name = (string)param["ParamName"], DataType = (string)param["DataType"], DefaultValue = Util.ObjectToStr(param["DefaultValue"]) });
             }
         }
     }
