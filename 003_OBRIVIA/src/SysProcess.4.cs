@@ -538,7 +538,7 @@ namespace OBRIVIA
                     if (DownloadZip)
                     {
                         // Respuesta al requerimiento de descarga de datos de la base de datos
-                        ScriptDatabaseInZipFile(Entity, dSetStored, Ret);
+                        zipData(Entity, dSetStored, Ret);
                     }
                     else
                     {
@@ -547,11 +547,11 @@ namespace OBRIVIA
                         {
                             // In this branch OriginId is dereferenced directly, so a null id
                             // throws and is reported through the catch.
-                            ScriptDatabaseInProcessLibraries(Entity, OriginId.ToString(), dSetStored, Ret, ref returnError);
+                            localExportStoredProcedure(Entity, OriginId.ToString(), dSetStored, Ret, ref returnError);
                         }
                         else
                         {
-                            ScriptDatabaseInDBALibraries(Entity, dSetStored, Ret, ref returnError);
+                            localExportTable(Entity, dSetStored, Ret, ref returnError);
                         }
                     }
                 }
@@ -740,7 +740,7 @@ console.log('etapi_status|E|" + returnError + @"');";
                     // system tables.
                     if ((!item.IsSystemObject) && (!item.Name.ToLower().Contains("sysdiagram")))
                     {
-                        Package(item.Script(options).Cast<string>().ToList(), item.Name, baseTableFolder);
+                        ModifySPHeaders(item.Script(options).Cast<string>().ToList(), item.Name, baseTableFolder);
                     }
                 }
             }
@@ -759,7 +759,7 @@ console.log('etapi_status|E|" + returnError + @"');";
                 {
                     if (!item.IsSystemObject)
                     {
-                        Package(item.Script(options), item.Name, baseStoredFolder);
+                        ModifyFunctionHeaders(item.Script(options), item.Name, baseStoredFolder);
                     }
                 }
             }
@@ -777,7 +777,7 @@ console.log('etapi_status|E|" + returnError + @"');";
                 {
                     if (!item.IsSystemObject)
                     {
-                        Package(item.Script(options), item.Name, baseViewFolder);
+                        ModifyFunctionHeaders(item.Script(options), item.Name, baseViewFolder);
                     }
                 }
             }
@@ -795,7 +795,7 @@ console.log('etapi_status|E|" + returnError + @"');";
                 {
                     if (!item.IsSystemObject)
                     {
-                        Package(item.Script(options), item.Name, baseFunctionFolder);
+                        ModifyFunctionHeaders(item.Script(options), item.Name, baseFunctionFolder);
                     }
                 }
             }
@@ -814,7 +814,7 @@ console.log('etapi_status|E|" + returnError + @"');";
                     // User-defined data types and table types share the UsrDefTypes folder. A data
                     // type and a table type with the same name would therefore target the same
                     // file name.
-                    Package(item.Script(options), item.Name, baseUDTFolder);
+                    ModifyFunctionHeaders(item.Script(options), item.Name, baseUDTFolder);
                 }
             }
 
@@ -829,7 +829,7 @@ console.log('etapi_status|E|" + returnError + @"');";
                 }
                 foreach (UserDefinedTableType item in db.UserDefinedTableTypes)
                 {
-                    Package(item.Script(options), item.Name, baseUDTFolder);
+                    ModifyFunctionHeaders(item.Script(options), item.Name, baseUDTFolder);
                 }
             }
 
@@ -846,7 +846,7 @@ console.log('etapi_status|E|" + returnError + @"');";
                 {
                     if (!item.IsSystemObject)
                     {
-                        Package(item.Script(options), item.Name, baseTrigFolder);
+                        ModifyFunctionHeaders(item.Script(options), item.Name, baseTrigFolder);
                     }
                 }
             }

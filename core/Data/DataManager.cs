@@ -35,13 +35,13 @@ namespace OBRIVIA.Data
         public DataManager() : this(GlobalVars.ConnStringConfig) { }
 
         /// <summary>A data manager on a connection given by name (the user's or the config file's) or by its string.</summary>
-        public DataManager(string connStringId, bool useContext = false, string SQLContext = null, string PreSQLContext = null, string PostSQLContext = null)
+        public DataManager(string connStringId, bool useContext = false, ArrayList SQLContext = null, ArrayList PreSQLContext = null, ArrayList PostSQLContext = null)
             : this(Resolve(connStringId), useContext, SQLContext, PreSQLContext, PostSQLContext) { }
 
-        public DataManager(string connString, eDBType dbType, bool useContext = false, string SQLContext = null, string PreSQLContext = null, string PostSQLContext = null)
+        public DataManager(string connString, eDBType dbType, bool useContext = false, ArrayList SQLContext = null, ArrayList PreSQLContext = null, ArrayList PostSQLContext = null)
             : this(new UserConnection { ConnString = connString, DBType = dbType, ProviderName = Resolve(GlobalVars.ConnStringConfig).ProviderName }, useContext, SQLContext, PreSQLContext, PostSQLContext) { }
 
-        public DataManager(UserConnection userConnection, bool useContext = false, string SQLContext = null, string PreSQLContext = null, string PostSQLContext = null)
+        public DataManager(UserConnection userConnection, bool useContext = false, ArrayList SQLContext = null, ArrayList PreSQLContext = null, ArrayList PostSQLContext = null)
         {
             Connection = new UserConnection
             {
@@ -84,9 +84,12 @@ namespace OBRIVIA.Data
                 connection = factory.CreateConnection();
                 connection.ConnectionString = Connection.ConnString;
                 connection.Open();
-                if (useContext && !Util.IsBlank(Connection.SQLContext))
+                if (useContext && Connection.SQLContext != null)
                 {
-                    Run(Connection.SQLContext, null, CommandType.Text, cmd => cmd.ExecuteNonQuery());
+                    foreach (string statement in Connection.SQLContext)
+                    {
+                        Run(statement, null, CommandType.Text, cmd => cmd.ExecuteNonQuery());
+                    }
                 }
             }
             return connection;
@@ -243,6 +246,34 @@ namespace OBRIVIA.Data
                 return false;
             }
             result = table;
+            return true;
+        }
+
+        /// <summary>As ExecuteStoredResult; on failure, found is false when the procedure does not exist.</summary>
+        public bool ExecuteStoredResult(string procedureName, object parameters, ref DataTable result, ref bool found)
+        {
+            bool done = ExecuteStoredResult(procedureName, parameters, ref result);
+            string state = LastException?.GetType().GetProperty("SqlState")?.GetValue(LastException) as string;
+            found = done || state != "42883" && state != "42P01";
+            return done;
+        }
+
+        /// <summary>
+        /// Whether the SQL defines a stored procedure (CREATE [OR ALTER|OR REPLACE] PROCEDURE|FUNCTION name, its parameters
+        /// as @names or in parentheses): its name and the number of its parameters; else false, with the reason in error.
+        /// </summary>
+        public bool IsStored(string sql, ref string error, ref string procedureName, ref int paramCount)
+        {
+            var header = System.Text.RegularExpressions.Regex.Match(sql ?? "", @"^\s*CREATE\s+(?:OR\s+(?:ALTER|REPLACE)\s+)?(?:PROCEDURE|PROC|FUNCTION)\s+(?:\[?\w+\]?\.)?\[?(\w+)\]?\s*(\([^)]*\)|(?:(?!\bAS\b)[\s\S])*)",
+                System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+            if (!header.Success)
+            {
+                error = "The text does not create a stored procedure.";
+                return false;
+            }
+            procedureName = header.Groups[1].Value;
+            string parameters = header.Groups[2].Value.Trim().TrimStart('(').TrimEnd(')');
+            paramCount = parameters.Contains("@") ? System.Text.RegularExpressions.Regex.Matches(parameters, @"@\w+").Count : parameters.Trim().Length == 0 ? 0 : parameters.Split(',').Length;
             return true;
         }
 

@@ -12,9 +12,10 @@ namespace OBRIVIA.Data
         public string ConnString { get; set; }
         public string ProviderName { get; set; }
         public eDBType DBType { get; set; } = eDBType.MSSQLServer;
-        public string SQLContext { get; set; }
-        public string PreSQLContext { get; set; }
-        public string PostSQLContext { get; set; }
+        /// <summary>The statements run on each session the connection opens (and before and after each, for an ERP's database).</summary>
+        public System.Collections.ArrayList SQLContext { get; set; }
+        public System.Collections.ArrayList PreSQLContext { get; set; }
+        public System.Collections.ArrayList PostSQLContext { get; set; }
 
         /// <summary>The connection of that name in the application's config file, or null.</summary>
         public static UserConnection FromConfig(string name)

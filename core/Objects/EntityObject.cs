@@ -295,7 +295,7 @@ namespace OBRIVIA.Objects
                 {
                     if (Row[column] != DBNull.Value && (guidKey || !column.ColumnName.Equals(Configuration.IdentityField, StringComparison.OrdinalIgnoreCase)))
                     {
-                        columns.Add(column.ColumnName);
+                        columns.Add("[" + column.ColumnName + "]");
                         values.Add("@p" + values.Count, Row[column]);
                     }
                 }
@@ -329,7 +329,7 @@ namespace OBRIVIA.Objects
                 {
                     if (!Equals(Row[column, DataRowVersion.Original], Row[column]))
                     {
-                        sets.Add(column.ColumnName + " = @p" + values.Count);
+                        sets.Add("[" + column.ColumnName + "] = @p" + values.Count);
                         values.Add("@p" + values.Count, Row[column]);
                     }
                 }
@@ -351,7 +351,7 @@ namespace OBRIVIA.Objects
             var keys = new List<string>();
             foreach (string key in Configuration.KeyFields)
             {
-                keys.Add(key + " = @k" + keys.Count);
+                keys.Add("[" + key + "] = @k" + keys.Count);
                 values.Add("@k" + (keys.Count - 1), Row[key, IsNew ? DataRowVersion.Current : DataRowVersion.Original]);
             }
             return " where " + string.Join(" and ", keys);

@@ -58,6 +58,9 @@ namespace OBRIVIA.Utilities.General
 
         public static bool IsNull(object value) => value == null || value == DBNull.Value;
 
+        /// <summary>True when the value fails validation: it is missing (null, DBNull or blank).</summary>
+        public static bool Validate(object value) => IsBlank(value) || value is Newtonsoft.Json.Linq.JValue token && IsBlank(token.Value);
+
         /// <summary>True when the program runs under Visual Studio (which sets VisualStudioVersion for what it starts).</summary>
         public static bool IsRunningInVisualStudio() => System.Environment.GetEnvironmentVariable("VisualStudioVersion") != null;
 

@@ -16,6 +16,9 @@ namespace OBRIVIA.Stubs.SignalR
 
         public void FireGenericUserEvent(EventHelper eventHelper, string userName) => Fire(userName, eventHelper);
 
+        /// <summary>Kept under the connection's id, read back as Events(connectionId).</summary>
+        public void PushFromService(EventHelper eventHelper, string connectionId) => Fire(connectionId, eventHelper);
+
         private void Fire(string userName, EventHelper eventHelper)
         {
             lock (fired) { fired.Add(new KeyValuePair<string, EventHelper>(userName, eventHelper)); }

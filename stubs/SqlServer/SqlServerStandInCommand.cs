@@ -316,7 +316,12 @@ namespace OBRIVIA.Stubs.SqlServer
             return parts;
         }
 
+        // A bracketed name that is a word PostgreSQL reserves (and SQL Server too, hence the brackets) is quoted in the
+        // case PostgreSQL folds a plain name to, as its table was made: [Order] -> "order".
+        static readonly HashSet<string> reservedNames = new HashSet<string>(StringComparer.OrdinalIgnoreCase) { "order", "default" };
+
         static string Brackets(string sql) => bracketRx.Replace(sql, m =>
-            !m.Groups[1].Success ? m.Value : identRx.IsMatch(m.Groups[1].Value) ? m.Groups[1].Value : "\"" + m.Groups[1].Value.Replace("\"", "\"\"") + "\"");
+            !m.Groups[1].Success ? m.Value : reservedNames.Contains(m.Groups[1].Value) ? "\"" + m.Groups[1].Value.ToLowerInvariant() + "\""
+            : identRx.IsMatch(m.Groups[1].Value) ? m.Groups[1].Value : "\"" + m.Groups[1].Value.Replace("\"", "\"\"") + "\"");
     }
 }

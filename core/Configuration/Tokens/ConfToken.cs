@@ -47,6 +47,11 @@ namespace OBRIVIA.Configuration.Tokens
                 throw new UnauthorizedAccessException("Unknown user " + userName + ".");
             }
             UserSecurity = new UserSecurity(user.Rows[0], connections);
+            DataTable vars = dm.DataTable("select VarName, VarValue from sysUserVar where UserName = @UserName", new BaseCollection { { "@UserName", userName } }) ?? throw dm.LastException;
+            foreach (DataRow variable in vars.Rows)
+            {
+                UserSecurity.DefaultVars[(string)variable["VarName"]] = variable["VarValue"] as string;
+            }
             ObjectsConfiguration = new ObjectSettingsCollection(this);
             EnvironmentSettings = new EnvironmentSettings(this);
         }

@@ -28,5 +28,7 @@ namespace OBRIVIA.Interfaces.SignalR.Events
         void FireGenericAllUserEvent(EventHelper eventHelper);
         void FireGenericUserIDEvent(EventHelper eventHelper, string userName);
         void FireGenericUserEvent(EventHelper eventHelper, string userName);
+        /// <summary>Pushes the event to the one browser connection of that id (a service's answer to the page that waits for it).</summary>
+        void PushFromService(EventHelper eventHelper, string connectionId);
     }
 }
