@@ -17,6 +17,7 @@ namespace OBRIVIA.Tests
             public string MapPath(string path) => path;
             public string BaseUrl => "";
             public string FullUrl => "";
+            public string AbsoluteUri => "";
             public bool IsMockContext => true;
             public object LGetValue(string key) => null;
             public string LGetCurrentProduct() => "CRM";
@@ -54,7 +55,7 @@ namespace OBRIVIA.Tests
 
                 Assert.IsTrue(AddonMarket.DownloadAddon("testMarket", "mktCrm", "1.1"));
 
-                CollectionAssert.AreEqual(new byte[] { 80, 75, 5, 6 }, File.ReadAllBytes(GlobalVars.ConfToken.MapPath("App_Data/Addons/mktCrm-1.1.zip")));
+                CollectionAssert.AreEqual(new byte[] { 80, 75, 5, 6 }, System.IO.File.ReadAllBytes(GlobalVars.ConfToken.MapPath("App_Data/Addons/mktCrm-1.1.zip")));
             }
         }
 
