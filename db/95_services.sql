@@ -171,12 +171,12 @@ insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
     ('sysInsertCronTrigger', 'OBRIVIA.Processes', 'OBRIVIA.CronProcesses', 'InsertCronTrigger'),
     ('sysUpdateCronTrigger', 'OBRIVIA.Processes', 'OBRIVIA.CronProcesses', 'UpdateCronTrigger');
 
--- The cron processes' jobs, every minute, as admin.
+-- The cron processes' jobs, every 5 minutes, as admin.
 delete from QUARTZ_SCHEDULER_JOBS where objgroup = 'cron';
 insert into QUARTZ_SCHEDULER_JOBS (objidr, objgroup, objProcessName, objObjectName, objUser, objcronexpression) values
-    ('SendMails', 'cron', 'cronSendMails', null, 'admin', '0 * * * * ?'),
-    ('SendSms', 'cron', 'cronSendSms', null, 'admin', '0 * * * * ?'),
-    ('BuildMailAndNotices', 'cron', 'cronBuildMailAndNotices', 'sMAILNotices', 'admin', '0 * * * * ?');
+    ('SendMails', 'cron', 'cronSendMails', null, 'admin', '0 0/5 * * * ?'),
+    ('SendSms', 'cron', 'cronSendSms', null, 'admin', '0 0/5 * * * ?'),
+    ('BuildMailAndNotices', 'cron', 'cronBuildMailAndNotices', 'sMAILNotices', 'admin', '0 0/5 * * * ?');
 
 delete from sysProcess where ProcessName in ('sysGetImportSettings', 'sysExcelToJSON', 'sysDownloadTemplate');
 insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values

@@ -27,15 +27,15 @@ namespace OBRIVIA.Tests
             SchedulerRepository.Instance.Lookup("ProcessScheduler").Result.TriggerJob(new JobKey(jobName, "cron")).Wait();
         }
 
-        /// <summary>Waits up to 20 s for the query to count the expected rows.</summary>
+        /// <summary>Waits up to 20 s for the query to count at least the expected rows (a scheduled run may come too).</summary>
         private static void WaitFor(string countSql, long expected)
         {
             var watch = Stopwatch.StartNew();
-            while (Convert.ToInt64(Db.GetValue(countSql)) != expected && watch.Elapsed.TotalSeconds < 20)
+            while (Convert.ToInt64(Db.GetValue(countSql)) < expected && watch.Elapsed.TotalSeconds < 20)
             {
                 Thread.Sleep(200);
             }
-            Assert.AreEqual(expected, Convert.ToInt64(Db.GetValue(countSql)), countSql);
+            Assert.IsTrue(Convert.ToInt64(Db.GetValue(countSql)) >= expected, countSql);
         }
 
         [TestMethod]
