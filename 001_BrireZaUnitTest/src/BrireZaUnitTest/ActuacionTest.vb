@@ -17,7 +17,7 @@ Namespace BrireZaUnitTest
         Dim _datos As New DataManager("DataConnectionString")
 
         <TestCleanup()> Public Sub Limpiar()
-            _datos.ExecuteSql("delete from crm_Office_Eventos where IdUsuario = @Id; delete from crm_Google_Eventos where IdUsuario = @Id;
+            _datos.ExecuteSql("delete from crm_Office_Eventos where IdUsuario = @Id; delete from crm_Google_Eventos where IdUsuario = @Id; delete from crm_Google_Contactos where IdUsuario = @Id;
                 delete from AspNetUsers_Integrations where Id = @Id; delete from AspNetUsers_Tokens where Id = @Id;
                 delete from Objetos_Seguimientos where IdDocObjeto = -21; delete from Seguimiento where IdCliente = 'ACT' or IdOportunidad = -21", Params())
             _datos.Close()
@@ -120,9 +120,12 @@ Namespace BrireZaUnitTest
         ''' <summary>Repeated weekly twice: two copies, a week and two weeks later.</summary>
         <TestMethod()> Public Sub ActuacionRepetida()
             Dim lId = Nueva()
+            _datos.ExecuteSql($"insert into Objetos_Seguimientos (Objeto, IdDocObjeto, IdSeguimiento) values ('Oportunidad', -21, {lId})")
             Ejecutar("crm_Actuacion_Repetir", New EntityObject("crm_Actuacion", "IdSeguimiento=" & lId, Me._conftoken),
                      New KeyValuePairs("Modo", 1), New KeyValuePairs("Cantidad", 2), New KeyValuePairs("ExcluirFindes", False))
             Assert.AreEqual("2030-01-21,2030-01-28", CStr(Valor($"select string_agg(to_char(Fecha, 'YYYY-MM-DD'), ',' order by Fecha) from Seguimiento where IdCliente = 'ACT' and IdSeguimiento <> {lId} and Descrip = 'Visita'")))
+            ' Each copy is linked to the follow-up's objects.
+            Assert.AreEqual(3, CInt(Valor("select count(*) from Objetos_Seguimientos where IdDocObjeto = -21")))
         End Sub
 
         <TestMethod()> Public Sub ActuacionMovida()
@@ -159,6 +162,24 @@ Namespace BrireZaUnitTest
             Dim lRet = Ejecutar("crm_Google_Conectar", Nothing)
             Assert.AreEqual("obrivia.crm.getGoogleTokens();", lRet.JSCode)
             Assert.IsNotNull(lRet.WarningMessage)
+        End Sub
+
+        ''' <summary>The first connection to Google activates both integrations, also one that was switched off.</summary>
+        <TestMethod()> Public Sub CuentaGoogleConectada()
+            Assert.IsTrue(_datos.ExecuteSql("insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, 'google-contacts', 0)", Params()))
+            Dim lRet = Ejecutar("crm_Google_Conectar", Nothing)
+            Assert.AreEqual("obrivia.crm.getGoogleTokens();", lRet.JSCode)
+            Assert.AreEqual("google-calendar,google-contacts", CStr(Valor($"select string_agg(TokenType, ',' order by TokenType) from AspNetUsers_Integrations where Active = 1 and Id = '{Me._conftoken.UserSecurity.UserId}'")))
+        End Sub
+
+        ''' <summary>A contact added to Google is queued for the next sync; adding it again queues the same row again.</summary>
+        <TestMethod()> Public Sub ContactoEnColaParaGoogle()
+            Assert.IsTrue(_datos.ExecuteSql("insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, 'google-contacts', 1)", Params()))
+            Dim lContacto As New EntityObject("crm_Contacto", "IdContacto = -21", Me._conftoken)
+            Ejecutar("crm_Google_AnadirContacto", lContacto)
+            _datos.ExecuteSql("update crm_Google_Contactos set ActualizadoGoogle = 1 where IdUsuario = @Id", Params())
+            Ejecutar("crm_Google_AnadirContacto", lContacto)
+            Assert.AreEqual("-21:0", CStr(Valor($"select string_agg(IdCrmContacto || ':' || ActualizadoGoogle, ',') from crm_Google_Contactos where IdUsuario = '{Me._conftoken.UserSecurity.UserId}'")))
         End Sub
 
         ''' <summary>
