@@ -184,3 +184,33 @@ begin
     open tokens for select Token as "Token" from sysExternalAuth where Type = _Type and App_Name = _App_Name and Token is not null;
     return next tokens;
 end $$;
+
+-- Lists (002's List.cs): a module's template (TemplateId: one of Objects_Templates, in 84_lists.sql; empty or 0: the
+--   object's default of the type), its kind (TypeId: Grid, Sql, ...), title (Descrip), search box (Searcher), pager
+--   (PagerType) and the buttons of each row (GridBarId, a toolbar of sysToolbarButton).
+-- flxs_Preset: an object's preset filters (objectwhere; {Name} of the defaults and the user's variables), as its
+--   list's toolbar offers them.
+alter table sysModule add column if not exists TemplateId text, add column if not exists TypeId text, add column if not exists Descrip text,
+    add column if not exists Searcher boolean not null default false, add column if not exists PagerType text, add column if not exists GridBarId text;
+
+create table flxs_Preset (
+    presetname text collate ci not null,
+    objectname text collate ci not null,
+    title text,
+    objectwhere text,
+    iconclass text,
+    iconname text,
+    titleclass text,
+    ord int not null default 0,
+    primary key (presetname, objectname)
+);
+insert into sysObject (ObjectName, TableName, KeyFields, ConnStringId) values ('flxs_Preset', 'flxs_Preset', 'presetname, objectname', 'ConfConnectionString'),
+    ('flxv_search', 'flxv_search', 'searchid', 'ConfConnectionString'), ('flxFilter_Searches', 'flxFilter_Searches', 'flxFilter_Searches_Id', 'ConfConnectionString'),
+    ('flxGridSearch', 'flxGridSearch', 'GridSearchId', 'ConfConnectionString');
+update sysObject set IdentityField = 'GridSearchId' where ObjectName = 'flxGridSearch';
+
+create function _flx_presets_get_objectname(objectname text)
+returns table (presetname text, title text, objectname text, iconclass text, iconname text, titleclass text, ord integer) language sql as $$
+    select p.presetname, p.title, p.objectname, p.iconclass, p.iconname, p.titleclass, p.ord from flxs_Preset p
+    where p.objectname = _flx_presets_get_objectname.objectname order by p.ord
+$$;

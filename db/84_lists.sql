@@ -53,7 +53,11 @@ insert into Objects_Views values ('crm_Lista_Contacto', 'MailChimp', 'select C.I
 create table Modules (ModuleName text collate ci primary key, ContainerId text, ToolbarName text);
 insert into Modules values ('crm_ContactosDeLista', null, null);
 
-create table Objects_Templates (TemplateId text primary key, Active int not null default 1, IsDefault int not null default 0);
+-- An object's templates of its lists (EntityCollection.GetTemplate/GetTemplateType): its texts, the view its rows come from
+-- (DataViewName, a sysObjectDataView of the object; its table when empty) and a filter of its own (WhereSentence).
+create table Objects_Templates (TemplateId text primary key, Active int not null default 1, IsDefault int not null default 0,
+    ObjectName text collate ci, TemplateType text collate ci, Description text, Header text, Body text, Footer text, Empty text,
+    ScriptText text, CSSText text, DataViewName text, WhereSentence text, PageSize int);
 insert into Objects_Templates values ('crm_Listas_Contactos_ContactosLista', 1, 1), ('crm_Listas_Contactos_ContactosLista_MailChimp', 0, 0),
     ('crm_Listas_Contactos_ContactosLista_MailChimp_Grid', 0, 0);
 

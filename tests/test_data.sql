@@ -214,3 +214,13 @@ insert into sysPageModule (PageName, ModuleName, ModuleOrder, TabName, SQLEnable
     ('testItemView', 'testItemBig', 1, null, 'select count(*) from sysTestItem where ItemId = {ItemId} and Quantity > 2', null, 'flx-form', true),
     ('testItemView', 'testItemNotes', 2, null, null, null, 'flx-form', false);
 insert into sysPageRight values ('testPage', 2);
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection, DefaultChild) values ('sysTestItems', 'sysTestItem', 'ItemId', 'ItemId', true, 'sysTestItem');
+insert into sysModule (ModuleName, ObjectName, TemplateId, Descrip, GridBarId, ToolbarId) values ('testList', 'sysTestItems', 'testItemsGrid', 'Items', 'testBar', 'testBar');
+insert into sysModule (ModuleName, TypeId, SQLSentence, ConnStringID, Descrip) values ('testListSql', 'Sql', 'select Name, Quantity from sysTestItem where ItemId < -1', 'DataConnectionString', 'Pies');
+insert into Objects_Templates (TemplateId, Active, IsDefault, ObjectName, TemplateType, Description, Header, Body, Footer, WhereSentence) values
+    ('testItemsGrid', 1, 1, 'sysTestItems', 'IsErpGrid', 'Pies', '<table>{{Tlbr-|testBar}}', '<tr><td>{Name}</td></tr>', '</table>', 'sysTestItem.ItemId < -1');
+insert into flxs_Preset (presetname, objectname, title, objectwhere, ord) values ('big', 'sysTestItem', 'Big ones', 'Quantity >= @#Least#@', 1);
+insert into flxGridSearch (SearchId, ObjectName, UserId, GridSearchName, GridSearchValues, IsGeneric)
+    select 'testSearch', 'sysTestItems', UserId::text, 'My pies', '[{"PropertyName": "Name", "Value": "pie"}]', false from sysUser where UserName = 'admin'
+    union all select 'testSearch', 'sysTestItems', '0', 'Everyone''s', '[]', true
+    union all select 'testSearch', 'sysTestItems', UserId::text, 'Not mine', '[]', false from sysUser where UserName = 'user';

@@ -204,9 +204,10 @@ namespace OBRIVIA.Data
             return Try(() => Run(sql, parameters, CommandType.Text, cmd => FillSet(cmd, set, "Table")), null);
         }
 
-        /// <summary>The tables of the batch, each holding maxRecords of its rows from the startRecord-th (from 0), as a data adapter fills them.</summary>
-        public DataSet DataSet(string sql, int startRecord, int maxRecords)
+        /// <summary>The tables of the batch, each holding the page (from 0) of pageSize of its rows.</summary>
+        public DataSet DataSet(string sql, int page, int pageSize)
         {
+            int startRecord = page * pageSize, maxRecords = pageSize;
             DataSet set = DataSet(sql);
             if (set == null)
             {
@@ -225,6 +226,29 @@ namespace OBRIVIA.Data
             }
             return set;
         }
+
+        /// <summary>The number of rows the query gives; -1 on failure.</summary>
+        public int RecordCount(string sql)
+        {
+            object count = GetValue("select count(*) from (" + sql + ") counted");
+            return count == null ? -1 : Convert.ToInt32(count);
+        }
+
+        /// <summary>Runs the query for its columns only (no rows); false, with LastException, when it does not run.</summary>
+        public bool TestSql(string sql, ref DataTable table)
+        {
+            DataTable columns = DataTable("select * from (" + sql + ") tested where 1 = 0");
+            if (columns == null)
+            {
+                return false;
+            }
+            table = columns;
+            return true;
+        }
+
+        /// <summary>The marks a name is quoted with in the database's SQL.</summary>
+        public string OpenQuote => "[";
+        public string CloseQuote => "]";
 
         public bool ExecuteStored(string procedureName, object parameters = null)
         {

@@ -57,6 +57,16 @@ namespace OBRIVIA.Environment
         public bool ModuleViewers { get; }
         /// <summary>The rows the module shows at a time (0: its default).</summary>
         public int PageSize { get; }
+        /// <summary>The list's template (the object's templates, Objects_Templates), or "0"/empty for its type's default.</summary>
+        public string TemplateId { get; }
+        /// <summary>The module's kind (Grid, Sql, ...).</summary>
+        public string TypeId { get; }
+        public string Descrip { get; }
+        /// <summary>Whether the list shows its search box.</summary>
+        public bool Searcher { get; }
+        public ModulePager Pager { get; }
+        /// <summary>The buttons of each of the list's rows.</summary>
+        public ModuleToolbar GridBar { get; }
 
         public ModuleDefinition(DataRow module, DataTable pageFilters, ConfToken confToken)
         {
@@ -95,6 +105,15 @@ namespace OBRIVIA.Environment
             TimelineSettingName = Util.ObjectToStr(module["TimelineSettingName"]);
             ModuleViewers = Util.StrToBool(module["ModuleViewers"]);
             PageSize = Util.IsBlank(module["PageSize"]) ? 0 : System.Convert.ToInt32(module["PageSize"]);
+            TemplateId = Util.ObjectToStr(module["TemplateId"]);
+            TypeId = Util.ObjectToStr(module["TypeId"]);
+            Descrip = Util.ObjectToStr(module["Descrip"]);
+            Searcher = Util.StrToBool(module["Searcher"]);
+            Pager = new ModulePager { PagerType = Util.ObjectToStr(module["PagerType"]) };
+            if (!Util.IsBlank(module["GridBarId"]))
+            {
+                GridBar = new ModuleToolbar((string)module["GridBarId"], confToken.ConfConnString, confToken.ConfDBType, confToken.UserSecurity);
+            }
             if (!Util.IsBlank(module["ToolbarId"]))
             {
                 Toolbar = new ModuleToolbar((string)module["ToolbarId"], confToken.ConfConnString, confToken.ConfDBType, confToken.UserSecurity);

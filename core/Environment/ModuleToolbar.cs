@@ -14,6 +14,9 @@ namespace OBRIVIA.Environment
     {
         public ModuleToolbar() : base(StringComparer.OrdinalIgnoreCase) { }
 
+        /// <summary>Removes the button (by value).</summary>
+        public bool Remove(ToolbarButton button) => Remove(button.ButtonName);
+
         public ModuleToolbar(string toolbarId, string confConnString, eDBType confDBType, UserSecurity userSecurity) : this()
         {
             var dm = new DataManager(confConnString, confDBType);

@@ -14,7 +14,7 @@ namespace OBRIVIA.Objects
     public enum eWhereType { Type_AND }
 
     /// <summary>The rows of a configured object that match a SQL filter (all rows without one).</summary>
-    public class EntityCollection : IEntity, IEnumerable<EntityObject>
+    public partial class EntityCollection : IEntity, IEnumerable<EntityObject>
     {
         private readonly List<EntityObject> items = new List<EntityObject>();
 

@@ -129,6 +129,36 @@ namespace OBRIVIA.Utilities.SQL
         /// <summary>A value as a SQL literal of its own type.</summary>
         public static string FormatField(object value, eDBType dbType) => FormatField(value == null ? typeof(string) : value.GetType(), value, dbType);
 
+        /// <summary>The sentence ordered by orderBy: its own order by clause (outside parentheses) replaced, or one added.</summary>
+        public static string addOrderBy(string sql, string orderBy)
+        {
+            int depth = 0, orderPos = -1;
+            for (int i = 0; i < sql.Length; i++)
+            {
+                char c = sql[i];
+                if (c == '\'')
+                {
+                    i = sql.IndexOf('\'', i + 1);
+                    if (i < 0)
+                    {
+                        break;
+                    }
+                }
+                else if (c == '(' || c == ')')
+                {
+                    depth += c == '(' ? 1 : -1;
+                }
+                else if (depth == 0 && Regex.IsMatch(sql.Substring(i), @"^order\s+by\b", RegexOptions.IgnoreCase) && (i == 0 || !char.IsLetterOrDigit(sql[i - 1])))
+                {
+                    orderPos = i;
+                }
+            }
+            return (orderPos < 0 ? sql.TrimEnd() : sql.Substring(0, orderPos).TrimEnd()) + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy);
+        }
+
+        /// <summary>Each row as a collection of its columns; DBNull reads as null.</summary>
+        public static List<BaseCollection> DataTableToList(DataTable table, ConfToken confToken, bool formatted) => DataTableToList(table, confToken);
+
         private static readonly Regex Clause = new Regex(@"\G(where|group\s+by|having|order\s+by)\b", RegexOptions.IgnoreCase);
 
         /// <summary>A row as a collection of its columns; DBNull reads as null.</summary>

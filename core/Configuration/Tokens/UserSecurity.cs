@@ -116,12 +116,12 @@ namespace OBRIVIA.Configuration.Tokens
             return IsAdministrator || Util.IsBlank(filter) ? "1 = 1" : ParseDefaultVars((string)filter);
         }
 
-        /// <summary>The text with each {Key} of the values replaced by its value.</summary>
+        /// <summary>The text with each {Key} (or @#Key#@) of the values replaced by its value.</summary>
         public string ParseKeyPairsValues(string text, KeyValuePairs[] values)
         {
             foreach (KeyValuePairs pair in values ?? new KeyValuePairs[0])
             {
-                text = text.Replace("{" + pair.Key + "}", Convert.ToString(pair.Value));
+                text = text.Replace("{" + pair.Key + "}", Convert.ToString(pair.Value)).Replace("@#" + pair.Key + "#@", Convert.ToString(pair.Value));
             }
             return text;
         }
@@ -152,5 +152,8 @@ namespace OBRIVIA.Configuration.Tokens
     public partial class UserInterface
     {
         public string InterfaceName { get; set; }
+
+        /// <summary>The rows a list shows at a time when its module sets none: the DefaultPageSize setting, else 20.</summary>
+        public int DefaultPageSize => int.TryParse(Config.AppSettings["DefaultPageSize"].Value, out int size) ? size : 20;
     }
 }

@@ -61,8 +61,14 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>What a select of the view reads from: the view's sentence under the table's name, or the table when the object has no such view.</summary>
         public string ViewSource(string viewName) => DataViews.Contains(viewName) ? "(" + DataViews[viewName].SQLSentence + ") " + TableName : TableName;
 
+        private readonly ConfToken confToken;
+
+        /// <summary>The object's searches with their properties (flxFilter_Searches).</summary>
+        public SearchSettingsCollection SearchSettings() => SearchSettingsCollection.Load(confToken.GetDataManager(confToken.ConnStringId), ObjectName);
+
         public ObjectSettings(string objectName, ConfToken confToken)
         {
+            this.confToken = confToken;
             DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
             var name = new BaseCollection { { "@ObjectName", objectName } };
             DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild, IconClass, Description, BeforeInsert, AfterInsert, BeforeUpdate, AfterUpdate, BeforeDelete, AfterDelete, "
@@ -100,7 +106,7 @@ namespace OBRIVIA.Objects.Settings
 
             foreach (DataRow property in dm.DataTable("select PropertyName, DataType from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {
-                Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"]) { DataType = (string)property["DataType"] });
+                Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"]) { DataType = (string)property["DataType"], ObjectName = ObjectName, Label = (string)property["PropertyName"] });
             }
 
             foreach (DataRow view in dm.DataTable("select ViewName, SQLSentence, ConnStringId from sysObjectDataView where ObjectName = @ObjectName", name).Rows)
@@ -126,8 +132,24 @@ namespace OBRIVIA.Objects.Settings
     public class ObjectProperty
     {
         public string Name { get; set; }
+        public string ObjectName { get; set; }
         public string DataType { get; set; } = "string";
         public bool DetachedFromDB { get; set; }
+        public string Label { get; set; }
+        public string PlaceHolder { get; set; }
+        public string IsRequiredMessage { get; set; }
+        public string ControlType { get; set; }
+        public bool Hide { get; set; }
+        public bool ClientReadOnly { get; set; }
+        public bool CanView { get; set; } = true;
+        public bool CanEdit { get; set; } = true;
+        /// <summary>The list's SQL as configured, and the one of the edit form.</summary>
+        public string _SQlSentence { get; set; }
+        public string _SQLEditSentence { get; set; }
+        public string ConnStringId { get; set; }
+        /// <summary>The object whose rows the list shows, whose visible filter applies to it.</summary>
+        public string SecurityObject { get; set; }
+        public List<BaseCollection> DropDownValues { get; set; }
         /// <summary>The value a parameter takes when none is given.</summary>
         public string DefaultValue { get; set; }
 
@@ -136,6 +158,27 @@ namespace OBRIVIA.Objects.Settings
         public ObjectProperty(string name)
         {
             Name = name;
+        }
+
+        /// <summary>Loads the list's rows (its SQL on its connection, the user's variables parsed).</summary>
+        public void LoadListvalues(ConfToken confToken)
+        {
+            if (Util.IsBlank(_SQlSentence) || Util.IsBlank(ConnStringId))
+            {
+                return;
+            }
+            DataManager dm = confToken.GetDataManager(ConnStringId);
+            DataTable rows = dm.DataTable(confToken.UserSecurity.ParseDefaultVars(_SQlSentence)) ?? throw dm.LastException;
+            DropDownValues = Utilities.SQL.SQLUtilities.DataTableToList(rows, confToken);
+        }
+
+        /// <summary>Copies every setting of source.</summary>
+        public void CloneFrom(ObjectProperty source)
+        {
+            foreach (System.Reflection.PropertyInfo property in typeof(ObjectProperty).GetProperties())
+            {
+                property.SetValue(this, property.GetValue(source));
+            }
         }
     }
 

@@ -16,5 +16,19 @@ namespace OBRIVIA.Objects.Settings
         public string ScriptText { get; set; }
         public string CSSText { get; set; }
         public List<BaseCollection> TableData { get; set; }
+        public string Id { get; set; }
+        public string ObjectName { get; set; }
+        public string Description { get; set; }
+        public int PageSize { get; set; }
+        /// <summary>The view the rows come from (the object's table when empty), and a filter of its own.</summary>
+        public string DataViewName { get; set; }
+        public string WhereSentence { get; set; }
+        /// <summary>Whether the template is the default of its type (sysDefaultTemplate), not one of the object's.</summary>
+        public bool IsDefaultGrid { get; set; }
+        public List<BaseCollection> TableColumns { get; set; }
+        /// <summary>The SQL of the rows, encrypted, for the next pages.</summary>
+        public string TableSQL { get; set; }
+        public bool RemoveKeys { get; set; }
+        public Dictionary<string, TemplateGroup> GroupList { get; set; } = new Dictionary<string, TemplateGroup>();
     }
 }

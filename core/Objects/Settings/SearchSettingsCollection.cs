@@ -1,0 +1,86 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Linq;
+using OBRIVIA.Data;
+using OBRIVIA.Utilities.General;
+
+namespace OBRIVIA.Objects.Settings
+{
+    /// <summary>An object's searches (flxFilter_Searches) by id, each with its properties, in order.</summary>
+    [Serializable]
+    public class SearchSettingsCollection : Dictionary<string, SearchSettings>
+    {
+        public SearchSettingsCollection() : base(StringComparer.OrdinalIgnoreCase) { }
+
+        protected SearchSettingsCollection(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) { }
+
+        /// <summary>A copy whose searches and properties the caller may change.</summary>
+        public SearchSettingsCollection Clone()
+        {
+            var copy = new SearchSettingsCollection();
+            foreach (SearchSettings settings in Values)
+            {
+                var properties = new SearchPropertyCollection();
+                foreach (KeyValuePair<string, SearchProperty> property in settings.Properties)
+                {
+                    properties.Add(property.Key, new SearchProperty { ObjectName = property.Value.ObjectName, PropertyName = property.Value.PropertyName, Operator = property.Value.Operator, Config = property.Value.Config });
+                }
+                copy.Add(settings.SearchId, new SearchSettings { SearchId = settings.SearchId, Name = settings.Name, AppliesTo = settings.AppliesTo, Properties = properties });
+            }
+            return copy;
+        }
+
+        /// <summary>The searches of the object.</summary>
+        internal static SearchSettingsCollection Load(DataManager dm, string objectName)
+        {
+            var searches = new SearchSettingsCollection();
+            var name = new BaseCollection { { "@ObjectName", objectName } };
+            DataTable properties = dm.DataTable("select p.SearchId, p.ObjectName, p.PropertyName, p.Operator from flxFilter_SearchProperties p join flxFilter_Searches s on s.flxFilter_Searches_Id = p.SearchId "
+                + "where s.flxFilter_Searches_ObjectName = @ObjectName order by p.PropertyOrder", name) ?? throw dm.LastException;
+            foreach (DataRow search in (dm.DataTable("select flxFilter_Searches_Id, flxFilter_Searches_Name, flxFilter_Searches_AppliesTo from flxFilter_Searches where flxFilter_Searches_ObjectName = @ObjectName order by flxFilter_Searches_Id", name) ?? throw dm.LastException).Rows)
+            {
+                var settings = new SearchSettings { SearchId = (string)search[0], Name = Util.ObjectToStr(search[1]), AppliesTo = Util.ObjectToStr(search[2]), Properties = new SearchPropertyCollection() };
+                foreach (DataRow property in properties.Rows.Cast<DataRow>().Where(row => string.Equals((string)row["SearchId"], settings.SearchId, StringComparison.OrdinalIgnoreCase)))
+                {
+                    settings.Properties.Add((string)property["PropertyName"], new SearchProperty
+                    {
+                        ObjectName = Util.IsBlank(property["ObjectName"]) ? objectName : (string)property["ObjectName"],
+                        PropertyName = (string)property["PropertyName"],
+                        Operator = (string)property["Operator"]
+                    });
+                }
+                searches.Add(settings.SearchId, settings);
+            }
+            return searches;
+        }
+    }
+
+    /// <summary>A search of an object: its own condition and the properties a value may be given for.</summary>
+    [Serializable]
+    public class SearchSettings
+    {
+        public string SearchId { get; set; }
+        public string Name { get; set; }
+        public string AppliesTo { get; set; }
+        public SearchPropertyCollection Properties { get; set; }
+    }
+
+    [Serializable]
+    public class SearchPropertyCollection : Dictionary<string, SearchProperty>
+    {
+        public SearchPropertyCollection() : base(StringComparer.OrdinalIgnoreCase) { }
+
+        protected SearchPropertyCollection(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) { }
+    }
+
+    /// <summary>A property of a search, compared by its operator; Config: how the filter form shows it.</summary>
+    [Serializable]
+    public class SearchProperty
+    {
+        public string ObjectName { get; set; }
+        public string PropertyName { get; set; }
+        public string Operator { get; set; }
+        public ObjectProperty Config { get; set; }
+    }
+}
