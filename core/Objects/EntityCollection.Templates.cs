@@ -115,12 +115,6 @@ namespace OBRIVIA.Objects
             return template;
         }
 
-        /// <summary>A page (from 0) of the collection's rows that filter also selects, ordered by orderBy.</summary>
-        public DataTable GetPageData(int page, int pageSize, string filter, bool withDescrips, string orderBy)
-        {
-            return GetDataView(null, page, pageSize, filter, Util.IsBlank(orderBy) ? null : orderBy);
-        }
-
         /// <summary>How many rows of the view (the table without one) the collection's filter and filter select.</summary>
         public int GetDataViewCount(string viewName, string filter)
         {

@@ -104,9 +104,16 @@ namespace OBRIVIA.Objects.Settings
             InsertType = (eUpdateType)Convert.ToInt32(row["InsertType"]);
             UpdateType = (eUpdateType)Convert.ToInt32(row["UpdateType"]);
 
-            foreach (DataRow property in dm.DataTable("select PropertyName, DataType from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
+            foreach (DataRow property in dm.DataTable("select PropertyName, DataType, SQLSentence, SQLValueField from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {
-                Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"]) { DataType = (string)property["DataType"], ObjectName = ObjectName, Label = (string)property["PropertyName"] });
+                Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"])
+                {
+                    DataType = (string)property["DataType"],
+                    ObjectName = ObjectName,
+                    Label = (string)property["PropertyName"],
+                    SQLSentence = property["SQLSentence"] as string,
+                    SQLValueField = property["SQLValueField"] as string
+                });
             }
 
             foreach (DataRow view in dm.DataTable("select ViewName, SQLSentence, ConnStringId from sysObjectDataView where ObjectName = @ObjectName", name).Rows)
@@ -134,6 +141,11 @@ namespace OBRIVIA.Objects.Settings
         public string Name { get; set; }
         public string ObjectName { get; set; }
         public string DataType { get; set; } = "string";
+        /// <summary>The SQL that gives the property's values to choose from (a drop-down's items), or null.</summary>
+        public string SQLSentence { get; set; }
+        public string _SQlSentence { get => SQLSentence; set => SQLSentence = value; }
+        /// <summary>The column of SQLSentence's rows that holds the value.</summary>
+        public string SQLValueField { get; set; }
         public bool DetachedFromDB { get; set; }
         public string Label { get; set; }
         public string PlaceHolder { get; set; }
@@ -143,8 +155,7 @@ namespace OBRIVIA.Objects.Settings
         public bool ClientReadOnly { get; set; }
         public bool CanView { get; set; } = true;
         public bool CanEdit { get; set; } = true;
-        /// <summary>The list's SQL as configured, and the one of the edit form.</summary>
-        public string _SQlSentence { get; set; }
+        /// <summary>The list's SQL of the edit form.</summary>
         public string _SQLEditSentence { get; set; }
         public string ConnStringId { get; set; }
         /// <summary>The object whose rows the list shows, whose visible filter applies to it.</summary>
