@@ -199,6 +199,18 @@ namespace OBRIVIA.Data
             return Try(() => Run(sql, parameters, CommandType.Text, Fill), null);
         }
 
+        /// <summary>Runs the sentence to test it: true, with its result's columns (no rows) in schema; false, with LastException.</summary>
+        public bool TestSql(string sql, ref DataTable schema)
+        {
+            DataTable result = DataTable(sql);
+            if (result == null)
+            {
+                return false;
+            }
+            schema = result.Clone();
+            return true;
+        }
+
         /// <summary>A table for each result set of the batch: Table, Table1, ... as a data adapter names them.</summary>
         public DataSet DataSet(string sql, object parameters = null)
         {
@@ -234,18 +246,6 @@ namespace OBRIVIA.Data
         {
             object count = GetValue("select count(*) from (" + sql + ") counted");
             return count == null ? -1 : Convert.ToInt32(count);
-        }
-
-        /// <summary>Runs the query for its columns only (no rows); false, with LastException, when it does not run.</summary>
-        public bool TestSql(string sql, ref DataTable table)
-        {
-            DataTable columns = DataTable("select * from (" + sql + ") tested where 1 = 0");
-            if (columns == null)
-            {
-                return false;
-            }
-            table = columns;
-            return true;
         }
 
         /// <summary>The marks a name is quoted with in the database's SQL.</summary>

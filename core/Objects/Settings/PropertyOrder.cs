@@ -2,7 +2,7 @@ using System;
 
 namespace OBRIVIA.Objects.Settings
 {
-    /// <summary>A column a list is ordered by, ascending or descending.</summary>
+    /// <summary>An order a grid asks for: a property (column) and its direction.</summary>
     [Serializable]
     public class PropertyOrder
     {
