@@ -34,6 +34,8 @@ namespace OBRIVIA.Environment
         public string TransformFilePath { get; }
         /// <summary>XSLT parameters: "name=value name=value".</summary>
         public string Params { get; }
+        /// <summary>The template the module's form shows, or empty for the object's own.</summary>
+        public string TemplateId { get; }
         /// <summary>The chart's settings (FLEXIWEB_CHARTSETTINGS) and the columns of its SQL sentence: label, value and series.</summary>
         public string ChartSettingName { get; }
         public string Labels { get; }
@@ -88,6 +90,7 @@ namespace OBRIVIA.Environment
             Path = Util.ObjectToStr(module["Path"]);
             TransformFilePath = Util.ObjectToStr(module["TransformFilePath"]);
             Params = Util.ObjectToStr(module["Params"]);
+            TemplateId = Util.ObjectToStr(module["TemplateId"]);
             ChartSettingName = Util.ObjectToStr(module["ChartSettingName"]);
             Labels = Util.ObjectToStr(module["Labels"]);
             ChartValues = Util.ObjectToStr(module["ChartValues"]);

@@ -38,6 +38,12 @@ namespace OBRIVIA.Exceptions
             Severity = SeverityTypes.Error;
         }
 
+        public LocalizedException(string message, string[] args)
+            : base(Format(message, args))
+        {
+            Severity = SeverityTypes.Error;
+        }
+
         public LocalizedException(string message, SeverityTypes severity, params object[] args)
             : base(Format(message, args))
         {

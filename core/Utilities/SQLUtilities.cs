@@ -131,6 +131,36 @@ namespace OBRIVIA.Utilities.SQL
         }
 
         /// <summary>
+        /// The value as the .NET type named (e.g. system.int32; blank gives DBNull); quoted, as a SQL literal
+        /// (texts, dates and ids in quotes).
+        /// </summary>
+        public static object ParseSQLValue(object value, string dataType, bool quoted = false)
+        {
+            if (Util.IsBlank(value))
+            {
+                return quoted ? (object)"null" : DBNull.Value;
+            }
+            Type type = Type.GetType(dataType, false, true) ?? typeof(string);
+            object typed = type == typeof(Guid) ? Guid.Parse(value.ToString())
+                : type == typeof(TimeSpan) ? TimeSpan.Parse(value.ToString(), CultureInfo.InvariantCulture)
+                : type == typeof(bool) ? Util.StrToBool(value)
+                : Convert.ChangeType(value, type, CultureInfo.InvariantCulture);
+            if (!quoted)
+            {
+                return typed;
+            }
+            switch (typed)
+            {
+                case bool flag: return flag ? "1" : "0";
+                case DateTime date: return "'" + date.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
+                case string _:
+                case Guid _:
+                case TimeSpan _: return "'" + typed.ToString().Replace("'", "''") + "'";
+                default: return Convert.ToString(typed, CultureInfo.InvariantCulture);
+            }
+        }
+
+        /// <summary>
         /// The value as a literal of the database's SQL: null as null, numbers and Booleans as they are, dates as
         /// 'yyyy-MM-dd HH:mm:ss', other values as text in quotes (quotes: the quote mark, ' when empty) with each
         /// quote mark doubled when escape is set; without quoted, text is written bare.
@@ -180,7 +210,7 @@ namespace OBRIVIA.Utilities.SQL
         }
 
         /// <summary>Each row as a collection of its columns; DBNull reads as null.</summary>
-        public static List<BaseCollection> DataTableToList(this DataTable table, ConfToken confToken, bool formatted = false)
+        public static List<BaseCollection> DataTableToList(this DataTable table, ConfToken confToken = null, bool formatted = false)
         {
             var rows = new List<BaseCollection>();
             foreach (DataRow row in table.Rows)

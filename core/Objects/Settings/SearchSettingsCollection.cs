@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+<<<<<<< HEAD
 using System.Data;
 using System.Linq;
 using OBRIVIA.Data;
@@ -8,12 +9,19 @@ using OBRIVIA.Utilities.General;
 namespace OBRIVIA.Objects.Settings
 {
     /// <summary>An object's searches (flxFilter_Searches) by id, each with its properties, in order.</summary>
+=======
+
+namespace OBRIVIA.Objects.Settings
+{
+    /// <summary>The searches of an object's list, by search id.</summary>
+>>>>>>> main
     [Serializable]
     public class SearchSettingsCollection : Dictionary<string, SearchSettings>
     {
         public SearchSettingsCollection() : base(StringComparer.OrdinalIgnoreCase) { }
 
         protected SearchSettingsCollection(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) { }
+<<<<<<< HEAD
 
         /// <summary>A copy whose searches and properties the caller may change.</summary>
         public SearchSettingsCollection Clone()
@@ -82,5 +90,7 @@ namespace OBRIVIA.Objects.Settings
         public string PropertyName { get; set; }
         public string Operator { get; set; }
         public ObjectProperty Config { get; set; }
+=======
+>>>>>>> main
     }
 }
