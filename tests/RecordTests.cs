@@ -148,7 +148,7 @@ namespace OBRIVIA.Tests
             var saved = List.LoadUserSavedSearches("sysTestItems");
 
             CollectionAssert.AreEqual(new[] { "Name", "Quantity" }, filters["testSearch"].Properties.Keys.ToArray());
-            Assert.AreEqual("Quantity", filters["testSearch"].Properties["Quantity"].Config.Label);
+            Assert.AreEqual("How many", filters["testSearch"].Properties["Quantity"].Config.Label);
             CollectionAssert.AreEquivalent(new[] { "My pies", "Everyone's" }, saved.Values.Select(search => search.Name).ToArray());
             Assert.ThrowsException<LocalizedException>(() => List.GetList("sysTestItems", "", "noSuchModule", "", 0, null, null, "", null, null, "", ""));
         }

@@ -165,6 +165,7 @@ insert into crm_Oportunidades (IdOportunidad, IdCliente, Descrip, IdEstado, Moti
 insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values
     ('sysTestItem', 'ItemId', 'System.Int32', 1), ('sysTestItem', 'Name', 'System.String', 2), ('sysTestItem', 'Quantity', 'System.Int32', 3)
 on conflict do nothing;
+update sysObjectProperty set Label = 'How many' where ObjectName = 'sysTestItem' and PropertyName = 'Quantity';
 insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
     ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);

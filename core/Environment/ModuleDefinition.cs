@@ -59,8 +59,6 @@ namespace OBRIVIA.Environment
         public bool ModuleViewers { get; }
         /// <summary>The rows the module shows at a time (0: its default).</summary>
         public int PageSize { get; }
-        /// <summary>The list's template (the object's templates, Objects_Templates), or "0"/empty for its type's default.</summary>
-        public string TemplateId { get; }
         /// <summary>The module's kind (Grid, Sql, ...).</summary>
         public string TypeId { get; }
         public string Descrip { get; }
@@ -108,7 +106,6 @@ namespace OBRIVIA.Environment
             TimelineSettingName = Util.ObjectToStr(module["TimelineSettingName"]);
             ModuleViewers = Util.StrToBool(module["ModuleViewers"]);
             PageSize = Util.IsBlank(module["PageSize"]) ? 0 : System.Convert.ToInt32(module["PageSize"]);
-            TemplateId = Util.ObjectToStr(module["TemplateId"]);
             TypeId = Util.ObjectToStr(module["TypeId"]);
             Descrip = Util.ObjectToStr(module["Descrip"]);
             Searcher = Util.StrToBool(module["Searcher"]);

@@ -13,11 +13,4 @@ namespace OBRIVIA.Environment
 
         public bool Contains(string toolbarId) => ContainsKey(toolbarId);
     }
-
-    [Serializable]
-    public class TemplateToolbar
-    {
-        public string ToolbarId { get; set; }
-        public ModuleToolbar Toolbar { get; set; }
-    }
 }

@@ -181,13 +181,10 @@ namespace OBRIVIA.Configuration.Tokens
     public partial class UserInterface
     {
         public string InterfaceName { get; set; }
-<<<<<<< HEAD
 
         /// <summary>The rows a list shows at a time when its module sets none: the DefaultPageSize setting, else 20.</summary>
         public int DefaultPageSize => int.TryParse(Config.AppSettings["DefaultPageSize"].Value, out int size) ? size : 20;
-=======
         /// <summary>The rows a list (combo) shows per page.</summary>
         public int DefaultDropDownRows { get; set; } = 20;
->>>>>>> main
     }
 }

@@ -145,17 +145,8 @@ namespace OBRIVIA.Objects.Settings
                 ObjectProperty.Fill(depending, dependency);
                 if (Properties.TryGetValue(depending.PropertyName, out ObjectProperty property))
                 {
-<<<<<<< HEAD
-                    DataType = (string)property["DataType"],
-                    ObjectName = ObjectName,
-                    Label = (string)property["PropertyName"],
-                    SQLSentence = property["SQLSentence"] as string,
-                    SQLValueField = property["SQLValueField"] as string
-                });
-=======
                     property.DependingProperties.Add(depending);
                 }
->>>>>>> main
             }
 
             foreach (DataRow process in dm.DataTable("select ProcessName from sysObjectProcess where ObjectName = @ObjectName order by MenuOrder", name).Rows)
@@ -195,32 +186,10 @@ namespace OBRIVIA.Objects.Settings
         public string Name { get; set; }
         public string ObjectName { get; set; }
         public string DataType { get; set; } = "string";
-<<<<<<< HEAD
-        /// <summary>The SQL that gives the property's values to choose from (a drop-down's items), or null.</summary>
-        public string SQLSentence { get; set; }
-        public string _SQlSentence { get => SQLSentence; set => SQLSentence = value; }
-        /// <summary>The column of SQLSentence's rows that holds the value.</summary>
-        public string SQLValueField { get; set; }
         public bool DetachedFromDB { get; set; }
         public string Label { get; set; }
         public string PlaceHolder { get; set; }
         public string IsRequiredMessage { get; set; }
-        public string ControlType { get; set; }
-        public bool Hide { get; set; }
-        public bool ClientReadOnly { get; set; }
-        public bool CanView { get; set; } = true;
-        public bool CanEdit { get; set; } = true;
-        /// <summary>The list's SQL of the edit form.</summary>
-        public string _SQLEditSentence { get; set; }
-        public string ConnStringId { get; set; }
-        /// <summary>The object whose rows the list shows, whose visible filter applies to it.</summary>
-        public string SecurityObject { get; set; }
-        public List<BaseCollection> DropDownValues { get; set; }
-        /// <summary>The value a parameter takes when none is given.</summary>
-=======
-        public bool DetachedFromDB { get; set; }
-        public string Label { get; set; }
->>>>>>> main
         public string DefaultValue { get; set; }
         public string ControlType { get; set; }
         public string CssClass { get; set; }
@@ -274,12 +243,6 @@ namespace OBRIVIA.Objects.Settings
             Name = name;
         }
 
-<<<<<<< HEAD
-        /// <summary>Loads the list's rows (its SQL on its connection, the user's variables parsed).</summary>
-        public void LoadListvalues(ConfToken confToken)
-        {
-            if (Util.IsBlank(_SQlSentence) || Util.IsBlank(ConnStringId))
-=======
         /// <summary>Sets each property of target that the row holds a column of, by name.</summary>
         internal static void Fill(object target, DataRow row)
         {
@@ -312,15 +275,10 @@ namespace OBRIVIA.Objects.Settings
         public void LoadListvalues(ConfToken confToken)
         {
             if (Util.IsBlank(SQLSentence) || Util.IsBlank(ConnStringId))
->>>>>>> main
             {
                 return;
             }
             DataManager dm = confToken.GetDataManager(ConnStringId);
-<<<<<<< HEAD
-            DataTable rows = dm.DataTable(confToken.UserSecurity.ParseDefaultVars(_SQlSentence)) ?? throw dm.LastException;
-            DropDownValues = Utilities.SQL.SQLUtilities.DataTableToList(rows, confToken);
-=======
             DataTable rows = dm.DataTable(confToken.UserSecurity.ParseDefaultVars(new Encryption().DeCrypt(SQLSentence))) ?? throw dm.LastException;
             DropDownValues = rows.DataTableToList(confToken);
         }
@@ -329,23 +287,16 @@ namespace OBRIVIA.Objects.Settings
         public void SetNewvalues(ObjectProperty custom)
         {
             MergeValues(this, custom);
->>>>>>> main
         }
 
         /// <summary>Copies every setting of source.</summary>
         public void CloneFrom(ObjectProperty source)
         {
-<<<<<<< HEAD
-            foreach (System.Reflection.PropertyInfo property in typeof(ObjectProperty).GetProperties())
-=======
             foreach (PropertyInfo property in typeof(ObjectProperty).GetProperties())
->>>>>>> main
             {
                 property.SetValue(this, property.GetValue(source));
             }
         }
-<<<<<<< HEAD
-=======
 
         /// <summary>This takes baseProperty's settings, then each setting that custom gives (not empty), its name aside.</summary>
         public void MergeValues(ObjectProperty baseProperty, ObjectProperty custom)
@@ -358,7 +309,6 @@ namespace OBRIVIA.Objects.Settings
                 property.SetValue(this, given ? value : property.GetValue(baseProperty));
             }
         }
->>>>>>> main
     }
 
     [Serializable]

@@ -9,6 +9,8 @@ namespace OBRIVIA.Objects.Settings
     {
         public string ObjectName { get; set; }
         public string PropertyName { get; set; }
+        /// <summary>How a value given for it is compared: =, like, in (values separated by |), &lt;, &lt;=, &gt;, &gt;=.</summary>
+        public string Operator { get; set; }
         /// <summary>The control it is shown with (dropdown, dropdownex, modal, modalex, ...).</summary>
         public string Type { get; set; }
         public ObjectProperty Config { get; set; }

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-<<<<<<< HEAD
 using System.Data;
 using System.Linq;
 using OBRIVIA.Data;
@@ -9,19 +8,12 @@ using OBRIVIA.Utilities.General;
 namespace OBRIVIA.Objects.Settings
 {
     /// <summary>An object's searches (flxFilter_Searches) by id, each with its properties, in order.</summary>
-=======
-
-namespace OBRIVIA.Objects.Settings
-{
-    /// <summary>The searches of an object's list, by search id.</summary>
->>>>>>> main
     [Serializable]
     public class SearchSettingsCollection : Dictionary<string, SearchSettings>
     {
         public SearchSettingsCollection() : base(StringComparer.OrdinalIgnoreCase) { }
 
         protected SearchSettingsCollection(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) { }
-<<<<<<< HEAD
 
         /// <summary>A copy whose searches and properties the caller may change.</summary>
         public SearchSettingsCollection Clone()
@@ -32,7 +24,7 @@ namespace OBRIVIA.Objects.Settings
                 var properties = new SearchPropertyCollection();
                 foreach (KeyValuePair<string, SearchProperty> property in settings.Properties)
                 {
-                    properties.Add(property.Key, new SearchProperty { ObjectName = property.Value.ObjectName, PropertyName = property.Value.PropertyName, Operator = property.Value.Operator, Config = property.Value.Config });
+                    properties.Add(property.Key, new SearchProperty { ObjectName = property.Value.ObjectName, PropertyName = property.Value.PropertyName, Operator = property.Value.Operator, Type = property.Value.Type, Config = property.Value.Config, DependingFilterProperties = property.Value.DependingFilterProperties });
                 }
                 copy.Add(settings.SearchId, new SearchSettings { SearchId = settings.SearchId, Name = settings.Name, AppliesTo = settings.AppliesTo, Properties = properties });
             }
@@ -62,35 +54,5 @@ namespace OBRIVIA.Objects.Settings
             }
             return searches;
         }
-    }
-
-    /// <summary>A search of an object: its own condition and the properties a value may be given for.</summary>
-    [Serializable]
-    public class SearchSettings
-    {
-        public string SearchId { get; set; }
-        public string Name { get; set; }
-        public string AppliesTo { get; set; }
-        public SearchPropertyCollection Properties { get; set; }
-    }
-
-    [Serializable]
-    public class SearchPropertyCollection : Dictionary<string, SearchProperty>
-    {
-        public SearchPropertyCollection() : base(StringComparer.OrdinalIgnoreCase) { }
-
-        protected SearchPropertyCollection(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) { }
-    }
-
-    /// <summary>A property of a search, compared by its operator; Config: how the filter form shows it.</summary>
-    [Serializable]
-    public class SearchProperty
-    {
-        public string ObjectName { get; set; }
-        public string PropertyName { get; set; }
-        public string Operator { get; set; }
-        public ObjectProperty Config { get; set; }
-=======
->>>>>>> main
     }
 }

@@ -21,9 +21,6 @@ namespace OBRIVIA.Objects.Settings
         public string ScriptText { get; set; }
         public string CSSText { get; set; }
         public List<BaseCollection> TableData { get; set; }
-        public string Id { get; set; }
-        public string ObjectName { get; set; }
-        public string Description { get; set; }
         public int PageSize { get; set; }
         /// <summary>The view the rows come from (the object's table when empty), and a filter of its own.</summary>
         public string DataViewName { get; set; }

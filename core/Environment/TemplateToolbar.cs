@@ -1,7 +1,6 @@
 using System;
-using OBRIVIA.Environment;
 
-namespace OBRIVIA.Objects.Settings
+namespace OBRIVIA.Environment
 {
     /// <summary>A toolbar that a template names ({{FY_TOOLBAR|id}}), with its buttons.</summary>
     [Serializable]
