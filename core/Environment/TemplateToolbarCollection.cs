@@ -1,9 +1,9 @@
 using System;
 using System.Collections.Generic;
 
-namespace OBRIVIA.Objects.Settings
+namespace OBRIVIA.Environment
 {
-    /// <summary>The toolbars of a template, by id.</summary>
+    /// <summary>The toolbars a template's texts name ({{Tlbr-|id}}), by toolbar id.</summary>
     [Serializable]
     public class TemplateToolbarCollection : Dictionary<string, TemplateToolbar>
     {
