@@ -165,6 +165,7 @@ insert into crm_Oportunidades (IdOportunidad, IdCliente, Descrip, IdEstado, Moti
 insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values
     ('sysTestItem', 'ItemId', 'System.Int32', 1), ('sysTestItem', 'Name', 'System.String', 2), ('sysTestItem', 'Quantity', 'System.Int32', 3)
 on conflict do nothing;
+update sysObjectProperty set Label = 'How many' where ObjectName = 'sysTestItem' and PropertyName = 'Quantity';
 insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
     ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);
@@ -253,6 +254,17 @@ insert into sysModule (ModuleName, ObjectName, ObjectFilter, TimelineSettingName
 
 -- Expenses (001 GastoTest.vb, db/74_gastos.sql): an employee whose reference is a number, as the expense processes write it.
 insert into sysUser (UserName, Email, Reference, RoleId, RoleName) values ('empleado', 'empleado@localhost', '7', 2, 'Users');
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection, DefaultChild) values ('sysTestItems', 'sysTestItem', 'ItemId', 'ItemId', true, 'sysTestItem');
+insert into sysModule (ModuleName, ObjectName, TemplateId, Descrip, GridBarId, ToolbarId) values ('testList', 'sysTestItems', 'testItemsGrid', 'Items', 'testBar', 'testBar');
+insert into sysModule (ModuleName, TypeId, SQLSentence, ConnStringID, Descrip) values ('testListSql', 'Sql', 'select Name, Quantity from sysTestItem where ItemId < -1', 'DataConnectionString', 'Pies');
+insert into Objects_Templates (TemplateId, Active, IsDefault, ObjectName, TemplateType, Description, Header, Body, Footer, WhereSentence) values
+    ('testItemsGrid', 1, 1, 'sysTestItems', 'IsErpGrid', 'Pies', '<table>{{Tlbr-|testBar}}', '<tr><td>{Name}</td></tr>', '</table>', 'sysTestItem.ItemId < -1');
+insert into flxs_Preset (presetname, objectname, title, objectwhere, ord) values ('big', 'sysTestItem', 'Big ones', 'Quantity >= @#Least#@', 1);
+insert into flxGridSearch (SearchId, ObjectName, UserId, GridSearchName, GridSearchValues, IsGeneric)
+    select 'testSearch', 'sysTestItems', UserId::text, 'My pies', '[{"PropertyName": "Name", "Value": "pie"}]', false from sysUser where UserName = 'admin'
+    union all select 'testSearch', 'sysTestItems', '0', 'Everyone''s', '[]', true
+    union all select 'testSearch', 'sysTestItems', UserId::text, 'Not mine', '[]', false from sysUser where UserName = 'user';
+
 
 -- Reports of tests/ReportTests.cs (db/76_reports.sql): over the items -2 to -4, a DevExpress sheet, a Crystal card, a sheet
 -- naming a column the items lack, and Excel exports.
