@@ -23,9 +23,6 @@ namespace OBRIVIA.Data
         public string ConnectString => Connection.ConnString;
         public bool InTrans => transaction != null;
         public bool ParseLinkedServers { get; set; } = true;
-        /// <summary>The marks a name is quoted with in the connection's SQL.</summary>
-        public string OpenQuote => Type == eDBType.postgre ? "\"" : "[";
-        public string CloseQuote => Type == eDBType.postgre ? "\"" : "]";
         /// <summary>The prefix of a parameter's name in SQL.</summary>
         public string ParameterNamePrefix => "@";
         /// <summary>Makes the provider's own parameters.</summary>
