@@ -214,3 +214,8 @@ returns table (presetname text, title text, objectname text, iconclass text, ico
     select p.presetname, p.title, p.objectname, p.iconclass, p.iconname, p.titleclass, p.ord from flxs_Preset p
     where p.objectname = _flx_presets_get_objectname.objectname order by p.ord
 $$;
+
+-- Records (002's Entity.cs): the confirmation text a delete shows (DeleteConfirm: {Column} of the row, {Count} of a
+--   collection's rows).
+alter table sysObject add column if not exists DeleteConfirm text;
+insert into sysObjectRight (ObjectName, RoleId, CanInsert, CanUpdate, CanDelete) values ('flxGridSearch', 2, true, true, true);

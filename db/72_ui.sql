@@ -3,7 +3,7 @@
 -- sysObject.IconClass: the object's icon in menus.
 -- An object's menu: its related objects (sysObjectRelation: the rows of RelatedObject whose ChildFields equal this
 --   row's ParentFields, comma separated in the same order; MenuVisible ones are shown), its processes
---   (sysObjectProcess) and its reports (sysObjectReport), each in MenuOrder.
+--   (sysObjectProcess; IsButton: shown as a button, not in the menu) and its reports (sysObjectReport), each in MenuOrder.
 -- Security settings (UserSecurity.SetSecurity): an item's value for a security id on a row of an object
 --   (SecurityType = the object's name), by the row's key values (SecurityKey, SecurityKey2, SecurityKey3; '' for none).
 
@@ -32,6 +32,7 @@ create table sysObjectProcess (
     TargetId text,
     Defaults text,
     MenuOrder int not null default 0,
+    IsButton boolean not null default false,
     primary key (ObjectName, ProcessName)
 );
 

@@ -152,5 +152,95 @@ namespace OBRIVIA.Tests
             CollectionAssert.AreEquivalent(new[] { "My pies", "Everyone's" }, saved.Values.Select(search => search.Name).ToArray());
             Assert.ThrowsException<LocalizedException>(() => List.GetList("sysTestItems", "", "noSuchModule", "", 0, null, null, "", null, null, "", ""));
         }
+        [TestMethod]
+        public void EntityInsertsReadsUpdatesAndDeletesARecord()
+        {
+            Session.LogIn("admin");
+
+            var inserted = Entity.InsertEntity("sysTestItem", new[] { new KeyValuePairs("Name", "tart"), new KeyValuePairs("Quantity", "7") });
+            var updated = Entity.UpdateEntity("sysTestItem", inserted.ObjectWhere, new[] { new KeyValuePairs("Quantity", "8") });
+            var read = Entity.ReadEntity("sysTestItem", updated.ObjectWhere);
+            string confirm = Entity.GetDeleteConfirm("sysTestItem", inserted.ObjectWhere);
+            Entity.Delete("sysTestItem", inserted.ObjectWhere);
+
+            Assert.AreEqual("tart", read.Properties["Name"].Value);
+            Assert.AreEqual(8, read.Properties["Quantity"].Value);
+            Assert.AreEqual("Delete tart?", confirm);
+            Assert.IsTrue(new EntityObject("sysTestItem", inserted.ObjectWhere, Session.LogIn("admin")).IsNew);
+        }
+
+        [TestMethod]
+        public void EntityDeletesACollectionAfterItsConfirmationAndRefusesAnUnsafeCondition()
+        {
+            Session.LogIn("admin");
+            Entity.InsertEntity("sysTestItem", new[] { new KeyValuePairs("Name", "crumb") });
+            Entity.InsertEntity("sysTestItem", new[] { new KeyValuePairs("Name", "crumb") });
+
+            string confirm = Entity.GetDeleteConfirm("sysTestItems", "sysTestItem.Name = 'crumb'");
+            Entity.Delete("sysTestItems", "sysTestItem.Name = 'crumb'");
+
+            Assert.AreEqual("Delete 2 items?", confirm);
+            Assert.AreEqual(0, Entity.GetViewCount("sysTestItems", "", null, "sysTestItem.Name = 'crumb'"));
+            Assert.ThrowsException<LocalizedException>(() => Entity.ReadEntity("sysTestItem", "ItemId = 1; drop table sysTestItem"));
+        }
+
+        [TestMethod]
+        public void EntityListsTheObjectsButtonsMenuReportsAndRelatedObjects()
+        {
+            Session.LogIn("admin");
+
+            var all = Entity.GetProcesses("sysTestItem", "sysTestItem.ItemId = -2", "", new[] { new KeyValuePairs("Least", 3) });
+            var buttons = Entity.GetProcesses("sysTestItem", "sysTestItem.ItemId = -2", "b", new[] { new KeyValuePairs("Least", 3) });
+
+            CollectionAssert.AreEqual(new[] { "EntityButtonProcess", "EntityMenuProcess", "EntityReportProcess", "EntityRelatedObjects" }, all.Keys.ToArray());
+            Assert.AreEqual("Count pie a", buttons["EntityButtonProcess"].ChildNodes["sysTestCount"].Text);
+            Assert.AreEqual("{\"Least\": \"3\"}", buttons["EntityButtonProcess"].ChildNodes["sysTestCount"].Description);
+            CollectionAssert.AreEqual(new[] { "sysTestRename" }, all["EntityMenuProcess"].ChildNodes.Keys.ToArray());
+        }
+
+        [TestMethod]
+        public void EntityViewsPagesCountsAndColumns()
+        {
+            Session.LogIn("admin");
+
+            var page = Entity.GetView("sysTestItems", "", "", "1", "2", "sysTestItem.ItemId < -1", "Quantity desc");
+            int count = Entity.GetViewCount("sysTestItems", "", null, "sysTestItem.ItemId < -1");
+            var columns = Entity.GetViewColumnsNames("sysTestItems", "");
+
+            CollectionAssert.AreEqual(new[] { "pie a" }, page.Select(row => (string)row["Name"]).ToArray());
+            Assert.AreEqual(3, count);
+            CollectionAssert.AreEqual(new[] { "itemid", "name", "quantity" }, columns.Select(column => ((string)column.Values.First()).ToLower()).ToArray());
+        }
+
+        [TestMethod]
+        public void EntityTemplatesByTypeAndByIdAndTheObjectsConfig()
+        {
+            Session.LogIn("admin");
+
+            var byType = Entity.GetTemplateByType("sysTestItems", "", "IsErpGrid", "0", "10", "", "Quantity");
+            var byId = Entity.GetTemplateById("sysTestItems", "", "testItemsGrid", "0", "1", "", "Quantity desc");
+            var config = Entity.getConfig("sysTestItems");
+
+            Assert.AreEqual("testItemsGrid", byType.Template.Id);
+            CollectionAssert.AreEqual(new[] { "pie a", "pie b", "pie c" }, byType.TemplateData.Select(row => (string)row["Name"]).ToArray());
+            CollectionAssert.AreEqual(new[] { "pie c" }, byId.TemplateData.Select(row => (string)row["Name"]).ToArray());
+            Assert.AreEqual("sysTestItem", config.ObjectName);
+            CollectionAssert.AreEqual(new[] { "ItemId" }, config.KeyFields);
+            Assert.ThrowsException<LocalizedException>(() => Entity.GetTemplateById("sysTestItems", "", "", "0", "1", "", ""));
+        }
+
+        [TestMethod]
+        public void UserSavesAndDeletesASavedSearch()
+        {
+            var user = Session.LogIn("user").UserSecurity;
+
+            var saved = Entity.InsertEntity("flxGridSearch", new[] { new KeyValuePairs("SearchId", "testSearch"), new KeyValuePairs("ObjectName", "sysTestItems"),
+                new KeyValuePairs("UserId", user.UserId), new KeyValuePairs("GridSearchName", "Small ones"), new KeyValuePairs("GridSearchValues", "[{\"PropertyName\": \"Quantity\", \"Value\": \"2\"}]") });
+            var names = List.LoadUserSavedSearches("sysTestItems").Values.Select(search => search.Name).ToArray();
+            Entity.Delete("flxGridSearch", saved.ObjectWhere);
+
+            CollectionAssert.AreEquivalent(new[] { "Small ones", "Not mine", "Everyone's" }, names);
+            CollectionAssert.AreEquivalent(new[] { "Not mine", "Everyone's" }, List.LoadUserSavedSearches("sysTestItems").Values.Select(search => search.Name).ToArray());
+        }
     }
 }

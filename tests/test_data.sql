@@ -264,3 +264,6 @@ insert into flxGridSearch (SearchId, ObjectName, UserId, GridSearchName, GridSea
     select 'testSearch', 'sysTestItems', UserId::text, 'My pies', '[{"PropertyName": "Name", "Value": "pie"}]', false from sysUser where UserName = 'admin'
     union all select 'testSearch', 'sysTestItems', '0', 'Everyone''s', '[]', true
     union all select 'testSearch', 'sysTestItems', UserId::text, 'Not mine', '[]', false from sysUser where UserName = 'user';
+update sysObject set DeleteConfirm = 'Delete {Count} items?' where ObjectName = 'sysTestItems';
+update sysObject set DeleteConfirm = 'Delete {Name}?' where ObjectName = 'sysTestItem';
+insert into sysObjectProcess (ObjectName, ProcessName, MenuText, Defaults, IsButton) values ('sysTestItem', 'sysTestCount', 'Count {Name}', '{"Least": "{Least}"}', true);

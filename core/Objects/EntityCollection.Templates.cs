@@ -63,9 +63,9 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>The collection's active templates (of the type, when given), by id, the default first.</summary>
-        public Dictionary<string, Template> GetTemplateList(string templateType) => Templates.Load(ConfToken, templateType, null, ObjectName, ChildConfiguration.ObjectName);
+        public Dictionary<string, Template> GetTemplateList(string templateType) => ObjectTemplates.Load(ConfToken, templateType, null, ObjectName, ChildConfiguration.ObjectName);
 
-        public Template GetTemplate(string templateId) => Templates.Get(ConfToken, templateId, ObjectName, ChildConfiguration.ObjectName);
+        public Template GetTemplate(string templateId) => ObjectTemplates.Get(ConfToken, templateId, ObjectName, ChildConfiguration.ObjectName);
 
         /// <summary>The template of that id with a page of the collection's rows (none with templateOnly, the caller filling them).</summary>
         public Template GetTemplate(string templateId, bool templateOnly, ref List<PropertyOrder> orderInfo, int page, int pageSize, string additionalWhere, Dictionary<string, TemplateGroup> groups = null, KeyValuePairs[] defaults = null)
@@ -80,7 +80,7 @@ namespace OBRIVIA.Objects
         public Template GetTemplateType(string templateType, int page, int pageSize, string additionalWhere, List<PropertyOrder> orderInfo, string viewId, bool templateOnly = false, Dictionary<string, TemplateGroup> groups = null, KeyValuePairs[] defaults = null)
         {
             Dictionary<string, Template> templates = GetTemplateList(templateType);
-            Template template = templates.Count > 0 ? templates.Values.First() : Templates.Default(ConfToken, templateType);
+            Template template = templates.Count > 0 ? templates.Values.First() : ObjectTemplates.Default(ConfToken, templateType);
             return Fill(template, viewId, templateOnly, orderInfo, page, pageSize, additionalWhere, groups, defaults);
         }
 
@@ -107,7 +107,7 @@ namespace OBRIVIA.Objects
                     conditions.Add("(" + ConfToken.UserSecurity.ParseKeyPairsValues(condition, defaults) + ")");
                 }
             }
-            string sql = buildSQLViewSentence(Util.IsBlank(viewId) ? template.DataViewName : viewId, string.Join(" and ", conditions), Templates.OrderBy(orderInfo), true);
+            string sql = buildSQLViewSentence(Util.IsBlank(viewId) ? template.DataViewName : viewId, string.Join(" and ", conditions), ObjectTemplates.OrderBy(orderInfo), true);
             DataTable rows = DataManager.DataSet(sql, page, pageSize)?.Tables[0] ?? throw DataManager.LastException;
             template.TableData = rows.DataTableToList(ConfToken);
             template.TableColumns = ColumnUtils.TranslateColumnNames(ObjectName, rows, ConfToken);

@@ -19,7 +19,7 @@ namespace OBRIVIA.Objects
     /// One row of a configured object: the row that matches the given filter, or a new one. Its columns
     /// are read and set by name; Insert, Update and Delete build parameterised SQL on the object's table.
     /// </summary>
-    public class EntityObject : IEntity
+    public partial class EntityObject : IEntity
     {
         private DataSet data;
 

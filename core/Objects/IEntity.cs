@@ -15,5 +15,8 @@ namespace OBRIVIA.Objects
         string Description { get; }
         bool IsCollection { get; }
         string ParseString(string text, bool parseDefaultVars = true);
+        /// <summary>A node of the object's menu: its processes of that kind, its reports, or (without a kind) its related objects.</summary>
+        User.Interface.UserNavigateNodes.NavigationNode NavigationNode(User.Interface.UserNavigateNodes.eNodeType nodeType, Utilities.General.KeyValuePairs[] defaults = null);
+        User.Interface.UserNavigateNodes.NavigationNode NavigationNode();
     }
 }

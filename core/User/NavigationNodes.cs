@@ -14,6 +14,9 @@ namespace OBRIVIA.User.Interface.UserNavigateNodes
     {
         public NavigationNodes() { }
 
+        /// <summary>Adds the node under its id.</summary>
+        public void Add(NavigationNode node) => Add(node.Id, node);
+
         protected NavigationNodes(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) { }
     }
 

@@ -196,6 +196,42 @@ namespace OBRIVIA.Utilities.SQL
         /// <summary>A value as a SQL literal of its own type.</summary>
         public static string FormatField(object value, eDBType dbType) => FormatField(value == null ? typeof(string) : value.GetType(), value, dbType);
 
+        /// <summary>
+        /// Why a condition the browser sent may not be added to a where clause, or null when it may: a statement separator,
+        /// a comment, or a statement's keyword outside quotes, or quotes or parentheses left open.
+        /// </summary>
+        public static string InvalidConditionReason(string condition)
+        {
+            string outside = Regex.Replace(condition, "'(?:[^']|'')*'", "0");
+            if (outside.Contains("'"))
+            {
+                return "a quote is not closed";
+            }
+            if (outside.Contains(";"))
+            {
+                return "it holds a statement separator";
+            }
+            if (outside.Contains("--") || outside.Contains("/*"))
+            {
+                return "it holds a comment";
+            }
+            Match keyword = Regex.Match(outside, @"\b(insert|update|delete|drop|alter|create|truncate|exec|execute|grant|revoke|merge|into)\b", RegexOptions.IgnoreCase);
+            if (keyword.Success)
+            {
+                return "it holds the keyword " + keyword.Value;
+            }
+            int depth = 0;
+            foreach (char c in outside)
+            {
+                depth += c == '(' ? 1 : c == ')' ? -1 : 0;
+                if (depth < 0)
+                {
+                    return "a parenthesis is closed that is not open";
+                }
+            }
+            return depth != 0 ? "a parenthesis is not closed" : null;
+        }
+
         private static readonly Regex Clause = new Regex(@"\G(where|group\s+by|having|order\s+by)\b", RegexOptions.IgnoreCase);
 
         /// <summary>A row as a collection of its columns; DBNull reads as null.</summary>

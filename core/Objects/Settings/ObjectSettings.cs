@@ -2,6 +2,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Data;
+using System.Linq;
 using System.Globalization;
 using System.Reflection;
 using OBRIVIA.Configuration.Tokens;
@@ -87,6 +88,29 @@ namespace OBRIVIA.Objects.Settings
 
         /// <summary>The object's searches with their properties (flxFilter_Searches).</summary>
         public SearchSettingsCollection SearchSettings() => SearchSettingsCollection.Load(settingsDataManager, ObjectName);
+
+        /// <summary>The object's names, keys, rights and properties, as the UI reads them.</summary>
+        public ObjBasicConfig getObjBasicConfig()
+        {
+            var config = new ObjBasicConfig
+            {
+                ObjectName = ObjectName,
+                Description = Description,
+                ParentName = ParentName,
+                IconClass = IconClass,
+                ImagePath = ImagePath,
+                KeyFields = KeyFields.Cast<string>().ToArray(),
+                CanInsert = CanInsert,
+                CanUpdate = CanUpdate,
+                CanDelete = CanDelete,
+                CanView = CanView
+            };
+            foreach (ObjectProperty property in Properties.Values)
+            {
+                config.Properties.Add(new BaseCollection { { "Name", property.Name }, { "Label", property.Label }, { "DataType", property.DataType } });
+            }
+            return config;
+        }
 
         public ObjectSettings(string objectName, ConfToken confToken) : this(objectName, confToken.GetDataManager(confToken.ConnStringId), confToken.UserSecurity) { }
 

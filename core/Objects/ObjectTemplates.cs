@@ -14,7 +14,7 @@ namespace OBRIVIA.Objects
     /// The templates of objects (Objects_Templates: an object's active templates by type, its default first) and the
     /// default template of each type (sysDefaultTemplate) for an object that has none.
     /// </summary>
-    internal static class Templates
+    internal static class ObjectTemplates
     {
         /// <summary>The active templates of the objects (of the type, when given), by id, the default ones first.</summary>
         internal static Dictionary<string, Template> Load(ConfToken confToken, string templateType, string templateId, params string[] objectNames)
@@ -75,6 +75,13 @@ namespace OBRIVIA.Objects
                 throw new LocalizedException("There is no template of type " + templateType + ".");
             }
             return new Template { Id = "0", TemplateType = template.TemplateType, Description = template.Description, Header = template.Header, Body = template.Body, Footer = template.Footer, Empty = "", IsDefaultGrid = true };
+        }
+
+        /// <summary>The object's confirmation text for a delete (sysObject.DeleteConfirm), or an empty text.</summary>
+        internal static string DeleteConfirm(ConfToken confToken, string objectName)
+        {
+            var dm = confToken.GetDataManager(confToken.ConnStringId);
+            return Util.ObjectToStr(dm.GetValue("select DeleteConfirm from sysObject where ObjectName = @ObjectName", new BaseCollection { { "@ObjectName", objectName } }));
         }
 
         /// <summary>The order by clause of the columns given: names of words only, each in brackets.</summary>
