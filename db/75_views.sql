@@ -30,6 +30,7 @@ alter table sysModule add column if not exists ChartSettingName text, add column
     add column if not exists ChartLineBorderDash boolean not null default false, add column if not exists ChartLineFill boolean not null default false,
     add column if not exists Cache int not null default 0;
 alter table sysObject add column if not exists Description text;
+alter table sysObjectProperty add column if not exists SQLDisplayField text, add column if not exists Template text;
 alter table sysModule add column if not exists KanbanSettingsName text, add column if not exists PlannerSettings text,
     add column if not exists TimelineSettingName text, add column if not exists ModuleViewers boolean not null default false,
     add column if not exists PageSize int not null default 0;

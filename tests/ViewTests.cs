@@ -3,6 +3,8 @@ using System.Linq;
 using Microsoft.VisualStudio.TestTools.UnitTesting;
 using OBRIVIA.Exceptions;
 using OBRIVIA.UI;
+using OBRIVIA.Utilities.Cryptography;
+using OBRIVIA.Utilities.General;
 using OBRIVIA.Web;
 
 namespace OBRIVIA.Tests
@@ -86,6 +88,83 @@ namespace OBRIVIA.Tests
             Assert.AreEqual("hidden string oc.A is not part of the project", events.Message);
             Assert.AreEqual("hidden string oc.Kb is not part of the project", year.Message);
             Assert.AreEqual(0, SchedulerView.GetSchedulerViewConfig("", "", "testScheduler", "2030-05-01", "2030-05-31", null, new SchedulerView.SchedulerConfigResult[0]).Length);
+        }
+
+        [TestMethod]
+        public void KanbanGivesTheBoardsColumnsAndItsCardsInTheSettingsOrder()
+        {
+            Session.LogIn("admin");
+
+            var board = Kanban.GetKanban("sysTestProject", "ProjectId = -1", "testKanban", null, null, null);
+
+            CollectionAssert.AreEqual(new[] { "todo To do", "done Done" }, board.Columns.Select(c => c["ColumnId"] + " " + c["Descrip"]).ToArray());
+            CollectionAssert.AreEqual(new[] { "BUILD todo", "TEST done", "PLAN todo" }, board.Cards.Select(c => c["Caption"] + " " + c["Status"]).ToArray());
+            Assert.AreEqual("Board Alpha / Project -1 / -1 / -2,-1,-3", board.Title + " / " + board.Descrip + " / " + board.BoardId + " / " + board.BoardOrder);
+            Assert.AreEqual(-1, board.Defaults["ProjectId"]);
+            Assert.AreEqual("sysTestTaskMove", board.KanbanSettings.onChangeColumnProcess);
+            Assert.AreEqual("rename", board.Buttons["rename"].ButtonName);
+        }
+
+        [TestMethod]
+        public void KanbanColumnGivesItsCardsAndAMovedCardRunsTheBoardsProcess()
+        {
+            Session.LogIn("admin");
+
+            var moved = Process.ExecProcessChain("sysTestTaskMove", "sysTestTask", "TaskId = -4", new[] { new KeyValuePairs("Status", "done") });
+            var done = Kanban.GetKanbanColumn("sysTestProject", "ProjectId = -2", "testKanban", null, "done", null, null);
+            Process.ExecProcessChain("sysTestTaskMove", "sysTestTask", "TaskId = -4", new[] { new KeyValuePairs("Status", "todo") });
+
+            Assert.IsTrue(moved.Success);
+            CollectionAssert.AreEqual(new[] { "SHIP" }, done.Cards.Select(c => c["Caption"]).ToArray());
+            var error = Assert.ThrowsException<LocalizedException>(() => Kanban.GetKanban("sysTestProject", "ProjectId = -1", "testKanbanNone", null, null, null));
+            Assert.AreEqual("KanbanViewError", error.Message);
+        }
+
+        [TestMethod]
+        public void PlannerGivesTheWeeksGroupsCardsAndDraggableCards()
+        {
+            Session.LogIn("admin");
+
+            var planner = Planner.GetPlannerConfig("sysTestTask", null, "testPlanner", null, "ProjectId = -1", "ResourceId <> 'cy'", null, "2030-05-08", null, null, null);
+
+            Assert.AreEqual("2030-05-06 2030-05-12 byResource Tasks", planner.StartDate.ToString("yyyy-MM-dd") + " " + planner.EndDate.ToString("yyyy-MM-dd") + " " + planner.PlannerInitMode + " " + planner.PlannerName);
+            CollectionAssert.AreEqual(new[] { "ann", "bob" }, planner.ItemGroups.Select(g => (string)g["resourceid"]).ToArray());
+            CollectionAssert.AreEqual(new[] { "Plan ann 2030-05-06 taskCard", "Build bob 2030-05-07 taskCard", "Test ann 2030-05-09 taskCard" },
+                planner.Items.Items.Select(c => c["title"] + " " + c["resource"] + " " + c["startdate"] + " " + c["classname"]).ToArray());
+            CollectionAssert.AreEqual(new[] { "Polish" }, planner.Items.ItemsDraggable.Select(c => c["title"]).ToArray());
+            Assert.AreEqual("taskCard", planner.PlannerModes.Single().CardsMode.Single().ModeCardId);
+        }
+
+        [TestMethod]
+        public void PlannerCellGivesItsCardsAndAPlannerWithoutModesSaysSo()
+        {
+            Session.LogIn("admin");
+
+            var cell = Planner.GetCellListCards("byResource", "2030-05-07", "bob");
+            var draggables = Planner.GetCardModeDraggableCards("taskCard", "TaskId < 0");
+            var empty = Planner.GetPlannerConfig("sysTestTask", null, "testPlannerEmpty", null, null, null, null, "2030-05-08", null, null, null);
+
+            CollectionAssert.AreEqual(new[] { "Build" }, cell.Items.Select(c => c["title"]).ToArray());
+            CollectionAssert.AreEqual(new[] { "Polish" }, draggables.ItemsDraggable.Select(c => c["title"]).ToArray());
+            Assert.AreEqual("The planner has no modes.", empty.ErrorMessage);
+        }
+
+        [TestMethod]
+        public void TimelineGivesTheRecordsItemsAndTheirGroupsAndRefusesAPlainFilter()
+        {
+            Session.LogIn("admin");
+            var encryption = new Encryption();
+
+            var timeline = Timeline.GetTimeline(null, "testTimeline", "sysTestTask", encryption.Encrypt("ProjectId = -1"), null, null);
+
+            CollectionAssert.AreEqual(new[] { "Build", "Plan", "Test" }, timeline.Items.Select(i => (string)i["Title"]).OrderBy(t => t).ToArray());
+            CollectionAssert.AreEquivalent(new[] { "ann", "bob" }, timeline.Groups.Select(g => (string)g["Resource"]).ToArray());
+            Assert.AreEqual("ProjectId = -1", encryption.DeCrypt(timeline.ObjectWhere));
+            Assert.AreEqual("{\"owner\": \"admin\"} moveTask", timeline.TimelineSetting.CustomOptions + " " + timeline.TimelineSetting.OnMoveFunction);
+            Assert.IsTrue(timeline.TimelineSetting.CanEditPropertyStartDate && timeline.TimelineSetting.EntityConfiguration.CanUpdate);
+            Assert.AreEqual("rename", timeline.Toolbar["rename"].ButtonName);
+            var error = Assert.ThrowsException<LocalizedException>(() => Timeline.GetTimeline(null, "testTimeline", "sysTestTask", "ProjectId = -1", null, null));
+            StringAssert.StartsWith(error.Message, "The object filter is not in the expected encrypted form.");
         }
     }
 }

@@ -66,7 +66,7 @@ namespace OBRIVIA.Objects
             return rows;
         }
 
-        /// <summary>A page (from 0) of pageSize of the collection's rows that filter also selects, ordered by orderBy. No property in the build lists values, so withDescrips adds no descriptions.</summary>
+        /// <summary>A page (from 0) of pageSize of the collection's rows that filter also selects, ordered by orderBy. The list values' descriptions that withDescrips asks for are not added yet.</summary>
         public DataTable GetPageData(int page, int pageSize, string filter, bool withDescrips, string orderBy = null) => GetDataView(null, page, pageSize, filter, orderBy);
 
         /// <summary>The connection the collection's rows are read on.</summary>

@@ -212,6 +212,9 @@ namespace OBRIVIA.Objects.Settings
         public string SQLSentence { get; set; }
         /// <summary>The column of the list's rows that holds the value.</summary>
         public string SQLValueField { get; set; }
+        /// <summary>The column of the list's rows that the user sees, and the template an item is shown with.</summary>
+        public string SQLDisplayField { get; set; }
+        public string Template { get; set; }
         public string SQLValidator { get; set; }
         public string ConnStringId { get; set; }
         public int DropDownRows { get; set; }
