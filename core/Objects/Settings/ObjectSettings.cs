@@ -254,8 +254,9 @@ namespace OBRIVIA.Objects.Settings
         public string SQLSentence { get; set; }
         /// <summary>The column of the list's rows that holds the value.</summary>
         public string SQLValueField { get; set; }
-        /// <summary>The column of the list's rows that the user sees.</summary>
+        /// <summary>The column of the list's rows that the user sees, and the template an item is shown with.</summary>
         public string SQLDisplayField { get; set; }
+        public string Template { get; set; }
         /// <summary>Whether the Web API's definition leaves the property out.</summary>
         public bool WebApiHidden { get; set; }
         /// <summary>The property's description in the Web API's definition.</summary>
