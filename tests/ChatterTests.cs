@@ -1,3 +1,4 @@
+using File = System.IO.File;
 using System;
 using System.IO;
 using System.Linq;

@@ -504,7 +504,7 @@ Public Class Gasto
                             Dim pathName As String = dm_Datos.GetValue($"SELECT Documento FROM Documentos_Documento_CEESI WHERE Id = '{document("Id")}'")
                             Dim path As String = GetPathFromName(dm_Datos, pathName)
                             Dim docType As String = dm_Datos.GetValue("SELECT TypeId FROM Documents_Objects_Config WHERE ObjectName = 'crm_Gasto_Linea'")
-                            Dim base64 As String = Convert.ToBase64String(File.ReadAllBytes(path))
+                            Dim base64 As String = Convert.ToBase64String(IO.File.ReadAllBytes(path))
 
                             SetDocumentERP("crm_Gasto_Linea", "TiposGastos_Linea", itemGastoAEnviarERP("IdDoc"), docName, docType, base64, "0", False, Ret.ConfToken, "")
                         Next
