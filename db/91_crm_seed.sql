@@ -77,7 +77,10 @@ returns table (PropertyName text, changeEnabled boolean, newEnabled boolean, cha
     select 'MotivoEstado', false, false, true, coalesce(state, '0') in ('1', '2') from form
 $$;
 -- When the client changes, an opportunity without a description takes the client's name.
-update sysObjectProperty set OnChangeProcessName = 'crm_oportunidad_cliente_change' where ObjectName = 'crm_Oportunidad' and PropertyName = 'IdCliente';
+-- A client is valid when it exists and is not blocked.
+update sysObjectProperty set OnChangeProcessName = 'crm_oportunidad_cliente_change',
+    SQLValidator = 'select count(*)::int from Clientes_Datos where IdCliente = ''{IdCliente}'' and not Bloqueado'
+where ObjectName = 'crm_Oportunidad' and PropertyName = 'IdCliente';
 insert into sysProcess (ProcessName, ProcessType, ProcedureName, ProcessDescrip) values ('crm_oportunidad_cliente_change', 1, 'crm_oportunidad_cliente_change', 'Opportunity client')
 on conflict (ProcessName) do update set ProcessType = excluded.ProcessType, ProcedureName = excluded.ProcedureName;
 create or replace function crm_oportunidad_cliente_change(xml text, contextvars text)
@@ -86,10 +89,10 @@ returns table (PropertyName text, changeValue boolean, newValue text) language s
     where c.IdCliente = (xpath('/xml/property[@name="IdCliente"]/@value', xml::xml))[1]::text
       and coalesce((xpath('/xml/property[@name="Descrip"]/@value', xml::xml))[1]::text, '') = ''
 $$;
--- The opportunity's record modules, both on the caller's object and filter: its view (markers #object# and #where#)
--- and its form (markers @ref); and its own templates.
-insert into sysModule (ModuleName, ObjectName, ObjectFilter, ToolbarId) values
-    ('crm_OportunidadFicha', '#object#', '#where#', null), ('crm_OportunidadEdicion', '@ref', '@ref', 'crm_OportunidadEdicion')
+-- The opportunity's record modules, both on the caller's object and filter: its view (markers #object# and #where#,
+-- showing who else views the record) and its form (markers @ref); and its own templates.
+insert into sysModule (ModuleName, ObjectName, ObjectFilter, ToolbarId, ModuleViewers) values
+    ('crm_OportunidadFicha', '#object#', '#where#', null, true), ('crm_OportunidadEdicion', '@ref', '@ref', 'crm_OportunidadEdicion', false)
 on conflict (ModuleName) do nothing;
 insert into sysToolbarButton (ToolbarId, ButtonName, TypeId, Text, ProcessName) values ('crm_OportunidadEdicion', 'seguir', 'process', 'Follow {Descrip}', 'crm_oportunidad_Seguir')
 on conflict do nothing;

@@ -2,6 +2,8 @@ using System;
 using System.Linq;
 using Microsoft.VisualStudio.TestTools.UnitTesting;
 using OBRIVIA.Exceptions;
+using OBRIVIA.Interfaces.SignalR.Events;
+using OBRIVIA.Stubs.SignalR;
 using OBRIVIA.UI;
 using OBRIVIA.Utilities.General;
 
@@ -67,12 +69,15 @@ namespace OBRIVIA.Tests
             Assert.AreEqual("Actuaciones SL opportunity", client.newValue);
             Assert.AreEqual(0, Edit.ProcessDependencies("crm_Oportunidad", null, null, "IdCliente", new[] { new KeyValuePairs("IdCliente", "ACT"), new KeyValuePairs("Descrip", "Kept") }).Count);
 
+            Assert.IsTrue(Edit.ValidateProperty("crm_Oportunidad", null, null, "IdCliente", new[] { new KeyValuePairs("IdCliente", "ACT") }));
+            Assert.IsFalse(Edit.ValidateProperty("crm_Oportunidad", null, null, "IdCliente", new[] { new KeyValuePairs("IdCliente", "NOPE") }), "no such client");
             Assert.AreEqual("virtualImagesPath", Edit.GetPropConfig("eo", "crm_Oportunidad", "Foto", new KeyValuePairs[0]).RootPathType);
         }
 
         [TestMethod]
         public void ViewShowsTheRecordWithItsLoadProcessToThoseWhoMaySeeIt()
         {
+            ServiceProvider.Provider.AddService(typeof(ISignalRProvider), new InMemorySignalRProvider());
             Session.LogIn("admin");
 
             var view = View.GetViewTemplate("crm_Oportunidad", "IdOportunidad = -92", "crm_OportunidadFicha", null, null);
@@ -80,6 +85,7 @@ namespace OBRIVIA.Tests
             Assert.AreEqual("Training", view.Template.Data["Descrip"].Value);
             Assert.IsTrue(view.Properties["MotivoEstado"].Hide, "the load process hides an open opportunity's reason");
             Assert.AreEqual("Detail", view.TemplateList["main"]);
+            Assert.IsTrue(view.CurrentViewers.ContainsKey("admin"), "the module shows who views the record");
 
             Session.LogIn("user");
             var denied = Assert.ThrowsException<LocalizedException>(() => View.GetViewTemplate("crm_Oportunidad", "IdOportunidad = -92", "crm_OportunidadFicha", null, null));

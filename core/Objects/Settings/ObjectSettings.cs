@@ -247,7 +247,7 @@ namespace OBRIVIA.Objects.Settings
             }
         }
 
-        /// <summary>The property of that row of sysObjectProperty: its list's SQL (SQLSentence, SQLEditSentence) in _SQlSentence and _SQLEditSentence, and encrypted for the browser in SQLSentence.</summary>
+        /// <summary>The property of that row of sysObjectProperty: its list's SQL (SQLSentence, SQLEditSentence) in _SQlSentence and _SQLEditSentence, and encrypted for the browser in SQLSentence; its validator encrypted.</summary>
         internal static T FromRow<T>(DataRow row) where T : ObjectProperty, new()
         {
             var property = new T { HasDefinition = true };
@@ -258,6 +258,10 @@ namespace OBRIVIA.Objects.Settings
             {
                 property._SQlSentence = property.SQLSentence;
                 property.SQLSentence = new Encryption().Encrypt(property._SQlSentence);
+            }
+            if (!Util.IsBlank(property.SQLValidator))
+            {
+                property.SQLValidator = new Encryption().Encrypt(property.SQLValidator);
             }
             return property;
         }
