@@ -82,11 +82,18 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>What a select of the view reads from: the view's sentence under the table's name, or the table when the object has no such view.</summary>
         public string ViewSource(string viewName) => DataViews.Contains(viewName) ? "(" + DataViews[viewName].SQLSentence + ") " + TableName : TableName;
 
+        [NonSerialized]
+        private readonly DataManager settingsDataManager;
+
+        /// <summary>The object's searches with their properties (flxFilter_Searches).</summary>
+        public SearchSettingsCollection SearchSettings() => SearchSettingsCollection.Load(settingsDataManager, ObjectName);
+
         public ObjectSettings(string objectName, ConfToken confToken) : this(objectName, confToken.GetDataManager(confToken.ConnStringId), confToken.UserSecurity) { }
 
         /// <summary>The object's settings read through dm, with the user's rights; without a user, as the system sees them (every right).</summary>
         internal ObjectSettings(string objectName, DataManager dm, UserSecurity user)
         {
+            settingsDataManager = dm;
             var name = new BaseCollection { { "@ObjectName", objectName } };
             DataTable obj = dm.DataTable("select * from sysObject where ObjectName = @ObjectName", name)
                 ?? throw dm.LastException;
@@ -181,6 +188,8 @@ namespace OBRIVIA.Objects.Settings
         public string DataType { get; set; } = "string";
         public bool DetachedFromDB { get; set; }
         public string Label { get; set; }
+        public string PlaceHolder { get; set; }
+        public string IsRequiredMessage { get; set; }
         public string DefaultValue { get; set; }
         public string ControlType { get; set; }
         public string CssClass { get; set; }
