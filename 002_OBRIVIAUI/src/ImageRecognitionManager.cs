@@ -7,9 +7,9 @@ using System.Data.Common;
 using System.Data.SqlClient;
 using OBRIVIA.Utilities;
 using System.IO;
+using System.IO.Compression;
 using OBRIVIA.Localization;
 using OBRIVIA.Utilities.General;
-using OBRIVIA.Encrypting;
 using OBRIVIA.Web;
 using OBRIVIA.Objects;
 

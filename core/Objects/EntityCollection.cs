@@ -118,6 +118,22 @@ namespace OBRIVIA.Objects
             return buttons;
         }
 
+        /// <summary>The object's default edit-list template: page (from 0) of pageSize of the collection's rows as its data (DBNull kept).</summary>
+        public Template GetDefaultEditListTemplate(int page, int pageSize)
+        {
+            var rows = new List<BaseCollection>();
+            foreach (DataRow row in GetDataView(null, page, pageSize, null).Rows)
+            {
+                var item = new BaseCollection();
+                foreach (DataColumn column in row.Table.Columns)
+                {
+                    item[column.ColumnName] = row[column];
+                }
+                rows.Add(item);
+            }
+            return new Template { TableData = rows };
+        }
+
         /// <summary>The collection's filter: its conditions joined with and.</summary>
         public string GetWhere(eWhereType whereType) => Where;
 

@@ -113,6 +113,44 @@ namespace OBRIVIA.Utilities.General
             return System.IO.File.Exists(path) ? Convert.ToBase64String(System.IO.File.ReadAllBytes(path)) : "";
         }
 
+        /// <summary>
+        /// An image turned upright as its EXIF orientation says, written back without its EXIF data in the format of its
+        /// extension; bytes that are no image come back as they are.
+        /// </summary>
+        public static byte[] RotateAndDeleteExif(byte[] content, string extension)
+        {
+            try
+            {
+                using (var input = new System.IO.MemoryStream(content))
+                using (var image = System.Drawing.Image.FromStream(input))
+                using (var output = new System.IO.MemoryStream())
+                {
+                    const int orientationId = 0x0112;
+                    if (Array.IndexOf(image.PropertyIdList, orientationId) >= 0)
+                    {
+                        switch (image.GetPropertyItem(orientationId).Value[0])
+                        {
+                            case 3: image.RotateFlip(System.Drawing.RotateFlipType.Rotate180FlipNone); break;
+                            case 6: image.RotateFlip(System.Drawing.RotateFlipType.Rotate90FlipNone); break;
+                            case 8: image.RotateFlip(System.Drawing.RotateFlipType.Rotate270FlipNone); break;
+                        }
+                    }
+                    foreach (int id in image.PropertyIdList)
+                    {
+                        image.RemovePropertyItem(id);
+                    }
+                    string ext = (extension ?? "").TrimStart('.').ToLowerInvariant();
+                    image.Save(output, ext == "png" ? System.Drawing.Imaging.ImageFormat.Png : ext == "gif" ? System.Drawing.Imaging.ImageFormat.Gif
+                        : ext == "bmp" ? System.Drawing.Imaging.ImageFormat.Bmp : System.Drawing.Imaging.ImageFormat.Jpeg);
+                    return output.ToArray();
+                }
+            }
+            catch (ArgumentException)
+            {
+                return content;
+            }
+        }
+
         /// <summary>Copies a folder, its files and its sub-folders into another (made if missing).</summary>
         public static void DirCopy(System.IO.DirectoryInfo source, System.IO.DirectoryInfo target)
         {

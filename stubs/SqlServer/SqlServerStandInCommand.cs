@@ -1,6 +1,6 @@
 // Stand-in for SQL Server: a command that runs on PostgreSQL through Npgsql.
 // What it adapts (anything else is passed to PostgreSQL unchanged):
-//  - CommandType.StoredProcedure "N" -> SELECT * FROM N(p1 => @p1, ...), names without '@'; Output,
+//  - CommandType.StoredProcedure "N" -> SELECT * FROM N(p1 => @p1, ...), names without '@' ("N" when N is no plain name); Output,
 //    InputOutput and ReturnValue parameters are left out of the call and, when the function returns
 //    a single row, filled from the columns of the same name (ExecuteNonQuery, ExecuteScalar).
 //    String values go untyped, so PostgreSQL converts them to the function's argument types.
@@ -141,12 +141,15 @@ namespace OBRIVIA.Stubs.SqlServer
             bool procedure = CommandType == CommandType.StoredProcedure;
             var inputs = parameters.Items.Where(p => !procedure || p.Direction == ParameterDirection.Input).ToList();
             cmd.CommandText = procedure
-                ? "SELECT * FROM " + Regex.Replace(Brackets(CommandText.Trim()), @"^dbo\.", "", RegexOptions.IgnoreCase) + "(" + string.Join(", ", inputs.Select(p => Bare(p.ParameterName) + " => @" + Bare(p.ParameterName))) + ")"
+                ? "SELECT * FROM " + ProcedureName(Regex.Replace(Brackets(CommandText.Trim()), @"^dbo\.", "", RegexOptions.IgnoreCase)) + "(" + string.Join(", ", inputs.Select(p => Bare(p.ParameterName) + " => @" + Bare(p.ParameterName))) + ")"
                 : SqlServerStandInBatch.Adapt(AdaptText(CommandText));
             foreach (var p in inputs) cmd.Parameters.Add(ToNpgsql(p, procedure));
             running = cmd;
             return cmd;
         }
+
+        // A procedure name that is no plain identifier (SP_Image@I) names a function of that exact name.
+        static string ProcedureName(string name) => Regex.IsMatch(name, @"^[\w.""]+$") ? name : "\"" + name + "\"";
 
         static string Bare(string name) => (name ?? "").TrimStart('@');
 
