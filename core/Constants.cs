@@ -7,6 +7,8 @@ namespace OBRIVIA
         public const string INTERNAL_CONNECTION = ConfToken.ConfConnStringIdDefault;
         public const string ID = "id";
         public const string VERSION = "version";
+        /// <summary>The application as the error log names it.</summary>
+        public const string Product = "OBRIVIA";
         public const string strEmpty = "";
         public const string strEmptyJson = "{}";
         /// <summary>The filter of FLEXIWEB_CHARTSETTINGS on a setting's name, followed by the name as a literal.</summary>

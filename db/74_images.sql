@@ -3,7 +3,7 @@
 -- folder under ~/Images, the accepted types '|'-separated or '*.*'), the images with their face encoding and last
 -- error, and the procedures that add and remove one. The encoding is made by the process
 -- ImageRecognition_GenerateFaceEncodings, a plain stand-in (stubs/ImageRecognition).
-drop view if exists dbo.V_DSYS_IMAGES_FOR_OBJECT, V_DSYS_IMAGES_FOR_OBJECT, V_DSYS_IMAGE_CLASSES_FOR_OBJECT, DSYS_USERS;
+drop view if exists V_DSYS_IMAGES_FOR_OBJECT, V_DSYS_IMAGE_CLASSES_FOR_OBJECT, DSYS_USERS;
 drop table if exists DSYS_IMAGES, DSYS_IMAGES_CLASSES, DSYS_OBJECTS;
 drop function if exists "SP_Image@I", "SP_Image@D";
 
@@ -31,8 +31,6 @@ create table DSYS_IMAGES (
 );
 
 create view V_DSYS_IMAGES_FOR_OBJECT as select IDENTIFIER as ID, * from DSYS_IMAGES;
-create schema if not exists dbo;
-create view dbo.V_DSYS_IMAGES_FOR_OBJECT as select * from V_DSYS_IMAGES_FOR_OBJECT;
 create view V_DSYS_IMAGE_CLASSES_FOR_OBJECT as select DSYS_IMAGES_CLASSES as DSYS_OBJECTS, FILE_TYPES from DSYS_IMAGES_CLASSES;
 -- The users, whose faces identify them.
 create view DSYS_USERS as select UserId::text as ID, UserName, Email from sysUser;

@@ -12,7 +12,8 @@ create table sysReport (
     Description text,
     ReportTypeId text not null default '1',
     PreWhere int not null default 0,
-    Layout text not null
+    Layout text not null,
+    LoadProcessName text
 );
 
 create table sysReportParam (

@@ -158,13 +158,31 @@ insert into Clientes_Datos (IdCliente, Cliente) values ('CBR', 'Cobros Otro SL')
 insert into Clientes_Efectos (IdDoc, IdFactura, IdEfecto, IdCliente, Importe, Vencimiento) values
     (-31, 310, 1, 'ACT', 120.50, '2030-01-31'), (-32, 310, 2, 'ACT', 79.50, '2030-02-28'), (-33, 330, 1, 'CBR', 50, '2030-01-31');
 
+-- Forms of tests/FormTests.cs (db/73_forms.sql, the opportunity's form in db/91_crm_seed.sql): one won and one open.
+insert into crm_Oportunidades (IdOportunidad, IdCliente, Descrip, IdEstado, MotivoEstado, ImporteProbable) values
+    (-91, 'ACT', 'Maintenance', 1, 'Best price', 1000), (-92, 'ACT', 'Training', 0, null, 500);
 -- Searches, saved searches and the record jobs (List, Entity, Page, WA_Entity; tests/RecordTests.cs).
 insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values
     ('sysTestItem', 'ItemId', 'System.Int32', 1), ('sysTestItem', 'Name', 'System.String', 2), ('sysTestItem', 'Quantity', 'System.Int32', 3)
 on conflict do nothing;
+update sysObjectProperty set Label = 'How many' where ObjectName = 'sysTestItem' and PropertyName = 'Quantity';
 insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
     ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);
+-- A row saved with the object's processes before and after (tests/ObjectsTests.cs): the check refuses a quantity below
+-- zero, the after-insert process logs the row's name.
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, BeforeInsert, AfterInsert) values ('sysTestSaved', 'sysTestItem', 'ItemId', 'ItemId', 'sysTestSavedCheck', 'sysTestSavedLog');
+insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestSavedCheck', 1, 'systestsaved_check'), ('sysTestSavedLog', 1, 'systestsaved_log');
+insert into sysProcessParam (ProcessName, ParamName) values ('sysTestSavedCheck', 'Quantity'), ('sysTestSavedLog', 'Name');
+create or replace function systestsaved_check(quantity int) returns void language plpgsql as $$
+begin
+    if quantity < 0 then raise exception 'Quantity below zero'; end if;
+end $$;
+drop table if exists sysTestSavedLog;
+create table sysTestSavedLog (Name text);
+create or replace function systestsaved_log(name text) returns void language sql as $$
+    insert into sysTestSavedLog (Name) values (name)
+$$;
 
 -- SysProcess.7 and FormLogic (tests/SysProcess7Tests.cs, db/93_sysprocess.sql): a view of the test projects that the
 -- auditing plan form lists the columns of; an import setting and a user's stored value.
@@ -236,3 +254,13 @@ insert into sysModule (ModuleName, ObjectName, ObjectFilter, TimelineSettingName
 
 -- Expenses (001 GastoTest.vb, db/74_gastos.sql): an employee whose reference is a number, as the expense processes write it.
 insert into sysUser (UserName, Email, Reference, RoleId, RoleName) values ('empleado', 'empleado@localhost', '7', 2, 'Users');
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection, DefaultChild) values ('sysTestItems', 'sysTestItem', 'ItemId', 'ItemId', true, 'sysTestItem');
+insert into sysModule (ModuleName, ObjectName, TemplateId, Descrip, GridBarId, ToolbarId) values ('testList', 'sysTestItems', 'testItemsGrid', 'Items', 'testBar', 'testBar');
+insert into sysModule (ModuleName, TypeId, SQLSentence, ConnStringID, Descrip) values ('testListSql', 'Sql', 'select Name, Quantity from sysTestItem where ItemId < -1', 'DataConnectionString', 'Pies');
+insert into Objects_Templates (TemplateId, Active, IsDefault, ObjectName, TemplateType, Description, Header, Body, Footer, WhereSentence) values
+    ('testItemsGrid', 1, 1, 'sysTestItems', 'IsErpGrid', 'Pies', '<table>{{Tlbr-|testBar}}', '<tr><td>{Name}</td></tr>', '</table>', 'sysTestItem.ItemId < -1');
+insert into flxs_Preset (presetname, objectname, title, objectwhere, ord) values ('big', 'sysTestItem', 'Big ones', 'Quantity >= @#Least#@', 1);
+insert into flxGridSearch (SearchId, ObjectName, UserId, GridSearchName, GridSearchValues, IsGeneric)
+    select 'testSearch', 'sysTestItems', UserId::text, 'My pies', '[{"PropertyName": "Name", "Value": "pie"}]', false from sysUser where UserName = 'admin'
+    union all select 'testSearch', 'sysTestItems', '0', 'Everyone''s', '[]', true
+    union all select 'testSearch', 'sysTestItems', UserId::text, 'Not mine', '[]', false from sysUser where UserName = 'user';

@@ -23,6 +23,10 @@ namespace OBRIVIA.Data
         public string ConnectString => Connection.ConnString;
         public bool InTrans => transaction != null;
         public bool ParseLinkedServers { get; set; } = true;
+        /// <summary>The prefix of a parameter's name in SQL.</summary>
+        public string ParameterNamePrefix => "@";
+        /// <summary>Makes the provider's own parameters.</summary>
+        public DataManager _connector => this;
         /// <summary>The connection's own schema, where its unqualified names resolve.</summary>
         public string InnerSchema => Convert.ToString(GetValue("select schema_name()"));
 
@@ -35,13 +39,13 @@ namespace OBRIVIA.Data
         public DataManager() : this(GlobalVars.ConnStringConfig) { }
 
         /// <summary>A data manager on a connection given by name (the user's or the config file's) or by its string.</summary>
-        public DataManager(string connStringId, bool useContext = false, string SQLContext = null, string PreSQLContext = null, string PostSQLContext = null)
+        public DataManager(string connStringId, bool useContext = false, ArrayList SQLContext = null, ArrayList PreSQLContext = null, ArrayList PostSQLContext = null)
             : this(Resolve(connStringId), useContext, SQLContext, PreSQLContext, PostSQLContext) { }
 
-        public DataManager(string connString, eDBType dbType, bool useContext = false, string SQLContext = null, string PreSQLContext = null, string PostSQLContext = null)
+        public DataManager(string connString, eDBType dbType, bool useContext = false, ArrayList SQLContext = null, ArrayList PreSQLContext = null, ArrayList PostSQLContext = null)
             : this(new UserConnection { ConnString = connString, DBType = dbType, ProviderName = Resolve(GlobalVars.ConnStringConfig).ProviderName }, useContext, SQLContext, PreSQLContext, PostSQLContext) { }
 
-        public DataManager(UserConnection userConnection, bool useContext = false, string SQLContext = null, string PreSQLContext = null, string PostSQLContext = null)
+        public DataManager(UserConnection userConnection, bool useContext = false, ArrayList SQLContext = null, ArrayList PreSQLContext = null, ArrayList PostSQLContext = null)
         {
             Connection = new UserConnection
             {
@@ -84,9 +88,12 @@ namespace OBRIVIA.Data
                 connection = factory.CreateConnection();
                 connection.ConnectionString = Connection.ConnString;
                 connection.Open();
-                if (useContext && !Util.IsBlank(Connection.SQLContext))
+                if (useContext && Connection.SQLContext != null)
                 {
-                    Run(Connection.SQLContext, null, CommandType.Text, cmd => cmd.ExecuteNonQuery());
+                    foreach (string statement in Connection.SQLContext)
+                    {
+                        Run(statement, null, CommandType.Text, cmd => cmd.ExecuteNonQuery());
+                    }
                 }
             }
             return connection;
@@ -199,6 +206,39 @@ namespace OBRIVIA.Data
             return Try(() => Run(sql, parameters, CommandType.Text, Fill), null);
         }
 
+        /// <summary>A page of the rows (pages counted from 1; 0 also reads the first) of rows rows each.</summary>
+        public DataTable DataTable(string sql, int page, int rows, List<DbParameter> parameters)
+        {
+            DataTable table = DataTable(sql, parameters);
+            if (table == null)
+            {
+                return null;
+            }
+            DataTable paged = table.Clone();
+            for (int i = (Math.Max(page, 1) - 1) * rows; i < table.Rows.Count && i < Math.Max(page, 1) * rows; i++)
+            {
+                paged.ImportRow(table.Rows[i]);
+            }
+            return paged;
+        }
+
+        /// <summary>A parameter of the connection's provider.</summary>
+        public DbParameter GetDbParameter(string name, DbType type, int size)
+        {
+            DbParameter parameter = Config.GetFactory(Connection.ProviderName).CreateParameter();
+            parameter.ParameterName = name;
+            parameter.DbType = type;
+            parameter.Size = size;
+            return parameter;
+        }
+
+        /// <summary>Adds the column to its table.</summary>
+        public bool AddColumnToTable(FieldSettings field)
+        {
+            string table = (Util.IsBlank(field.Schema) ? "" : field.Schema + ".") + field.TableName;
+            return ExecuteSql("alter table " + table + " add " + field.FieldName + " " + field.SqlType() + (field.AllowNull ? " null" : " not null"));
+        }
+
         /// <summary>Runs the sentence to test it: true, with its result's columns (no rows) in schema; false, with LastException.</summary>
         public bool TestSql(string sql, ref DataTable schema)
         {
@@ -218,9 +258,10 @@ namespace OBRIVIA.Data
             return Try(() => Run(sql, parameters, CommandType.Text, cmd => FillSet(cmd, set, "Table")), null);
         }
 
-        /// <summary>The tables of the batch, each holding maxRecords of its rows from the startRecord-th (from 0), as a data adapter fills them.</summary>
-        public DataSet DataSet(string sql, int startRecord, int maxRecords)
+        /// <summary>The tables of the batch, each holding the page (from 0) of pageSize of its rows.</summary>
+        public DataSet DataSet(string sql, int page, int pageSize)
         {
+            int startRecord = page * pageSize, maxRecords = pageSize;
             DataSet set = DataSet(sql);
             if (set == null)
             {
@@ -240,6 +281,17 @@ namespace OBRIVIA.Data
             return set;
         }
 
+        /// <summary>The number of rows the query gives; -1 on failure.</summary>
+        public int RecordCount(string sql)
+        {
+            object count = GetValue("select count(*) from (" + sql + ") counted");
+            return count == null ? -1 : Convert.ToInt32(count);
+        }
+
+        /// <summary>The marks a name is quoted with in the database's SQL.</summary>
+        public string OpenQuote => "[";
+        public string CloseQuote => "]";
+
         public bool ExecuteStored(string procedureName, object parameters = null)
         {
             return Try(() => { Run(procedureName, parameters, CommandType.StoredProcedure, cmd => cmd.ExecuteNonQuery()); return true; }, false);
@@ -255,6 +307,34 @@ namespace OBRIVIA.Data
                 return false;
             }
             result = table;
+            return true;
+        }
+
+        /// <summary>As ExecuteStoredResult; on failure, found is false when the procedure does not exist.</summary>
+        public bool ExecuteStoredResult(string procedureName, object parameters, ref DataTable result, ref bool found)
+        {
+            bool done = ExecuteStoredResult(procedureName, parameters, ref result);
+            string state = LastException?.GetType().GetProperty("SqlState")?.GetValue(LastException) as string;
+            found = done || state != "42883" && state != "42P01";
+            return done;
+        }
+
+        /// <summary>
+        /// Whether the SQL defines a stored procedure (CREATE [OR ALTER|OR REPLACE] PROCEDURE|FUNCTION name, its parameters
+        /// as @names or in parentheses): its name and the number of its parameters; else false, with the reason in error.
+        /// </summary>
+        public bool IsStored(string sql, ref string error, ref string procedureName, ref int paramCount)
+        {
+            var header = System.Text.RegularExpressions.Regex.Match(sql ?? "", @"^\s*CREATE\s+(?:OR\s+(?:ALTER|REPLACE)\s+)?(?:PROCEDURE|PROC|FUNCTION)\s+(?:\[?\w+\]?\.)?\[?(\w+)\]?\s*(\([^)]*\)|(?:(?!\bAS\b)[\s\S])*)",
+                System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+            if (!header.Success)
+            {
+                error = "The text does not create a stored procedure.";
+                return false;
+            }
+            procedureName = header.Groups[1].Value;
+            string parameters = header.Groups[2].Value.Trim().TrimStart('(').TrimEnd(')');
+            paramCount = parameters.Contains("@") ? System.Text.RegularExpressions.Regex.Matches(parameters, @"@\w+").Count : parameters.Trim().Length == 0 ? 0 : parameters.Split(',').Length;
             return true;
         }
 

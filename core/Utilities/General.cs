@@ -58,6 +58,9 @@ namespace OBRIVIA.Utilities.General
 
         public static bool IsNull(object value) => value == null || value == DBNull.Value;
 
+        /// <summary>True when the value fails validation: it is missing (null, DBNull or blank).</summary>
+        public static bool Validate(object value) => IsBlank(value) || value is Newtonsoft.Json.Linq.JValue token && IsBlank(token.Value);
+
         /// <summary>True when the program runs under Visual Studio (which sets VisualStudioVersion for what it starts).</summary>
         public static bool IsRunningInVisualStudio() => System.Environment.GetEnvironmentVariable("VisualStudioVersion") != null;
 
@@ -169,6 +172,28 @@ namespace OBRIVIA.Utilities.General
         public static string ReadInnerExceptions(Exception ex)
         {
             return ex.Message + (ex.InnerException == null ? "" : System.Environment.NewLine + "---------" + System.Environment.NewLine + ReadInnerExceptions(ex.InnerException));
+        }
+
+        /// <summary>The pairs as a collection (a name given twice is an error); null gives an empty one.</summary>
+        public static BaseCollection KeyValuePairsToCollection(KeyValuePairs[] pairs)
+        {
+            var collection = new BaseCollection();
+            foreach (KeyValuePairs pair in pairs ?? new KeyValuePairs[0])
+            {
+                collection.Add(pair.Key, pair.Value);
+            }
+            return collection;
+        }
+
+        /// <summary>The pairs as a collection, the last value of a name given twice kept.</summary>
+        public static BaseCollection KeyValuePairsToUniqueKeyCollection(KeyValuePairs[] pairs)
+        {
+            var collection = new BaseCollection();
+            foreach (KeyValuePairs pair in pairs ?? new KeyValuePairs[0])
+            {
+                collection[pair.Key] = pair.Value;
+            }
+            return collection;
         }
 
         /// <summary>The text with each {Name} of the values replaced by its value.</summary>

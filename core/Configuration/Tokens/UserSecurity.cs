@@ -68,6 +68,32 @@ namespace OBRIVIA.Configuration.Tokens
             return true;
         }
 
+        /// <summary>The user's variables as XML, for stored procedures: &lt;vars&gt;&lt;var name="UserId" value="..."/&gt;...&lt;/vars&gt;.</summary>
+        public string ContextVarsToXML()
+        {
+            var vars = new System.Xml.Linq.XElement("vars");
+            foreach (var pair in DefaultVars)
+            {
+                vars.Add(new System.Xml.Linq.XElement("var", new System.Xml.Linq.XAttribute("name", pair.Key), new System.Xml.Linq.XAttribute("value", Convert.ToString(pair.Value))));
+            }
+            return vars.ToString(System.Xml.Linq.SaveOptions.DisableFormatting);
+        }
+
+        /// <summary>Whether the user sees the object's row that where selects (a new row: whether the user sees the object).</summary>
+        public bool CanViewObject(Objects.Settings.ObjectSettings settings, string where, DataManager dm)
+        {
+            if (!settings.CanView)
+            {
+                return false;
+            }
+            if (IsAdministrator || Util.IsBlank(where))
+            {
+                return true;
+            }
+            object count = dm.GetValue("select count(*) from " + settings.TableName + " where (" + where + ") and (" + GetCollectionVisibleFilter(settings.ObjectName) + ")");
+            return Convert.ToInt32(count ?? throw dm.LastException) > 0;
+        }
+
         /// <summary>Whether the user may insert, update or delete rows of the object: the user's rights on it (ObjectSettings); no row's filter or values narrow them.</summary>
         public bool CanInsertObject(Objects.Settings.ObjectSettings settings, string where, BaseCollection values, DataManager dm) => settings.CanInsert;
 
@@ -119,12 +145,12 @@ namespace OBRIVIA.Configuration.Tokens
             return IsAdministrator || Util.IsBlank(filter) ? "1 = 1" : ParseDefaultVars((string)filter);
         }
 
-        /// <summary>The text with each {Key} of the values replaced by its value.</summary>
+        /// <summary>The text with each {Key} (or @#Key#@) of the values replaced by its value.</summary>
         public string ParseKeyPairsValues(string text, KeyValuePairs[] values)
         {
             foreach (KeyValuePairs pair in values ?? new KeyValuePairs[0])
             {
-                text = text.Replace("{" + pair.Key + "}", Convert.ToString(pair.Value));
+                text = text.Replace("{" + pair.Key + "}", Convert.ToString(pair.Value)).Replace("@#" + pair.Key + "#@", Convert.ToString(pair.Value));
             }
             return text;
         }
@@ -155,5 +181,10 @@ namespace OBRIVIA.Configuration.Tokens
     public partial class UserInterface
     {
         public string InterfaceName { get; set; }
+
+        /// <summary>The rows a list shows at a time when its module sets none: the DefaultPageSize setting, else 20.</summary>
+        public int DefaultPageSize => int.TryParse(Config.AppSettings["DefaultPageSize"].Value, out int size) ? size : 20;
+        /// <summary>The rows a list (combo) shows per page.</summary>
+        public int DefaultDropDownRows { get; set; } = 20;
     }
 }
