@@ -60,6 +60,6 @@ delete from sysProcess where ProcessName = 'ImageRecognition_GenerateFaceEncodin
 insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName)
 values ('ImageRecognition_GenerateFaceEncodings', 'OBRIVIA.Stubs', 'OBRIVIA.Stubs.ImageRecognition.FaceEncodings', 'GenerateFaceEncodings');
 
--- Users' face images: png or jpg up to 2 MB, in ~/Images/Faces/{ID}/.
+-- Users' face images: png or jpg up to 2 MB, in Faces/{ID}/ of the images folder (setting ImagesPath).
 insert into DSYS_OBJECTS (DSYS_OBJECTS, DSYS_CREATEOBJECTS, MAX_SIZE) values ('DSYS_USERS', 'DSYS_USERS', 2);
 insert into DSYS_IMAGES_CLASSES (DSYS_IMAGES_CLASSES, IMAGE_CLASS_DEFAULT_PATH, FILE_TYPES) values ('DSYS_USERS', 'Faces', '.png|.jpg');

@@ -12,7 +12,7 @@ using OBRIVIA.Web;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>ImageRecognitionManager on the face images of user 2 (db/74_images.sql: DSYS_USERS, png or jpg, ~/Images/Faces/).</summary>
+    /// <summary>ImageRecognitionManager on the face images of user 2 (db/74_images.sql: DSYS_USERS, png or jpg, Faces/ of the images folder).</summary>
     [TestClass]
     public class ImageRecognitionTests
     {

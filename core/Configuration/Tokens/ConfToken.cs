@@ -85,9 +85,6 @@ namespace OBRIVIA.Configuration.Tokens
         /// <summary>The file path of a path in the application's public documents folder.</summary>
         public string MapDocumentPath(string path) => path.StartsWith(MapPath("~/Documents/")) ? path : MapPath("~/Documents/" + path.TrimStart('~', '/', '\\'));
 
-        /// <summary>The file path of a path in the application's images folder.</summary>
-        public string MapImagePath(string path) => path.StartsWith(MapPath("~/Images/")) ? path : MapPath("~/Images/" + path.TrimStart('~', '/', '\\'));
-
         /// <summary>The application's address on the server ("/app/").</summary>
         public string AppFullPath => ResolveUrl("~/");
 
