@@ -206,6 +206,23 @@ namespace OBRIVIA.Data
             return Try(() => Run(sql, parameters, CommandType.Text, Fill), null);
         }
 
+        /// <summary>A name quoted: "[name]".</summary>
+        public string QuoteName(string name) => OpenQuote + name + CloseQuote;
+
+        /// <summary>A table's name, quoted and under its schema when it has one: "[schema].[table]". Every connection's names are quoted alike.</summary>
+        public string QuoteName(string tableName, string schema, string connStringId) => (Util.IsBlank(schema) ? "" : QuoteName(schema) + ".") + QuoteName(tableName);
+
+        /// <summary>A table's column, quoted: "[schema].[table].[field]".</summary>
+        public string QuoteName(string tableName, string fieldName, string schema, string connStringId) => QuoteName(tableName, schema, connStringId) + "." + QuoteName(fieldName);
+
+        /// <summary>
+        /// Makes the sentence's linked servers (other servers that a SQL Server reaches by name) those of this connection's server.
+        /// The stand-in database has no linked servers: the sentence stays as it is.
+        /// </summary>
+        public void ProcessLinkedServers(ref string sql)
+        {
+        }
+
         /// <summary>A page of the rows (pages counted from 1; 0 also reads the first) of rows rows each.</summary>
         public DataTable DataTable(string sql, int page, int rows, List<DbParameter> parameters)
         {

@@ -38,7 +38,7 @@ namespace OBRIVIA.Exceptions
             Severity = SeverityTypes.Error;
         }
 
-        public LocalizedException(string message, string[] args)
+        public LocalizedException(string message, params string[] args)
             : base(Format(message, args))
         {
             Severity = SeverityTypes.Error;

@@ -47,13 +47,20 @@ namespace OBRIVIA.Utilities.SQL
             return table;
         }
 
+        /// <summary>A filter as callers write it, with or without a leading where ("WHERE Id = 1" or "Id = 1"), without it.</summary>
+        internal static string WithoutKeyword(string where)
+        {
+            return Util.IsBlank(where) ? where : Regex.Replace(where, @"^\s*where\s+", "", RegexOptions.IgnoreCase);
+        }
+
         /// <summary>
         /// The sentence with the filter added to its own where clause (its last outside parentheses and
         /// quotes), or as a new where clause before any group by, having or order by. With parenthesize,
-        /// the existing condition and the filter are each put in parentheses.
+        /// the existing condition and the filter are each put in parentheses. The filter may begin with where.
         /// </summary>
         public static string AddWhere(string sql, string where, bool parenthesize = false)
         {
+            where = WithoutKeyword(where);
             int depth = 0, wherePos = -1, endPos = sql.Length;
             for (int i = 0; i < sql.Length; i++)
             {
@@ -243,6 +250,25 @@ namespace OBRIVIA.Utilities.SQL
                 item[column.ColumnName] = row[column] == DBNull.Value ? null : row[column];
             }
             return item;
+        }
+
+        /// <summary>Each row as a T, each of its properties set from the column of its name (DBNull leaves it unset).</summary>
+        public static List<T> DataTableToTypedList<T>(DataTable table) where T : new()
+        {
+            var items = new List<T>();
+            foreach (DataRow row in table.Rows)
+            {
+                var item = new T();
+                foreach (System.Reflection.PropertyInfo property in typeof(T).GetProperties())
+                {
+                    if (table.Columns.Contains(property.Name) && row[property.Name] != DBNull.Value)
+                    {
+                        property.SetValue(item, Convert.ChangeType(row[property.Name], Nullable.GetUnderlyingType(property.PropertyType) ?? property.PropertyType, CultureInfo.InvariantCulture));
+                    }
+                }
+                items.Add(item);
+            }
+            return items;
         }
 
         /// <summary>Each row as a collection of its columns; DBNull reads as null.</summary>

@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Linq;
 using System.Globalization;
+using System.Linq;
 using System.Reflection;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
@@ -71,6 +72,8 @@ namespace OBRIVIA.Objects.Settings
         public bool WebAPICanEdit { get; }
         public bool WebAPICanDelete { get; }
         public bool WebAPICanViewCollection { get; }
+        /// <summary>The object's relations to the rows of other objects (sysObjectRelation), by related object.</summary>
+        public ObjectRelationsSettingsCollection RelatedObjects { get; } = new ObjectRelationsSettingsCollection();
         /// <summary>The processes of the object's menu (sysObjectProcess), by process name, in menu order.</summary>
         public Dictionary<string, ObjectProcess> ProcessCollection { get; } = new Dictionary<string, ObjectProcess>(StringComparer.OrdinalIgnoreCase);
         /// <summary>The key fields, in key order.</summary>
@@ -82,6 +85,9 @@ namespace OBRIVIA.Objects.Settings
 
         /// <summary>What a select of the view reads from: the view's sentence under the table's name, or the table when the object has no such view.</summary>
         public string ViewSource(string viewName) => DataViews.Contains(viewName) ? "(" + DataViews[viewName].SQLSentence + ") " + TableName : TableName;
+
+        /// <summary>Whether the object is the parent of the other: it has a relation to the other's rows.</summary>
+        public bool AreParents(string objectName) => RelatedObjects.ContainsKey(objectName);
 
         [NonSerialized]
         private readonly DataManager settingsDataManager;
@@ -173,6 +179,18 @@ namespace OBRIVIA.Objects.Settings
                 }
             }
 
+            foreach (DataRow relation in dm.DataTable("select RelationName, RelatedObject, Description, ParentFields, ChildFields from sysObjectRelation where ObjectName = @ObjectName order by MenuOrder", name).Rows)
+            {
+                string[] parentFields = ((string)relation["ParentFields"]).Replace(" ", "").Split(','), childFields = ((string)relation["ChildFields"]).Replace(" ", "").Split(',');
+                RelatedObjects[(string)relation["RelatedObject"]] = new ObjectRelationSettings
+                {
+                    RelationName = (string)relation["RelationName"],
+                    ObjectName = (string)relation["RelatedObject"],
+                    Description = relation["Description"] as string,
+                    Relation = string.Join("|", parentFields.Select((field, i) => field + "=" + childFields[i]))
+                };
+            }
+
             foreach (DataRow process in dm.DataTable("select ProcessName from sysObjectProcess where ObjectName = @ObjectName order by MenuOrder", name).Rows)
             {
                 ProcessCollection.Add((string)process["ProcessName"], new ObjectProcess { ProcessName = (string)process["ProcessName"], ObjectName = ObjectName });
@@ -239,6 +257,12 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>The column of the list's rows that the user sees, and the template an item is shown with.</summary>
         public string SQLDisplayField { get; set; }
         public string Template { get; set; }
+        /// <summary>Whether the Web API's definition leaves the property out.</summary>
+        public bool WebApiHidden { get; set; }
+        /// <summary>The property's description in the Web API's definition.</summary>
+        public string DescriptionInApi { get; set; }
+        /// <summary>Whether the Web API's definition lists the values of the property's list.</summary>
+        public bool ShowValuesInApi { get; set; }
         public string SQLValidator { get; set; }
         public string ConnStringId { get; set; }
         public int DropDownRows { get; set; }
@@ -262,6 +286,9 @@ namespace OBRIVIA.Objects.Settings
         public bool CascadeDependencies { get; set; }
         /// <summary>The properties whose state depends on this one's value (ObjectDependantProperty).</summary>
         public ArrayList DependingProperties { get; set; } = new ArrayList();
+
+        /// <summary>Whether the property holds a value of the row: one that is a column of its table.</summary>
+        public bool IsValuableType() => !DetachedFromDB;
 
         public ObjectProperty() { }
 
