@@ -106,6 +106,16 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void KanbanSearchKeepsTheCardsItsValuesSelect()
+        {
+            Session.LogIn("admin");
+
+            var board = Kanban.GetKanban("sysTestProject", "ProjectId = -1", "testKanban", null, "testTaskSearch", new[] { new filterHelper { PropertyName = "Status", Value = "todo" } });
+
+            CollectionAssert.AreEqual(new[] { "BUILD", "PLAN" }, board.Cards.Select(c => c["Caption"]).ToArray());
+        }
+
+        [TestMethod]
         public void KanbanColumnGivesItsCardsAndAMovedCardRunsTheBoardsProcess()
         {
             Session.LogIn("admin");
