@@ -250,7 +250,7 @@ namespace OBRIVIA.UI
                                         Directory.CreateDirectory(ConfToken.MapImagePath(relativePath));
                                     }
 
-                                    while (File.Exists(ConfToken.MapImagePath(relativePath + name + fileName)))
+                                    while (System.IO.File.Exists(ConfToken.MapImagePath(relativePath + name + fileName)))
                                     {
 
                                         if (IgnoreIfExists)
@@ -269,10 +269,10 @@ namespace OBRIVIA.UI
 
                                     string path = relativePath + name + fileName;
                                     Content = Util.RotateAndDeleteExif(Content, fileName);
-                                    File.WriteAllBytes(ConfToken.MapImagePath(path), Content);
+                                    System.IO.File.WriteAllBytes(ConfToken.MapImagePath(path), Content);
 
                                     // Comprobación de creación del fichero
-                                    if (File.Exists(ConfToken.MapImagePath(path)))
+                                    if (System.IO.File.Exists(ConfToken.MapImagePath(path)))
                                     {
                                         var parameters = new BaseCollection();
                                         parameters.Add("DSYS_OBJECTS", ObjectName);
@@ -303,9 +303,9 @@ namespace OBRIVIA.UI
                                         }
                                         else
                                         {
-                                            if (File.Exists(ConfToken.MapImagePath(path)))
+                                            if (System.IO.File.Exists(ConfToken.MapImagePath(path)))
                                             {
-                                                File.Delete(ConfToken.MapImagePath(path));
+                                                System.IO.File.Delete(ConfToken.MapImagePath(path));
                                             }
                                             imageResult.imageError = true;
                                             return imageResult;
@@ -389,9 +389,9 @@ namespace OBRIVIA.UI
                             }
 
                             // Borrado de la imagen desde disco
-                            if (File.Exists(GlobalVars.ConfToken.MapImagePath(path)))
+                            if (System.IO.File.Exists(GlobalVars.ConfToken.MapImagePath(path)))
                             {
-                                File.Delete(GlobalVars.ConfToken.MapImagePath(path));
+                                System.IO.File.Delete(GlobalVars.ConfToken.MapImagePath(path));
                             }
 
                             return imageResult;
@@ -507,9 +507,9 @@ namespace OBRIVIA.UI
 
                             if (v.DataManager.ExecuteStored("SP_Image@D", paramsC))
                             {
-                                if (File.Exists(GlobalVars.ConfToken.MapImagePath(path)))
+                                if (System.IO.File.Exists(GlobalVars.ConfToken.MapImagePath(path)))
                                 {
-                                    File.Delete(GlobalVars.ConfToken.MapImagePath(path));
+                                    System.IO.File.Delete(GlobalVars.ConfToken.MapImagePath(path));
                                 }
                             }
                             else
@@ -581,7 +581,7 @@ namespace OBRIVIA.UI
                                 {
                                     var pathImage = GlobalVars.ConfToken.MapImagePath(image["IMG_PATH"].ToString());
 
-                                    if (File.Exists(pathImage))
+                                    if (System.IO.File.Exists(pathImage))
                                     {
                                         zip.CreateEntryFromFile(pathImage, Path.GetFileName(pathImage));
                                     }
@@ -596,8 +596,8 @@ namespace OBRIVIA.UI
                         }
 
                         if (!Directory.Exists(serverTmpPath)) Directory.CreateDirectory(serverTmpPath);
-                        if (File.Exists(serverTmpPath + zipname))
-                            File.Delete(serverTmpPath + zipname);
+                        if (System.IO.File.Exists(serverTmpPath + zipname))
+                            System.IO.File.Delete(serverTmpPath + zipname);
                         using (var fileStream = new FileStream(serverTmpPath + zipname, FileMode.Create))
                         {
                             memoryStream.Seek(0, SeekOrigin.Begin);
