@@ -34,6 +34,8 @@ namespace OBRIVIA.WebStart
         public string AbsoluteUri => Request.Url.AbsoluteUri;
         public bool IsMockContext => false;
         public object LGetValue(string key) => HttpContext.Current.Session?[key] ?? Request[key];
+        public string UserIp => Request.UserHostAddress;
+        public string UserBrowser => Request.UserAgent;
         public string LGetCurrentProduct() => Config.AppSettings["ProductName"].Value;
         /// <summary>No licence is part of the project: the check always refuses.</summary>
         public void lCheckValue(string path) => throw new UnauthorizedAccessException("No licence value can be checked at " + path + ": no licence is part of the project.");

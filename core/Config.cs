@@ -17,6 +17,9 @@ namespace OBRIVIA
     {
         public static AppSettingCollection AppSettings { get; } = new AppSettingCollection();
 
+        /// <summary>The date format that SQL Server reads the same in every language.</summary>
+        public const string MagicDataFormat = "yyyyMMdd HH:mm:ss";
+
         private static readonly Dictionary<string, ConnectionStringSettings> connectionStrings = new Dictionary<string, ConnectionStringSettings>(StringComparer.OrdinalIgnoreCase);
         private static readonly DataTable providers;
 

@@ -31,6 +31,9 @@ namespace OBRIVIA
         string AbsoluteUri { get; }
         bool IsMockContext { get; }
         object LGetValue(string key);
+        /// <summary>The address and browser the request came from.</summary>
+        string UserIp { get; }
+        string UserBrowser { get; }
         string LGetCurrentProduct();
         /// <summary>Checks the licence value kept in the file at that path; throws when it does not hold.</summary>
         void lCheckValue(string path);

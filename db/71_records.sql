@@ -219,3 +219,40 @@ $$;
 --   collection's rows).
 alter table sysObject add column if not exists DeleteConfirm text;
 insert into sysObjectRight (ObjectName, RoleId, CanInsert, CanUpdate, CanDelete) values ('flxGridSearch', 2, true, true, true);
+
+-- The REST calls (002's WA_Entity.cs): properties they neither show nor take (WebApiHidden), defaults a bulk insert keeps
+--   (PersistDefaultValue), audited objects (Auditable, -1: not audited), related objects they may insert with a row
+--   (sysObjectRelation.WebApiCanInsert, in 72_ui.sql), the black lists of request arguments (sysBlackList: URLParams
+--   refuses a request, URLParams_Metrics only logs it) and the log of their requests (mdm_ex_logs_webapi).
+alter table sysObjectProperty add column if not exists WebApiHidden boolean not null default false,
+    add column if not exists PersistDefaultValue boolean not null default false;
+alter table sysObject add column if not exists Auditable int not null default -1;
+
+create table sysBlackList (
+    ListName text collate ci not null,
+    Pattern text not null,
+    primary key (ListName, Pattern)
+);
+
+create table mdm_ex_logs_webapi (
+    log_id serial primary key,
+    function_name text,
+    ObjectName text,
+    ProcessName text,
+    ViewName text,
+    ObjectWhere text,
+    object_id text,
+    filter text,
+    page int,
+    page_size int,
+    order_by text,
+    body text,
+    user_ip text,
+    user_browser text,
+    petition_type text,
+    user_name text,
+    user_rol text,
+    status_code int,
+    log_time timestamp not null default now()
+);
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, ConnStringId) values ('mdm_ex_logs_webapi', 'mdm_ex_logs_webapi', 'log_id', 'log_id', 'ConfConnectionString');

@@ -21,6 +21,7 @@ create table sysObjectRelation (
     ChildFields text not null,
     MenuVisible boolean not null default true,
     MenuOrder int not null default 0,
+    WebApiCanInsert boolean not null default false,
     primary key (ObjectName, RelationName)
 );
 

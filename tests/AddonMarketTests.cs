@@ -20,6 +20,8 @@ namespace OBRIVIA.Tests
             public string AbsoluteUri => "";
             public bool IsMockContext => true;
             public object LGetValue(string key) => null;
+            public string UserIp => "127.0.0.1";
+            public string UserBrowser => "tests";
             public string LGetCurrentProduct() => "CRM";
             public void lCheckValue(string path) => throw new System.UnauthorizedAccessException(path);
         }

@@ -288,6 +288,13 @@ namespace OBRIVIA.Data
             return count == null ? -1 : Convert.ToInt32(count);
         }
 
+        /// <summary>A name quoted for the database's SQL; a table with its schema; a column of a table.</summary>
+        public string QuoteName(string name) => OpenQuote + name + CloseQuote;
+
+        public string QuoteName(string table, string schema, string connStringId) => (Util.IsBlank(schema) ? "" : QuoteName(schema) + ".") + QuoteName(table);
+
+        public string QuoteName(string table, string field, string schema, string connStringId) => QuoteName(table, schema, connStringId) + "." + QuoteName(field);
+
         /// <summary>The marks a name is quoted with in the database's SQL.</summary>
         public string OpenQuote => "[";
         public string CloseQuote => "]";

@@ -21,6 +21,12 @@ namespace OBRIVIA.Data
         public DbType DbType { get; }
         public int Precision { get; }
         public int Scale { get; }
+        public bool Identity => IsIdentity;
+        public bool Calculated => IsComputed;
+        public bool Key => IsPrimaryKey;
+        public DbType DataTypeSQL => DbType;
+        /// <summary>The column's default in the database, as SQL.</summary>
+        public string DefaultValue { get; set; }
 
         public FieldSettings(DataManager dataManager, string fieldName, string schema, bool isPrimaryKey, bool isIdentity, bool allowNull, Type type, bool isUnique, string tableName, int length, bool isComputed, DbType dbType, int precision = 18, int scale = 0)
         {

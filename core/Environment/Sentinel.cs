@@ -14,6 +14,12 @@ namespace OBRIVIA.Environment
         }
 
         /// <summary>Writes one error; a failure to write is swallowed so that logging never hides the error itself.</summary>
+        /// <summary>Logs a request whose arguments a black list refused.</summary>
+        public static void logBlackListErrors(string method, System.Collections.Generic.IDictionary<string, object> arguments, eErrorSeverity severity, string userName, object userId, string error)
+        {
+            logControllerErrors(null, severity, "BlackList", null, null, null, method, userName, userId, error + " (" + Newtonsoft.Json.JsonConvert.SerializeObject(arguments) + ")");
+        }
+
         public static void logControllerErrors(Exception ex, eErrorSeverity severity, string source, string objectName, string where,
             object application, string function, string userName, object userId, string details = null)
         {

@@ -22,6 +22,21 @@ namespace OBRIVIA.Objects
             return DataManager.DataSet(sql, page, pageSize)?.Tables[0] ?? throw DataManager.LastException;
         }
 
+        /// <summary>A page of the collection's rows ordered by orderBy (the REST calls' form; no property lists values, so no descriptions are added).</summary>
+        public DataTable GetPageData(int page, int pageSize, bool withDescrips, string orderBy, bool formatted, bool isDefined) => GetPageData(page, pageSize, null, withDescrips, Util.IsBlank(orderBy) ? null : orderBy);
+
+        /// <summary>The columns of the view (the table without one): name and type.</summary>
+        public System.Collections.Generic.List<Utilities.SQL.SQLUtilities.FieldData> GetDataViewSchema(string viewName)
+        {
+            DataTable columns = DataManager.DataTable(buildSQLViewSentence(viewName, "1 = 0")) ?? throw DataManager.LastException;
+            var fields = new System.Collections.Generic.List<Utilities.SQL.SQLUtilities.FieldData>();
+            foreach (DataColumn column in columns.Columns)
+            {
+                fields.Add(new Utilities.SQL.SQLUtilities.FieldData { FieldName = column.ColumnName, FieldType = column.DataType.FullName });
+            }
+            return fields;
+        }
+
         /// <summary>Deletes the collection's rows (the filter it was read with) in one statement; false, with the data manager's LastException.</summary>
         public bool Delete(bool closeConnection)
         {

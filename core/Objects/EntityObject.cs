@@ -285,7 +285,7 @@ namespace OBRIVIA.Objects
                 {
                     value = ParseDefaultValues(property.DefaultValue);
                 }
-                values.Add(property.Name, new BasicProperty { Name = property.Name, Value = value, Text = value });
+                values.Add(property.Name, new BasicProperty { Name = property.Name, Value = value, Text = value, Label = property.Label });
             }
             return values;
         }

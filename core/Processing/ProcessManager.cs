@@ -78,6 +78,8 @@ namespace OBRIVIA.Processing
         /// Runs the process, then each next process of its chain on the same entity and values, while they
         /// succeed, up to lastProcessName (included); the result is that of the last process run.
         /// </summary>
+        public ProcessHelper runProcessChain(IEntity Entity) => runProcessChain(Entity, null);
+
         public ProcessHelper runProcessChain(IEntity Entity, KeyValuePairs[] Params, string lastProcessName = null, bool UseTransaction = false, bool runNextProcesses = true)
         {
             ProcessHelper helper = run(Entity, ref Params, UseTransaction);

@@ -232,6 +232,14 @@ namespace OBRIVIA.Utilities.SQL
             return depth != 0 ? "a parenthesis is not closed" : null;
         }
 
+        /// <summary>A column of a query's result, as a schema gives it.</summary>
+        [Serializable]
+        public class FieldData
+        {
+            public string FieldName { get; set; }
+            public string FieldType { get; set; }
+        }
+
         private static readonly Regex Clause = new Regex(@"\G(where|group\s+by|having|order\s+by)\b", RegexOptions.IgnoreCase);
 
         /// <summary>A row as a collection of its columns; DBNull reads as null.</summary>

@@ -8,6 +8,7 @@ namespace OBRIVIA.Objects.Settings
     {
         public string Name { get; set; }
         public object Value { get; set; }
+        public string Label { get; set; }
         public object Text { get; set; }
     }
 }

@@ -16,7 +16,7 @@ namespace OBRIVIA.Objects.Settings
 {
     /// <summary>An object's row of sysObject, its properties and the rights of the token's user on it.</summary>
     [Serializable]
-    public class ObjectSettings : IObjectSettings
+    public partial class ObjectSettings : IObjectSettings
     {
         public enum eUpdateType { Standard, ERPStoredProcedure }
         /// <summary>What a reload of an object's settings refreshes: in this core, the whole object each time.</summary>
@@ -163,6 +163,7 @@ namespace OBRIVIA.Objects.Settings
             {
                 Properties.Add((string)property["PropertyName"], ObjectProperty.FromRow<ObjectProperty>(property));
             }
+            CompleteKeys();
             foreach (DataRow dependency in dm.DataTable("select * from sysObjectPropertyDependency where ObjectName = @ObjectName", name).Rows)
             {
                 var depending = new ObjectDependantProperty();
@@ -245,6 +246,14 @@ namespace OBRIVIA.Objects.Settings
         public string Separator { get; set; }
         public string ObjNameLink { get; set; }
         public string SecurityObject { get; set; }
+        /// <summary>Whether the REST calls neither show nor take the property.</summary>
+        public bool WebApiHidden { get; set; }
+        /// <summary>Whether a row the REST calls insert keeps the property's default value when none is given.</summary>
+        public bool PersistDefaultValue { get; set; }
+        /// <summary>A key field's table and type, and its column.</summary>
+        public string TableName { get; set; }
+        public Type FieldType { get; set; }
+        public string FieldName { get => Name; set => Name = value; }
         public string AllowNewObject { get; set; }
         public string ComboAllowSave_Object { get; set; }
         public bool CanView_ComboObject { get; set; } = true;

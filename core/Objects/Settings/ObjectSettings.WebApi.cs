@@ -1,0 +1,114 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Linq;
+using OBRIVIA.Data;
+using OBRIVIA.Utilities.General;
+
+namespace OBRIVIA.Objects.Settings
+{
+    /// <summary>An object's settings as its REST calls (WA_Entity) read them.</summary>
+    public partial class ObjectSettings
+    {
+        /// <summary>The properties the REST calls neither show nor take (sysObjectProperty.WebApiHidden).</summary>
+        public ObjectPropertyCollection PropertiesHiddenFromApi => Select(property => property.WebApiHidden);
+
+        /// <summary>The properties that have a row of sysObjectProperty.</summary>
+        public ObjectPropertyCollection PropertiesWithDefinition => Select(property => property.HasDefinition);
+
+        /// <summary>The properties that have a row of sysObjectProperty, and the key fields.</summary>
+        public ObjectPropertyCollection PropertiesWithDefinitionAndKeys
+        {
+            get
+            {
+                ObjectPropertyCollection properties = PropertiesWithDefinition;
+                foreach (KeyValuePair<string, ObjectProperty> key in Keys.Where(key => !properties.ContainsKey(key.Key)))
+                {
+                    properties.Add(key.Key, key.Value);
+                }
+                return properties;
+            }
+        }
+
+        private ObjectPropertyCollection Select(Func<ObjectProperty, bool> selected)
+        {
+            var properties = new ObjectPropertyCollection();
+            foreach (KeyValuePair<string, ObjectProperty> property in Properties.Where(property => selected(property.Value)))
+            {
+                properties.Add(property.Key, property.Value);
+            }
+            return properties;
+        }
+
+        /// <summary>The key fields' table and type, from the properties' types (text without a definition).</summary>
+        private void CompleteKeys()
+        {
+            foreach (ObjectProperty key in Keys.Values)
+            {
+                key.TableName = TableName;
+                key.FieldType = Properties.TryGetValue(key.Name, out ObjectProperty property) ? Type.GetType(property.DataType) ?? typeof(string) : typeof(string);
+            }
+        }
+
+        /// <summary>The columns of the object's table, by name.</summary>
+        public FieldSettingsCollection Fields
+        {
+            get
+            {
+                DataTable columns = settingsDataManager.DataTable("select * from " + TableName + " where 1 = 0") ?? throw settingsDataManager.LastException;
+                var fields = new FieldSettingsCollection();
+                foreach (DataColumn column in columns.Columns)
+                {
+                    bool key = KeyFields.Cast<string>().Any(keyField => keyField.Equals(column.ColumnName, StringComparison.OrdinalIgnoreCase));
+                    bool identity = column.ColumnName.Equals(IdentityField, StringComparison.OrdinalIgnoreCase);
+                    fields.Add(column.ColumnName, new FieldSettings(settingsDataManager, column.ColumnName, null, key, identity, !key, column.DataType, key, TableName, -1, false,
+                        column.DataType == typeof(int) ? DbType.Int32 : column.DataType == typeof(bool) ? DbType.Boolean : column.DataType == typeof(DateTime) ? DbType.DateTime : column.DataType == typeof(decimal) ? DbType.Decimal : DbType.String));
+                }
+                return fields;
+            }
+        }
+
+        /// <summary>The objects related to this one (sysObjectRelation), by related object: the fields a new related row takes (Defaults) and whether the REST calls may insert it.</summary>
+        public Dictionary<string, ObjectRelationSettings> RelatedObjects => Relations();
+
+        public Dictionary<string, ObjectRelationSettings> WebAPI_Relations => Relations();
+
+        private Dictionary<string, ObjectRelationSettings> Relations()
+        {
+            var relations = new Dictionary<string, ObjectRelationSettings>(StringComparer.OrdinalIgnoreCase);
+            DataTable rows = settingsDataManager.DataTable("select RelatedObject, ParentFields, ChildFields, WebApiCanInsert from sysObjectRelation where ObjectName = @ObjectName order by MenuOrder",
+                new BaseCollection { { "@ObjectName", ObjectName } }) ?? throw settingsDataManager.LastException;
+            foreach (DataRow row in rows.Rows)
+            {
+                string[] parents = ((string)row["ParentFields"]).Replace(" ", "").Split(','), children = ((string)row["ChildFields"]).Replace(" ", "").Split(',');
+                relations[(string)row["RelatedObject"]] = new ObjectRelationSettings
+                {
+                    ObjectName = (string)row["RelatedObject"],
+                    Defaults = string.Join("|", parents.Select((parent, i) => parent + "=" + children[i])),
+                    CanInsert = (bool)row["WebApiCanInsert"]
+                };
+            }
+            return relations;
+        }
+
+        /// <summary>Whether inserts into the object are audited (sysObject.Auditable; -1: not audited).</summary>
+        public int Auditable => Convert.ToInt32(settingsDataManager.GetValue("select Auditable from sysObject where ObjectName = @ObjectName", new BaseCollection { { "@ObjectName", ObjectName } }) ?? -1);
+    }
+
+    /// <summary>An object related to another: "ParentField=ChildField|..." and the REST calls' right to insert it.</summary>
+    [Serializable]
+    public class ObjectRelationSettings
+    {
+        public string ObjectName { get; set; }
+        public string Defaults { get; set; }
+        public bool CanInsert { get; set; }
+    }
+
+    /// <summary>The columns of a table, by name.</summary>
+    public class FieldSettingsCollection : Dictionary<string, FieldSettings>
+    {
+        public FieldSettingsCollection() : base(StringComparer.OrdinalIgnoreCase) { }
+
+        public bool Contains(string fieldName) => ContainsKey(fieldName);
+    }
+}
