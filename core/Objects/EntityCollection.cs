@@ -45,9 +45,9 @@ namespace OBRIVIA.Objects
             ConfToken = confToken;
             Configuration = confToken.ObjectsConfiguration[objectName];
             DataManager = dataManager ?? confToken.GetDataManager(Configuration.ConnStringId);
-            Where = where;
+            Where = Utilities.SQL.SQLUtilities.WithoutKeyword(where);
             Name = Configuration.ObjectName;
-            foreach (DataRow row in EntityObject.Select(this, where).Rows)
+            foreach (DataRow row in EntityObject.Select(this, Where).Rows)
             {
                 items.Add(new EntityObject(this, row));
             }
@@ -66,7 +66,7 @@ namespace OBRIVIA.Objects
             return rows;
         }
 
-        /// <summary>A page (from 0) of pageSize of the collection's rows that filter also selects, ordered by orderBy. No property in the build lists values, so withDescrips adds no descriptions.</summary>
+        /// <summary>A page (from 0) of pageSize of the collection's rows that filter also selects, ordered by orderBy. The list values' descriptions that withDescrips asks for are not added yet.</summary>
         public DataTable GetPageData(int page, int pageSize, string filter, bool withDescrips, string orderBy = null) => GetDataView(null, page, pageSize, filter, orderBy);
 
         /// <summary>The connection the collection's rows are read on.</summary>

@@ -68,40 +68,25 @@ namespace OBRIVIA.Objects.Settings
             }
         }
 
-        /// <summary>The objects related to this one (sysObjectRelation), by related object: the fields a new related row takes (Defaults) and whether the REST calls may insert it.</summary>
-        public Dictionary<string, ObjectRelationSettings> RelatedObjects => Relations();
-
-        public Dictionary<string, ObjectRelationSettings> WebAPI_Relations => Relations();
-
-        private Dictionary<string, ObjectRelationSettings> Relations()
+        /// <summary>The related objects (RelatedObjects), each with the REST calls' right to insert it with a row.</summary>
+        public ObjectRelationsSettingsCollection WebAPI_Relations
         {
-            var relations = new Dictionary<string, ObjectRelationSettings>(StringComparer.OrdinalIgnoreCase);
-            DataTable rows = settingsDataManager.DataTable("select RelatedObject, ParentFields, ChildFields, WebApiCanInsert from sysObjectRelation where ObjectName = @ObjectName order by MenuOrder",
-                new BaseCollection { { "@ObjectName", ObjectName } }) ?? throw settingsDataManager.LastException;
-            foreach (DataRow row in rows.Rows)
+            get
             {
-                string[] parents = ((string)row["ParentFields"]).Replace(" ", "").Split(','), children = ((string)row["ChildFields"]).Replace(" ", "").Split(',');
-                relations[(string)row["RelatedObject"]] = new ObjectRelationSettings
+                DataTable rows = settingsDataManager.DataTable("select RelatedObject, WebApiCanInsert from sysObjectRelation where ObjectName = @ObjectName", new BaseCollection { { "@ObjectName", ObjectName } })
+                    ?? throw settingsDataManager.LastException;
+                var relations = new ObjectRelationsSettingsCollection();
+                foreach (DataRow row in rows.Rows)
                 {
-                    ObjectName = (string)row["RelatedObject"],
-                    Defaults = string.Join("|", parents.Select((parent, i) => parent + "=" + children[i])),
-                    CanInsert = (bool)row["WebApiCanInsert"]
-                };
+                    ObjectRelationSettings relation = RelatedObjects[(string)row["RelatedObject"]];
+                    relations[relation.ObjectName] = new ObjectRelationSettings { RelationName = relation.RelationName, ObjectName = relation.ObjectName, Description = relation.Description, Relation = relation.Relation, CanInsert = (bool)row["WebApiCanInsert"] };
+                }
+                return relations;
             }
-            return relations;
         }
 
         /// <summary>Whether inserts into the object are audited (sysObject.Auditable; -1: not audited).</summary>
         public int Auditable => Convert.ToInt32(settingsDataManager.GetValue("select Auditable from sysObject where ObjectName = @ObjectName", new BaseCollection { { "@ObjectName", ObjectName } }) ?? -1);
-    }
-
-    /// <summary>An object related to another: "ParentField=ChildField|..." and the REST calls' right to insert it.</summary>
-    [Serializable]
-    public class ObjectRelationSettings
-    {
-        public string ObjectName { get; set; }
-        public string Defaults { get; set; }
-        public bool CanInsert { get; set; }
     }
 
     /// <summary>The columns of a table, by name.</summary>
