@@ -13,6 +13,9 @@
 --   virtualImagesPath = of the ImagesPath setting's folder, physicalResourcesPath[Relative] = of the server).
 -- A property's dependencies (sysObjectPropertyDependency): how DependantPropertyName follows PropertyName's value,
 --   by SQL on ConnStringId ({Property} for the form's values) or by value lists separated by |.
+-- A search's filter properties (db/71_records.sql) show as a control (flxFilter_SearchProperties.Type: dropdown,
+--   modal, ...); a filter property's list may follow another's value (flxFilter_SearchDependencies: its own SQL, or
+--   a filter added to the property's list SQL, {Property} for the other's value).
 -- Templates: the system's (sysDefaultTemplate, db/71_records.sql: eo = a form, view, blank, blocks) and an object's
 --   own by mode (sysObjectTemplate: Mode eo or view, IsDefault). A report's parameters form may run a form-logic
 --   process (sysReport.LoadProcessName, db/76_reports.sql).
@@ -38,7 +41,9 @@ alter table sysProcess add column if not exists ProcessDescrip text, add column 
     add column if not exists RunButtonText text, add column if not exists RunButtonIconName text, add column if not exists JSforParams text;
 alter table sysModule add column if not exists TemplateId text;
 
-drop table if exists sysObjectPropertyDependency, sysObjectTemplate, OBRIVIA_Configurations;
+alter table flxFilter_SearchProperties add column if not exists Type text;
+
+drop table if exists sysObjectPropertyDependency, sysObjectTemplate, OBRIVIA_Configurations, flxFilter_SearchDependencies;
 
 create table sysObjectPropertyDependency (
     ObjectName text collate ci not null,
@@ -51,6 +56,16 @@ create table sysObjectPropertyDependency (
     SQLRequired text, RequiredValues text, NotRequiredValues text,
     SQLComboSentence text, SQLComboFilter text, SQLValue text, SQLClass text, SQLLabel text,
     primary key (ObjectName, PropertyName, DependantPropertyName)
+);
+
+create table flxFilter_SearchDependencies (
+    SearchId text collate ci not null references flxFilter_Searches on delete cascade,
+    PropertyName text collate ci not null,
+    DependantObjectName text collate ci,
+    DependantPropertyName text collate ci not null,
+    SQLComboSentence text,
+    SQLComboFilter text,
+    primary key (SearchId, PropertyName, DependantPropertyName)
 );
 
 create table sysObjectTemplate (

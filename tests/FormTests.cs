@@ -75,6 +75,19 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void AFilterPropertysListFollowsTheValueOfTheOneItDependsOn()
+        {
+            Session.LogIn("admin");
+
+            var lost = Edit.ProcessFilterDependencies("crm_OportunidadEstadoCliente", "crm_Oportunidad", "crm_Oportunidad", "IdEstado", new[] { new KeyValuePairs("IdEstado", "2") }).Single();
+            Assert.AreEqual("IdCliente", lost.PropertyName);
+            CollectionAssert.AreEqual(new[] { "CBR" }, lost.newSqlItems.Select(row => row["value"]).ToArray(), "the clients with a lost opportunity");
+            var won = Edit.ProcessFilterDependencies("crm_OportunidadEstadoCliente", "crm_Oportunidad", "crm_Oportunidad", "IdEstado", new[] { new KeyValuePairs("IdEstado", "1") }).Single();
+            CollectionAssert.AreEqual(new[] { "ACT" }, won.newSqlItems.Select(row => row["value"]).ToArray());
+            StringAssert.Contains(new Utilities.Cryptography.Encryption().DeCrypt(won.newSQL), "IdEstado = '1'");
+        }
+
+        [TestMethod]
         public void ViewShowsTheRecordWithItsLoadProcessToThoseWhoMaySeeIt()
         {
             ServiceProvider.Provider.AddService(typeof(ISignalRProvider), new InMemorySignalRProvider());

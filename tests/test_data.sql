@@ -160,7 +160,7 @@ insert into Clientes_Efectos (IdDoc, IdFactura, IdEfecto, IdCliente, Importe, Ve
 
 -- Forms of tests/FormTests.cs (db/73_forms.sql, the opportunity's form in db/91_crm_seed.sql): one won and one open.
 insert into crm_Oportunidades (IdOportunidad, IdCliente, Descrip, IdEstado, MotivoEstado, ImporteProbable) values
-    (-91, 'ACT', 'Maintenance', 1, 'Best price', 1000), (-92, 'ACT', 'Training', 0, null, 500);
+    (-91, 'ACT', 'Maintenance', 1, 'Best price', 1000), (-92, 'ACT', 'Training', 0, null, 500), (-93, 'CBR', 'Audit', 2, 'Late', 300);
 -- Searches, saved searches and the record jobs (List, Entity, Page, WA_Entity; tests/RecordTests.cs).
 insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values
     ('sysTestItem', 'ItemId', 'System.Int32', 1), ('sysTestItem', 'Name', 'System.String', 2), ('sysTestItem', 'Quantity', 'System.Int32', 3)

@@ -36,8 +36,10 @@ namespace OBRIVIA.Objects.Settings
         {
             var searches = new SearchSettingsCollection();
             var name = new BaseCollection { { "@ObjectName", objectName } };
-            DataTable properties = dm.DataTable("select p.SearchId, p.ObjectName, p.PropertyName, p.Operator from flxFilter_SearchProperties p join flxFilter_Searches s on s.flxFilter_Searches_Id = p.SearchId "
+            DataTable properties = dm.DataTable("select p.SearchId, p.ObjectName, p.PropertyName, p.Operator, p.Type from flxFilter_SearchProperties p join flxFilter_Searches s on s.flxFilter_Searches_Id = p.SearchId "
                 + "where s.flxFilter_Searches_ObjectName = @ObjectName order by p.PropertyOrder", name) ?? throw dm.LastException;
+            DataTable dependencies = dm.DataTable("select d.* from flxFilter_SearchDependencies d join flxFilter_Searches s on s.flxFilter_Searches_Id = d.SearchId "
+                + "where s.flxFilter_Searches_ObjectName = @ObjectName", name) ?? throw dm.LastException;
             foreach (DataRow search in (dm.DataTable("select flxFilter_Searches_Id, flxFilter_Searches_Name, flxFilter_Searches_AppliesTo from flxFilter_Searches where flxFilter_Searches_ObjectName = @ObjectName order by flxFilter_Searches_Id", name) ?? throw dm.LastException).Rows)
             {
                 var settings = new SearchSettings { SearchId = (string)search[0], Name = Util.ObjectToStr(search[1]), AppliesTo = Util.ObjectToStr(search[2]), Properties = new SearchPropertyCollection() };
@@ -47,7 +49,17 @@ namespace OBRIVIA.Objects.Settings
                     {
                         ObjectName = Util.IsBlank(property["ObjectName"]) ? objectName : (string)property["ObjectName"],
                         PropertyName = (string)property["PropertyName"],
-                        Operator = (string)property["Operator"]
+                        Operator = (string)property["Operator"],
+                        Type = Util.ObjectToStr(property["Type"]),
+                        DependingFilterProperties = dependencies.Rows.Cast<DataRow>()
+                            .Where(row => string.Equals((string)row["SearchId"], settings.SearchId, StringComparison.OrdinalIgnoreCase) && string.Equals((string)row["PropertyName"], (string)property["PropertyName"], StringComparison.OrdinalIgnoreCase))
+                            .Select(row => new ObjectDependantFilterProperty
+                            {
+                                DependantObjectName = Util.IsBlank(row["DependantObjectName"]) ? objectName : (string)row["DependantObjectName"],
+                                DependantPropertyName = (string)row["DependantPropertyName"],
+                                SQLComboSentence = Util.ObjectToStr(row["SQLComboSentence"]),
+                                SQLComboFilter = Util.ObjectToStr(row["SQLComboFilter"])
+                            }).ToList()
                     });
                 }
                 searches.Add(settings.SearchId, settings);
