@@ -201,6 +201,9 @@ insert into flxApp_KanbanSettings (flxApp_KanbanSettings_Name, flxApp_KanbanSett
 values ('testBoard', 'Board {Name}', 'Project {ProjectId}', 'statusColumns', 'Descrip', 'ColumnId', 'sysTestTask', 'taskCards', 'TaskId', 'Status', 'Caption', '<b>{Caption}</b>', 'sysTestTaskMove', 'Done');
 insert into flxApp_KanbanSettingsOrders values ('testBoard', 'Position', 1, 'asc'), ('testBoard', 'TaskId', 2, 'desc');
 insert into flxApp_Kanban values ('testBoard', '-1', '-2,-1,-3');
+insert into flxFilter_Searches values ('testTaskSearch', 'Tasks', 'sysTestTask', 'sysTestTask.Position < 3');
+insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values ('testTaskSearch', 'sysTestTask', 'Status', '=', 1);
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values ('sysTestTask', 'Status', 'System.String', 2);
 insert into sysModule (ModuleName, ObjectName, ObjectFilter, KanbanSettingsName, ToolbarId) values ('testKanban', '$self', '$record', 'testBoard', 'testBar'), ('testKanbanNone', '$self', '$record', null, null);
 insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestTaskMove', 1, 'systesttask_move');
 insert into sysProcessParam (ProcessName, ParamName, PropertyOrder) values ('sysTestTaskMove', 'TaskId', 1), ('sysTestTaskMove', 'Status', 2);
@@ -267,3 +270,22 @@ insert into flxGridSearch (SearchId, ObjectName, UserId, GridSearchName, GridSea
 update sysObject set DeleteConfirm = 'Delete {Count} items?' where ObjectName = 'sysTestItems';
 update sysObject set DeleteConfirm = 'Delete {Name}?' where ObjectName = 'sysTestItem';
 insert into sysObjectProcess (ObjectName, ProcessName, MenuText, Defaults, IsButton) values ('sysTestItem', 'sysTestCount', 'Count {Name}', '{"Least": "{Least}"}', true);
+
+
+
+-- Reports of tests/ReportTests.cs (db/76_reports.sql): over the items -2 to -4, a DevExpress sheet, a Crystal card, a sheet
+-- naming a column the items lack, and Excel exports.
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection, DefaultChild) values ('sysTestReportItems', 'sysTestItem', 'ItemId', 'ItemId', true, 'sysTestItem');
+insert into sysObjectReport (ObjectName, ReportName, ReportDescrip) values ('sysTestReportItems', 'itemSheet', 'Sheet'), ('sysTestItem', 'itemCard', 'Card');
+insert into sysReport (ReportName, Description, ReportTypeId, PreWhere, Layout) values
+    ('itemSheet', 'Sheet of {Name}', '1', 1, '<Report Title="Items"><Parameter Name="Owner" Value="nobody" /><Field Name="Name" Caption="Item" /><Field Name="Quantity" Caption="Qty" /></Report>'),
+    ('itemCard', 'Card of {Name}', '2', 0, '<Report Title="Card"><Parameter Name="Owner" /><Field Name="Name" /></Report>'),
+    ('itemBroken', 'Broken', '1', 0, '<Report Title="Broken"><Field Name="Colour" /></Report>');
+insert into sysReportParam (ReportName, ParamName, DefaultValue) values ('itemSheet', 'Owner', '{Name}');
+insert into sysObjectDataView (ObjectName, ViewName, SQLSentence) values ('sysTestItem', 'doubled', 'select ItemId, Name, Quantity * 2 as Doubled from sysTestItem');
+insert into Aux_ObjectsSilverlightMap (AuxCode, Description, ExecProc) values ('itemsXls', 'items of {Name}', 'doubled');
+insert into Rpt_ExcelExport (Id, Title, EntityType, ConnId, SQLQuery) values ('testItemsXls', 'Items', 'Entity', 'DataConnectionString', 'select ItemId, Name, Quantity from sysTestItem');
+
+-- Sys's tests (tests/SysTests.cs): the Desktop interface's skin and its variables (db/76_skins.sql).
+update config_interfaz set skin = 'testSkin' where interfaz = 'Desktop';
+insert into sysSkinVariable (SkinId, VarName, VarValue) values ('testSkin', 'PrimaryColor', '#00f'), ('testSkin', 'FontSize', '14px');
