@@ -81,7 +81,7 @@ namespace OBRIVIA.Tests
             }
 
             Assert.IsFalse(ImageRecognitionManager.RemoveImage(first.imageId, "DSYS_USERS").imageError);
-            Assert.IsFalse(File.Exists(GlobalVars.ConfToken.MapImagePath("Faces/2/a.png")));
+            Assert.IsFalse(System.IO.File.Exists(GlobalVars.ConfToken.MapImagePath("Faces/2/a.png")));
             Assert.IsFalse(ImageRecognitionManager.RemoveAllImages("DSYS_USERS", "2").imageError);
             Assert.AreEqual(0, List().Length);
         }
