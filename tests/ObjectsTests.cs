@@ -84,6 +84,14 @@ namespace OBRIVIA.Tests
             Assert.IsFalse(negative.Insert());
             StringAssert.Contains(negative.LastException.Message, "below zero");
             Assert.AreEqual(0L, new DataManager().GetValue("select count(*) from sysTestItem where Name = 'negative'"));
+
+            item["Quantity"] = 3;
+            Assert.IsTrue(item.Update(), "a process that asks the browser pauses the save");
+            Assert.AreEqual("confirm('Save?')", item.LastReturnvalues.JSCode);
+            Assert.AreEqual("sysTestAsk", item.LastReturnvalues.LastProcessName);
+            Assert.AreEqual(2, new EntityObject("sysTestItem", item.KeyWhereString, confToken)["Quantity"]);
+            Assert.IsTrue(item.Update(true, "sysTestAsk"), "the save goes on after the process that asked");
+            Assert.AreEqual(3, new EntityObject("sysTestItem", item.KeyWhereString, confToken)["Quantity"]);
         }
     }
 }

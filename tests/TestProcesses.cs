@@ -27,6 +27,13 @@ namespace OBRIVIA.Tests
             return Entity.Update();
         }
 
+        /// <summary>Asks the browser before going on (sysTestAsk, db: sysTestSaved's BeforeUpdate).</summary>
+        public static bool Ask(ProcessHelper Ret)
+        {
+            Ret.JSCode = "confirm('Save?')";
+            return true;
+        }
+
         public static bool Fail(EntityObject Entity, ProcessHelper Ret)
         {
             throw new InvalidOperationException("failed on purpose");

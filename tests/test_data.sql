@@ -170,9 +170,10 @@ insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sy
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
     ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);
 -- A row saved with the object's processes before and after (tests/ObjectsTests.cs): the check refuses a quantity below
--- zero, the after-insert process logs the row's name.
-insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, BeforeInsert, AfterInsert) values ('sysTestSaved', 'sysTestItem', 'ItemId', 'ItemId', 'sysTestSavedCheck', 'sysTestSavedLog');
+-- zero, the after-insert process logs the row's name; an update first asks the browser.
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, BeforeInsert, AfterInsert, BeforeUpdate) values ('sysTestSaved', 'sysTestItem', 'ItemId', 'ItemId', 'sysTestSavedCheck', 'sysTestSavedLog', 'sysTestAsk');
 insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestSavedCheck', 1, 'systestsaved_check'), ('sysTestSavedLog', 1, 'systestsaved_log');
+insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values ('sysTestAsk', 'OBRIVIA.Tests', 'OBRIVIA.Tests.TestProcesses', 'Ask');
 insert into sysProcessParam (ProcessName, ParamName) values ('sysTestSavedCheck', 'Quantity'), ('sysTestSavedLog', 'Name');
 create or replace function systestsaved_check(quantity int) returns void language plpgsql as $$
 begin
