@@ -12,5 +12,9 @@ namespace OBRIVIA.Objects.Settings
         public string Description { get; set; }
         /// <summary>The join: each parent field with its child field, "ParentField=ChildField", separated by '|'.</summary>
         public string Relation { get; set; }
+        /// <summary>The fields a new related row takes from its parent row: the join.</summary>
+        public string Defaults => Relation;
+        /// <summary>Whether the REST calls may insert related rows with a row (sysObjectRelation.WebApiCanInsert).</summary>
+        public bool CanInsert { get; set; }
     }
 }
