@@ -160,7 +160,7 @@ insert into Clientes_Efectos (IdDoc, IdFactura, IdEfecto, IdCliente, Importe, Ve
 
 -- Forms of tests/FormTests.cs (db/73_forms.sql, the opportunity's form in db/91_crm_seed.sql): one won and one open.
 insert into crm_Oportunidades (IdOportunidad, IdCliente, Descrip, IdEstado, MotivoEstado, ImporteProbable) values
-    (-91, 'ACT', 'Maintenance', 1, 'Best price', 1000), (-92, 'ACT', 'Training', 0, null, 500);
+    (-91, 'ACT', 'Maintenance', 1, 'Best price', 1000), (-92, 'ACT', 'Training', 0, null, 500), (-93, 'CBR', 'Audit', 2, 'Late', 300);
 -- Searches, saved searches and the record jobs (List, Entity, Page, WA_Entity; tests/RecordTests.cs).
 insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values
     ('sysTestItem', 'ItemId', 'System.Int32', 1), ('sysTestItem', 'Name', 'System.String', 2), ('sysTestItem', 'Quantity', 'System.Int32', 3)
@@ -170,9 +170,10 @@ insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sy
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
     ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);
 -- A row saved with the object's processes before and after (tests/ObjectsTests.cs): the check refuses a quantity below
--- zero, the after-insert process logs the row's name.
-insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, BeforeInsert, AfterInsert) values ('sysTestSaved', 'sysTestItem', 'ItemId', 'ItemId', 'sysTestSavedCheck', 'sysTestSavedLog');
+-- zero, the after-insert process logs the row's name; an update first asks the browser.
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, BeforeInsert, AfterInsert, BeforeUpdate) values ('sysTestSaved', 'sysTestItem', 'ItemId', 'ItemId', 'sysTestSavedCheck', 'sysTestSavedLog', 'sysTestAsk');
 insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestSavedCheck', 1, 'systestsaved_check'), ('sysTestSavedLog', 1, 'systestsaved_log');
+insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values ('sysTestAsk', 'OBRIVIA.Tests', 'OBRIVIA.Tests.TestProcesses', 'Ask');
 insert into sysProcessParam (ProcessName, ParamName) values ('sysTestSavedCheck', 'Quantity'), ('sysTestSavedLog', 'Name');
 create or replace function systestsaved_check(quantity int) returns void language plpgsql as $$
 begin
@@ -201,6 +202,9 @@ insert into flxApp_KanbanSettings (flxApp_KanbanSettings_Name, flxApp_KanbanSett
 values ('testBoard', 'Board {Name}', 'Project {ProjectId}', 'statusColumns', 'Descrip', 'ColumnId', 'sysTestTask', 'taskCards', 'TaskId', 'Status', 'Caption', '<b>{Caption}</b>', 'sysTestTaskMove', 'Done');
 insert into flxApp_KanbanSettingsOrders values ('testBoard', 'Position', 1, 'asc'), ('testBoard', 'TaskId', 2, 'desc');
 insert into flxApp_Kanban values ('testBoard', '-1', '-2,-1,-3');
+insert into flxFilter_Searches values ('testTaskSearch', 'Tasks', 'sysTestTask', 'sysTestTask.Position < 3');
+insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values ('testTaskSearch', 'sysTestTask', 'Status', '=', 1);
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values ('sysTestTask', 'Status', 'System.String', 2);
 insert into sysModule (ModuleName, ObjectName, ObjectFilter, KanbanSettingsName, ToolbarId) values ('testKanban', '$self', '$record', 'testBoard', 'testBar'), ('testKanbanNone', '$self', '$record', null, null);
 insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestTaskMove', 1, 'systesttask_move');
 insert into sysProcessParam (ProcessName, ParamName, PropertyOrder) values ('sysTestTaskMove', 'TaskId', 1), ('sysTestTaskMove', 'Status', 2);
