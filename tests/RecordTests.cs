@@ -1,6 +1,7 @@
 using System.Collections.Generic;
 using System.Linq;
 using Microsoft.VisualStudio.TestTools.UnitTesting;
+using Newtonsoft.Json.Linq;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Filtering;
 using OBRIVIA.Interfaces.SignalR.Events;
@@ -241,6 +242,40 @@ namespace OBRIVIA.Tests
 
             CollectionAssert.AreEquivalent(new[] { "Small ones", "Not mine", "Everyone's" }, names);
             CollectionAssert.AreEquivalent(new[] { "Not mine", "Everyone's" }, List.LoadUserSavedSearches("sysTestItems").Values.Select(search => search.Name).ToArray());
+        }
+        [TestMethod]
+        public void RestCallsGiveTheSchemaAndInsertReadUpdateRunAndDeleteARow()
+        {
+            ServiceProvider.Provider.AddService(typeof(ICurrent), new AddonMarketTests.CrmCurrent());
+            Session.LogIn("admin");
+
+            var schema = WA_Entity.GetEntitySchema("sysTestPies");
+            var inserted = WA_Entity.InsertEntity("sysTestPie", JObject.Parse("{\"Name\": \"flan\", \"Quantity\": 5}"));
+            string id = inserted.Properties["ItemId"].Value.ToString();
+            var updated = WA_Entity.UpdateEntity("sysTestPie", JObject.Parse("{\"Quantity\": 6}"), id);
+            var run = WA_Entity.ExecProcess("sysTestPieDouble", new JObject(), "sysTestPie", id);
+            var read = WA_Entity.GetEntity("sysTestPie", id);
+            WA_Entity.DeleteEntity("sysTestPie", id);
+
+            CollectionAssert.AreEqual(new[] { "ItemId", "Name", "Quantity" }, schema.Properties.Keys.ToArray());
+            Assert.AreEqual("Pie", schema.Properties["Name"].Label);
+            Assert.AreEqual(6, updated.Properties["Quantity"].Value);
+            Assert.IsTrue(run.Success, run.LastException?.Message);
+            Assert.AreEqual(12, read.Properties["Quantity"].Value);
+            Assert.AreEqual("How many", read.Properties["Quantity"].Label);
+            Assert.IsTrue(new EntityObject("sysTestItem", "ItemId = " + id, Session.LogIn("admin")).IsNew);
+        }
+
+        [TestMethod]
+        public void RestInsertRefusesARowWithoutItsRequiredFieldsAndAnObjectItMayNotInsert()
+        {
+            ServiceProvider.Provider.AddService(typeof(ICurrent), new AddonMarketTests.CrmCurrent());
+            Session.LogIn("admin");
+
+            var missing = Assert.ThrowsException<System.MissingFieldException>(() => WA_Entity.InsertEntity("sysTestPie", JObject.Parse("{\"Quantity\": 5}")));
+            Assert.ThrowsException<System.UnauthorizedAccessException>(() => WA_Entity.InsertEntity("sysTestItem", JObject.Parse("{\"Name\": \"x\"}")));
+
+            StringAssert.Contains(missing.Message, "Name");
         }
     }
 }
