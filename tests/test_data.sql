@@ -287,7 +287,7 @@ insert into sysObjectDataView (ObjectName, ViewName, SQLSentence) values ('sysTe
 insert into Aux_ObjectsSilverlightMap (AuxCode, Description, ExecProc) values ('itemsXls', 'items of {Name}', 'doubled');
 insert into Rpt_ExcelExport (Id, Title, EntityType, ConnId, SQLQuery) values ('testItemsXls', 'Items', 'Entity', 'DataConnectionString', 'select ItemId, Name, Quantity from sysTestItem');
 
--- Sys's tests (tests/SysTests.cs): the Desktop interface's skin and its variables (db/76_skins.sql).
+-- Sys's tests (tests/SysTests.cs): the Desktop interface's skin and its variables (db/76_sys.sql).
 update config_interfaz set skin = 'testSkin' where interfaz = 'Desktop';
 insert into sysSkinVariable (SkinId, VarName, VarValue) values ('testSkin', 'PrimaryColor', '#00f'), ('testSkin', 'FontSize', '14px');
 -- The REST calls (WA_Entity) on the pies: a row object over sysTestItem whose Name is required, its collection, and a
@@ -301,3 +301,5 @@ insert into sysProcess (ProcessName, ProcessType, ProcedureName, WebApiCanView) 
 insert into sysProcessParam (ProcessName, ParamName, PropertyOrder) values ('sysTestPieDouble', 'ItemId', 1);
 create or replace function systestpie_double(itemid int) returns void language sql as $$
     update sysTestItem set Quantity = Quantity * 2 where ItemId = systestpie_double.itemid $$;
+insert into flxFilter_SearchCriteria (SearchId, ObjectName, Description, SearchFields, Ord) values
+    ('sysItems', 'sysTestItem', 'Items', 'Name', 1), ('sysTasks', 'sysTestTask', 'Tasks', 'Title, Status', 2);

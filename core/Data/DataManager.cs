@@ -3,7 +3,9 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Data;
 using System.Data.Common;
+using System.Linq;
 using OBRIVIA.flxDataManager;
+using OBRIVIA.Objects.Settings;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Web;
 
@@ -247,6 +249,18 @@ namespace OBRIVIA.Data
             parameter.DbType = type;
             parameter.Size = size;
             return parameter;
+        }
+
+        /// <summary>Makes the table with its key columns (an identity key numbered by the database) as its primary key.</summary>
+        public bool CreateTable(string tableName, string schema, FieldSettingsCollection keys)
+        {
+            var columns = new List<string>();
+            foreach (FieldSettings key in keys.Values)
+            {
+                columns.Add(QuoteName(key.FieldName) + " " + key.SqlType() + (key.IsIdentity ? " identity(1,1)" : "") + " not null");
+            }
+            return ExecuteSql("create table " + QuoteName(tableName, schema, null) + " (" + string.Join(", ", columns)
+                + ", primary key (" + string.Join(", ", keys.Values.Select(key => QuoteName(key.FieldName))) + "))");
         }
 
         /// <summary>Adds the column to its table.</summary>

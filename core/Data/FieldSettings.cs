@@ -3,8 +3,8 @@ using System.Data;
 
 namespace OBRIVIA.Data
 {
-    /// <summary>A column to add to a table: its name, table, type and size.</summary>
-    public class FieldSettings
+    /// <summary>A column of a table (one to add, or an object's key field): its name, table, type and size; a property of its object.</summary>
+    public class FieldSettings : Objects.Settings.ObjectProperty
     {
         public DataManager DataManager { get; }
         public string FieldName { get; }
@@ -14,7 +14,6 @@ namespace OBRIVIA.Data
         public bool AllowNull { get; }
         public Type Type { get; }
         public bool IsUnique { get; }
-        public string TableName { get; }
         /// <summary>The length of a text column; -1 for no limit.</summary>
         public int Length { get; }
         public bool IsComputed { get; }
@@ -25,12 +24,11 @@ namespace OBRIVIA.Data
         public bool Calculated => IsComputed;
         public bool Key => IsPrimaryKey;
         public DbType DataTypeSQL => DbType;
-        /// <summary>The column's default in the database, as SQL.</summary>
-        public string DefaultValue { get; set; }
 
         public FieldSettings(DataManager dataManager, string fieldName, string schema, bool isPrimaryKey, bool isIdentity, bool allowNull, Type type, bool isUnique, string tableName, int length, bool isComputed, DbType dbType, int precision = 18, int scale = 0)
         {
             DataManager = dataManager;
+            Name = fieldName;
             FieldName = fieldName;
             Schema = schema;
             IsPrimaryKey = isPrimaryKey;

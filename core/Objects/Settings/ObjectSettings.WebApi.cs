@@ -95,5 +95,8 @@ namespace OBRIVIA.Objects.Settings
         public FieldSettingsCollection() : base(StringComparer.OrdinalIgnoreCase) { }
 
         public bool Contains(string fieldName) => ContainsKey(fieldName);
+
+        /// <summary>Adds the column under its name.</summary>
+        public void Add(FieldSettings field) => Add(field.FieldName, field);
     }
 }

@@ -21,7 +21,7 @@ namespace OBRIVIA.Objects.Settings
     {
         public enum eUpdateType { Standard, ERPStoredProcedure }
         /// <summary>What a reload of an object's settings refreshes: in this core, the whole object each time.</summary>
-        public enum eReloadType { All, Properties, FilterPropertiesDesign }
+        public enum eReloadType { All, Properties, FilterPropertiesDesign, search, datagrid }
 
         public string ObjectName { get; }
         public string TableName { get; }
@@ -76,7 +76,7 @@ namespace OBRIVIA.Objects.Settings
         public ObjectRelationsSettingsCollection RelatedObjects { get; } = new ObjectRelationsSettingsCollection();
         /// <summary>The processes of the object's menu (sysObjectProcess), by process name, in menu order.</summary>
         public Dictionary<string, ObjectProcess> ProcessCollection { get; } = new Dictionary<string, ObjectProcess>(StringComparer.OrdinalIgnoreCase);
-        /// <summary>The key fields, in key order.</summary>
+        /// <summary>The key fields (FieldSettings of the table's key columns), in key order.</summary>
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
         /// <summary>The (first) key field, which identifies a row.</summary>
         public string UniqueIdentifier => (string)KeyFields[0];
@@ -137,7 +137,7 @@ namespace OBRIVIA.Objects.Settings
             KeyFields = new System.Collections.ArrayList(((string)row["KeyFields"]).Replace(" ", "").Split(','));
             foreach (string key in KeyFields)
             {
-                Keys.Add(key, new ObjectProperty(key));
+                Keys.Add(key, new FieldSettings(null, key, row["SchemaName"] as string, true, key.Equals(row["IdentityField"] as string, StringComparison.OrdinalIgnoreCase), false, typeof(object), true, TableName, -1, false, DbType.Object));
             }
             IdentityField = row["IdentityField"] as string;
             ConnStringId = (string)row["ConnStringId"];
@@ -258,6 +258,8 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>The column of the list's rows that the user sees, and the template an item is shown with.</summary>
         public string SQLDisplayField { get; set; }
         public string Template { get; set; }
+        /// <summary>A list property's extra join conditions: "ListColumn=TableColumn", separated by '|'.</summary>
+        public string WhereSentence { get; set; }
         /// <summary>Whether the Web API's definition leaves the property out.</summary>
         public bool WebApiHidden { get; set; }
         /// <summary>The property's description in the Web API's definition.</summary>
