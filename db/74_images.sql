@@ -63,3 +63,66 @@ values ('ImageRecognition_GenerateFaceEncodings', 'OBRIVIA.Stubs', 'OBRIVIA.Stub
 -- Users' face images: png or jpg up to 2 MB, in Faces/{ID}/ of the images folder (setting ImagesPath).
 insert into DSYS_OBJECTS (DSYS_OBJECTS, DSYS_CREATEOBJECTS, MAX_SIZE) values ('DSYS_USERS', 'DSYS_USERS', 2);
 insert into DSYS_IMAGES_CLASSES (DSYS_IMAGES_CLASSES, IMAGE_CLASS_DEFAULT_PATH, FILE_TYPES) values ('DSYS_USERS', 'Faces', '.png|.jpg');
+
+-- A record's image gallery (002 ImageManager.cs), in its own storage (GENENTITY.TypeTable 'entity'): which objects
+-- have images (TableTy: the object's key column; ImgMainPath: the folder in the images folder, with a sub-folder
+-- per record when limImageDir; imgext: the accepted extensions '|'-separated or '*'; limImagesSize in MB; the
+-- default class; mantenerExtImage: downloads keep the extension), the image classes, the images, and the
+-- procedures that add one (next in order, the first one main) and remove one.
+drop table if exists GENIMAGEFLX, GENIMAGECLASSFLX, GENENTITY;
+drop function if exists InsertFLeXYImage, GetRecordToDeleteSeg;
+
+create table GENENTITY (
+    EntityName text collate ci primary key,
+    TypeTable text not null default 'entity',
+    TableTy text not null,
+    ImgMainPath text not null,
+    imgext text not null,
+    limImagesSize int,
+    limImageDir boolean not null default true,
+    ImageDefaultClass text,
+    mantenerExtImage boolean not null default true
+);
+
+create table GENIMAGECLASSFLX (
+    ImageClassId text primary key,
+    Descrip text not null
+);
+
+create table GENIMAGEFLX (
+    ImageId uuid primary key default gen_random_uuid(),
+    ObjectName text collate ci not null,
+    ObjectId text not null,
+    Name text,
+    descrip text,
+    ImagePath text not null,
+    ImageClassId text references GENIMAGECLASSFLX,
+    MainImage boolean not null default false,
+    OrderNumber int not null default 0,
+    CreationDate timestamp
+);
+
+create function InsertFLeXYImage(ObjectName text, ObjectId text, Name text, descrip text, ImagePath text, ImageClassId text, CreationDate text)
+returns setof GENIMAGEFLX language sql as $$
+    insert into GENIMAGEFLX (ObjectName, ObjectId, Name, descrip, ImagePath, ImageClassId, MainImage, OrderNumber, CreationDate)
+    select $1, $2, $3, $4, $5, $6, count(*) = 0, coalesce(max(i.OrderNumber), 0) + 1, $7::timestamp
+    from GENIMAGEFLX i where i.ObjectName = $1 and i.ObjectId = $2
+    returning *;
+$$;
+
+create function GetRecordToDeleteSeg(ImageId uuid) returns table (ImageId uuid) language sql as $$
+    delete from GENIMAGEFLX i where i.ImageId = $1 returning i.ImageId;
+$$;
+
+delete from sysObject where ObjectName in ('GENENTITY', 'GENIMAGEFLX', 'GENIMAGEFLXCollection');
+insert into sysObject (ObjectName, TableName, KeyFields, IsCollection, DefaultChild) values
+    ('GENENTITY', 'GENENTITY', 'EntityName', false, null),
+    ('GENIMAGEFLX', 'GENIMAGEFLX', 'ImageId', false, null),
+    ('GENIMAGEFLXCollection', 'GENIMAGEFLX', 'ImageId', true, 'GENIMAGEFLX');
+insert into sysObjectRight (ObjectName, RoleId, CanInsert, CanUpdate, CanDelete) values
+    ('GENENTITY', 2, false, false, false), ('GENIMAGEFLX', 2, true, true, true), ('GENIMAGEFLXCollection', 2, true, true, true);
+
+insert into GENIMAGECLASSFLX (ImageClassId, Descrip) values ('1', 'Fotos'), ('2', 'Planos'), ('4', 'General');
+-- An opportunity's pictures: png or jpg up to 5 MB, in Oportunidades/{IdOportunidad}/ of the images folder.
+insert into GENENTITY (EntityName, TableTy, ImgMainPath, imgext, limImagesSize, ImageDefaultClass)
+values ('crm_Oportunidad', 'IdOportunidad', 'Oportunidades', '.png|.jpg', 5, '1');

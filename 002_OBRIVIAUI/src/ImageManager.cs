@@ -457,7 +457,7 @@ namespace OBRIVIA.UI
                                     Directory.CreateDirectory(ConfToken.MapImagePath(strId));
                                 }
 
-                                while (File.Exists(ConfToken.MapImagePath(strId + AlterName + Extension)))
+                                while (System.IO.File.Exists(ConfToken.MapImagePath(strId + AlterName + Extension)))
                                 {
                                     if (IgnoreIfExists)
                                     {
@@ -475,9 +475,9 @@ namespace OBRIVIA.UI
                                 catch { }
 
                                 strPath = strId + AlterName + Extension;
-                                File.WriteAllBytes(ConfToken.MapImagePath(strPath), data);
+                                System.IO.File.WriteAllBytes(ConfToken.MapImagePath(strPath), data);
 
-                                if (File.Exists(ConfToken.MapImagePath(strPath)))
+                                if (System.IO.File.Exists(ConfToken.MapImagePath(strPath)))
                                 {
                                     if (string.IsNullOrEmpty(imageClassId))
                                     {
@@ -529,9 +529,9 @@ namespace OBRIVIA.UI
                                     }
                                     else
                                     {
-                                        if (File.Exists(ConfToken.MapImagePath(strPath)))
+                                        if (System.IO.File.Exists(ConfToken.MapImagePath(strPath)))
                                         {
-                                            File.Delete(ConfToken.MapImagePath(strPath));
+                                            System.IO.File.Delete(ConfToken.MapImagePath(strPath));
                                         }
                                         Errors.imageError = true;
                                     }
@@ -642,7 +642,7 @@ namespace OBRIVIA.UI
                     Directory.CreateDirectory(strId);
                 }
 
-                while (File.Exists(strId + AlterName + Extension))
+                while (System.IO.File.Exists(strId + AlterName + Extension))
                 {
                     if (IgnoreIfExists2)
                     {
@@ -659,7 +659,7 @@ namespace OBRIVIA.UI
                     data = Util.RotateAndDeleteExif(data, Extension);
                 }
                 catch { }
-                File.WriteAllBytes(strId, data);
+                System.IO.File.WriteAllBytes(strId, data);
                 return true;
             };
 
@@ -820,9 +820,9 @@ namespace OBRIVIA.UI
                                 }
                                 else
                                 {
-                                    if (File.Exists(strId + AlterName + Extension))
+                                    if (System.IO.File.Exists(strId + AlterName + Extension))
                                     {
-                                        File.Delete(strId + AlterName + Extension);
+                                        System.IO.File.Delete(strId + AlterName + Extension);
                                     }
                                     Errors.imageError = true;
                                     return Errors;
@@ -976,9 +976,9 @@ namespace OBRIVIA.UI
                                 Errors.imageError = false;
                             }
 
-                            if ((Int32)(GENImage.DataManager.GetValue("SELECT COUNT(1) FROM GENImageFLX WHERE imagePath = '" + SqlValue(path) + "'")) == 0 && File.Exists(GlobalVars.ConfToken.MapImagePath(path)))
+                            if (Convert.ToInt32(GENImage.DataManager.GetValue("SELECT COUNT(1) FROM GENImageFLX WHERE imagePath = '" + SqlValue(path) + "'")) == 0 && System.IO.File.Exists(GlobalVars.ConfToken.MapImagePath(path)))
                             {
-                                File.Delete(GlobalVars.ConfToken.MapImagePath(path));
+                                System.IO.File.Delete(GlobalVars.ConfToken.MapImagePath(path));
                             }
                         }
                         else
@@ -1106,9 +1106,9 @@ namespace OBRIVIA.UI
 
                         TheDataManager.ExecuteSql("UPDATE SEGIMAGE SET orderNumber=orderNumber-1 WHERE objectName='" + SqlValue(objName) + "' AND objectId='" + SqlValue(objId) + "' AND orderNumber>" + orderNumber);
 
-                        if (File.Exists(imagePath + name))
+                        if (System.IO.File.Exists(imagePath + name))
                         {
-                            File.Delete(imagePath + name);
+                            System.IO.File.Delete(imagePath + name);
                         }
                         if (!Util.IsBlank(SEGImage.LastReturnvalues.JSCode))
                         {
@@ -1380,9 +1380,9 @@ namespace OBRIVIA.UI
 
                         if (register.Delete())
                         {
-                            if (File.Exists(path + ImageName))
+                            if (System.IO.File.Exists(path + ImageName))
                             {
-                                File.Delete(path + ImageName);
+                                System.IO.File.Delete(path + ImageName);
                             }
                         }
                         else
@@ -1446,9 +1446,9 @@ namespace OBRIVIA.UI
 
                         if (value.DataManager.ExecuteStored("GetRecordToDeleteSeg", theRow))
                         {
-                            if ((Int32)(value.DataManager.GetValue("SELECT COUNT(1) FROM GENImageFLX WHERE imagePath = '" + SqlValue(path) + "'")) == 0 && File.Exists(GlobalVars.ConfToken.MapImagePath(path)))
+                            if (Convert.ToInt32(value.DataManager.GetValue("SELECT COUNT(1) FROM GENImageFLX WHERE imagePath = '" + SqlValue(path) + "'")) == 0 && System.IO.File.Exists(GlobalVars.ConfToken.MapImagePath(path)))
                             {
-                                File.Delete(GlobalVars.ConfToken.MapImagePath(path));
+                                System.IO.File.Delete(GlobalVars.ConfToken.MapImagePath(path));
                             }
                         }
                         else
@@ -1550,7 +1550,7 @@ namespace OBRIVIA.UI
                             if (value.CanView && TheTableTy.CanView)
                             {
                                 string ImageFile = ImageConfPath + value["name"].ToString();
-                                if (File.Exists(ImageFile))
+                                if (System.IO.File.Exists(ImageFile))
                                 {
                                     System.IO.Compression.ZipFileExtensions.CreateEntryFromFile(archive, ImageFile, Path.GetFileName(ImageFile));
                                 }
@@ -1569,9 +1569,9 @@ namespace OBRIVIA.UI
                         Directory.CreateDirectory(ImagePath);
                     }
 
-                    if (File.Exists(ImagePath + ZipFile))
+                    if (System.IO.File.Exists(ImagePath + ZipFile))
                     {
-                        File.Delete(ImagePath + ZipFile);
+                        System.IO.File.Delete(ImagePath + ZipFile);
                     }
 
                     using (var fileStream = new FileStream(ImagePath + ZipFile, FileMode.Create))
@@ -1640,7 +1640,7 @@ namespace OBRIVIA.UI
                             if (value.CanView && TheTableTy.CanView)
                             {
                                 string ImageFile = GlobalVars.ConfToken.MapImagePath(value["ImagePath"].ToString());
-                                if (File.Exists(ImageFile))
+                                if (System.IO.File.Exists(ImageFile))
                                 {
                                     System.IO.Compression.ZipFileExtensions.CreateEntryFromFile(archive, ImageFile, Path.GetFileName(ImageFile));
                                 }
@@ -1660,9 +1660,9 @@ namespace OBRIVIA.UI
                         Directory.CreateDirectory(ImagePath);
                     }
 
-                    if (File.Exists(ImagePath + ZipFile))
+                    if (System.IO.File.Exists(ImagePath + ZipFile))
                     {
-                        File.Delete(ImagePath + ZipFile);
+                        System.IO.File.Delete(ImagePath + ZipFile);
                     }
 
                     using (var fileStream = new FileStream(ImagePath + ZipFile, FileMode.Create))

@@ -60,6 +60,9 @@ namespace OBRIVIA.Data
             this.useContext = useContext;
         }
 
+        /// <summary>A data manager on the token's configuration database.</summary>
+        public DataManager(Configuration.Tokens.ConfToken confToken) : this(confToken.Connection()) { }
+
         private static UserConnection Resolve(string connStringId) => Resolve(connStringId, GlobalVars.ConfToken?.UserSecurity?.ConnectionStrings);
 
         /// <summary>The connection of that name among the user's, else in the config file, else the name taken as a connection string.</summary>

@@ -113,8 +113,8 @@ namespace OBRIVIA.Objects
                 // A whole query of the object's rows.
                 return entity.DataManager.DataTable(where) ?? throw entity.DataManager.LastException;
             }
-            // A filter may name the table first ("Table WHERE ...") and a column by its object ("Object@[Column]").
-            where = Util.IsBlank(where) ? where : Regex.Replace(Regex.Replace(where, @"^\s*" + Regex.Escape(settings.TableName) + @"\s+where\s+", "", RegexOptions.IgnoreCase), @"\b\w+@\[(\w+)\]", "$1");
+            // A filter may start with WHERE or name the table first ("Table WHERE ...") and a column by its object ("Object@[Column]").
+            where = Util.IsBlank(where) ? where : Regex.Replace(Regex.Replace(where, @"^\s*(" + Regex.Escape(settings.TableName) + @"\s+)?where\s+", "", RegexOptions.IgnoreCase), @"\b\w+@\[(\w+)\]", "$1");
             DataTable table = entity.DataManager.DataTable("select * from " + (source ?? settings.TableName) + (Util.IsBlank(where) ? "" : " where " + where) + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy))
                 ?? throw entity.DataManager.LastException;
             table.PrimaryKey = null;

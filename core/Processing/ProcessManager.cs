@@ -98,7 +98,7 @@ namespace OBRIVIA.Processing
         }
 
         /// <summary>Runs the chain from the process fromProcessName (none: nothing to run) up to untilProcessName (included; none: to its end).</summary>
-        public ProcessHelper runProcessChainFromUntil(IEntity Entity, KeyValuePairs[] Params, string fromProcessName, string untilProcessName)
+        public ProcessHelper runProcessChainFromUntil(IEntity Entity, KeyValuePairs[] Params, string fromProcessName, string untilProcessName = null)
         {
             return Util.IsBlank(fromProcessName) ? new ProcessHelper { ConfToken = ConfToken } : new ProcessManager(fromProcessName, ConfToken).runProcessChain(Entity, Params, untilProcessName);
         }

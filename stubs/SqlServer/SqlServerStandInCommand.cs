@@ -14,7 +14,8 @@
 //    the end of its own scope, list items alias = expr -> expr AS alias; CROSS APPLY -> CROSS JOIN LATERAL;
 //    OUTER APPLY (...) alias -> LEFT JOIN LATERAL (...) alias ON true; a SELECT [DISTINCT] expr ... [ORDER BY o]
 //    FOR XML PATH('') -> SELECT string_agg([DISTINCT] (expr)::text, '' [ORDER BY o]) ...; then the statement-level
-//    forms of SqlServerStandInBatch.cs; the table hint WITH(NOLOCK) is dropped. Comments and literals are left alone.
+//    forms of SqlServerStandInBatch.cs; the table hint [WITH](NOLOCK) is dropped, CONVERT(UNIQUEIDENTIFIER, 'x') is a cast
+//    to uuid. Comments and literals are left alone.
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -214,7 +215,8 @@ namespace OBRIVIA.Stubs.SqlServer
         // ---- T-SQL text forms (string literals are left alone) ----
         static readonly Regex bracketRx = new Regex(@"'(?:[^']|'')*'|\[([^\]]*)\]");
         static readonly Regex identRx = new Regex(@"^[A-Za-z_][A-Za-z0-9_]*$");
-        static readonly Regex nolockRx = new Regex(@"\s+WITH\s*\(\s*NOLOCK\s*\)", RegexOptions.IgnoreCase);
+        static readonly Regex nolockRx = new Regex(@"\s+(WITH\s*)?\(\s*NOLOCK\s*\)", RegexOptions.IgnoreCase);
+        static readonly Regex convertRx = new Regex(@"\bCONVERT\s*\(\s*UNIQUEIDENTIFIER\s*,\s*('[^']*')\s*\)", RegexOptions.IgnoreCase);
         static readonly Regex deleteRx = new Regex(@"\bDELETE\s+(?!FROM\b)([\w.""]+)(?=\s+WHERE\b|\s*;|\s*$)", RegexOptions.IgnoreCase);
         static readonly Regex maskRx = new Regex(@"'(?:[^']|'')*'|/\*.*?\*/|--[^\n]*", RegexOptions.Singleline);
         static readonly Regex selectRx = new Regex(@"\bSELECT\b", RegexOptions.IgnoreCase);
@@ -236,6 +238,7 @@ namespace OBRIVIA.Stubs.SqlServer
             sql = Brackets(sql ?? "");
             sql = deleteRx.Replace(sql, "DELETE FROM $1");
             sql = nolockRx.Replace(sql, "");
+            sql = convertRx.Replace(sql, "CAST($1 AS uuid)");
             sql = Selects(sql);
             var exec = execRx.Match(sql);
             if (exec.Success)

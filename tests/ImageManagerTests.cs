@@ -1,0 +1,86 @@
+using System;
+using System.Drawing;
+using System.Drawing.Imaging;
+using System.IO;
+using System.IO.Compression;
+using System.Linq;
+using Microsoft.VisualStudio.TestTools.UnitTesting;
+using OBRIVIA.Data;
+using OBRIVIA.Exceptions;
+using OBRIVIA.UI;
+using OBRIVIA.Web;
+
+namespace OBRIVIA.Tests
+{
+    /// <summary>ImageManager on opportunity -21 (db/74_images.sql: GENENTITY, png or jpg, Oportunidades/-21/ of the images folder).</summary>
+    [TestClass]
+    public class ImageManagerTests
+    {
+        [TestInitialize]
+        public void NoImages()
+        {
+            Session.LogIn("admin");
+            new DataManager("DataConnectionString").ExecuteSql("delete from GENIMAGEFLX");
+            if (Directory.Exists(GlobalVars.ConfToken.MapImagePath("Oportunidades/-21")))
+            {
+                Directory.Delete(GlobalVars.ConfToken.MapImagePath("Oportunidades/-21"), true);
+            }
+        }
+
+        private static ImageManager.ImageResult Upload(string name, Color color, string classId = "")
+        {
+            using (var bitmap = new Bitmap(2, 2))
+            using (var stream = new MemoryStream())
+            {
+                using (var graphics = Graphics.FromImage(bitmap))
+                {
+                    graphics.Clear(color);
+                }
+                bitmap.Save(stream, ImageFormat.Png);
+                return ImageManager.SetImage("crm_Oportunidad", "-21", name, Convert.ToBase64String(stream.ToArray()), false, GlobalVars.ConfToken, classId);
+            }
+        }
+
+        private static string[] List() => ImageManager.GetImages("-21", "crm_Oportunidad").OrderBy(i => i.orderNumber).Select(i => i.name + " " + i.classId + " " + i.mainImage + " " + i.orderNumber).ToArray();
+
+        [TestMethod]
+        public void UploadedImagesAreListedInOrderTheFirstOneMain()
+        {
+            Upload("front.png", Color.Red);
+            Upload("plan.png", Color.Blue, "2");
+            Upload("plan.png", Color.Green);
+
+            CollectionAssert.AreEqual(new[] { "front 1 True 1", "plan 2 False 2", "plan_1 1 False 3" }, List());
+            Assert.AreEqual("FOTOS PLANOS GENERAL", string.Join(" ", ImageManager.GetClassification().Select(c => c.Descrip)));
+        }
+
+        [TestMethod]
+        public void ImagesAreReorderedZippedAndRemoved()
+        {
+            Upload("front.png", Color.Red);
+            var plan = Upload("plan.png", Color.Blue);
+
+            ImageManager.UpdateImage(plan.imageId, true, 0, "crm_Oportunidad");
+            CollectionAssert.AreEqual(new[] { "plan 1 True 0", "front 1 True 1" }, List());
+
+            string script = ImageManager.DownloadAllImages("crm_Oportunidad", "-21").javacode;
+            using (var zip = ZipFile.OpenRead(GlobalVars.ConfToken.MapPath(script.Split('\'')[1])))
+            {
+                CollectionAssert.AreEquivalent(new[] { "front.png", "plan.png" }, zip.Entries.Select(e => e.Name).ToArray());
+            }
+
+            Assert.IsFalse(ImageManager.RemoveImage(plan.imageId, "crm_Oportunidad").imageError);
+            Assert.IsFalse(System.IO.File.Exists(GlobalVars.ConfToken.MapImagePath("Oportunidades/-21/plan.png")));
+            ImageManager.RemoveAllImages("crm_Oportunidad", "-21");
+            Assert.AreEqual(0, List().Length);
+        }
+
+        [TestMethod]
+        public void AnExtensionTheObjectDoesNotAcceptIsRefused()
+        {
+            var error = Assert.ThrowsException<LocalizedException>(() => ImageManager.SetImage("crm_Oportunidad", "-21", "x.gif", "R0lG", false, GlobalVars.ConfToken));
+
+            StringAssert.Contains(error.Message, "ImageManager.NotAuthorizedExtension");
+        }
+    }
+}
