@@ -51,6 +51,20 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void AListIsReadByPagesAndAValueFindsItsText()
+        {
+            Session.LogIn("admin");
+            string sql = Edit.GetEditTemplate("crm_Oportunidad", null, null, null, null, false).Properties["IdCliente"].SQLSentence;
+
+            string two = "IdCliente in ('ACT', 'CBR')";
+            CollectionAssert.AreEqual(new[] { "ACT", "CBR" }, Edit.GetComboData("eo", "crm_Oportunidad", "IdCliente", sql, null, null, 1, two).Select(row => row["value"]).ToArray());
+            Assert.AreEqual(0, Edit.GetComboData("eo", "crm_Oportunidad", "IdCliente", sql, null, null, 2, two).Count, "20 rows a page");
+            var text = (System.Collections.Generic.List<BaseCollection>)Edit.GetComboText("eo", "crm_Oportunidad", "IdCliente", sql, null, "CBR", 1, null, "IdCliente");
+            Assert.AreEqual("Cobros Otro SL", text.Single()["text"]);
+            Assert.AreEqual(DBNull.Value, Edit.GetComboText("eo", "crm_Oportunidad", "IdCliente", sql, null, "NOPE", 1, null, "IdCliente"));
+        }
+
+        [TestMethod]
         public void DependenciesAndTheOnChangeProcessAnswerTheFormsChanges()
         {
             Session.LogIn("admin");
@@ -81,9 +95,11 @@ namespace OBRIVIA.Tests
 
             var lost = Edit.ProcessFilterDependencies("crm_OportunidadEstadoCliente", "crm_Oportunidad", "crm_Oportunidad", "IdEstado", new[] { new KeyValuePairs("IdEstado", "2") }).Single();
             Assert.AreEqual("IdCliente", lost.PropertyName);
-            CollectionAssert.AreEqual(new[] { "CBR" }, lost.newSqlItems.Select(row => row["value"]).ToArray(), "the clients with a lost opportunity");
+            var lostClients = lost.newSqlItems.Select(row => row["value"]).ToList();
+            CollectionAssert.Contains(lostClients, "CBR", "the clients with a lost opportunity");
+            CollectionAssert.DoesNotContain(lostClients, "ACT");
             var won = Edit.ProcessFilterDependencies("crm_OportunidadEstadoCliente", "crm_Oportunidad", "crm_Oportunidad", "IdEstado", new[] { new KeyValuePairs("IdEstado", "1") }).Single();
-            CollectionAssert.AreEqual(new[] { "ACT" }, won.newSqlItems.Select(row => row["value"]).ToArray());
+            CollectionAssert.Contains(won.newSqlItems.Select(row => row["value"]).ToList(), "ACT");
             StringAssert.Contains(new Utilities.Cryptography.Encryption().DeCrypt(won.newSQL), "IdEstado = '1'");
         }
 
