@@ -13,6 +13,9 @@
 --   virtualImagesPath = of the ImagesPath setting's folder, physicalResourcesPath[Relative] = of the server).
 -- A property's dependencies (sysObjectPropertyDependency): how DependantPropertyName follows PropertyName's value,
 --   by SQL on ConnStringId ({Property} for the form's values) or by value lists separated by |.
+-- A process's parameters form (Edit.GetProcessParamsTemplate): sysProcessParam's Label, DefaultValue, ControlType,
+--   IsRequired, SQLSentence and ConnStringId as for a property; sysProcess's ProcessDescrip (the title),
+--   RunButtonText, RunButtonIconName, JSforParams and LoadProcessName (a form-logic process).
 -- A search's filter properties (db/71_records.sql) show as a control (flxFilter_SearchProperties.Type: dropdown,
 --   modal, ...); a filter property's list may follow another's value (flxFilter_SearchDependencies: its own SQL, or
 --   a filter added to the property's list SQL, {Property} for the other's value).
@@ -37,6 +40,9 @@ alter table sysObjectProperty add column if not exists DetachedFromDB boolean no
     add column if not exists SecurityObject text, add column if not exists AllowNewObject text, add column if not exists ComboAllowSave_Object text,
     add column if not exists ExtensionId text, add column if not exists RootPath text, add column if not exists RootPathType text,
     add column if not exists CascadeDependencies boolean not null default false;
+alter table sysProcessParam add column if not exists Label text, add column if not exists DefaultValue text,
+    add column if not exists ControlType text, add column if not exists IsRequired boolean not null default false,
+    add column if not exists SQLSentence text, add column if not exists ConnStringId text;
 alter table sysProcess add column if not exists ProcessDescrip text, add column if not exists LoadProcessName text,
     add column if not exists RunButtonText text, add column if not exists RunButtonIconName text, add column if not exists JSforParams text;
 alter table sysModule add column if not exists TemplateId text;

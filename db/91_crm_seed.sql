@@ -107,3 +107,10 @@ insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Oper
 on conflict do nothing;
 insert into flxFilter_SearchDependencies (SearchId, PropertyName, DependantPropertyName, SQLComboFilter) values
     ('crm_OportunidadEstadoCliente', 'IdEstado', 'IdCliente', 'IdCliente in (select IdCliente from crm_Oportunidades where IdEstado = {IdEstado})');
+-- The parameters form of an employee's leave: the employee (the user's own by default), the reason and the date.
+update sysProcess set ProcessDescrip = 'Employee leaves', RunButtonText = 'Register' where ProcessName = 'crm_EmpleadoBaja';
+update sysProcessParam set Label = 'Employee', ControlType = 'dropdown', DefaultValue = '{Reference}', IsRequired = true,
+    SQLSentence = 'select IdEmpleado as Value, Nombre as Text from Empleados_Datos', ConnStringId = 'DataConnectionString'
+where ProcessName = 'crm_EmpleadoBaja' and ParamName = 'IdEmpleado';
+update sysProcessParam set Label = 'Reason', IsRequired = true where ProcessName = 'crm_EmpleadoBaja' and ParamName = 'IdMotivo';
+update sysProcessParam set Label = 'Date', ControlType = 'date', DefaultValue = '@today' where ProcessName = 'crm_EmpleadoBaja' and ParamName = 'Fecha';

@@ -51,6 +51,21 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void AProcesssParametersFormTakesItsDefaultsAndLists()
+        {
+            Session.LogIn("admin");
+
+            var form = Edit.GetProcessParamsTemplate(null, null, "crm_OportunidadEdicion", "crm_EmpleadoBaja", null);
+
+            Assert.AreEqual("Employee leaves", form.Title);
+            Assert.AreEqual("Register", form.RunButtonText);
+            Assert.AreEqual("1", form.Properties["IdEmpleado"].DefaultValue, "{Reference}: the user's employee");
+            Assert.AreEqual("Admin", form.Properties["IdEmpleado"].DropDownValues.Single(row => Convert.ToInt32(row["value"]) == 1)["text"]);
+            Assert.AreEqual(DateTime.Now.ToString("yyyy-MM-dd"), form.Properties["Fecha"].DefaultValue);
+            Assert.IsTrue(form.Properties["IdMotivo"].IsRequired);
+        }
+
+        [TestMethod]
         public void AListIsReadByPagesAndAValueFindsItsText()
         {
             Session.LogIn("admin");

@@ -66,9 +66,11 @@ namespace OBRIVIA.Objects.Settings
             RunButtonText = row["RunButtonText"] as string;
             RunButtonIconName = row["RunButtonIconName"] as string;
             JSforParams = row["JSforParams"] as string;
-            foreach (DataRow param in dm.DataTable("select ParamName, DataType, DetachedFromDB from sysProcessParam where ProcessName = @ProcessName order by PropertyOrder", name).Rows)
+            foreach (DataRow param in dm.DataTable("select * from sysProcessParam where ProcessName = @ProcessName order by PropertyOrder", name).Rows)
             {
-                Params.Add((string)param["ParamName"], new ProcessParam((string)param["ParamName"]) { DataType = (string)param["DataType"], DetachedFromDB = (bool)param["DetachedFromDB"] });
+                var processParam = new ProcessParam((string)param["ParamName"]);
+                processParam.Configure(param);
+                Params.Add(processParam.Name, processParam);
             }
         }
     }

@@ -317,23 +317,33 @@ namespace OBRIVIA.Objects.Settings
             }
         }
 
-        /// <summary>The property of that row of sysObjectProperty: its list's SQL (SQLSentence, SQLEditSentence) in _SQlSentence and _SQLEditSentence, and encrypted for the browser in SQLSentence; its validator encrypted.</summary>
         internal static T FromRow<T>(DataRow row) where T : ObjectProperty, new()
         {
-            var property = new T { HasDefinition = true };
-            Fill(property, row);
-            property.Name = (string)row["PropertyName"];
-            property._SQLEditSentence = row.Table.Columns.Contains("SQLEditSentence") ? Util.ObjectToStr(row["SQLEditSentence"]) : null;
-            if (!Util.IsBlank(property.SQLSentence))
-            {
-                property._SQlSentence = property.SQLSentence;
-                property.SQLSentence = new Encryption().Encrypt(property._SQlSentence);
-            }
-            if (!Util.IsBlank(property.SQLValidator))
-            {
-                property.SQLValidator = new Encryption().Encrypt(property.SQLValidator);
-            }
+            var property = new T();
+            property.Configure(row);
             return property;
+        }
+
+        /// <summary>
+        /// Takes the settings of a row of sysObjectProperty (or of a parameter, named by ParamName): its list's SQL
+        /// (SQLSentence, SQLEditSentence) in _SQlSentence and _SQLEditSentence, and encrypted for the browser in
+        /// SQLSentence; its validator encrypted.
+        /// </summary>
+        internal void Configure(DataRow row)
+        {
+            HasDefinition = true;
+            Fill(this, row);
+            Name = (string)row[row.Table.Columns.Contains("PropertyName") ? "PropertyName" : "ParamName"];
+            _SQLEditSentence = row.Table.Columns.Contains("SQLEditSentence") ? Util.ObjectToStr(row["SQLEditSentence"]) : null;
+            if (!Util.IsBlank(SQLSentence))
+            {
+                _SQlSentence = SQLSentence;
+                SQLSentence = new Encryption().Encrypt(_SQlSentence);
+            }
+            if (!Util.IsBlank(SQLValidator))
+            {
+                SQLValidator = new Encryption().Encrypt(SQLValidator);
+            }
         }
 
         /// <summary>Loads the list's rows (its SQL on its connection, the user's variables parsed).</summary>
