@@ -127,7 +127,7 @@ create table sysDefaultTemplate (
     Body text,
     Footer text
 );
-insert into sysDefaultTemplate values ('IsErpGrid', 'Grid', '<table>', '<tr>{{Columns}}</tr>', '</table>');
+insert into sysDefaultTemplate values ('IsErpGrid', 'Grid', '<table>', '<tr>{{Columns}}</tr>', '</table>'), ('IsErpSearch', 'Search', '<table>', '<tr>{{Columns}}</tr>', '</table>');
 
 -- Who viewed which row, and actions done in designers (ProcessManager.LogExternalAction).
 create table sysObjectViewLog (
@@ -153,15 +153,19 @@ create table sysExternalActionLog (
 create view _OBRIVIA_SECURITY_USERS as
     select UserId::text as User_Id, UserName as User_Name, coalesce(FullName, UserName) as Full_Name from sysUser;
 
--- A page's layout and modules as the page designer saves them (_Modules: the modules as jsonb, one object a module).
+-- A page's layout and modules as the page designer saves them (_Modules: the modules as jsonb, one object a module: their
+-- places and order are set, modules not given leave the page, the other settings of those that stay are kept).
 create function P_OBRIVIA_SAVEPAGECONFIG(_PageName text, objectName text, _LayoutName text, _Modules jsonb default null) returns void language plpgsql as $$
 begin
-    update sysPage set LayoutName = _LayoutName, ObjectName = coalesce(P_OBRIVIA_SAVEPAGECONFIG.objectName, ObjectName) where PageName = _PageName;
+    update sysPage p set LayoutName = _LayoutName, ObjectName = coalesce(P_OBRIVIA_SAVEPAGECONFIG.objectName, p.ObjectName) where p.PageName = _PageName;
     if _Modules is not null then
-        delete from sysPageModule where PageName = _PageName;
+        delete from sysPageModule pm where pm.PageName = _PageName
+            and not exists (select 1 from jsonb_to_recordset(_Modules) as m("ModuleName" text) where m."ModuleName" = pm.ModuleName);
         insert into sysPageModule (PageName, ModuleName, LayoutPositionId, RelationWhere, ModuleOrder, TabName, TabOrder)
         select _PageName, m."ModuleName", m."LayoutPositionId", m."RelationWhere", coalesce(m."Order", 0), m."TabName", m."TabOrder"
-        from jsonb_to_recordset(_Modules) as m("ModuleName" text, "LayoutPositionId" text, "RelationWhere" text, "Order" int, "TabName" text, "TabOrder" int);
+        from jsonb_to_recordset(_Modules) as m("ModuleName" text, "LayoutPositionId" text, "RelationWhere" text, "Order" int, "TabName" text, "TabOrder" int)
+        on conflict (PageName, ModuleName) do update set LayoutPositionId = excluded.LayoutPositionId, RelationWhere = excluded.RelationWhere,
+            ModuleOrder = excluded.ModuleOrder, TabName = excluded.TabName, TabOrder = excluded.TabOrder;
     end if;
 end $$;
 

@@ -277,5 +277,36 @@ namespace OBRIVIA.Tests
 
             StringAssert.Contains(missing.Message, "Name");
         }
+        [TestMethod]
+        public void SearchGridAndRecordNavigationGiveTheFilteredRowsAndTheirIds()
+        {
+            Session.LogIn("admin");
+            var order = new List<PropertyOrder> { new PropertyOrder { PropertyName = "Name", Asc = false } };
+
+            var search = List.GetSearch("sysTestItems", "", "testList", "", 0, order, "sysTestItem.ItemId < -1", "", "testSearch", new[] { new filterHelper { PropertyName = "Quantity", Value = "2|3" } });
+            var ids = List.GetBagPage("sysTestItem", "sysTestItem.ItemId < -1", "sysTestItem.Quantity > 2");
+
+            Assert.AreEqual("IsErpSearch", search.Template.TemplateType);
+            CollectionAssert.AreEqual(new[] { "pie b", "pie a" }, search.Template.TableData.Select(row => (string)row["Name"]).ToArray());
+            CollectionAssert.AreEquivalent(new object[] { -3, -4 }, ids);
+        }
+        [TestMethod]
+        public void PageDesignerSavesALayoutAndPagesGiveHelpAndExternalApis()
+        {
+            Session.LogIn("admin");
+
+            string saved = UI.Page.SavePageConfig("testDesigned", "L2", "#name#", new[] { new UI.Page.ConfigModuleHelper { ModuleName = "testDesignA", LayoutPositionId = "P1", Order = 1 } });
+            var page = UI.Page.GetModuleManagerModules("testDesigned");
+            var help = UI.Page.GetHelpById("testHelp", "en");
+            var api = UI.Page.GetExternalAuth("testApi");
+
+            Assert.AreEqual("testDesigned", saved);
+            Assert.AreEqual("L2", page.LayoutName);
+            CollectionAssert.AreEqual(new[] { "testDesignA" }, page.Modules.Keys.ToArray());
+            Assert.IsFalse(page.Modules["testDesignA"].ShowWhenNew);
+            Assert.AreEqual("Help", help.Title);
+            Assert.AreEqual("http://127.0.0.1:18099/api", api.Url);
+            Assert.AreEqual("token-1", api.AccessToken);
+        }
     }
 }

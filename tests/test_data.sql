@@ -301,3 +301,7 @@ insert into sysProcess (ProcessName, ProcessType, ProcedureName, WebApiCanView) 
 insert into sysProcessParam (ProcessName, ParamName, PropertyOrder) values ('sysTestPieDouble', 'ItemId', 1);
 create or replace function systestpie_double(itemid int) returns void language sql as $$
     update sysTestItem set Quantity = Quantity * 2 where ItemId = systestpie_double.itemid $$;
+insert into sysHelpPage values ('testHelp', 'es', 'Ayuda', 'Texto'), ('testHelp', 'en', 'Help', 'Text');
+insert into sysExternalAuth values ('EXTAPI', 'testApi', 'http://127.0.0.1:18099/api', 'token-1');
+insert into sysPage (PageName, Descrip) values ('testDesigned', 'Designed');
+insert into sysPageModule (PageName, ModuleName, ModuleOrder, ShowWhenNew) values ('testDesigned', 'testDesignA', 1, false), ('testDesigned', 'testDesignB', 2, true);
