@@ -4,6 +4,8 @@ using System.Web;
 using System.Web.Hosting;
 using OBRIVIA.Data;
 using OBRIVIA.Interfaces.SignalR.Events;
+using OBRIVIA.Interfaces.Push;
+using OBRIVIA.PushService;
 using OBRIVIA.QuartzSheduler;
 using OBRIVIA.Stubs.Routing;
 using OBRIVIA.Stubs.SignalR;
@@ -17,6 +19,7 @@ namespace OBRIVIA.WebStart
             RuntimeHelpers.RunClassConstructor(typeof(Config).TypeHandle);
             ServiceProvider.Provider.AddService(typeof(ICurrent), new Current());
             ServiceProvider.Provider.AddService(typeof(ISignalRProvider), new InMemorySignalRProvider());
+            ServiceProvider.Provider.AddService(typeof(IPush), new AhoraPush(Config.AppSettings["PushServiceUrl"].Value));
             StandInRoute.Register();
             JobScheduler.AsyncHelper.Sync(() => JobScheduler.Start(new DataManager("CORE")));
         }

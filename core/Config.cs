@@ -15,6 +15,20 @@ namespace OBRIVIA
     {
         public static AppSettingCollection AppSettings { get; } = new AppSettingCollection();
 
+        // The offline apps' names: the connection of their data, the sync type, columns of their tables and keys of their results.
+        public const string AppID = "DataConnectionString";
+        public const string AppPath = "~/App/";
+        public const string TypeFullSync = "Full";
+        public const string EntityActive = "Active";
+        public const string ColumnAppName = "AppName";
+        public const string ColumnHasError = "HasError";
+        public const string ColumnObjectName = "ObjectName";
+        public const string ColumnB64 = "B64";
+        public const string ColumnDocGuid = "DocGuid";
+        public const string ReceivedData = "ReceivedData";
+        public const string ResultData = "Result";
+        public const string JSDefaultScript = "JSDefaultScript";
+
         private static readonly Dictionary<string, ConnectionStringSettings> connectionStrings = new Dictionary<string, ConnectionStringSettings>(StringComparer.OrdinalIgnoreCase);
         private static readonly DataTable providers;
 
@@ -33,6 +47,8 @@ namespace OBRIVIA
             _ = System.Net.WebRequest.DefaultWebProxy;
             _ = System.Net.WebRequest.Create("http://127.0.0.1/");
             _ = System.Net.ServicePointManager.DefaultConnectionLimit;
+            // So does the DataContractSerializer of WCF clients' messages (the push service's).
+            new System.Runtime.Serialization.DataContractSerializer(typeof(KeyValuePair<string, int>)).WriteObject(System.IO.Stream.Null, new KeyValuePair<string, int>());
         }
 
         /// <summary>The connection string of that name, or null.</summary>

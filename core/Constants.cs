@@ -9,6 +9,8 @@ namespace OBRIVIA
         public const string VERSION = "version";
         public const string strEmpty = "";
         public const string strEmptyJson = "{}";
+        /// <summary>The setting that holds the application's identification for the push service.</summary>
+        public const string AppIdHashSetting = "AppIdHash";
         /// <summary>The filter of FLEXIWEB_CHARTSETTINGS on a setting's name, followed by the name as a literal.</summary>
         public const string CHART_SETTING_NAME = "ChartSettingName = ";
         public const string QUOTES = "'";

@@ -233,3 +233,38 @@ insert into cgTimelineSetting (TimelineSettingName, TimelineSettingDescrip, Obje
     GroupIdField, ItemContentTemplate, OnMoveFunction, CustomOptions, DefaultTime, MaxItems)
 values ('testTimeline', 'Tasks', 'sysTestTask', true, true, 'Title', 'StartDate', 'EndDate', 'Resource', 'Resource', '<b>{Title}</b>', 'moveTask', '{"owner": "{UserName}"}', 60, 100);
 insert into sysModule (ModuleName, ObjectName, ObjectFilter, TimelineSettingName, ToolbarId) values ('testTimeline', '#object#', '#where#', 'testTimeline', 'testBar');
+
+-- Offline (tests/OfflineTests.cs): the app demo.app (active; its packets go to ofltestReceived through the process
+-- ofltestAfterSync) and off.app (inactive); their resources; a started sync; queued pushes (one to no device); the
+-- user application, who may send locations; an offline object for the mobile schema.
+insert into oflAppConfiguration (Name, Active, eventAfterSync, FileName) values ('demo.app', true, 'ofltestAfterSync', 'download/contactos.csv'), ('off.app', false, null, null);
+insert into oflAppVariable values ('demo.app', 'Visits', 'Sales'), ('demo.app', 'Orders', 'Sales');
+insert into oflAppCategory (AppName, Name, iName, cName) values ('demo.app', 'Clients', 'users', 'blue'), (null, 'Home', 'home', 'grey');
+insert into oflAppText (AppName, Kind, Text) values ('demo.app', 'Translation', 'es'), ('demo.app', 'Reference', 'ref-1');
+insert into oflAppScript values ('demo.app', 'user={UserName}'), (null, 'base');
+insert into sysApplication values ('demo.app', 'Demo');
+insert into ofapp_oflSync (SyncId, AppName, UserName, SyncType) values ('ofltest-1', 'demo.app', 'admin', 'Full'), ('ofltest-2', 'demo.app', 'admin', 'Full');
+insert into ofapp_oflAppData (SyncId, AppName, UserName, TableName, PageNumber, PacketType, DataValue) values
+    ('ofltest-1', 'demo.app', 'admin', 'visits', 1, 'Data', '[{"client":"A"},{"client":"B"}]'),
+    ('ofltest-1', 'demo.app', 'admin', 'visits', 2, 'Data', '[{"client":"C"}]'),
+    ('ofltest-2', 'demo.app', 'admin', 'orders', 1, 'Data', '[{"order":7}]');
+drop table if exists ofltestReceived;
+create table ofltestReceived (TableName text, Row jsonb);
+create or replace function ofltestAfterSync(ReceivedData text) returns table (TableName text, Rows bigint) language plpgsql as $$
+declare packet text;
+begin
+    foreach packet in array string_to_array(coalesce($1, ''), '^') loop
+        if packet <> '' then
+            insert into ofltestReceived select split_part(packet, '_>', 1), jsonb_array_elements((replace(substr(packet, position('_>' in packet) + 2), '|', ',') || ']')::jsonb);
+        end if;
+    end loop;
+    return query select r.TableName, count(*) from ofltestReceived r group by r.TableName;
+end $$;
+insert into sysProcess (ProcessName, ProcessType, ProcedureName, ConnStringId) values ('ofltestAfterSync', 1, 'ofltestAfterSync', 'DataConnectionString');
+insert into sysProcessParam (ProcessName, ParamName) values ('ofltestAfterSync', 'ReceivedData');
+insert into oflPushMessage (messageId, copyNumber, UserName, deviceToken, Platform, Title, Text, JSCode, CausesSync) values
+    (1, 1, 'admin', 'device-a', 'android', 'Visit', 'New visit', 'openVisit(1)', true),
+    (1, 2, 'admin', 'device-b', 'ios', 'Visit', 'New visit', 'openVisit(1)', true),
+    (2, 1, 'user', '', 'android', 'Order', 'New order', '', false);
+insert into sysUser (UserName, Email, Reference, IsAdministrator, RoleId, RoleName) values ('application', 'app@localhost', 'APP', false, 2, 'Users');
+insert into PWA_OFFLINE_OBJECT values ('ofltest', 'oflAppConfiguration', true, true);

@@ -45,7 +45,7 @@ namespace OBRIVIA
                 Values.Add("UserId", UserId);
                 Values.Add("UserName", UserName);
                 Values.Add("SyncType", LocalSync);
-                DataManager.ExecuteStoredResult(sqlCommand, Values, ref DataResults, "ExecGetAppConfiguration");
+                DataManager.ExecuteStoredResult(sqlCommand, Values, ref DataResults, "Variables,Initializations,Categories,Translations,References,ReferenceBase,JsScripts,JsScriptsBase,CustomData");
                 foreach (DataTable Table in DataResults.Tables)
                     Ret.Data.Add(Table.TableName, Utilities.SQL.SQLUtilities.DataTableToList(Table, null, false));
                 foreach (Utilities.General.BaseCollection Var in (List<Utilities.General.BaseCollection>)Ret.Data["Variables"])

@@ -53,8 +53,11 @@ namespace OBRIVIA.Objects
             }
         }
 
-        /// <summary>The rows of the collection's view (its table when it has no view of that name) that addWhere also selects, ordered by orderBy: page (from 0) of pageSize rows.</summary>
-        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy = null)
+        /// <summary>
+        /// The rows of the collection's view (its table when it has no view of that name) that addWhere also selects, ordered by orderBy: page (from 0) of pageSize rows.
+        /// The callers in the build pass no connection or value.
+        /// </summary>
+        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy = null, string connection = null, object value = null)
         {
             DataTable table = EntityObject.Select(this, Util.IsBlank(Where) ? addWhere : Util.IsBlank(addWhere) ? Where : "(" + Where + ") and (" + addWhere + ")", orderBy, ViewSettings(viewName).ViewSource(viewName));
             DataTable rows = table.Clone();
@@ -67,6 +70,17 @@ namespace OBRIVIA.Objects
 
         /// <summary>A page (from 0) of pageSize of the collection's rows that filter also selects, ordered by orderBy. No property in the build lists values, so withDescrips adds no descriptions.</summary>
         public DataTable GetPageData(int page, int pageSize, string filter, bool withDescrips, string orderBy = null) => GetDataView(null, page, pageSize, filter, orderBy);
+
+        /// <summary>A page (from 0) of pageSize of the collection's rows ordered by orderBy, descending or not; the rows are always read afresh.</summary>
+        public DataTable GetPageData(int page, int pageSize, bool withDescrips, string orderBy, bool descending, bool cached)
+            => GetDataView(null, page, pageSize, null, Util.IsBlank(orderBy) ? null : orderBy + (descending ? " desc" : ""));
+
+        /// <summary>The columns of the view of that name (of the table when there is no such view), with their types; null when it has none.</summary>
+        public List<DataViewFieldSchema> GetDataViewSchema(string viewName)
+        {
+            DataTable columns = DataManager.DataTable("select * from " + ViewSettings(viewName).ViewSource(viewName) + " where 1 = 0") ?? throw DataManager.LastException;
+            return columns.Columns.Count == 0 ? null : columns.Columns.Cast<DataColumn>().Select(c => new DataViewFieldSchema { FieldName = c.ColumnName, FieldType = c.DataType.Name }).ToList();
+        }
 
         /// <summary>The connection the collection's rows are read on.</summary>
         public UserConnection UserConnectionString => DataManager.Connection;

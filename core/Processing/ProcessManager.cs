@@ -143,6 +143,11 @@ namespace OBRIVIA.Processing
                     }
                 }
             }
+            // A value the method returns (a form-logic process's actions, ...) goes back to the caller in Data as its Result.
+            if (returned != null && !(returned is bool))
+            {
+                helper.Data["Result"] = returned;
+            }
             // What the method hands back through its other ByRef parameters (a service's response, ...) goes back to the caller in Data.
             for (int i = 0; i < parameters.Length; i++)
             {

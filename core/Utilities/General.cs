@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 
 namespace OBRIVIA.Utilities.General
 {
@@ -57,6 +58,12 @@ namespace OBRIVIA.Utilities.General
         }
 
         public static bool IsNull(object value) => value == null || value == DBNull.Value;
+
+        /// <summary>The properties of a JSON object's text as name and value pairs.</summary>
+        public static KeyValuePairs[] StringObjectToKeyValuePairs(string text)
+        {
+            return Newtonsoft.Json.Linq.JObject.Parse(text).Properties().Select(p => new KeyValuePairs(p.Name, p.Value.ToObject<object>())).ToArray();
+        }
 
         /// <summary>True when the program runs under Visual Studio (which sets VisualStudioVersion for what it starts).</summary>
         public static bool IsRunningInVisualStudio() => System.Environment.GetEnvironmentVariable("VisualStudioVersion") != null;

@@ -32,7 +32,7 @@ namespace OBRIVIA.Utilities.SQL
         }
 
         /// <summary>Items as a table of their public properties, one row an item, for a table-valued parameter.</summary>
-        public static DataTable ArrayToDatatable<T>(T[] items)
+        public static DataTable ArrayToDatatable<T>(IEnumerable<T> items)
         {
             var table = new DataTable();
             var properties = typeof(T).GetProperties();
@@ -143,7 +143,7 @@ namespace OBRIVIA.Utilities.SQL
         }
 
         /// <summary>Each row as a collection of its columns; DBNull reads as null.</summary>
-        public static List<BaseCollection> DataTableToList(this DataTable table, ConfToken confToken)
+        public static List<BaseCollection> DataTableToList(this DataTable table, ConfToken confToken, bool formatted = false)
         {
             var rows = new List<BaseCollection>();
             foreach (DataRow row in table.Rows)

@@ -1,10 +1,11 @@
 // Stand-in launcher: starts, on 127.0.0.1, the stand-ins of the outside services that Web.config points
 // the web start at (Microsoft Graph, SMTP, the SMS gateway, Azure Blob Storage and Form Recognizer,
-// Sendinblue), and serves until killed.
+// Sendinblue, the push service), and serves until killed.
 using System;
 using System.Threading;
 using OBRIVIA.Stubs.Azure;
 using OBRIVIA.Stubs.Graph;
+using OBRIVIA.Stubs.Push;
 using OBRIVIA.Stubs.Sendinblue;
 using OBRIVIA.Stubs.Smtp;
 using OBRIVIA.Stubs.Sms;
@@ -13,7 +14,7 @@ namespace OBRIVIA.Stubs.Services
 {
     public static class Program
     {
-        /// <summary>Usage: OBRIVIA.Services.exe graphPrefix smtpPort mailFolder smsPrefix blobPrefix formRecognizerPrefix sendinbluePrefix</summary>
+        /// <summary>Usage: OBRIVIA.Services.exe graphPrefix smtpPort mailFolder smsPrefix blobPrefix formRecognizerPrefix sendinbluePrefix pushPrefix</summary>
         public static void Main(string[] args)
         {
             using (new GraphStandIn(args[0]))
@@ -22,9 +23,10 @@ namespace OBRIVIA.Stubs.Services
             using (var storage = new BlobStorageStandIn(args[4]))
             using (new FormRecognizerStandIn(args[5], storage))
             using (new SendinblueStandIn(args[6]))
+            using (new PushStandIn(args[7]))
             {
                 Console.WriteLine("Stand-ins listening: Graph on " + args[0] + ", SMTP on port " + args[1] + ", SMS on " + args[3]
-                    + ", Blob Storage on " + args[4] + ", Form Recognizer on " + args[5] + ", Sendinblue on " + args[6]);
+                    + ", Blob Storage on " + args[4] + ", Form Recognizer on " + args[5] + ", Sendinblue on " + args[6] + ", push service on " + args[7]);
                 Thread.Sleep(Timeout.Infinite);
             }
         }

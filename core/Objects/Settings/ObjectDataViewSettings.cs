@@ -11,6 +11,8 @@ namespace OBRIVIA.Objects.Settings
         public string SQLSentence { get; set; }
         /// <summary>The connection the sentence runs on: the object's own unless the view names one.</summary>
         public string ConnStringId { get; set; }
+        /// <summary>The view's key columns.</summary>
+        public string[] PrimaryKeys { get; set; } = new string[0];
     }
 
     /// <summary>An object's data views by name; names are compared without case.</summary>

@@ -55,6 +55,23 @@ namespace OBRIVIA.Objects.Settings
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
         /// <summary>The (first) key field, which identifies a row.</summary>
         public string UniqueIdentifier => (string)KeyFields[0];
+        /// <summary>The key fields and then the other defined properties.</summary>
+        public ObjectPropertyCollection PropertiesWithDefinitionAndKeys
+        {
+            get
+            {
+                var all = new ObjectPropertyCollection();
+                foreach (ObjectProperty property in Keys.Values)
+                {
+                    all[property.Name] = Properties.TryGetValue(property.Name, out var defined) ? defined : property;
+                }
+                foreach (ObjectProperty property in Properties.Values)
+                {
+                    all[property.Name] = property;
+                }
+                return all;
+            }
+        }
         /// <summary>The object's data views by name (sysObjectDataView).</summary>
         public ObjectDataViewCollection DataViews { get; } = new ObjectDataViewCollection();
 
@@ -98,19 +115,22 @@ namespace OBRIVIA.Objects.Settings
             InsertType = (eUpdateType)Convert.ToInt32(row["InsertType"]);
             UpdateType = (eUpdateType)Convert.ToInt32(row["UpdateType"]);
 
-            foreach (DataRow property in dm.DataTable("select PropertyName, DataType, SQLSentence, SQLValueField from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
+            foreach (DataRow property in dm.DataTable("select PropertyName, DataType, SQLSentence, SQLValueField, RootPathType, RootPath from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {
                 Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"])
                 {
                     DataType = (string)property["DataType"],
                     SQLSentence = property["SQLSentence"] as string,
-                    SQLValueField = property["SQLValueField"] as string
+                    SQLValueField = property["SQLValueField"] as string,
+                    RootPathType = property["RootPathType"] as string,
+                    RootPath = property["RootPath"] as string
                 });
             }
 
-            foreach (DataRow view in dm.DataTable("select ViewName, SQLSentence, ConnStringId from sysObjectDataView where ObjectName = @ObjectName", name).Rows)
+            foreach (DataRow view in dm.DataTable("select ViewName, SQLSentence, ConnStringId, PrimaryKeys from sysObjectDataView where ObjectName = @ObjectName", name).Rows)
             {
-                DataViews.Add((string)view["ViewName"], new ObjectDataViewSettings { ViewName = (string)view["ViewName"], SQLSentence = (string)view["SQLSentence"], ConnStringId = view["ConnStringId"] as string ?? ConnStringId });
+                DataViews.Add((string)view["ViewName"], new ObjectDataViewSettings { ViewName = (string)view["ViewName"], SQLSentence = (string)view["SQLSentence"], ConnStringId = view["ConnStringId"] as string ?? ConnStringId,
+                    PrimaryKeys = (view["PrimaryKeys"] as string ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries) });
             }
 
             ParentName = dm.GetValue("select ObjectName from sysObject where DefaultChild = @ObjectName", name) as string ?? ObjectName;
@@ -140,6 +160,9 @@ namespace OBRIVIA.Objects.Settings
         public bool DetachedFromDB { get; set; }
         /// <summary>The value a parameter takes when none is given.</summary>
         public string DefaultValue { get; set; }
+        /// <summary>Where a file property's files are: "document", "file-shared" (under RootPath), "absolute", else the application's folder.</summary>
+        public string RootPathType { get; set; }
+        public string RootPath { get; set; }
 
         public ObjectProperty() { }
 
