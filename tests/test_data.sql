@@ -235,8 +235,8 @@ values ('testTimeline', 'Tasks', 'sysTestTask', true, true, 'Title', 'StartDate'
 insert into sysModule (ModuleName, ObjectName, ObjectFilter, TimelineSettingName, ToolbarId) values ('testTimeline', '#object#', '#where#', 'testTimeline', 'testBar');
 
 -- Offline (tests/OfflineTests.cs): the app demo.app (active; its packets go to ofltestReceived through the process
--- ofltestAfterSync) and off.app (inactive); their resources; a started sync; queued pushes (one to no device); the
--- user application, who may send locations; an offline object for the mobile schema.
+-- ofltestAfterSync) and off.app (inactive); their resources; two syncs; queued pushes (one to no device); an offline
+-- object for the mobile schema.
 insert into oflAppConfiguration (Name, Active, eventAfterSync, FileName) values ('demo.app', true, 'ofltestAfterSync', 'download/contactos.csv'), ('off.app', false, null, null);
 insert into oflAppVariable values ('demo.app', 'Visits', 'Sales'), ('demo.app', 'Orders', 'Sales');
 insert into oflAppCategory (AppName, Name, iName, cName) values ('demo.app', 'Clients', 'users', 'blue'), (null, 'Home', 'home', 'grey');
@@ -266,5 +266,4 @@ insert into oflPushMessage (messageId, copyNumber, UserName, deviceToken, Platfo
     (1, 1, 'admin', 'device-a', 'android', 'Visit', 'New visit', 'openVisit(1)', true),
     (1, 2, 'admin', 'device-b', 'ios', 'Visit', 'New visit', 'openVisit(1)', true),
     (2, 1, 'user', '', 'android', 'Order', 'New order', '', false);
-insert into sysUser (UserName, Email, Reference, IsAdministrator, RoleId, RoleName) values ('application', 'app@localhost', 'APP', false, 2, 'Users');
 insert into PWA_OFFLINE_OBJECT values ('ofltest', 'oflAppConfiguration', true, true);
