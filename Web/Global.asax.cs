@@ -17,6 +17,7 @@ namespace OBRIVIA.WebStart
         protected void Application_Start(object sender, EventArgs e)
         {
             RuntimeHelpers.RunClassConstructor(typeof(Config).TypeHandle);
+            System.IO.Directory.CreateDirectory(HostingEnvironment.MapPath(Config.AppSettings["ImagesPath"].Value));
             ServiceProvider.Provider.AddService(typeof(ICurrent), new Current());
             ServiceProvider.Provider.AddService(typeof(ISignalRProvider), new InMemorySignalRProvider());
             ServiceProvider.Provider.AddService(typeof(IPush), new AhoraPush(Config.AppSettings["PushServiceUrl"].Value));
@@ -33,6 +34,7 @@ namespace OBRIVIA.WebStart
         public string MapPath(string path) => HostingEnvironment.MapPath(path);
         public string BaseUrl => Request.Url.GetLeftPart(UriPartial.Authority) + Request.ApplicationPath.TrimEnd('/') + "/";
         public string FullUrl => Request.Url.AbsoluteUri;
+        public string AbsoluteUri => Request.Url.AbsoluteUri;
         public bool IsMockContext => false;
         public object LGetValue(string key) => HttpContext.Current.Session?[key] ?? Request[key];
         public string LGetCurrentProduct() => Config.AppSettings["ProductName"].Value;

@@ -7,6 +7,8 @@ namespace OBRIVIA
         public const string INTERNAL_CONNECTION = ConfToken.ConfConnStringIdDefault;
         public const string ID = "id";
         public const string VERSION = "version";
+        /// <summary>The application as the error log names it.</summary>
+        public const string Product = "OBRIVIA";
         public const string strEmpty = "";
         public const string strEmptyJson = "{}";
         /// <summary>The setting that holds the application's identification for the push service.</summary>

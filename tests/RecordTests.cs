@@ -1,9 +1,13 @@
+using System.Collections.Generic;
 using System.Linq;
 using Microsoft.VisualStudio.TestTools.UnitTesting;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Filtering;
 using OBRIVIA.Interfaces.SignalR.Events;
 using OBRIVIA.Objects;
+using OBRIVIA.Objects.Settings;
+using OBRIVIA.UI;
+using OBRIVIA.Utilities.General;
 using OBRIVIA.Stubs.SignalR;
 using OBRIVIA.Utilities.Cryptography;
 
@@ -88,6 +92,155 @@ namespace OBRIVIA.Tests
 
             CollectionAssert.AreEquivalent(new[] { "admin", "user" }, viewers.Keys.ToArray());
             Assert.AreEqual(eEventType.Notify, signalR.Events("admin").Last().EventType);
+        }
+        [TestMethod]
+        public void ListGivesAPageOfItsTemplatesRowsOrderedAndKeyed()
+        {
+            Session.LogIn("admin");
+            var order = new List<PropertyOrder> { new PropertyOrder { PropertyName = "Quantity", Asc = false } };
+
+            var first = List.GetList("sysTestItems", "", "testList", "", 0, order, null, "", null, null, "", "", 2);
+            var second = List.GetList("sysTestItems", "", "testList", "", 1, order, null, "", null, null, "", "", 2);
+
+            Assert.AreEqual("testItemsGrid", first.Template.Id);
+            CollectionAssert.AreEqual(new[] { "pie c", "pie b" }, first.Template.TableData.Select(row => (string)row["Name"]).ToArray());
+            CollectionAssert.AreEqual(new[] { "pie a" }, second.Template.TableData.Select(row => (string)row["Name"]).ToArray());
+            Assert.AreEqual("sysTestItem", first.Template.TableData[0]["FLxObjectCollection"]);
+            Assert.AreEqual("(sysTestItem.ItemId=-4)", new Encryption().DeCrypt((string)first.Template.TableData[0]["FLxGridRowFilter"]).Replace("[", "").Replace("]", ""));
+            Assert.AreEqual("Rename pie c", first.RowButtons["rename"].Text.Replace("{Name}", "pie c"));
+            Assert.IsTrue(first.TemplateToolbarCollection.Contains("testBar"));
+        }
+
+        [TestMethod]
+        public void ListFiltersBySearchValuesAndPresets()
+        {
+            Session.LogIn("admin");
+            var filters = new[] { new filterHelper { PropertyName = "Name", Value = "pie" }, new filterHelper { PropertyName = "Quantity", Value = "2|4" } };
+
+            var searched = List.GetList("sysTestItems", "", "testList", "", 0, null, null, "", "testSearch", filters, "", "", 10);
+            var preset = List.GetList("sysTestItems", "", "testList", "", 0, null, null, "", null, null, "", "", 10, "big", null, new[] { new KeyValuePairs("Least", 3) });
+
+            CollectionAssert.AreEquivalent(new[] { "pie a", "pie c" }, searched.Template.TableData.Select(row => (string)row["Name"]).ToArray());
+            CollectionAssert.AreEquivalent(new[] { "pie b", "pie c" }, preset.Template.TableData.Select(row => (string)row["Name"]).ToArray());
+            Assert.AreEqual("Big ones", ((PresetSetting)preset.Presets["big"]).Title);
+        }
+
+        [TestMethod]
+        public void SqlListPagesAndCountsItsEncryptedSentence()
+        {
+            Session.LogIn("admin");
+            var order = new List<PropertyOrder> { new PropertyOrder { PropertyName = "Quantity", Asc = true } };
+
+            var list = List.GetList("", "", "testListSql", "", 0, order, null, "", null, null, "", "", 2);
+
+            CollectionAssert.AreEqual(new[] { "pie a", "pie b" }, list.Template.TableData.Select(row => (string)row["Name"]).ToArray());
+            CollectionAssert.AreEqual(new[] { "pie c" }, List.GetPageList("", list.Template.TableSQL, 1, 2, false, null, "testListSql", "").Select(row => (string)row["Name"]).ToArray());
+            Assert.AreEqual(3, List.GetCount("", list.Template.TableSQL, null, "testListSql", ""));
+            Assert.AreEqual(0, List.GetCount("", "not encrypted", null, "testListSql", ""));
+        }
+
+        [TestMethod]
+        public void ListFiltersAndSavedSearchesOfTheUser()
+        {
+            Session.LogIn("admin");
+
+            var filters = List.LoadFilters("sysTestItems");
+            var saved = List.LoadUserSavedSearches("sysTestItems");
+
+            CollectionAssert.AreEqual(new[] { "Name", "Quantity" }, filters["testSearch"].Properties.Keys.ToArray());
+            Assert.AreEqual("How many", filters["testSearch"].Properties["Quantity"].Config.Label);
+            CollectionAssert.AreEquivalent(new[] { "My pies", "Everyone's" }, saved.Values.Select(search => search.Name).ToArray());
+            Assert.ThrowsException<LocalizedException>(() => List.GetList("sysTestItems", "", "noSuchModule", "", 0, null, null, "", null, null, "", ""));
+        }
+        [TestMethod]
+        public void EntityInsertsReadsUpdatesAndDeletesARecord()
+        {
+            Session.LogIn("admin");
+
+            var inserted = Entity.InsertEntity("sysTestItem", new[] { new KeyValuePairs("Name", "tart"), new KeyValuePairs("Quantity", "7") });
+            var updated = Entity.UpdateEntity("sysTestItem", inserted.ObjectWhere, new[] { new KeyValuePairs("Quantity", "8") });
+            var read = Entity.ReadEntity("sysTestItem", updated.ObjectWhere);
+            string confirm = Entity.GetDeleteConfirm("sysTestItem", inserted.ObjectWhere);
+            Entity.Delete("sysTestItem", inserted.ObjectWhere);
+
+            Assert.AreEqual("tart", read.Properties["Name"].Value);
+            Assert.AreEqual(8, read.Properties["Quantity"].Value);
+            Assert.AreEqual("Delete tart?", confirm);
+            Assert.IsTrue(new EntityObject("sysTestItem", inserted.ObjectWhere, Session.LogIn("admin")).IsNew);
+        }
+
+        [TestMethod]
+        public void EntityDeletesACollectionAfterItsConfirmationAndRefusesAnUnsafeCondition()
+        {
+            Session.LogIn("admin");
+            Entity.InsertEntity("sysTestItem", new[] { new KeyValuePairs("Name", "crumb") });
+            Entity.InsertEntity("sysTestItem", new[] { new KeyValuePairs("Name", "crumb") });
+
+            string confirm = Entity.GetDeleteConfirm("sysTestItems", "sysTestItem.Name = 'crumb'");
+            Entity.Delete("sysTestItems", "sysTestItem.Name = 'crumb'");
+
+            Assert.AreEqual("Delete 2 items?", confirm);
+            Assert.AreEqual(0, Entity.GetViewCount("sysTestItems", "", null, "sysTestItem.Name = 'crumb'"));
+            Assert.ThrowsException<LocalizedException>(() => Entity.ReadEntity("sysTestItem", "ItemId = 1; drop table sysTestItem"));
+        }
+
+        [TestMethod]
+        public void EntityListsTheObjectsButtonsMenuReportsAndRelatedObjects()
+        {
+            Session.LogIn("admin");
+
+            var all = Entity.GetProcesses("sysTestItem", "sysTestItem.ItemId = -2", "", new[] { new KeyValuePairs("Least", 3) });
+            var buttons = Entity.GetProcesses("sysTestItem", "sysTestItem.ItemId = -2", "b", new[] { new KeyValuePairs("Least", 3) });
+
+            CollectionAssert.AreEqual(new[] { "EntityButtonProcess", "EntityMenuProcess", "EntityReportProcess", "EntityRelatedObjects" }, all.Keys.ToArray());
+            Assert.AreEqual("Count pie a", buttons["EntityButtonProcess"].ChildNodes["sysTestCount"].Text);
+            Assert.AreEqual("{\"Least\": \"3\"}", buttons["EntityButtonProcess"].ChildNodes["sysTestCount"].Description);
+            CollectionAssert.AreEqual(new[] { "sysTestRename" }, all["EntityMenuProcess"].ChildNodes.Keys.ToArray());
+        }
+
+        [TestMethod]
+        public void EntityViewsPagesCountsAndColumns()
+        {
+            Session.LogIn("admin");
+
+            var page = Entity.GetView("sysTestItems", "", "", "1", "2", "sysTestItem.ItemId < -1", "Quantity desc");
+            int count = Entity.GetViewCount("sysTestItems", "", null, "sysTestItem.ItemId < -1");
+            var columns = Entity.GetViewColumnsNames("sysTestItems", "");
+
+            CollectionAssert.AreEqual(new[] { "pie a" }, page.Select(row => (string)row["Name"]).ToArray());
+            Assert.AreEqual(3, count);
+            CollectionAssert.AreEqual(new[] { "itemid", "name", "quantity" }, columns.Select(column => ((string)column.Values.First()).ToLower()).ToArray());
+        }
+
+        [TestMethod]
+        public void EntityTemplatesByTypeAndByIdAndTheObjectsConfig()
+        {
+            Session.LogIn("admin");
+
+            var byType = Entity.GetTemplateByType("sysTestItems", "", "IsErpGrid", "0", "10", "", "Quantity");
+            var byId = Entity.GetTemplateById("sysTestItems", "", "testItemsGrid", "0", "1", "", "Quantity desc");
+            var config = Entity.getConfig("sysTestItems");
+
+            Assert.AreEqual("testItemsGrid", byType.Template.Id);
+            CollectionAssert.AreEqual(new[] { "pie a", "pie b", "pie c" }, byType.TemplateData.Select(row => (string)row["Name"]).ToArray());
+            CollectionAssert.AreEqual(new[] { "pie c" }, byId.TemplateData.Select(row => (string)row["Name"]).ToArray());
+            Assert.AreEqual("sysTestItem", config.ObjectName);
+            CollectionAssert.AreEqual(new[] { "ItemId" }, config.KeyFields);
+            Assert.ThrowsException<LocalizedException>(() => Entity.GetTemplateById("sysTestItems", "", "", "0", "1", "", ""));
+        }
+
+        [TestMethod]
+        public void UserSavesAndDeletesASavedSearch()
+        {
+            var user = Session.LogIn("user").UserSecurity;
+
+            var saved = Entity.InsertEntity("flxGridSearch", new[] { new KeyValuePairs("SearchId", "testSearch"), new KeyValuePairs("ObjectName", "sysTestItems"),
+                new KeyValuePairs("UserId", user.UserId), new KeyValuePairs("GridSearchName", "Small ones"), new KeyValuePairs("GridSearchValues", "[{\"PropertyName\": \"Quantity\", \"Value\": \"2\"}]") });
+            var names = List.LoadUserSavedSearches("sysTestItems").Values.Select(search => search.Name).ToArray();
+            Entity.Delete("flxGridSearch", saved.ObjectWhere);
+
+            CollectionAssert.AreEquivalent(new[] { "Small ones", "Not mine", "Everyone's" }, names);
+            CollectionAssert.AreEquivalent(new[] { "Not mine", "Everyone's" }, List.LoadUserSavedSearches("sysTestItems").Values.Select(search => search.Name).ToArray());
         }
     }
 }

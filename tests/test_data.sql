@@ -158,13 +158,31 @@ insert into Clientes_Datos (IdCliente, Cliente) values ('CBR', 'Cobros Otro SL')
 insert into Clientes_Efectos (IdDoc, IdFactura, IdEfecto, IdCliente, Importe, Vencimiento) values
     (-31, 310, 1, 'ACT', 120.50, '2030-01-31'), (-32, 310, 2, 'ACT', 79.50, '2030-02-28'), (-33, 330, 1, 'CBR', 50, '2030-01-31');
 
+-- Forms of tests/FormTests.cs (db/73_forms.sql, the opportunity's form in db/91_crm_seed.sql): one won and one open.
+insert into crm_Oportunidades (IdOportunidad, IdCliente, Descrip, IdEstado, MotivoEstado, ImporteProbable) values
+    (-91, 'ACT', 'Maintenance', 1, 'Best price', 1000), (-92, 'ACT', 'Training', 0, null, 500);
 -- Searches, saved searches and the record jobs (List, Entity, Page, WA_Entity; tests/RecordTests.cs).
 insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values
     ('sysTestItem', 'ItemId', 'System.Int32', 1), ('sysTestItem', 'Name', 'System.String', 2), ('sysTestItem', 'Quantity', 'System.Int32', 3)
 on conflict do nothing;
+update sysObjectProperty set Label = 'How many' where ObjectName = 'sysTestItem' and PropertyName = 'Quantity';
 insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
     ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);
+-- A row saved with the object's processes before and after (tests/ObjectsTests.cs): the check refuses a quantity below
+-- zero, the after-insert process logs the row's name.
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, BeforeInsert, AfterInsert) values ('sysTestSaved', 'sysTestItem', 'ItemId', 'ItemId', 'sysTestSavedCheck', 'sysTestSavedLog');
+insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestSavedCheck', 1, 'systestsaved_check'), ('sysTestSavedLog', 1, 'systestsaved_log');
+insert into sysProcessParam (ProcessName, ParamName) values ('sysTestSavedCheck', 'Quantity'), ('sysTestSavedLog', 'Name');
+create or replace function systestsaved_check(quantity int) returns void language plpgsql as $$
+begin
+    if quantity < 0 then raise exception 'Quantity below zero'; end if;
+end $$;
+drop table if exists sysTestSavedLog;
+create table sysTestSavedLog (Name text);
+create or replace function systestsaved_log(name text) returns void language sql as $$
+    insert into sysTestSavedLog (Name) values (name)
+$$;
 
 -- SysProcess.7 and FormLogic (tests/SysProcess7Tests.cs, db/93_sysprocess.sql): a view of the test projects that the
 -- auditing plan form lists the columns of; an import setting and a user's stored value.
@@ -183,6 +201,9 @@ insert into flxApp_KanbanSettings (flxApp_KanbanSettings_Name, flxApp_KanbanSett
 values ('testBoard', 'Board {Name}', 'Project {ProjectId}', 'statusColumns', 'Descrip', 'ColumnId', 'sysTestTask', 'taskCards', 'TaskId', 'Status', 'Caption', '<b>{Caption}</b>', 'sysTestTaskMove', 'Done');
 insert into flxApp_KanbanSettingsOrders values ('testBoard', 'Position', 1, 'asc'), ('testBoard', 'TaskId', 2, 'desc');
 insert into flxApp_Kanban values ('testBoard', '-1', '-2,-1,-3');
+insert into flxFilter_Searches values ('testTaskSearch', 'Tasks', 'sysTestTask', 'sysTestTask.Position < 3');
+insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values ('testTaskSearch', 'sysTestTask', 'Status', '=', 1);
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values ('sysTestTask', 'Status', 'System.String', 2);
 insert into sysModule (ModuleName, ObjectName, ObjectFilter, KanbanSettingsName, ToolbarId) values ('testKanban', '$self', '$record', 'testBoard', 'testBar'), ('testKanbanNone', '$self', '$record', null, null);
 insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestTaskMove', 1, 'systesttask_move');
 insert into sysProcessParam (ProcessName, ParamName, PropertyOrder) values ('sysTestTaskMove', 'TaskId', 1), ('sysTestTaskMove', 'Status', 2);
@@ -233,6 +254,41 @@ insert into cgTimelineSetting (TimelineSettingName, TimelineSettingDescrip, Obje
     GroupIdField, ItemContentTemplate, OnMoveFunction, CustomOptions, DefaultTime, MaxItems)
 values ('testTimeline', 'Tasks', 'sysTestTask', true, true, 'Title', 'StartDate', 'EndDate', 'Resource', 'Resource', '<b>{Title}</b>', 'moveTask', '{"owner": "{UserName}"}', 60, 100);
 insert into sysModule (ModuleName, ObjectName, ObjectFilter, TimelineSettingName, ToolbarId) values ('testTimeline', '#object#', '#where#', 'testTimeline', 'testBar');
+
+-- Expenses (001 GastoTest.vb, db/74_gastos.sql): an employee whose reference is a number, as the expense processes write it.
+insert into sysUser (UserName, Email, Reference, RoleId, RoleName) values ('empleado', 'empleado@localhost', '7', 2, 'Users');
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection, DefaultChild) values ('sysTestItems', 'sysTestItem', 'ItemId', 'ItemId', true, 'sysTestItem');
+insert into sysModule (ModuleName, ObjectName, TemplateId, Descrip, GridBarId, ToolbarId) values ('testList', 'sysTestItems', 'testItemsGrid', 'Items', 'testBar', 'testBar');
+insert into sysModule (ModuleName, TypeId, SQLSentence, ConnStringID, Descrip) values ('testListSql', 'Sql', 'select Name, Quantity from sysTestItem where ItemId < -1', 'DataConnectionString', 'Pies');
+insert into Objects_Templates (TemplateId, Active, IsDefault, ObjectName, TemplateType, Description, Header, Body, Footer, WhereSentence) values
+    ('testItemsGrid', 1, 1, 'sysTestItems', 'IsErpGrid', 'Pies', '<table>{{Tlbr-|testBar}}', '<tr><td>{Name}</td></tr>', '</table>', 'sysTestItem.ItemId < -1');
+insert into flxs_Preset (presetname, objectname, title, objectwhere, ord) values ('big', 'sysTestItem', 'Big ones', 'Quantity >= @#Least#@', 1);
+insert into flxGridSearch (SearchId, ObjectName, UserId, GridSearchName, GridSearchValues, IsGeneric)
+    select 'testSearch', 'sysTestItems', UserId::text, 'My pies', '[{"PropertyName": "Name", "Value": "pie"}]', false from sysUser where UserName = 'admin'
+    union all select 'testSearch', 'sysTestItems', '0', 'Everyone''s', '[]', true
+    union all select 'testSearch', 'sysTestItems', UserId::text, 'Not mine', '[]', false from sysUser where UserName = 'user';
+update sysObject set DeleteConfirm = 'Delete {Count} items?' where ObjectName = 'sysTestItems';
+update sysObject set DeleteConfirm = 'Delete {Name}?' where ObjectName = 'sysTestItem';
+insert into sysObjectProcess (ObjectName, ProcessName, MenuText, Defaults, IsButton) values ('sysTestItem', 'sysTestCount', 'Count {Name}', '{"Least": "{Least}"}', true);
+
+
+
+-- Reports of tests/ReportTests.cs (db/76_reports.sql): over the items -2 to -4, a DevExpress sheet, a Crystal card, a sheet
+-- naming a column the items lack, and Excel exports.
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection, DefaultChild) values ('sysTestReportItems', 'sysTestItem', 'ItemId', 'ItemId', true, 'sysTestItem');
+insert into sysObjectReport (ObjectName, ReportName, ReportDescrip) values ('sysTestReportItems', 'itemSheet', 'Sheet'), ('sysTestItem', 'itemCard', 'Card');
+insert into sysReport (ReportName, Description, ReportTypeId, PreWhere, Layout) values
+    ('itemSheet', 'Sheet of {Name}', '1', 1, '<Report Title="Items"><Parameter Name="Owner" Value="nobody" /><Field Name="Name" Caption="Item" /><Field Name="Quantity" Caption="Qty" /></Report>'),
+    ('itemCard', 'Card of {Name}', '2', 0, '<Report Title="Card"><Parameter Name="Owner" /><Field Name="Name" /></Report>'),
+    ('itemBroken', 'Broken', '1', 0, '<Report Title="Broken"><Field Name="Colour" /></Report>');
+insert into sysReportParam (ReportName, ParamName, DefaultValue) values ('itemSheet', 'Owner', '{Name}');
+insert into sysObjectDataView (ObjectName, ViewName, SQLSentence) values ('sysTestItem', 'doubled', 'select ItemId, Name, Quantity * 2 as Doubled from sysTestItem');
+insert into Aux_ObjectsSilverlightMap (AuxCode, Description, ExecProc) values ('itemsXls', 'items of {Name}', 'doubled');
+insert into Rpt_ExcelExport (Id, Title, EntityType, ConnId, SQLQuery) values ('testItemsXls', 'Items', 'Entity', 'DataConnectionString', 'select ItemId, Name, Quantity from sysTestItem');
+
+-- Sys's tests (tests/SysTests.cs): the Desktop interface's skin and its variables (db/76_skins.sql).
+update config_interfaz set skin = 'testSkin' where interfaz = 'Desktop';
+insert into sysSkinVariable (SkinId, VarName, VarValue) values ('testSkin', 'PrimaryColor', '#00f'), ('testSkin', 'FontSize', '14px');
 
 -- Offline (tests/OfflineTests.cs): the app demo.app (active; its packets go to ofltestReceived through the process
 -- ofltestAfterSync) and off.app (inactive); their resources; two syncs; queued pushes (one to no device); an offline

@@ -8,7 +8,6 @@ using System.Linq;
 using System.Text.RegularExpressions;
 using OBRIVIA.Caching;
 using OBRIVIA.Data;
-using OBRIVIA.Encrypter;
 using OBRIVIA.Environment;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Filtering;
@@ -16,18 +15,10 @@ using OBRIVIA.Objects.Settings;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Utilities.SQL;
 using OBRIVIA.Web;
-using OBRIVIA.Utilities.XML;
-using flxLocalization;
-using OBRIVIA.Globals;
 using System.Text;
-using flxMail;
-using flxMail.Settings;
 using flxSysReports;
 using OBRIVIA.Localization;
-using OBRIVIA.Misc;
-using flxSettings;
 using OBRIVIA.Security;
-using OBRIVIA.UI.Helpers;
 using nu;
 
 namespace OBRIVIA.UI
@@ -152,7 +143,7 @@ namespace OBRIVIA.UI
                     }
 
                     OBRIVIA.Caching.MyCache.Clear();
-                    OBRIVIA.Caching.MySession.Clear();
+                    OBRIVIA.Web.MySession.Clear();
 
                     return SQLUtilities.DataTableToList(Result, GlobalVars.ConfToken);
                 }
@@ -356,7 +347,7 @@ namespace OBRIVIA.UI
                     if (Data.ExecuteStored(oc.ax(), NewParamCol))
                     {
                         OBRIVIA.Caching.MyCache.Clear();
-                        OBRIVIA.Caching.MySession.Clear();
+                        OBRIVIA.Web.MySession.Clear();
 
                         return true;
                     }
@@ -521,7 +512,7 @@ namespace OBRIVIA.UI
                 if (GlobalVars.ConfToken.UserSecurity.IsDesigner)
                 {
                     OBRIVIA.Caching.MyCache.Clear();
-                    OBRIVIA.Caching.MySession.Clear();
+                    OBRIVIA.Web.MySession.Clear();
                     Reports.clearSchemas();
                     return true;
                 }

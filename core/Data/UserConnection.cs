@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Configuration;
+using System.Linq;
 using OBRIVIA.flxDataManager;
 
 namespace OBRIVIA.Data
@@ -12,9 +13,10 @@ namespace OBRIVIA.Data
         public string ConnString { get; set; }
         public string ProviderName { get; set; }
         public eDBType DBType { get; set; } = eDBType.MSSQLServer;
-        public string SQLContext { get; set; }
-        public string PreSQLContext { get; set; }
-        public string PostSQLContext { get; set; }
+        /// <summary>The statements run on each session the connection opens (and before and after each, for an ERP's database).</summary>
+        public System.Collections.ArrayList SQLContext { get; set; }
+        public System.Collections.ArrayList PreSQLContext { get; set; }
+        public System.Collections.ArrayList PostSQLContext { get; set; }
 
         /// <summary>The connection of that name in the application's config file, or null.</summary>
         public static UserConnection FromConfig(string name)
@@ -41,11 +43,18 @@ namespace OBRIVIA.Data
             }
         }
 
+        /// <summary>The configuration database's connection: the first one given.</summary>
+        public string ConfConnString => this.First().Value.ConnString;
+        public eDBType ConfConnDbType => this.First().Value.DBType;
+
         /// <summary>The user's connection of that name, else the config file's (e.g. the common database's, "Common").</summary>
         public new UserConnection this[string name]
         {
             get => TryGetValue(name, out UserConnection connection) ? connection : UserConnection.FromConfig(name) ?? throw new KeyNotFoundException("Connection string " + name + " is not configured.");
             set => base[name] = value;
         }
+
+        /// <summary>Whether the user has a connection of that name, or the config file does.</summary>
+        public new bool ContainsKey(string name) => base.ContainsKey(name) || UserConnection.FromConfig(name) != null;
     }
 }

@@ -34,6 +34,8 @@ namespace OBRIVIA.Environment
         public string TransformFilePath { get; }
         /// <summary>XSLT parameters: "name=value name=value".</summary>
         public string Params { get; }
+        /// <summary>The template the module's form shows, or empty for the object's own.</summary>
+        public string TemplateId { get; }
         /// <summary>The chart's settings (FLEXIWEB_CHARTSETTINGS) and the columns of its SQL sentence: label, value and series.</summary>
         public string ChartSettingName { get; }
         public string Labels { get; }
@@ -57,6 +59,14 @@ namespace OBRIVIA.Environment
         public bool ModuleViewers { get; }
         /// <summary>The rows the module shows at a time (0: its default).</summary>
         public int PageSize { get; }
+        /// <summary>The module's kind (Grid, Sql, ...).</summary>
+        public string TypeId { get; }
+        public string Descrip { get; }
+        /// <summary>Whether the list shows its search box.</summary>
+        public bool Searcher { get; }
+        public ModulePager Pager { get; }
+        /// <summary>The buttons of each of the list's rows.</summary>
+        public ModuleToolbar GridBar { get; }
 
         public ModuleDefinition(DataRow module, DataTable pageFilters, ConfToken confToken)
         {
@@ -78,6 +88,7 @@ namespace OBRIVIA.Environment
             Path = Util.ObjectToStr(module["Path"]);
             TransformFilePath = Util.ObjectToStr(module["TransformFilePath"]);
             Params = Util.ObjectToStr(module["Params"]);
+            TemplateId = Util.ObjectToStr(module["TemplateId"]);
             ChartSettingName = Util.ObjectToStr(module["ChartSettingName"]);
             Labels = Util.ObjectToStr(module["Labels"]);
             ChartValues = Util.ObjectToStr(module["ChartValues"]);
@@ -95,6 +106,14 @@ namespace OBRIVIA.Environment
             TimelineSettingName = Util.ObjectToStr(module["TimelineSettingName"]);
             ModuleViewers = Util.StrToBool(module["ModuleViewers"]);
             PageSize = Util.IsBlank(module["PageSize"]) ? 0 : System.Convert.ToInt32(module["PageSize"]);
+            TypeId = Util.ObjectToStr(module["TypeId"]);
+            Descrip = Util.ObjectToStr(module["Descrip"]);
+            Searcher = Util.StrToBool(module["Searcher"]);
+            Pager = new ModulePager { PagerType = Util.ObjectToStr(module["PagerType"]) };
+            if (!Util.IsBlank(module["GridBarId"]))
+            {
+                GridBar = new ModuleToolbar((string)module["GridBarId"], confToken.ConfConnString, confToken.ConfDBType, confToken.UserSecurity);
+            }
             if (!Util.IsBlank(module["ToolbarId"]))
             {
                 Toolbar = new ModuleToolbar((string)module["ToolbarId"], confToken.ConfConnString, confToken.ConfDBType, confToken.UserSecurity);

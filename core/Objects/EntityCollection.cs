@@ -14,7 +14,7 @@ namespace OBRIVIA.Objects
     public enum eWhereType { Type_AND }
 
     /// <summary>The rows of a configured object that match a SQL filter (all rows without one).</summary>
-    public class EntityCollection : IEntity, IEnumerable<EntityObject>
+    public partial class EntityCollection : IEntity, IEnumerable<EntityObject>
     {
         private readonly List<EntityObject> items = new List<EntityObject>();
 
@@ -45,19 +45,16 @@ namespace OBRIVIA.Objects
             ConfToken = confToken;
             Configuration = confToken.ObjectsConfiguration[objectName];
             DataManager = dataManager ?? confToken.GetDataManager(Configuration.ConnStringId);
-            Where = where;
+            Where = Utilities.SQL.SQLUtilities.WithoutKeyword(where);
             Name = Configuration.ObjectName;
-            foreach (DataRow row in EntityObject.Select(this, where).Rows)
+            foreach (DataRow row in EntityObject.Select(this, Where).Rows)
             {
                 items.Add(new EntityObject(this, row));
             }
         }
 
-        /// <summary>
-        /// The rows of the collection's view (its table when it has no view of that name) that addWhere also selects, ordered by orderBy: page (from 0) of pageSize rows.
-        /// The callers in the build pass no connection or value.
-        /// </summary>
-        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy = null, string connection = null, object value = null)
+        /// <summary>The rows of the collection's view (its table when it has no view of that name) that addWhere also selects, ordered by orderBy: page (from 0) of pageSize rows, in a data set of their own.</summary>
+        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy = null, object value = null, object options = null)
         {
             DataTable table = EntityObject.Select(this, Util.IsBlank(Where) ? addWhere : Util.IsBlank(addWhere) ? Where : "(" + Where + ") and (" + addWhere + ")", orderBy, ViewSettings(viewName).ViewSource(viewName));
             DataTable rows = table.Clone();
@@ -65,10 +62,11 @@ namespace OBRIVIA.Objects
             {
                 rows.ImportRow(row);
             }
+            new DataSet().Tables.Add(rows);
             return rows;
         }
 
-        /// <summary>A page (from 0) of pageSize of the collection's rows that filter also selects, ordered by orderBy. No property in the build lists values, so withDescrips adds no descriptions.</summary>
+        /// <summary>A page (from 0) of pageSize of the collection's rows that filter also selects, ordered by orderBy. The list values' descriptions that withDescrips asks for are not added yet.</summary>
         public DataTable GetPageData(int page, int pageSize, string filter, bool withDescrips, string orderBy = null) => GetDataView(null, page, pageSize, filter, orderBy);
 
         /// <summary>A page (from 0) of pageSize of the collection's rows ordered by orderBy, descending or not; the rows are always read afresh.</summary>

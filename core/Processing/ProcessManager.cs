@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Data;
 using System.Globalization;
 using System.Linq;
@@ -100,10 +101,30 @@ namespace OBRIVIA.Processing
             return Util.IsBlank(fromProcessName) ? new ProcessHelper { ConfToken = ConfToken } : new ProcessManager(fromProcessName, ConfToken).runProcessChain(Entity, Params, untilProcessName);
         }
 
+        /// <summary>
+        /// The process's public static method; of several overloads, one whose parameters the values fit (each is Entity, Ret,
+        /// a value's name or optional), the one that takes the most of the values.
+        /// </summary>
+        private MethodInfo Method(Type type, KeyValuePairs[] values)
+        {
+            bool Given(ParameterInfo parameter)
+            {
+                return values.Any(p => string.Equals(p.Key, parameter.Name, StringComparison.OrdinalIgnoreCase));
+            }
+            MethodInfo[] methods = type.GetMethods(BindingFlags.Public | BindingFlags.Static).Where(m => m.Name == Config.MethodName).ToArray();
+            if (methods.Length < 2)
+            {
+                return methods.FirstOrDefault();
+            }
+            return methods
+                .Where(m => m.GetParameters().All(p => Given(p) || p.HasDefaultValue || p.Name.Equals("Entity", StringComparison.OrdinalIgnoreCase) || p.Name.Equals("Ret", StringComparison.OrdinalIgnoreCase)))
+                .OrderByDescending(m => m.GetParameters().Count(Given))
+                .FirstOrDefault();
+        }
+
         private bool RunMethod(IEntity entity, KeyValuePairs[] values, ref ProcessHelper helper)
         {
-            MethodInfo method = Assembly.Load(Config.File).GetType(Config.ClassName, true)
-                .GetMethod(Config.MethodName, BindingFlags.Public | BindingFlags.Static)
+            MethodInfo method = Method(Assembly.Load(Config.File).GetType(Config.ClassName, true), values)
                 ?? throw new MissingMethodException(Config.ClassName, Config.MethodName);
             ParameterInfo[] parameters = method.GetParameters();
             var args = new object[parameters.Length];
@@ -189,7 +210,7 @@ namespace OBRIVIA.Processing
             {
                 string file = System.IO.Path.Combine(binPath ?? "", Config.File + ".dll");
                 Assembly assembly = System.IO.File.Exists(file) ? Assembly.LoadFrom(file) : Assembly.Load(Config.File);
-                MethodInfo method = assembly.GetType(Config.ClassName, true).GetMethod(Config.MethodName, BindingFlags.Public | BindingFlags.Static);
+                MethodInfo method = Method(assembly.GetType(Config.ClassName, true), new KeyValuePairs[0]);
                 if (method == null)
                 {
                     return false;
@@ -227,6 +248,11 @@ namespace OBRIVIA.Processing
         private static object ChangeType(object value, Type type)
         {
             type = Nullable.GetUnderlyingType(type) ?? type;
+            if (value == null && type == typeof(object))
+            {
+                // A value given empty (a form's empty field) reaches an untyped parameter as the database's null.
+                return DBNull.Value;
+            }
             if (type.IsInstanceOfType(value))
             {
                 return value;
@@ -288,6 +314,8 @@ namespace OBRIVIA.Processing
         public class FormSender
         {
             public EntityObject Entity { get; set; }
+            public EntityCollection Collection { get; set; }
+            public KeyValuePairs[] Defaults { get; set; }
             public string ObjectName { get; set; }
             public string ProcessName { get; set; }
             public string ReportName { get; set; }
@@ -316,8 +344,12 @@ namespace OBRIVIA.Processing
             public string newLabel { get; set; }
             public bool changeSQL { get; set; }
             public string newSQL { get; set; }
-            /// <summary>The drop-down's new items, each a row of its values by column.</summary>
-            public System.Collections.Generic.List<BaseCollection> newSqlItems { get; set; }
+            public List<BaseCollection> newSqlItems { get; set; }
+            public bool changeCustomProperty { get; set; }
+            public ObjectProperty newCustomProperty { get; set; }
+            /// <summary>Whether the browser re-evaluates the dependencies of the changed property.</summary>
+            public bool cascadeDependencies { get; set; }
+            public List<DependencyError> dependencyErrors { get; set; } = new List<DependencyError>();
         }
     }
 }

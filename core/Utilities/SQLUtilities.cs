@@ -47,13 +47,20 @@ namespace OBRIVIA.Utilities.SQL
             return table;
         }
 
+        /// <summary>A filter as callers write it, with or without a leading where ("WHERE Id = 1" or "Id = 1"), without it.</summary>
+        internal static string WithoutKeyword(string where)
+        {
+            return Util.IsBlank(where) ? where : Regex.Replace(where, @"^\s*where\s+", "", RegexOptions.IgnoreCase);
+        }
+
         /// <summary>
         /// The sentence with the filter added to its own where clause (its last outside parentheses and
         /// quotes), or as a new where clause before any group by, having or order by. With parenthesize,
-        /// the existing condition and the filter are each put in parentheses.
+        /// the existing condition and the filter are each put in parentheses. The filter may begin with where.
         /// </summary>
         public static string AddWhere(string sql, string where, bool parenthesize = false)
         {
+            where = WithoutKeyword(where);
             int depth = 0, wherePos = -1, endPos = sql.Length;
             for (int i = 0; i < sql.Length; i++)
             {
@@ -93,6 +100,73 @@ namespace OBRIVIA.Utilities.SQL
             return (sql.Substring(0, wherePos) + " " + (parenthesize ? "(" + condition + ")" : condition) + " and " + filter + " " + sql.Substring(endPos)).TrimEnd();
         }
 
+        /// <summary>The sentence without its own order by (its last clause outside parentheses and quotes), if it has one.</summary>
+        public static string RemoveOrderBy(string sql)
+        {
+            int depth = 0, orderPos = -1;
+            for (int i = 0; i < sql.Length; i++)
+            {
+                char c = sql[i];
+                if (c == '\'')
+                {
+                    i = sql.IndexOf('\'', i + 1);
+                    if (i < 0)
+                    {
+                        break;
+                    }
+                }
+                else if (c == '(' || c == ')')
+                {
+                    depth += c == '(' ? 1 : -1;
+                }
+                else if (depth == 0 && (i == 0 || !char.IsLetterOrDigit(sql[i - 1]) && sql[i - 1] != '_'))
+                {
+                    Match clause = Clause.Match(sql, i);
+                    if (clause.Success && clause.Value.ToLower().StartsWith("order"))
+                    {
+                        orderPos = i;
+                    }
+                }
+            }
+            return orderPos < 0 ? sql : sql.Substring(0, orderPos).TrimEnd();
+        }
+
+        /// <summary>The sentence ordered by orderBy (e.g. "2 ASC, 1 DESC") instead of its own order by.</summary>
+        public static string addOrderBy(string sql, string orderBy)
+        {
+            return RemoveOrderBy(sql) + " order by " + orderBy;
+        }
+
+        /// <summary>
+        /// The value as the .NET type named (e.g. system.int32; blank gives DBNull); quoted, as a SQL literal
+        /// (texts, dates and ids in quotes).
+        /// </summary>
+        public static object ParseSQLValue(object value, string dataType, bool quoted = false)
+        {
+            if (Util.IsBlank(value))
+            {
+                return quoted ? (object)"null" : DBNull.Value;
+            }
+            Type type = Type.GetType(dataType, false, true) ?? typeof(string);
+            object typed = type == typeof(Guid) ? Guid.Parse(value.ToString())
+                : type == typeof(TimeSpan) ? TimeSpan.Parse(value.ToString(), CultureInfo.InvariantCulture)
+                : type == typeof(bool) ? Util.StrToBool(value)
+                : Convert.ChangeType(value, type, CultureInfo.InvariantCulture);
+            if (!quoted)
+            {
+                return typed;
+            }
+            switch (typed)
+            {
+                case bool flag: return flag ? "1" : "0";
+                case DateTime date: return "'" + date.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
+                case string _:
+                case Guid _:
+                case TimeSpan _: return "'" + typed.ToString().Replace("'", "''") + "'";
+                default: return Convert.ToString(typed, CultureInfo.InvariantCulture);
+            }
+        }
+
         /// <summary>
         /// The value as a literal of the database's SQL: null as null, numbers and Booleans as they are, dates as
         /// 'yyyy-MM-dd HH:mm:ss', other values as text in quotes (quotes: the quote mark, ' when empty) with each
@@ -129,6 +203,42 @@ namespace OBRIVIA.Utilities.SQL
         /// <summary>A value as a SQL literal of its own type.</summary>
         public static string FormatField(object value, eDBType dbType) => FormatField(value == null ? typeof(string) : value.GetType(), value, dbType);
 
+        /// <summary>
+        /// Why a condition the browser sent may not be added to a where clause, or null when it may: a statement separator,
+        /// a comment, or a statement's keyword outside quotes, or quotes or parentheses left open.
+        /// </summary>
+        public static string InvalidConditionReason(string condition)
+        {
+            string outside = Regex.Replace(condition, "'(?:[^']|'')*'", "0");
+            if (outside.Contains("'"))
+            {
+                return "a quote is not closed";
+            }
+            if (outside.Contains(";"))
+            {
+                return "it holds a statement separator";
+            }
+            if (outside.Contains("--") || outside.Contains("/*"))
+            {
+                return "it holds a comment";
+            }
+            Match keyword = Regex.Match(outside, @"\b(insert|update|delete|drop|alter|create|truncate|exec|execute|grant|revoke|merge|into)\b", RegexOptions.IgnoreCase);
+            if (keyword.Success)
+            {
+                return "it holds the keyword " + keyword.Value;
+            }
+            int depth = 0;
+            foreach (char c in outside)
+            {
+                depth += c == '(' ? 1 : c == ')' ? -1 : 0;
+                if (depth < 0)
+                {
+                    return "a parenthesis is closed that is not open";
+                }
+            }
+            return depth != 0 ? "a parenthesis is not closed" : null;
+        }
+
         private static readonly Regex Clause = new Regex(@"\G(where|group\s+by|having|order\s+by)\b", RegexOptions.IgnoreCase);
 
         /// <summary>A row as a collection of its columns; DBNull reads as null.</summary>
@@ -142,8 +252,27 @@ namespace OBRIVIA.Utilities.SQL
             return item;
         }
 
+        /// <summary>Each row as a T, each of its properties set from the column of its name (DBNull leaves it unset).</summary>
+        public static List<T> DataTableToTypedList<T>(DataTable table) where T : new()
+        {
+            var items = new List<T>();
+            foreach (DataRow row in table.Rows)
+            {
+                var item = new T();
+                foreach (System.Reflection.PropertyInfo property in typeof(T).GetProperties())
+                {
+                    if (table.Columns.Contains(property.Name) && row[property.Name] != DBNull.Value)
+                    {
+                        property.SetValue(item, Convert.ChangeType(row[property.Name], Nullable.GetUnderlyingType(property.PropertyType) ?? property.PropertyType, CultureInfo.InvariantCulture));
+                    }
+                }
+                items.Add(item);
+            }
+            return items;
+        }
+
         /// <summary>Each row as a collection of its columns; DBNull reads as null.</summary>
-        public static List<BaseCollection> DataTableToList(this DataTable table, ConfToken confToken, bool formatted = false)
+        public static List<BaseCollection> DataTableToList(this DataTable table, ConfToken confToken = null, bool formatted = false)
         {
             var rows = new List<BaseCollection>();
             foreach (DataRow row in table.Rows)

@@ -23,6 +23,14 @@ namespace OBRIVIA.Web
 
         public static bool IsLoggedIn => ConfToken != null;
 
+        /// <summary>The UI's skins, as the application holds them (changed values are kept until saved).</summary>
+        public static Environment.SkinCollection Skins { get; } = new Environment.SkinCollection();
+
+        /// <summary>The name of the connection to the configuration shared by all (the designer's changes go there).</summary>
+        public static string CommonConfigDatabaseId => ConnStringConfig;
+        /// <summary>The application's version (the core's assembly version).</summary>
+        public static string VersionStr => typeof(GlobalVars).Assembly.GetName().Version.ToString();
+
         /// <summary>The application's base URL (ending in /) in a request, else empty.</summary>
         public static string GetPath()
         {

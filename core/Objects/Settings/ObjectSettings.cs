@@ -1,10 +1,17 @@
 using System;
+using System.Collections;
 using System.Collections.Generic;
 using System.Data;
+using System.Linq;
+using System.Globalization;
+using System.Linq;
+using System.Reflection;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
 using OBRIVIA.Exceptions;
+using OBRIVIA.Utilities.Cryptography;
 using OBRIVIA.Utilities.General;
+using OBRIVIA.Utilities.SQL;
 
 namespace OBRIVIA.Objects.Settings
 {
@@ -13,6 +20,8 @@ namespace OBRIVIA.Objects.Settings
     public class ObjectSettings : IObjectSettings
     {
         public enum eUpdateType { Standard, ERPStoredProcedure }
+        /// <summary>What a reload of an object's settings refreshes: in this core, the whole object each time.</summary>
+        public enum eReloadType { All, Properties, FilterPropertiesDesign }
 
         public string ObjectName { get; }
         public string TableName { get; }
@@ -33,10 +42,16 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>The object that stands for a collection's rows.</summary>
         public string DefaultChild { get; }
         public string IconClass { get; }
+        /// <summary>The form-logic process run when the object's form opens.</summary>
+        public string LoadProcessName { get; }
+        /// <summary>The object's title, its row's values as {Column}.</summary>
         /// <summary>The object's image, beside its icon.</summary>
         public string ImagePath { get; }
         /// <summary>The object's title; {Column} markers give a row's own.</summary>
         public string Description { get; }
+        public bool Offline { get; }
+        /// <summary>The database schema of the object's table.</summary>
+        public string Schema { get; }
         /// <summary>The description, its {Column} markers to be parsed.</summary>
         public string ParsedDescription => Description;
         /// <summary>The processes run before and after an insert, update and delete, and the chains that hold the step itself.</summary>
@@ -51,6 +66,16 @@ namespace OBRIVIA.Objects.Settings
         public string DeleteProcessName { get; }
         public eUpdateType InsertType { get; }
         public eUpdateType UpdateType { get; }
+        /// <summary>What the Web API offers of the object: insert, view a row, edit, delete, view the collection.</summary>
+        public bool WebAPICanInsert { get; }
+        public bool WebAPICanView { get; }
+        public bool WebAPICanEdit { get; }
+        public bool WebAPICanDelete { get; }
+        public bool WebAPICanViewCollection { get; }
+        /// <summary>The object's relations to the rows of other objects (sysObjectRelation), by related object.</summary>
+        public ObjectRelationsSettingsCollection RelatedObjects { get; } = new ObjectRelationsSettingsCollection();
+        /// <summary>The processes of the object's menu (sysObjectProcess), by process name, in menu order.</summary>
+        public Dictionary<string, ObjectProcess> ProcessCollection { get; } = new Dictionary<string, ObjectProcess>(StringComparer.OrdinalIgnoreCase);
         /// <summary>The key fields, in key order.</summary>
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
         /// <summary>The (first) key field, which identifies a row.</summary>
@@ -78,12 +103,46 @@ namespace OBRIVIA.Objects.Settings
         /// <summary>What a select of the view reads from: the view's sentence under the table's name, or the table when the object has no such view.</summary>
         public string ViewSource(string viewName) => DataViews.Contains(viewName) ? "(" + DataViews[viewName].SQLSentence + ") " + TableName : TableName;
 
-        public ObjectSettings(string objectName, ConfToken confToken)
+        /// <summary>Whether the object is the parent of the other: it has a relation to the other's rows.</summary>
+        public bool AreParents(string objectName) => RelatedObjects.ContainsKey(objectName);
+
+        [NonSerialized]
+        private readonly DataManager settingsDataManager;
+
+        /// <summary>The object's searches with their properties (flxFilter_Searches).</summary>
+        public SearchSettingsCollection SearchSettings() => SearchSettingsCollection.Load(settingsDataManager, ObjectName);
+
+        /// <summary>The object's names, keys, rights and properties, as the UI reads them.</summary>
+        public ObjBasicConfig getObjBasicConfig()
         {
-            DataManager dm = confToken.GetDataManager(confToken.ConnStringId);
+            var config = new ObjBasicConfig
+            {
+                ObjectName = ObjectName,
+                Description = Description,
+                ParentName = ParentName,
+                IconClass = IconClass,
+                ImagePath = ImagePath,
+                KeyFields = KeyFields.Cast<string>().ToArray(),
+                CanInsert = CanInsert,
+                CanUpdate = CanUpdate,
+                CanDelete = CanDelete,
+                CanView = CanView
+            };
+            foreach (ObjectProperty property in Properties.Values)
+            {
+                config.Properties.Add(new BaseCollection { { "Name", property.Name }, { "Label", property.Label }, { "DataType", property.DataType } });
+            }
+            return config;
+        }
+
+        public ObjectSettings(string objectName, ConfToken confToken) : this(objectName, confToken.GetDataManager(confToken.ConnStringId), confToken.UserSecurity) { }
+
+        /// <summary>The object's settings read through dm, with the user's rights; without a user, as the system sees them (every right).</summary>
+        internal ObjectSettings(string objectName, DataManager dm, UserSecurity user)
+        {
+            settingsDataManager = dm;
             var name = new BaseCollection { { "@ObjectName", objectName } };
-            DataTable obj = dm.DataTable("select ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild, IconClass, Description, BeforeInsert, AfterInsert, BeforeUpdate, AfterUpdate, BeforeDelete, AfterDelete, "
-                + "InsertProcessName, UpdateProcessName, DeleteProcessName, InsertType, UpdateType from sysObject where ObjectName = @ObjectName", name)
+            DataTable obj = dm.DataTable("select * from sysObject where ObjectName = @ObjectName", name)
                 ?? throw dm.LastException;
             if (obj.Rows.Count == 0)
             {
@@ -102,7 +161,10 @@ namespace OBRIVIA.Objects.Settings
             IsCollection = (bool)row["IsCollection"];
             DefaultChild = row["DefaultChild"] as string;
             IconClass = row["IconClass"] as string;
+            LoadProcessName = row["LoadProcessName"] as string;
             Description = row["Description"] as string;
+            Offline = (bool)row["Offline"];
+            Schema = row["SchemaName"] as string;
             BeforeInsert = row["BeforeInsert"] as string;
             AfterInsert = row["AfterInsert"] as string;
             BeforeUpdate = row["BeforeUpdate"] as string;
@@ -114,31 +176,62 @@ namespace OBRIVIA.Objects.Settings
             DeleteProcessName = row["DeleteProcessName"] as string;
             InsertType = (eUpdateType)Convert.ToInt32(row["InsertType"]);
             UpdateType = (eUpdateType)Convert.ToInt32(row["UpdateType"]);
+            WebAPICanInsert = (bool)row["WebAPICanInsert"];
+            WebAPICanView = (bool)row["WebAPICanView"];
+            WebAPICanEdit = (bool)row["WebAPICanEdit"];
+            WebAPICanDelete = (bool)row["WebAPICanDelete"];
+            WebAPICanViewCollection = (bool)row["WebAPICanViewCollection"];
 
-            foreach (DataRow property in dm.DataTable("select PropertyName, DataType, SQLSentence, SQLValueField, RootPathType, RootPath from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
+            foreach (DataRow property in dm.DataTable("select * from sysObjectProperty where ObjectName = @ObjectName order by PropertyOrder", name).Rows)
             {
-                Properties.Add((string)property["PropertyName"], new ObjectProperty((string)property["PropertyName"])
+                Properties.Add((string)property["PropertyName"], ObjectProperty.FromRow<ObjectProperty>(property));
+            }
+            foreach (DataRow dependency in dm.DataTable("select * from sysObjectPropertyDependency where ObjectName = @ObjectName", name).Rows)
+            {
+                var depending = new ObjectDependantProperty();
+                ObjectProperty.Fill(depending, dependency);
+                if (Properties.TryGetValue(depending.PropertyName, out ObjectProperty property))
                 {
-                    DataType = (string)property["DataType"],
-                    SQLSentence = property["SQLSentence"] as string,
-                    SQLValueField = property["SQLValueField"] as string,
-                    RootPathType = property["RootPathType"] as string,
-                    RootPath = property["RootPath"] as string
-                });
+                    property.DependingProperties.Add(depending);
+                }
             }
 
-            foreach (DataRow view in dm.DataTable("select ViewName, SQLSentence, ConnStringId, PrimaryKeys from sysObjectDataView where ObjectName = @ObjectName", name).Rows)
+            foreach (DataRow relation in dm.DataTable("select RelationName, RelatedObject, Description, ParentFields, ChildFields from sysObjectRelation where ObjectName = @ObjectName order by MenuOrder", name).Rows)
             {
-                DataViews.Add((string)view["ViewName"], new ObjectDataViewSettings { ViewName = (string)view["ViewName"], SQLSentence = (string)view["SQLSentence"], ConnStringId = view["ConnStringId"] as string ?? ConnStringId,
-                    PrimaryKeys = (view["PrimaryKeys"] as string ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries) });
+                string[] parentFields = ((string)relation["ParentFields"]).Replace(" ", "").Split(','), childFields = ((string)relation["ChildFields"]).Replace(" ", "").Split(',');
+                RelatedObjects[(string)relation["RelatedObject"]] = new ObjectRelationSettings
+                {
+                    RelationName = (string)relation["RelationName"],
+                    ObjectName = (string)relation["RelatedObject"],
+                    Description = relation["Description"] as string,
+                    Relation = string.Join("|", parentFields.Select((field, i) => field + "=" + childFields[i]))
+                };
+            }
+
+            foreach (DataRow process in dm.DataTable("select ProcessName from sysObjectProcess where ObjectName = @ObjectName order by MenuOrder", name).Rows)
+            {
+                ProcessCollection.Add((string)process["ProcessName"], new ObjectProcess { ProcessName = (string)process["ProcessName"], ObjectName = ObjectName });
+            }
+
+            foreach (DataRow view in dm.DataTable("select ViewName, SQLSentence, ConnStringId, IsDefault, WebApiCanView, PrimaryKeys from sysObjectDataView where ObjectName = @ObjectName", name).Rows)
+            {
+                DataViews.Add((string)view["ViewName"], new ObjectDataViewSettings
+                {
+                    Name = (string)view["ViewName"],
+                    SQLSentence = (string)view["SQLSentence"],
+                    ConnStringId = view["ConnStringId"] as string ?? ConnStringId,
+                    IsDefault = (bool)view["IsDefault"],
+                    WebApiCanView = (bool)view["WebApiCanView"],
+                    PrimaryKeys = (view["PrimaryKeys"] as string ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries)
+                });
             }
 
             ParentName = dm.GetValue("select ObjectName from sysObject where DefaultChild = @ObjectName", name) as string ?? ObjectName;
             ImagePath = dm.GetValue("select ImagePath from sysObject where ObjectName = @ObjectName", name) as string;
 
-            name.Add("@RoleId", confToken.UserSecurity.RoleId);
+            name.Add("@RoleId", user?.RoleId ?? 0);
             DataTable rights = dm.DataTable("select CanInsert, CanUpdate, CanDelete from sysObjectRight where ObjectName = @ObjectName and RoleId = @RoleId", name);
-            bool admin = confToken.UserSecurity.IsAdministrator, granted = rights.Rows.Count > 0;
+            bool admin = user == null || user.IsAdministrator, granted = rights.Rows.Count > 0;
             CanInsert = admin || granted && (bool)rights.Rows[0]["CanInsert"];
             CanUpdate = admin || granted && (bool)rights.Rows[0]["CanUpdate"];
             CanDelete = admin || granted && (bool)rights.Rows[0]["CanDelete"];
@@ -151,18 +244,72 @@ namespace OBRIVIA.Objects.Settings
     public class ObjectProperty
     {
         public string Name { get; set; }
+        public string ObjectName { get; set; }
         public string DataType { get; set; } = "string";
-        /// <summary>The SQL that gives the property's values to choose from (a drop-down's items), or null.</summary>
-        public string SQLSentence { get; set; }
-        public string _SQlSentence => SQLSentence;
-        /// <summary>The column of SQLSentence's rows that holds the value.</summary>
-        public string SQLValueField { get; set; }
         public bool DetachedFromDB { get; set; }
-        /// <summary>The value a parameter takes when none is given.</summary>
+        public string Label { get; set; }
+        public string PlaceHolder { get; set; }
+        public string IsRequiredMessage { get; set; }
         public string DefaultValue { get; set; }
         /// <summary>Where a file property's files are: "document", "file-shared" (under RootPath), "absolute", else the application's folder.</summary>
         public string RootPathType { get; set; }
         public string RootPath { get; set; }
+        public string ControlType { get; set; }
+        public string CssClass { get; set; }
+        public bool IsRequired { get; set; }
+        public bool Locked { get; set; }
+        public bool Hide { get; set; }
+        public bool ClientReadOnly { get; set; }
+        public bool CanView { get; set; } = true;
+        public bool CanEdit { get; set; } = true;
+        public bool CauseRefresh { get; set; }
+        /// <summary>Whether the property has a row of sysObjectProperty (not only a column of the table).</summary>
+        public bool HasDefinition { get; set; }
+        public int PositionX { get; set; }
+        public int PositionY { get; set; }
+        public int Height { get; set; } = 1;
+        /// <summary>The SQL that gives the property's values to choose from (a drop-down's items), as configured.</summary>
+        public string _SQlSentence { get; set; }
+        public string _SQLEditSentence { get; set; }
+        /// <summary>The list's SQL as the browser gets it: encrypted.</summary>
+        public string SQLSentence { get; set; }
+        /// <summary>The column of the list's rows that holds the value.</summary>
+        public string SQLValueField { get; set; }
+        /// <summary>The column of the list's rows that the user sees, and the template an item is shown with.</summary>
+        public string SQLDisplayField { get; set; }
+        public string Template { get; set; }
+        /// <summary>Whether the Web API's definition leaves the property out.</summary>
+        public bool WebApiHidden { get; set; }
+        /// <summary>The property's description in the Web API's definition.</summary>
+        public string DescriptionInApi { get; set; }
+        /// <summary>Whether the Web API's definition lists the values of the property's list.</summary>
+        public bool ShowValuesInApi { get; set; }
+        public string SQLValidator { get; set; }
+        public string ConnStringId { get; set; }
+        public int DropDownRows { get; set; }
+        public List<BaseCollection> DropDownValues { get; set; }
+        public string OnChangeProcessName { get; set; }
+        public string WebComponent { get; set; }
+        public string Separator { get; set; }
+        public string ObjNameLink { get; set; }
+        public string SecurityObject { get; set; }
+        public string AllowNewObject { get; set; }
+        public string ComboAllowSave_Object { get; set; }
+        public bool CanView_ComboObject { get; set; } = true;
+        public bool CanEdit_ComboObject { get; set; } = true;
+        public bool CanInsert_ComboObject { get; set; } = true;
+        public bool ComboAllowSave_CanInsert { get; set; } = true;
+        /// <summary>The extensions a file or image property takes: a name of OBRIVIA_Configurations.</summary>
+        public string ExtensionId { get; set; }
+        public string RootPath { get; set; }
+        public string RootPathType { get; set; }
+        /// <summary>Whether a change to the property re-evaluates the dependencies of the properties it changes.</summary>
+        public bool CascadeDependencies { get; set; }
+        /// <summary>The properties whose state depends on this one's value (ObjectDependantProperty).</summary>
+        public ArrayList DependingProperties { get; set; } = new ArrayList();
+
+        /// <summary>Whether the property holds a value of the row: one that is a column of its table.</summary>
+        public bool IsValuableType() => !DetachedFromDB;
 
         public ObjectProperty() { }
 
@@ -170,12 +317,87 @@ namespace OBRIVIA.Objects.Settings
         {
             Name = name;
         }
+
+        /// <summary>Sets each property of target that the row holds a column of, by name.</summary>
+        internal static void Fill(object target, DataRow row)
+        {
+            foreach (DataColumn column in row.Table.Columns)
+            {
+                PropertyInfo property = target.GetType().GetProperty(column.ColumnName, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
+                if (property != null && property.CanWrite && row[column] != DBNull.Value)
+                {
+                    property.SetValue(target, Convert.ChangeType(row[column], property.PropertyType, CultureInfo.InvariantCulture));
+                }
+            }
+        }
+
+        /// <summary>The property of that row of sysObjectProperty: its list's SQL (SQLSentence, SQLEditSentence) in _SQlSentence and _SQLEditSentence, and encrypted for the browser in SQLSentence; its validator encrypted.</summary>
+        internal static T FromRow<T>(DataRow row) where T : ObjectProperty, new()
+        {
+            var property = new T { HasDefinition = true };
+            Fill(property, row);
+            property.Name = (string)row["PropertyName"];
+            property._SQLEditSentence = row.Table.Columns.Contains("SQLEditSentence") ? Util.ObjectToStr(row["SQLEditSentence"]) : null;
+            if (!Util.IsBlank(property.SQLSentence))
+            {
+                property._SQlSentence = property.SQLSentence;
+                property.SQLSentence = new Encryption().Encrypt(property._SQlSentence);
+            }
+            if (!Util.IsBlank(property.SQLValidator))
+            {
+                property.SQLValidator = new Encryption().Encrypt(property.SQLValidator);
+            }
+            return property;
+        }
+
+        /// <summary>Loads the list's rows (its SQL on its connection, the user's variables parsed).</summary>
+        public void LoadListvalues(ConfToken confToken)
+        {
+            if (Util.IsBlank(SQLSentence) || Util.IsBlank(ConnStringId))
+            {
+                return;
+            }
+            DataManager dm = confToken.GetDataManager(ConnStringId);
+            DataTable rows = dm.DataTable(confToken.UserSecurity.ParseDefaultVars(new Encryption().DeCrypt(SQLSentence))) ?? throw dm.LastException;
+            DropDownValues = rows.DataTableToList(confToken);
+        }
+
+        /// <summary>Takes the settings of another definition (a custom property) for this one.</summary>
+        public void SetNewvalues(ObjectProperty custom)
+        {
+            MergeValues(this, custom);
+        }
+
+        /// <summary>Copies every setting of source.</summary>
+        public void CloneFrom(ObjectProperty source)
+        {
+            foreach (PropertyInfo property in typeof(ObjectProperty).GetProperties())
+            {
+                property.SetValue(this, property.GetValue(source));
+            }
+        }
+
+        /// <summary>This takes baseProperty's settings, then each setting that custom gives (not empty), its name aside.</summary>
+        public void MergeValues(ObjectProperty baseProperty, ObjectProperty custom)
+        {
+            var blank = new ObjectProperty();
+            foreach (PropertyInfo property in typeof(ObjectProperty).GetProperties())
+            {
+                object value = property.GetValue(custom);
+                bool given = property.Name != "Name" && !Equals(value, property.GetValue(blank)) && !(value is ArrayList list && list.Count == 0);
+                property.SetValue(this, given ? value : property.GetValue(baseProperty));
+            }
+        }
     }
 
     [Serializable]
     public class ObjectPropertyCollection : Dictionary<string, ObjectProperty>
     {
         public ObjectPropertyCollection() : base(StringComparer.OrdinalIgnoreCase) { }
+
+        public bool Contains(string name) => ContainsKey(name);
+
+        public void Add(ObjectProperty property) => Add(property.Name, property);
 
         protected ObjectPropertyCollection(System.Runtime.Serialization.SerializationInfo info, System.Runtime.Serialization.StreamingContext context) : base(info, context) { }
     }
@@ -221,6 +443,9 @@ namespace OBRIVIA.Objects.Settings
         }
 
         public ObjectSettings Objects(string objectName) => this[objectName];
+
+        /// <summary>Forgets the object's settings: they are read again on next use.</summary>
+        public void Reload(string objectName, ObjectSettings.eReloadType reloadType = ObjectSettings.eReloadType.All) => Reload(null, objectName);
 
         /// <summary>Forgets the object's settings (of the area named, e.g. its QuickSettings), so they are read again on next use.</summary>
         public void Reload(string area, string objectName)
