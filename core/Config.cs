@@ -30,6 +30,8 @@ namespace OBRIVIA
         public const string ReceivedData = "ReceivedData";
         public const string ResultData = "Result";
         public const string JSDefaultScript = "JSDefaultScript";
+        /// <summary>The date format that SQL Server reads the same in every language.</summary>
+        public const string MagicDataFormat = "yyyyMMdd HH:mm:ss";
 
         private static readonly Dictionary<string, ConnectionStringSettings> connectionStrings = new Dictionary<string, ConnectionStringSettings>(StringComparer.OrdinalIgnoreCase);
         private static readonly DataTable providers;

@@ -6,9 +6,7 @@
 -- SQL Server's full-text CONTAINS(column, 'text'), with which Offline finds an app: the text in the column, without case.
 create or replace function contains(col text, word text) returns boolean language sql as $$ select position(lower(word) in lower(coalesce(col, ''))) > 0 $$;
 
--- Where a file property's files are (ObjectProperty.RootPathType, RootPath); a data view's key columns (comma-separated).
-alter table sysObjectProperty add column if not exists RootPathType text;
-alter table sysObjectProperty add column if not exists RootPath text;
+-- A data view's key columns (comma-separated).
 alter table sysObjectDataView add column if not exists PrimaryKeys text;
 
 drop table if exists oflAppConfiguration, oflAppVariable, oflAppCategory, oflAppText, oflAppScript, sysApplication, ofapp_oflAppData, ofapp_oflSync,

@@ -54,7 +54,7 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>The rows of the collection's view (its table when it has no view of that name) that addWhere also selects, ordered by orderBy: page (from 0) of pageSize rows, in a data set of their own.</summary>
-        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy = null, object value = null, object options = null)
+        public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere, string orderBy = null, object value = null)
         {
             DataTable table = EntityObject.Select(this, Util.IsBlank(Where) ? addWhere : Util.IsBlank(addWhere) ? Where : "(" + Where + ") and (" + addWhere + ")", orderBy, ViewSettings(viewName).ViewSource(viewName));
             DataTable rows = table.Clone();
@@ -68,17 +68,6 @@ namespace OBRIVIA.Objects
 
         /// <summary>A page (from 0) of pageSize of the collection's rows that filter also selects, ordered by orderBy. The list values' descriptions that withDescrips asks for are not added yet.</summary>
         public DataTable GetPageData(int page, int pageSize, string filter, bool withDescrips, string orderBy = null) => GetDataView(null, page, pageSize, filter, orderBy);
-
-        /// <summary>A page (from 0) of pageSize of the collection's rows ordered by orderBy, descending or not; the rows are always read afresh.</summary>
-        public DataTable GetPageData(int page, int pageSize, bool withDescrips, string orderBy, bool descending, bool cached)
-            => GetDataView(null, page, pageSize, null, Util.IsBlank(orderBy) ? null : orderBy + (descending ? " desc" : ""));
-
-        /// <summary>The columns of the view of that name (of the table when there is no such view), with their types; null when it has none.</summary>
-        public List<DataViewFieldSchema> GetDataViewSchema(string viewName)
-        {
-            DataTable columns = DataManager.DataTable("select * from " + ViewSettings(viewName).ViewSource(viewName) + " where 1 = 0") ?? throw DataManager.LastException;
-            return columns.Columns.Count == 0 ? null : columns.Columns.Cast<DataColumn>().Select(c => new DataViewFieldSchema { FieldName = c.ColumnName, FieldType = c.DataType.Name }).ToList();
-        }
 
         /// <summary>The connection the collection's rows are read on.</summary>
         public UserConnection UserConnectionString => DataManager.Connection;

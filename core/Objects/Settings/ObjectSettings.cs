@@ -17,7 +17,7 @@ namespace OBRIVIA.Objects.Settings
 {
     /// <summary>An object's row of sysObject, its properties and the rights of the token's user on it.</summary>
     [Serializable]
-    public class ObjectSettings : IObjectSettings
+    public partial class ObjectSettings : IObjectSettings
     {
         public enum eUpdateType { Standard, ERPStoredProcedure }
         /// <summary>What a reload of an object's settings refreshes: in this core, the whole object each time.</summary>
@@ -80,23 +80,6 @@ namespace OBRIVIA.Objects.Settings
         public ObjectPropertyCollection Keys { get; } = new ObjectPropertyCollection();
         /// <summary>The (first) key field, which identifies a row.</summary>
         public string UniqueIdentifier => (string)KeyFields[0];
-        /// <summary>The key fields and then the other defined properties.</summary>
-        public ObjectPropertyCollection PropertiesWithDefinitionAndKeys
-        {
-            get
-            {
-                var all = new ObjectPropertyCollection();
-                foreach (ObjectProperty property in Keys.Values)
-                {
-                    all[property.Name] = Properties.TryGetValue(property.Name, out var defined) ? defined : property;
-                }
-                foreach (ObjectProperty property in Properties.Values)
-                {
-                    all[property.Name] = property;
-                }
-                return all;
-            }
-        }
         /// <summary>The object's data views by name (sysObjectDataView).</summary>
         public ObjectDataViewCollection DataViews { get; } = new ObjectDataViewCollection();
 
@@ -186,6 +169,7 @@ namespace OBRIVIA.Objects.Settings
             {
                 Properties.Add((string)property["PropertyName"], ObjectProperty.FromRow<ObjectProperty>(property));
             }
+            CompleteKeys();
             foreach (DataRow dependency in dm.DataTable("select * from sysObjectPropertyDependency where ObjectName = @ObjectName", name).Rows)
             {
                 var depending = new ObjectDependantProperty();
@@ -251,9 +235,6 @@ namespace OBRIVIA.Objects.Settings
         public string PlaceHolder { get; set; }
         public string IsRequiredMessage { get; set; }
         public string DefaultValue { get; set; }
-        /// <summary>Where a file property's files are: "document", "file-shared" (under RootPath), "absolute", else the application's folder.</summary>
-        public string RootPathType { get; set; }
-        public string RootPath { get; set; }
         public string ControlType { get; set; }
         public string CssClass { get; set; }
         public bool IsRequired { get; set; }
@@ -293,6 +274,12 @@ namespace OBRIVIA.Objects.Settings
         public string Separator { get; set; }
         public string ObjNameLink { get; set; }
         public string SecurityObject { get; set; }
+        /// <summary>Whether a row the REST calls insert keeps the property's default value when none is given.</summary>
+        public bool PersistDefaultValue { get; set; }
+        /// <summary>A key field's table and type, and its column.</summary>
+        public string TableName { get; set; }
+        public Type FieldType { get; set; }
+        public string FieldName { get => Name; set => Name = value; }
         public string AllowNewObject { get; set; }
         public string ComboAllowSave_Object { get; set; }
         public bool CanView_ComboObject { get; set; } = true;
