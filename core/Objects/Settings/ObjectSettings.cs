@@ -197,7 +197,7 @@ namespace OBRIVIA.Objects.Settings
                 ProcessCollection.Add((string)process["ProcessName"], new ObjectProcess { ProcessName = (string)process["ProcessName"], ObjectName = ObjectName });
             }
 
-            foreach (DataRow view in dm.DataTable("select ViewName, SQLSentence, ConnStringId, IsDefault, WebApiCanView from sysObjectDataView where ObjectName = @ObjectName", name).Rows)
+            foreach (DataRow view in dm.DataTable("select ViewName, SQLSentence, ConnStringId, IsDefault, WebApiCanView, PrimaryKeys from sysObjectDataView where ObjectName = @ObjectName", name).Rows)
             {
                 DataViews.Add((string)view["ViewName"], new ObjectDataViewSettings
                 {
@@ -205,7 +205,8 @@ namespace OBRIVIA.Objects.Settings
                     SQLSentence = (string)view["SQLSentence"],
                     ConnStringId = view["ConnStringId"] as string ?? ConnStringId,
                     IsDefault = (bool)view["IsDefault"],
-                    WebApiCanView = (bool)view["WebApiCanView"]
+                    WebApiCanView = (bool)view["WebApiCanView"],
+                    PrimaryKeys = (view["PrimaryKeys"] as string ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries)
                 });
             }
 
