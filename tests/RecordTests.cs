@@ -1,6 +1,7 @@
 using System.Collections.Generic;
 using System.Linq;
 using Microsoft.VisualStudio.TestTools.UnitTesting;
+using Newtonsoft.Json.Linq;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Filtering;
 using OBRIVIA.Interfaces.SignalR.Events;
@@ -241,6 +242,71 @@ namespace OBRIVIA.Tests
 
             CollectionAssert.AreEquivalent(new[] { "Small ones", "Not mine", "Everyone's" }, names);
             CollectionAssert.AreEquivalent(new[] { "Not mine", "Everyone's" }, List.LoadUserSavedSearches("sysTestItems").Values.Select(search => search.Name).ToArray());
+        }
+        [TestMethod]
+        public void RestCallsGiveTheSchemaAndInsertReadUpdateRunAndDeleteARow()
+        {
+            ServiceProvider.Provider.AddService(typeof(ICurrent), new AddonMarketTests.CrmCurrent());
+            Session.LogIn("admin");
+
+            var schema = WA_Entity.GetEntitySchema("sysTestPies");
+            var inserted = WA_Entity.InsertEntity("sysTestPie", JObject.Parse("{\"Name\": \"flan\", \"Quantity\": 5}"));
+            string id = inserted.Properties["ItemId"].Value.ToString();
+            var updated = WA_Entity.UpdateEntity("sysTestPie", JObject.Parse("{\"Quantity\": 6}"), id);
+            var run = WA_Entity.ExecProcess("sysTestPieDouble", new JObject(), "sysTestPie", id);
+            var read = WA_Entity.GetEntity("sysTestPie", id);
+            WA_Entity.DeleteEntity("sysTestPie", id);
+
+            CollectionAssert.AreEqual(new[] { "ItemId", "Name", "Quantity" }, schema.Properties.Keys.ToArray());
+            Assert.AreEqual("Pie", schema.Properties["Name"].Label);
+            Assert.AreEqual(6, updated.Properties["Quantity"].Value);
+            Assert.IsTrue(run.Success, run.LastException?.Message);
+            Assert.AreEqual(12, read.Properties["Quantity"].Value);
+            Assert.AreEqual("How many", read.Properties["Quantity"].Label);
+            Assert.IsTrue(new EntityObject("sysTestItem", "ItemId = " + id, Session.LogIn("admin")).IsNew);
+        }
+
+        [TestMethod]
+        public void RestInsertRefusesARowWithoutItsRequiredFieldsAndAnObjectItMayNotInsert()
+        {
+            ServiceProvider.Provider.AddService(typeof(ICurrent), new AddonMarketTests.CrmCurrent());
+            Session.LogIn("admin");
+
+            var missing = Assert.ThrowsException<System.MissingFieldException>(() => WA_Entity.InsertEntity("sysTestPie", JObject.Parse("{\"Quantity\": 5}")));
+            Assert.ThrowsException<System.UnauthorizedAccessException>(() => WA_Entity.InsertEntity("sysTestItem", JObject.Parse("{\"Name\": \"x\"}")));
+
+            StringAssert.Contains(missing.Message, "Name");
+        }
+        [TestMethod]
+        public void SearchGridAndRecordNavigationGiveTheFilteredRowsAndTheirIds()
+        {
+            Session.LogIn("admin");
+            var order = new List<PropertyOrder> { new PropertyOrder { PropertyName = "Name", Asc = false } };
+
+            var search = List.GetSearch("sysTestItems", "", "testList", "", 0, order, "sysTestItem.ItemId < -1", "", "testSearch", new[] { new filterHelper { PropertyName = "Quantity", Value = "2|3" } });
+            var ids = List.GetBagPage("sysTestItem", "sysTestItem.ItemId < -1", "sysTestItem.Quantity > 2");
+
+            Assert.AreEqual("IsErpSearch", search.Template.TemplateType);
+            CollectionAssert.AreEqual(new[] { "pie b", "pie a" }, search.Template.TableData.Select(row => (string)row["Name"]).ToArray());
+            CollectionAssert.AreEquivalent(new object[] { -3, -4 }, ids);
+        }
+        [TestMethod]
+        public void PageDesignerSavesALayoutAndPagesGiveHelpAndExternalApis()
+        {
+            Session.LogIn("admin");
+
+            string saved = UI.Page.SavePageConfig("testDesigned", "L2", "#name#", new[] { new UI.Page.ConfigModuleHelper { ModuleName = "testDesignA", LayoutPositionId = "P1", Order = 1 } });
+            var page = UI.Page.GetModuleManagerModules("testDesigned");
+            var help = UI.Page.GetHelpById("testHelp", "en");
+            var api = UI.Page.GetExternalAuth("testApi");
+
+            Assert.AreEqual("testDesigned", saved);
+            Assert.AreEqual("L2", page.LayoutName);
+            CollectionAssert.AreEqual(new[] { "testDesignA" }, page.Modules.Keys.ToArray());
+            Assert.IsFalse(page.Modules["testDesignA"].ShowWhenNew);
+            Assert.AreEqual("Help", help.Title);
+            Assert.AreEqual("http://127.0.0.1:18099/api", api.Url);
+            Assert.AreEqual("token-1", api.AccessToken);
         }
     }
 }
