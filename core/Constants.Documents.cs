@@ -8,15 +8,16 @@ namespace OBRIVIA
     /// </summary>
     public static partial class Constants
     {
-        // The storage modes and the document types and actions (DocumentType, DocAction).
+        // The storage modes and the document types and actions (DocumentType, DocAction); 003's Offline stores a synced
+        // document with DocumentType "I" and DocAction "True".
         public const string oOBRIVIA = "obrivia";
         public const string sFileSystem = "FileSystem";
-        public const string sBase64 = "Base64";
+        public const string sBase64 = "I";
         public const string sCloud = "Cloud";
         public const string sCloudDropbox = "CloudDropbox";
         public const string sCloudDrive = "CloudDrive";
         public const string sCloudOneDrive = "CloudOneDrive";
-        public const string sDisk = "Disk";
+        public const string sDisk = "True";
         public const string sDropBox = "DropBox";
         public const string sDropBoxCategory = "DropBox";
 

@@ -44,9 +44,9 @@ create table sysDocObjectConfig (
     DefaultCategoryId text,
     CategoryFilter text,
     ExtensionId text references sysDocExtension,
-    -- which document types (FileSystem, Base64, Cloud...) each action (Disk, DropBox) may store
-    FileSystemDisk boolean not null default true,
-    Base64Disk boolean not null default true,
+    -- which document types (FileSystem, I: base64, Cloud...) each action (True: on disk, DropBox) may store
+    FileSystemTrue boolean not null default true,
+    ITrue boolean not null default true,
     CloudDropBox boolean not null default false,
     DropboxFolderCreate boolean not null default false, DropboxFolderLink boolean not null default false,
     DropboxFileCreate boolean not null default false, DropboxFileLink boolean not null default false,

@@ -33,7 +33,7 @@ namespace OBRIVIA.Tests
 
         private static DocumentManager.DocumentResult Upload(string objectId, string name, string text, bool partial = false, string categoryId = "")
         {
-            return DocumentManager.SetDocument("crm_Oportunidad", objectId, name, "Base64", Convert.ToBase64String(Encoding.UTF8.GetBytes(text)), null, null, null, "Disk", partial,
+            return DocumentManager.SetDocument("crm_Oportunidad", objectId, name, "I", Convert.ToBase64String(Encoding.UTF8.GetBytes(text)), null, null, null, "True", partial,
                 false, GlobalVars.ConfToken, categoryId);
         }
 
