@@ -143,7 +143,8 @@ insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
 -- SysProcess.4. A user's own variables (UserSecurity.DefaultVars, beside the user's columns): an ERP login's
 -- USER_ERP, USER_REF and USER_SUBREF. The ERP's users (their tables' prefix: blank or 001, the user's own ERP
 -- database), the statements a session on the ERP's database runs for a project's reference and subreference
--- (L1 gives them and records the session, L2 ends it), the procedures' texts to edit (Procedure_Protect) and the
+-- (L1 gives them and records the session, L2 ends it), the procedures' texts to edit (Procedure_Protect, with the
+-- process linked to each: its name and type) and the
 -- database's scripts: the procedures that configured processes run, and every procedure of the database.
 drop table if exists sysUserVar, sysERPUser, sysERPLoginContext, sysERPSession, Procedure_Protect;
 drop view if exists sysScriptLinkedConfig, sysScriptStoredProcess;
@@ -177,7 +178,9 @@ create table sysERPSession (
 create table Procedure_Protect (
     YourName text primary key,
     onConnection text not null default 'DataConnectionString',
-    linkedConfig text
+    linkedConfig text,
+    ProcessName text,
+    ProcessType int
 );
 
 create or replace function L1(OBRIVIA_Prj text, PRY_REF text, PRY_SUBREF text)
@@ -250,7 +253,7 @@ create table _xSys_ImgImages (
     Area text primary key,
     ObjectName text,
     Priority smallint not null default 1,
-    "default" boolean not null default false
+    "default" int not null default 0
 );
 create table IMP_PROCESS_PARAMS (
     ParamId text primary key,
@@ -325,3 +328,30 @@ insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
 
 -- A process written in C# (ProcessType 6) keeps its source, which InsertOrUpdateProcess compiles into ~/bin.
 alter table sysProcess add column if not exists SourceCode text;
+
+-- A record's document as SysProcess.RemoveDocument reads it (IdDocument, ObjectName and the record's id as IdImage),
+-- 003's skins (ObjectProcesses.Skin: a layout's name and style sheet) and StructuresObjects' installs.
+drop view if exists sysDocumentLink;
+create view sysDocumentLink as select DocGuid as IdDocument, ObjectName, ObjectId as IdImage from sysDocReference;
+drop table if exists sysSkin;
+create table sysSkin (
+    SkinId serial primary key,
+    Name text not null,
+    Css text
+);
+delete from sysObject where ObjectName in ('sysDocumentLink', 'sysSkin');
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, ConnStringId) values
+    ('sysDocumentLink', 'sysDocumentLink', 'IdDocument', null, 'DataConnectionString'),
+    ('sysSkin', 'sysSkin', 'SkinId', 'SkinId', 'ConfConnectionString');
+delete from sysObjectRight where ObjectName = 'sysSkin';
+insert into sysObjectRight (ObjectName, RoleId, CanInsert, CanUpdate, CanDelete) values ('sysSkin', 2, true, false, false);
+
+delete from sysProcess where ProcessName in ('sysInsertSkin', 'sysAddStrucutresRelations', 'sysCreateObject');
+insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
+    ('sysInsertSkin', 'OBRIVIA.Processes', 'OBRIVIA.ObjectProcesses.Skin', 'InsertSkin'),
+    ('sysAddStrucutresRelations', 'OBRIVIA.Processes', 'OBRIVIA.StructuresObjects', 'AddStrucutresRelations'),
+    ('sysCreateObject', 'OBRIVIA.Processes', 'OBRIVIA.StructuresObjects', 'CreateObject');
+
+-- SysProcess.2: an OAuth callback's token stored for a webhook (its names are hidden strings).
+delete from sysProcess where ProcessName = 'sysSaveObriviaAuth';
+insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values ('sysSaveObriviaAuth', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'SaveObriviaAuth');

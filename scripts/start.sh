@@ -9,6 +9,6 @@ set -e
 cd "$(dirname "$0")/.."
 
 bash scripts/setup.sh
-mono bin/Services/OBRIVIA.Services.exe http://127.0.0.1:5081/ 2525 /tmp/obrivia-mail http://127.0.0.1:5083/ http://127.0.0.1:5091/ http://127.0.0.1:5092/ http://127.0.0.1:5093/ http://127.0.0.1:5094/ &
+mono bin/Services/OBRIVIA.Services.exe http://127.0.0.1:5081/ 2525 /tmp/obrivia-mail http://127.0.0.1:5083/ http://127.0.0.1:5091/ http://127.0.0.1:5092/ http://127.0.0.1:5093/ http://127.0.0.1:5094/ http://127.0.0.1:5095/ &
 trap 'kill $!' EXIT
 mono bin/WebHost/OBRIVIA.WebHost.exe Web "${PORT:-8080}"

@@ -336,3 +336,17 @@ insert into oflPushMessage (messageId, copyNumber, UserName, deviceToken, Platfo
     (1, 2, 'admin', 'device-b', 'ios', 'Visit', 'New visit', 'openVisit(1)', true),
     (2, 1, 'user', '', 'android', 'Order', 'New order', '', false);
 insert into PWA_OFFLINE_OBJECT values ('ofltest', 'oflAppConfiguration', true, true);
+-- SysProcess.3 and .4 (tests/SysProcess3Tests.cs, SysProcess4Tests.cs): an object's gallery of three images, the ERP
+-- variables of both users (admin: reference R1/S1, whose tables are in ERP2; user: none), R1/S1's session statements,
+-- a procedure to edit and the stored process it is linked to, and the texts to translate.
+insert into _xSys_ImgImages (IdObject, IdImage, Area, ObjectName, Priority, "default") values
+    ('sp3Obj', '7', 'sp3A1', 'sp3Obj', 1, 1), ('sp3Obj', '7', 'sp3A2', 'sp3Obj', 2, 0), ('sp3Obj', '7', 'sp3A3', 'sp3Obj', 3, 0);
+insert into sysUserVar (UserName, VarName, VarValue) values
+    ('admin', 'USER_ERP', 'false'), ('admin', 'USER_REF', 'R1'), ('admin', 'USER_SUBREF', 'S1'), ('user', 'USER_ERP', 'false'), ('user', 'USER_REF', null), ('user', 'USER_SUBREF', null);
+insert into sysERPUser (Reference, TablePrefix) values ('R1', 'ERP2');
+insert into sysERPLoginContext (Project, Reference, SubReference, Step, PreSQLContext, SQLContext, PostSQLContext) values
+    ('CRM', 'R1', 'S1', 1, null, 'set search_path to public', null), ('CRM', 'R1', 'S1', 2, null, 'set datestyle to ISO', null),
+    ('CRM', 'PORTAL', 'PORTAL', 1, 'set timezone to UTC', 'set search_path to public', 'reset timezone');
+insert into Procedure_Protect (YourName, onConnection, linkedConfig, ProcessName, ProcessType) values ('sp4_old', 'DataConnectionString', 'sp4Proc', 'sp4Proc', 1);
+insert into sysProcess (ProcessName, ProcessType, ProcedureName, ConnStringId) values ('sp4Proc', 1, 'sp4_new', 'DataConnectionString');
+insert into sysTranslation (Area, Text, Language, Translation) values ('UI_AREA', 'Save', 'en', 'Save'), ('UI_AREA', 'Close', 'en', 'Close'), ('UI_AREA', 'Close', 'fr', 'Fermer');

@@ -369,7 +369,7 @@ namespace OBRIVIA
 
             try
             {
-                string sNewMode = dm.GetValue(string.Format("SELECT 'Designer' FROM _xSys_SecUsers u LEFT JOIN _xSys_SecUsersInGroups ug ON u.IdUser = ug.IdUser WHERE u.IdUser = {0} AND ug.IdGroup = 0", Ret.ConfToken.UserSecurity.UserId), null).ToString();
+                string sNewMode = dm.GetValue(string.Format("SELECT 'Designer' FROM _xSys_SecUsers u LEFT JOIN _xSys_SecUsersInGroups ug ON u.IdUser = ug.IdUser WHERE u.IdUser = {0} AND ug.IdGroup = 0", Ret.ConfToken.UserSecurity.UserId), null)?.ToString();
                 if (Util.IsBlank(sNewMode))
                 {
                     sNewMode = "User";

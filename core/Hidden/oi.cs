@@ -253,5 +253,11 @@ namespace oa
         public static string lr() => throw Hidden(nameof(lr));
         public static string ls() => throw Hidden(nameof(ls));
         public static string lt() => throw Hidden(nameof(lt));
+        public static string IW() => throw Hidden(nameof(IW));
+        public static string IX() => throw Hidden(nameof(IX));
+        public static string IY() => throw Hidden(nameof(IY));
+        public static string Ib() => throw Hidden(nameof(Ib));
+        public static string Iw() => throw Hidden(nameof(Iw));
+        public static string Ix() => throw Hidden(nameof(Ix));
     }
 }

@@ -1,5 +1,4 @@
 using System.Collections.Generic;
-using System.Collections.Specialized;
 using System.Data;
 using System.Linq;
 using System.Net;
@@ -53,15 +52,12 @@ namespace OBRIVIA.Localization
 
         private static List<string> Translate(List<string> texts, string language, string apiKey)
         {
-            var form = new NameValueCollection { { "target", language }, { "format", "text" } };
-            foreach (string text in texts)
-            {
-                form.Add("q", text);
-            }
+            string form = "target=" + WebUtility.UrlEncode(language) + "&format=text" + string.Concat(texts.Select(text => "&q=" + WebUtility.UrlEncode(text)));
             using (var client = new WebClient { Encoding = Encoding.UTF8 })
             {
-                byte[] answer = client.UploadValues(Config.AppSettings["TranslationUrl"].Value + "?key=" + WebUtility.UrlEncode(apiKey), form);
-                return JObject.Parse(Encoding.UTF8.GetString(answer))["data"]["translations"].Select(t => WebUtility.HtmlDecode((string)t["translatedText"])).ToList();
+                client.Headers[HttpRequestHeader.ContentType] = "application/x-www-form-urlencoded";
+                string answer = client.UploadString(Config.AppSettings["TranslationUrl"].Value + "?key=" + WebUtility.UrlEncode(apiKey), form);
+                return JObject.Parse(answer)["data"]["translations"].Select(t => WebUtility.HtmlDecode((string)t["translatedText"])).ToList();
             }
         }
     }
