@@ -104,6 +104,7 @@ namespace OBRIVIA.Tests
             var second = List.GetList("sysTestItems", "", "testList", "", 1, order, null, "", null, null, "", "", 2);
 
             Assert.AreEqual("testItemsGrid", first.Template.Id);
+            Assert.AreEqual("All pies", first.Title);
             CollectionAssert.AreEqual(new[] { "pie c", "pie b" }, first.Template.TableData.Select(row => (string)row["Name"]).ToArray());
             CollectionAssert.AreEqual(new[] { "pie a" }, second.Template.TableData.Select(row => (string)row["Name"]).ToArray());
             Assert.AreEqual("sysTestItem", first.Template.TableData[0]["FLxObjectCollection"]);

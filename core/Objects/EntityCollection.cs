@@ -47,6 +47,7 @@ namespace OBRIVIA.Objects
             DataManager = dataManager ?? confToken.GetDataManager(Configuration.ConnStringId);
             Where = Utilities.SQL.SQLUtilities.WithoutKeyword(where);
             Name = Configuration.ObjectName;
+            Description = Configuration.Description;
             foreach (DataRow row in EntityObject.Select(this, Where).Rows)
             {
                 items.Add(new EntityObject(this, row));
