@@ -258,7 +258,7 @@ insert into sysModule (ModuleName, ObjectName, ObjectFilter, TimelineSettingName
 
 -- Expenses (001 GastoTest.vb, db/74_gastos.sql): an employee whose reference is a number, as the expense processes write it.
 insert into sysUser (UserName, Email, Reference, RoleId, RoleName) values ('empleado', 'empleado@localhost', '7', 2, 'Users');
-insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection, DefaultChild) values ('sysTestItems', 'sysTestItem', 'ItemId', 'ItemId', true, 'sysTestItem');
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection, DefaultChild, Description) values ('sysTestItems', 'sysTestItem', 'ItemId', 'ItemId', true, 'sysTestItem', 'All pies');
 insert into sysModule (ModuleName, ObjectName, TemplateId, Descrip, GridBarId, ToolbarId) values ('testList', 'sysTestItems', 'testItemsGrid', 'Items', 'testBar', 'testBar');
 insert into sysModule (ModuleName, TypeId, SQLSentence, ConnStringID, Descrip) values ('testListSql', 'Sql', 'select Name, Quantity from sysTestItem where ItemId < -1', 'DataConnectionString', 'Pies');
 insert into Objects_Templates (TemplateId, Active, IsDefault, ObjectName, TemplateType, Description, Header, Body, Footer, WhereSentence) values
@@ -350,3 +350,7 @@ insert into sysERPLoginContext (Project, Reference, SubReference, Step, PreSQLCo
 insert into Procedure_Protect (YourName, onConnection, linkedConfig, ProcessName, ProcessType) values ('sp4_old', 'DataConnectionString', 'sp4Proc', 'sp4Proc', 1);
 insert into sysProcess (ProcessName, ProcessType, ProcedureName, ConnStringId) values ('sp4Proc', 1, 'sp4_new', 'DataConnectionString');
 insert into sysTranslation (Area, Text, Language, Translation) values ('UI_AREA', 'Save', 'en', 'Save'), ('UI_AREA', 'Close', 'en', 'Close'), ('UI_AREA', 'Close', 'fr', 'Fermer');
+insert into sysHelpPage values ('testHelp', 'es', 'Ayuda', 'Texto'), ('testHelp', 'en', 'Help', 'Text');
+insert into sysExternalAuth values ('EXTAPI', 'testApi', 'http://127.0.0.1:18099/api', 'token-1');
+insert into sysPage (PageName, Descrip) values ('testDesigned', 'Designed');
+insert into sysPageModule (PageName, ModuleName, ModuleOrder, ShowWhenNew) values ('testDesigned', 'testDesignA', 1, false), ('testDesigned', 'testDesignB', 2, true);
