@@ -104,6 +104,7 @@ namespace OBRIVIA.Tests
             var second = List.GetList("sysTestItems", "", "testList", "", 1, order, null, "", null, null, "", "", 2);
 
             Assert.AreEqual("testItemsGrid", first.Template.Id);
+            Assert.AreEqual("All pies", first.Title);
             CollectionAssert.AreEqual(new[] { "pie c", "pie b" }, first.Template.TableData.Select(row => (string)row["Name"]).ToArray());
             CollectionAssert.AreEqual(new[] { "pie a" }, second.Template.TableData.Select(row => (string)row["Name"]).ToArray());
             Assert.AreEqual("sysTestItem", first.Template.TableData[0]["FLxObjectCollection"]);
@@ -276,6 +277,37 @@ namespace OBRIVIA.Tests
             Assert.ThrowsException<System.UnauthorizedAccessException>(() => WA_Entity.InsertEntity("sysTestItem", JObject.Parse("{\"Name\": \"x\"}")));
 
             StringAssert.Contains(missing.Message, "Name");
+        }
+        [TestMethod]
+        public void SearchGridAndRecordNavigationGiveTheFilteredRowsAndTheirIds()
+        {
+            Session.LogIn("admin");
+            var order = new List<PropertyOrder> { new PropertyOrder { PropertyName = "Name", Asc = false } };
+
+            var search = List.GetSearch("sysTestItems", "", "testList", "", 0, order, "sysTestItem.ItemId < -1", "", "testSearch", new[] { new filterHelper { PropertyName = "Quantity", Value = "2|3" } });
+            var ids = List.GetBagPage("sysTestItem", "sysTestItem.ItemId < -1", "sysTestItem.Quantity > 2");
+
+            Assert.AreEqual("IsErpSearch", search.Template.TemplateType);
+            CollectionAssert.AreEqual(new[] { "pie b", "pie a" }, search.Template.TableData.Select(row => (string)row["Name"]).ToArray());
+            CollectionAssert.AreEquivalent(new object[] { -3, -4 }, ids);
+        }
+        [TestMethod]
+        public void PageDesignerSavesALayoutAndPagesGiveHelpAndExternalApis()
+        {
+            Session.LogIn("admin");
+
+            string saved = UI.Page.SavePageConfig("testDesigned", "L2", "#name#", new[] { new UI.Page.ConfigModuleHelper { ModuleName = "testDesignA", LayoutPositionId = "P1", Order = 1 } });
+            var page = UI.Page.GetModuleManagerModules("testDesigned");
+            var help = UI.Page.GetHelpById("testHelp", "en");
+            var api = UI.Page.GetExternalAuth("testApi");
+
+            Assert.AreEqual("testDesigned", saved);
+            Assert.AreEqual("L2", page.LayoutName);
+            CollectionAssert.AreEqual(new[] { "testDesignA" }, page.Modules.Keys.ToArray());
+            Assert.IsFalse(page.Modules["testDesignA"].ShowWhenNew);
+            Assert.AreEqual("Help", help.Title);
+            Assert.AreEqual("http://127.0.0.1:18099/api", api.Url);
+            Assert.AreEqual("token-1", api.AccessToken);
         }
     }
 }

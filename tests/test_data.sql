@@ -258,7 +258,7 @@ insert into sysModule (ModuleName, ObjectName, ObjectFilter, TimelineSettingName
 
 -- Expenses (001 GastoTest.vb, db/74_gastos.sql): an employee whose reference is a number, as the expense processes write it.
 insert into sysUser (UserName, Email, Reference, RoleId, RoleName) values ('empleado', 'empleado@localhost', '7', 2, 'Users');
-insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection, DefaultChild) values ('sysTestItems', 'sysTestItem', 'ItemId', 'ItemId', true, 'sysTestItem');
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection, DefaultChild, Description) values ('sysTestItems', 'sysTestItem', 'ItemId', 'ItemId', true, 'sysTestItem', 'All pies');
 insert into sysModule (ModuleName, ObjectName, TemplateId, Descrip, GridBarId, ToolbarId) values ('testList', 'sysTestItems', 'testItemsGrid', 'Items', 'testBar', 'testBar');
 insert into sysModule (ModuleName, TypeId, SQLSentence, ConnStringID, Descrip) values ('testListSql', 'Sql', 'select Name, Quantity from sysTestItem where ItemId < -1', 'DataConnectionString', 'Pies');
 insert into Objects_Templates (TemplateId, Active, IsDefault, ObjectName, TemplateType, Description, Header, Body, Footer, WhereSentence) values
@@ -301,5 +301,59 @@ insert into sysProcess (ProcessName, ProcessType, ProcedureName, WebApiCanView) 
 insert into sysProcessParam (ProcessName, ParamName, PropertyOrder) values ('sysTestPieDouble', 'ItemId', 1);
 create or replace function systestpie_double(itemid int) returns void language sql as $$
     update sysTestItem set Quantity = Quantity * 2 where ItemId = systestpie_double.itemid $$;
+
+
+-- Offline (tests/OfflineTests.cs): the app demo.app (active; its packets go to ofltestReceived through the process
+-- ofltestAfterSync) and off.app (inactive); their resources; two syncs; queued pushes (one to no device); an offline
+-- object for the mobile schema.
+insert into oflAppConfiguration (Name, Active, eventAfterSync, FileName) values ('demo.app', true, 'ofltestAfterSync', 'download/contactos.csv'), ('off.app', false, null, null);
+insert into oflAppVariable values ('demo.app', 'Visits', 'Sales'), ('demo.app', 'Orders', 'Sales');
+insert into oflAppCategory (AppName, Name, iName, cName) values ('demo.app', 'Clients', 'users', 'blue'), (null, 'Home', 'home', 'grey');
+insert into oflAppText (AppName, Kind, Text) values ('demo.app', 'Translation', 'es'), ('demo.app', 'Reference', 'ref-1');
+insert into oflAppScript values ('demo.app', 'user={UserName}'), (null, 'base');
+insert into sysApplication values ('demo.app', 'Demo');
+insert into ofapp_oflSync (SyncId, AppName, UserName, SyncType) values ('ofltest-1', 'demo.app', 'admin', 'Full'), ('ofltest-2', 'demo.app', 'admin', 'Full');
+insert into ofapp_oflAppData (SyncId, AppName, UserName, TableName, PageNumber, PacketType, DataValue) values
+    ('ofltest-1', 'demo.app', 'admin', 'visits', 1, 'Data', '[{"client":"A"},{"client":"B"}]'),
+    ('ofltest-1', 'demo.app', 'admin', 'visits', 2, 'Data', '[{"client":"C"}]'),
+    ('ofltest-2', 'demo.app', 'admin', 'orders', 1, 'Data', '[{"order":7}]');
+drop table if exists ofltestReceived;
+create table ofltestReceived (TableName text, Row jsonb);
+create or replace function ofltestAfterSync(ReceivedData text) returns table (TableName text, Rows bigint) language plpgsql as $$
+declare packet text;
+begin
+    foreach packet in array string_to_array(coalesce($1, ''), '^') loop
+        if packet <> '' then
+            insert into ofltestReceived select split_part(packet, '_>', 1), jsonb_array_elements((replace(substr(packet, position('_>' in packet) + 2), '|', ',') || ']')::jsonb);
+        end if;
+    end loop;
+    return query select r.TableName, count(*) from ofltestReceived r group by r.TableName;
+end $$;
+insert into sysProcess (ProcessName, ProcessType, ProcedureName, ConnStringId) values ('ofltestAfterSync', 1, 'ofltestAfterSync', 'DataConnectionString');
+insert into sysProcessParam (ProcessName, ParamName) values ('ofltestAfterSync', 'ReceivedData');
+insert into oflPushMessage (messageId, copyNumber, UserName, deviceToken, Platform, Title, Text, JSCode, CausesSync) values
+    (1, 1, 'admin', 'device-a', 'android', 'Visit', 'New visit', 'openVisit(1)', true),
+    (1, 2, 'admin', 'device-b', 'ios', 'Visit', 'New visit', 'openVisit(1)', true),
+    (2, 1, 'user', '', 'android', 'Order', 'New order', '', false);
+insert into PWA_OFFLINE_OBJECT values ('ofltest', 'oflAppConfiguration', true, true);
+-- SysProcess.3 and .4 (tests/SysProcess3Tests.cs, SysProcess4Tests.cs): an object's gallery of three images, the ERP
+-- variables of both users (admin: reference R1/S1, whose tables are in ERP2; user: none), R1/S1's session statements,
+-- a procedure to edit and the stored process it is linked to, and the texts to translate.
+insert into _xSys_ImgImages (IdObject, IdImage, Area, ObjectName, Priority, "default") values
+    ('sp3Obj', '7', 'sp3A1', 'sp3Obj', 1, 1), ('sp3Obj', '7', 'sp3A2', 'sp3Obj', 2, 0), ('sp3Obj', '7', 'sp3A3', 'sp3Obj', 3, 0);
+insert into sysUserVar (UserName, VarName, VarValue) values
+    ('admin', 'USER_ERP', 'false'), ('admin', 'USER_REF', 'R1'), ('admin', 'USER_SUBREF', 'S1'), ('user', 'USER_ERP', 'false'), ('user', 'USER_REF', null), ('user', 'USER_SUBREF', null);
+insert into sysERPUser (Reference, TablePrefix) values ('R1', 'ERP2');
+insert into sysERPLoginContext (Project, Reference, SubReference, Step, PreSQLContext, SQLContext, PostSQLContext) values
+    ('CRM', 'R1', 'S1', 1, null, 'set search_path to public', null), ('CRM', 'R1', 'S1', 2, null, 'set datestyle to ISO', null),
+    ('CRM', 'PORTAL', 'PORTAL', 1, 'set timezone to UTC', 'set search_path to public', 'reset timezone');
+insert into Procedure_Protect (YourName, onConnection, linkedConfig, ProcessName, ProcessType) values ('sp4_old', 'DataConnectionString', 'sp4Proc', 'sp4Proc', 1);
+insert into sysProcess (ProcessName, ProcessType, ProcedureName, ConnStringId) values ('sp4Proc', 1, 'sp4_new', 'DataConnectionString');
+insert into sysTranslation (Area, Text, Language, Translation) values ('UI_AREA', 'Save', 'en', 'Save'), ('UI_AREA', 'Close', 'en', 'Close'), ('UI_AREA', 'Close', 'fr', 'Fermer');
+insert into sysHelpPage values ('testHelp', 'es', 'Ayuda', 'Texto'), ('testHelp', 'en', 'Help', 'Text');
+insert into sysExternalAuth values ('EXTAPI', 'testApi', 'http://127.0.0.1:18099/api', 'token-1');
+insert into sysPage (PageName, Descrip) values ('testDesigned', 'Designed');
+insert into sysPageModule (PageName, ModuleName, ModuleOrder, ShowWhenNew) values ('testDesigned', 'testDesignA', 1, false), ('testDesigned', 'testDesignB', 2, true);
+
 insert into flxFilter_SearchCriteria (SearchId, ObjectName, Description, SearchFields, Ord) values
     ('sysItems', 'sysTestItem', 'Items', 'Name', 1), ('sysTasks', 'sysTestTask', 'Tasks', 'Title, Status', 2);

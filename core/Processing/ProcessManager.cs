@@ -98,7 +98,7 @@ namespace OBRIVIA.Processing
         }
 
         /// <summary>Runs the chain from the process fromProcessName (none: nothing to run) up to untilProcessName (included; none: to its end).</summary>
-        public ProcessHelper runProcessChainFromUntil(IEntity Entity, KeyValuePairs[] Params, string fromProcessName, string untilProcessName)
+        public ProcessHelper runProcessChainFromUntil(IEntity Entity, KeyValuePairs[] Params, string fromProcessName, string untilProcessName = null)
         {
             return Util.IsBlank(fromProcessName) ? new ProcessHelper { ConfToken = ConfToken } : new ProcessManager(fromProcessName, ConfToken).runProcessChain(Entity, Params, untilProcessName);
         }
@@ -165,6 +165,11 @@ namespace OBRIVIA.Processing
                         pair.Value = args[i];
                     }
                 }
+            }
+            // A value the method returns (a form-logic process's actions, ...) goes back to the caller in Data as its Result.
+            if (returned != null && !(returned is bool))
+            {
+                helper.Data["Result"] = returned;
             }
             // What the method hands back through its other ByRef parameters (a service's response, ...) goes back to the caller in Data.
             for (int i = 0; i < parameters.Length; i++)

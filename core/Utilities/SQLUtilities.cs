@@ -32,7 +32,7 @@ namespace OBRIVIA.Utilities.SQL
         }
 
         /// <summary>Items as a table of their public properties, one row an item, for a table-valued parameter.</summary>
-        public static DataTable ArrayToDatatable<T>(T[] items)
+        public static DataTable ArrayToDatatable<T>(IEnumerable<T> items)
         {
             var table = new DataTable();
             var properties = typeof(T).GetProperties();

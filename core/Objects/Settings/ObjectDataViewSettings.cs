@@ -11,6 +11,8 @@ namespace OBRIVIA.Objects.Settings
         public string SQLSentence { get; set; }
         /// <summary>The connection the sentence runs on: the object's own unless the view names one.</summary>
         public string ConnStringId { get; set; }
+        /// <summary>The view's key columns.</summary>
+        public string[] PrimaryKeys { get; set; } = new string[0];
         /// <summary>The view an object shows when none is named.</summary>
         public bool IsDefault { get; set; }
         /// <summary>Whether the Web API offers the view.</summary>
