@@ -9,6 +9,7 @@ using OBRIVIA.Objects;
 using OBRIVIA.Objects.Settings;
 using OBRIVIA.UI;
 using OBRIVIA.Utilities.General;
+using OBRIVIA.Utilities.SQL;
 using OBRIVIA.Stubs.SignalR;
 using OBRIVIA.Utilities.Cryptography;
 
@@ -308,6 +309,22 @@ namespace OBRIVIA.Tests
             Assert.AreEqual("Help", help.Title);
             Assert.AreEqual("http://127.0.0.1:18099/api", api.Url);
             Assert.AreEqual("token-1", api.AccessToken);
+        }
+        [TestMethod]
+        public void GlobalSearchCountsEachCheckedObjectInTheUsersOrder()
+        {
+            var user = Session.LogIn("user").UserSecurity;
+
+            Search.SaveUserSearchCriteriaOrder(user.UserId, new[] { new KeyValuePairs("testFindUsers", 1), new KeyValuePairs("testFindPies", 2) }.ArrayToDatatable());
+            var ordered = Search.GetUserSearchCriteriaSettings(user.UserId).Keys.ToArray();
+            var found = Search.GetSearchCriterias(user.UserId, "pie", "");
+            Search.SaveUserSearchCriteriaCheck(user.UserId, "testFindPies", false);
+            var afterUncheck = Search.GetSearchCriterias(user.UserId, "pie", "");
+
+            CollectionAssert.AreEqual(new[] { "testFindUsers", "testFindPies" }, ordered);
+            Assert.AreEqual(3, ((SearchCriteria)found["testFindPies"]).Count);
+            Assert.AreEqual(0, ((SearchCriteria)found["testFindUsers"]).Count);
+            CollectionAssert.AreEqual(new[] { "testFindUsers" }, afterUncheck.Keys.ToArray());
         }
     }
 }

@@ -340,3 +340,4 @@ insert into sysHelpPage values ('testHelp', 'es', 'Ayuda', 'Texto'), ('testHelp'
 insert into sysExternalAuth values ('EXTAPI', 'testApi', 'http://127.0.0.1:18099/api', 'token-1');
 insert into sysPage (PageName, Descrip) values ('testDesigned', 'Designed');
 insert into sysPageModule (PageName, ModuleName, ModuleOrder, ShowWhenNew) values ('testDesigned', 'testDesignA', 1, false), ('testDesigned', 'testDesignB', 2, true);
+insert into flxFilter_SearchCriteria values ('testFindPies', 'sysTestItem', 'Pies', 'Name', 1), ('testFindUsers', 'sysUser', 'Users', 'UserName, Email', 2);

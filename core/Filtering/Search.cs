@@ -97,7 +97,7 @@ namespace OBRIVIA.Filtering
             var dm = new DataManager(GlobalVars.ConfToken.ConnStringId);
             foreach (DataRow row in order.Rows)
             {
-                if (!dm.ExecuteSql("insert into flxFilter_UserSearchCriteria (UserId, SearchId, Ord) values (@UserId, @SearchId, @Ord) on conflict (UserId, SearchId) do update set Ord = excluded.Ord",
+                if (!dm.ExecuteSql(UserRow + "update flxFilter_UserSearchCriteria set Ord = @Ord where UserId = @UserId and SearchId = @SearchId",
                     new BaseCollection { { "@UserId", userId }, { "@SearchId", Convert.ToString(row["Key"]) }, { "@Ord", Convert.ToInt32(row["Value"]) } }))
                 {
                     throw dm.LastException;
@@ -110,7 +110,7 @@ namespace OBRIVIA.Filtering
         public static bool SaveUserSearchCriteriaCheck(string userId, string searchId, bool check)
         {
             var dm = new DataManager(GlobalVars.ConfToken.ConnStringId);
-            if (!dm.ExecuteSql("insert into flxFilter_UserSearchCriteria (UserId, SearchId, Checked) values (@UserId, @SearchId, @Checked) on conflict (UserId, SearchId) do update set Checked = excluded.Checked",
+            if (!dm.ExecuteSql(UserRow + "update flxFilter_UserSearchCriteria set Checked = @Checked where UserId = @UserId and SearchId = @SearchId",
                 new BaseCollection { { "@UserId", userId }, { "@SearchId", searchId }, { "@Checked", check } }))
             {
                 throw dm.LastException;
@@ -126,6 +126,10 @@ namespace OBRIVIA.Filtering
                 ?? throw dm.LastException;
             return string.Concat(joins.Rows.Cast<DataRow>().Select(row => " " + string.Format((string)row["JoinText"], table)));
         }
+
+        /// <summary>Makes the user's row of a search criteria, unless it exists.</summary>
+        private const string UserRow = "insert into flxFilter_UserSearchCriteria (UserId, SearchId) select @UserId, @SearchId "
+            + "where not exists (select 1 from flxFilter_UserSearchCriteria where UserId = @UserId and SearchId = @SearchId); ";
 
         private static List<SearchCriteria> Criterias(string userId, string obj, out DataTable fields)
         {
