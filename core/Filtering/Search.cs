@@ -97,8 +97,12 @@ namespace OBRIVIA.Filtering
             var dm = new DataManager(GlobalVars.ConfToken.ConnStringId);
             foreach (DataRow row in order.Rows)
             {
+<<<<<<< HEAD
                 if (!dm.ExecuteSql("update flxFilter_UserSearchCriteria set Ord = @Ord where UserId = @UserId and SearchId = @SearchId; "
                 + "insert into flxFilter_UserSearchCriteria (UserId, SearchId, Ord) select @UserId, @SearchId, @Ord where not exists (select 1 from flxFilter_UserSearchCriteria where UserId = @UserId and SearchId = @SearchId)",
+=======
+                if (!dm.ExecuteSql(UserRow + "update flxFilter_UserSearchCriteria set Ord = @Ord where UserId = @UserId and SearchId = @SearchId",
+>>>>>>> main
                     new BaseCollection { { "@UserId", userId }, { "@SearchId", Convert.ToString(row["Key"]) }, { "@Ord", Convert.ToInt32(row["Value"]) } }))
                 {
                     throw dm.LastException;
@@ -111,8 +115,12 @@ namespace OBRIVIA.Filtering
         public static bool SaveUserSearchCriteriaCheck(string userId, string searchId, bool check)
         {
             var dm = new DataManager(GlobalVars.ConfToken.ConnStringId);
+<<<<<<< HEAD
             if (!dm.ExecuteSql("update flxFilter_UserSearchCriteria set Checked = @Checked where UserId = @UserId and SearchId = @SearchId; "
                 + "insert into flxFilter_UserSearchCriteria (UserId, SearchId, Checked) select @UserId, @SearchId, @Checked where not exists (select 1 from flxFilter_UserSearchCriteria where UserId = @UserId and SearchId = @SearchId)",
+=======
+            if (!dm.ExecuteSql(UserRow + "update flxFilter_UserSearchCriteria set Checked = @Checked where UserId = @UserId and SearchId = @SearchId",
+>>>>>>> main
                 new BaseCollection { { "@UserId", userId }, { "@SearchId", searchId }, { "@Checked", check } }))
             {
                 throw dm.LastException;
@@ -128,6 +136,10 @@ namespace OBRIVIA.Filtering
                 ?? throw dm.LastException;
             return string.Concat(joins.Rows.Cast<DataRow>().Select(row => " " + string.Format((string)row["JoinText"], table)));
         }
+
+        /// <summary>Makes the user's row of a search criteria, unless it exists.</summary>
+        private const string UserRow = "insert into flxFilter_UserSearchCriteria (UserId, SearchId) select @UserId, @SearchId "
+            + "where not exists (select 1 from flxFilter_UserSearchCriteria where UserId = @UserId and SearchId = @SearchId); ";
 
         private static List<SearchCriteria> Criterias(string userId, string obj, out DataTable fields)
         {
