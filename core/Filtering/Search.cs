@@ -97,12 +97,7 @@ namespace OBRIVIA.Filtering
             var dm = new DataManager(GlobalVars.ConfToken.ConnStringId);
             foreach (DataRow row in order.Rows)
             {
-<<<<<<< HEAD
-                if (!dm.ExecuteSql("update flxFilter_UserSearchCriteria set Ord = @Ord where UserId = @UserId and SearchId = @SearchId; "
-                + "insert into flxFilter_UserSearchCriteria (UserId, SearchId, Ord) select @UserId, @SearchId, @Ord where not exists (select 1 from flxFilter_UserSearchCriteria where UserId = @UserId and SearchId = @SearchId)",
-=======
                 if (!dm.ExecuteSql(UserRow + "update flxFilter_UserSearchCriteria set Ord = @Ord where UserId = @UserId and SearchId = @SearchId",
->>>>>>> main
                     new BaseCollection { { "@UserId", userId }, { "@SearchId", Convert.ToString(row["Key"]) }, { "@Ord", Convert.ToInt32(row["Value"]) } }))
                 {
                     throw dm.LastException;
@@ -115,12 +110,7 @@ namespace OBRIVIA.Filtering
         public static bool SaveUserSearchCriteriaCheck(string userId, string searchId, bool check)
         {
             var dm = new DataManager(GlobalVars.ConfToken.ConnStringId);
-<<<<<<< HEAD
-            if (!dm.ExecuteSql("update flxFilter_UserSearchCriteria set Checked = @Checked where UserId = @UserId and SearchId = @SearchId; "
-                + "insert into flxFilter_UserSearchCriteria (UserId, SearchId, Checked) select @UserId, @SearchId, @Checked where not exists (select 1 from flxFilter_UserSearchCriteria where UserId = @UserId and SearchId = @SearchId)",
-=======
             if (!dm.ExecuteSql(UserRow + "update flxFilter_UserSearchCriteria set Checked = @Checked where UserId = @UserId and SearchId = @SearchId",
->>>>>>> main
                 new BaseCollection { { "@UserId", userId }, { "@SearchId", searchId }, { "@Checked", check } }))
             {
                 throw dm.LastException;
