@@ -92,22 +92,22 @@ namespace OBRIVIA.Tests
         {
             Session.LogIn("admin");
 
-            var found = (SearchCriteria)Sys.SearchObjects("pie", false, "sysTestItem")["sysItems"];
+            var found = (SearchCriteria)Sys.SearchObjects("pie", false, "sysTestItem")["testFindPies"];
 
             Assert.AreEqual(3, found.Count);
-            Assert.AreEqual(0, ((SearchCriteria)Sys.SearchObjects("pie", true, "sysTestItem")["sysItems"]).Count, "EnableCount sets each count to 0, as the code does");
+            Assert.AreEqual(0, ((SearchCriteria)Sys.SearchObjects("pie", true, "sysTestItem")["testFindPies"]).Count, "EnableCount sets each count to 0, as the code does");
         }
 
         [TestMethod]
         public void AUsersSearchSettingsKeepTheirOrderAndChecks()
         {
-            Session.LogIn("user");
+            Session.LogIn("empleado");
 
-            Assert.IsTrue(Sys.SaveUserSearchSettingsOrder(new[] { new KeyValuePairs("sysTasks", 1), new KeyValuePairs("sysItems", 2) }));
-            Assert.IsTrue(Sys.SaveUserSearchSettingsCheck("sysItems", false));
+            Assert.IsTrue(Sys.SaveUserSearchSettingsOrder(new[] { new KeyValuePairs("testFindUsers", 1), new KeyValuePairs("testFindPies", 2) }));
+            Assert.IsTrue(Sys.SaveUserSearchSettingsCheck("testFindPies", false));
 
             var settings = Sys.GetUserSearchSettings().Values.Cast<SearchCriteria>().ToList();
-            CollectionAssert.AreEqual(new[] { "sysTasks", "sysItems" }, settings.Select(s => s.SearchId).ToList());
+            CollectionAssert.AreEqual(new[] { "testFindUsers", "testFindPies" }, settings.Select(s => s.SearchId).ToList());
             CollectionAssert.AreEqual(new[] { true, false }, settings.Select(s => s.Checked).ToList());
         }
 

@@ -357,5 +357,3 @@ insert into sysPageModule (PageName, ModuleName, ModuleOrder, ShowWhenNew) value
 insert into flxFilter_SearchCriteria values ('testFindPies', 'sysTestItem', 'Pies', 'Name', 1), ('testFindUsers', 'sysUser', 'Users', 'UserName, Email', 2);
 
 
-insert into flxFilter_SearchCriteria (SearchId, ObjectName, Description, SearchFields, Ord) values
-    ('sysItems', 'sysTestItem', 'Items', 'Name', 1), ('sysTasks', 'sysTestTask', 'Tasks', 'Title, Status', 2);
