@@ -329,19 +329,22 @@ insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
 -- A process written in C# (ProcessType 6) keeps its source, which InsertOrUpdateProcess compiles into ~/bin.
 alter table sysProcess add column if not exists SourceCode text;
 
--- A record's document as SysProcess.RemoveDocument reads it (IdDocument, ObjectName and the record's id as IdImage),
+-- A record's document and image as SysProcess.RemoveDocument and RemoveImage read them (IdDocument, ObjectName and the
+-- record's id as IdImage; the image's id as Area),
 -- 003's skins (ObjectProcesses.Skin: a layout's name and style sheet) and StructuresObjects' installs.
-drop view if exists sysDocumentLink;
+drop view if exists sysDocumentLink, sysImageLink;
 create view sysDocumentLink as select DocGuid as IdDocument, ObjectName, ObjectId as IdImage from sysDocReference;
+create view sysImageLink as select ImageId::text as Area, ObjectName, ObjectId as IdObject from GENIMAGEFLX;
 drop table if exists sysSkin;
 create table sysSkin (
     SkinId serial primary key,
     Name text not null,
     Css text
 );
-delete from sysObject where ObjectName in ('sysDocumentLink', 'sysSkin');
+delete from sysObject where ObjectName in ('sysDocumentLink', 'sysImageLink', 'sysSkin');
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, ConnStringId) values
     ('sysDocumentLink', 'sysDocumentLink', 'IdDocument', null, 'DataConnectionString'),
+    ('sysImageLink', 'sysImageLink', 'Area', null, 'DataConnectionString'),
     ('sysSkin', 'sysSkin', 'SkinId', 'SkinId', 'ConfConnectionString');
 delete from sysObjectRight where ObjectName = 'sysSkin';
 insert into sysObjectRight (ObjectName, RoleId, CanInsert, CanUpdate, CanDelete) values ('sysSkin', 2, true, false, false);
