@@ -284,7 +284,7 @@ namespace OBRIVIA.Tests
         }
 
         private static UI.DocumentManager.DocumentResult Upload(string name)
-            => DocumentManager.SetDocument("crm_Oportunidad", "-21", name, "Base64", Convert.ToBase64String(Encoding.UTF8.GetBytes(name)), null, null, null, "Disk", false, false, GlobalVars.ConfToken, "");
+            => DocumentManager.SetDocument("crm_Oportunidad", "-21", name, "I", Convert.ToBase64String(Encoding.UTF8.GetBytes(name)), null, null, null, "True", false, false, GlobalVars.ConfToken, "");
 
         [TestMethod]
         public void RemoveDocumentTakesTheDocumentOffTheRecord()
