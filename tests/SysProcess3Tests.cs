@@ -244,6 +244,25 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void InsertOrUpdateProcessCompilesACSharpProcessIntoTheBinFolder()
+        {
+            var confToken = Session.LogIn("admin");
+            new DataManager("CORE").ExecuteSql("delete from sysProcess where ProcessName = 'sp3Code'");
+            var entity = new EntityObject("IMP_PROCESSES", confToken);
+            entity["ProcessName"] = "sp3Code";
+            entity["ProcessType"] = 6;
+            entity["SourceCode"] = "public class Sp3CodeProcess { public static bool Run() { return true; } }";
+
+            var ret = Run("sysInsertOrUpdateProcess", entity);
+
+            Assert.IsTrue(ret.Success, ret.LastException?.Message);
+            Assert.IsTrue(System.IO.File.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bin", "Sp3CodeProcess.dll")));
+            entity = new EntityObject("IMP_PROCESSES", "sp3Code", confToken);
+            entity["SourceCode"] = "public class Sp3CodeProcess { not C# }";
+            Assert.IsFalse(Run("sysInsertOrUpdateProcess", entity).Success, "code that does not compile is not saved");
+        }
+
+        [TestMethod]
         public void CreateProcessParametersWritesACodeProcesssParameters()
         {
             var confToken = Session.LogIn("admin");

@@ -234,6 +234,7 @@ namespace OBRIVIA.Processing
         public static string generateAssemblyFromCode(string sourceCode, string binPath, ConfToken confToken)
         {
             string name = System.Text.RegularExpressions.Regex.Match(sourceCode, @"\bclass\s+(\w+)").Groups[1].Value;
+            System.IO.Directory.CreateDirectory(binPath);
             var options = new System.CodeDom.Compiler.CompilerParameters { OutputAssembly = System.IO.Path.Combine(binPath, name + ".dll"), GenerateInMemory = false };
             options.ReferencedAssemblies.AddRange(new[] { "System.dll", "System.Data.dll", "System.Core.dll", typeof(ProcessManager).Assembly.Location });
             using (var compiler = new Microsoft.CSharp.CSharpCodeProvider())
