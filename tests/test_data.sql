@@ -340,3 +340,11 @@ insert into sysHelpPage values ('testHelp', 'es', 'Ayuda', 'Texto'), ('testHelp'
 insert into sysExternalAuth values ('EXTAPI', 'testApi', 'http://127.0.0.1:18099/api', 'token-1');
 insert into sysPage (PageName, Descrip) values ('testDesigned', 'Designed');
 insert into sysPageModule (PageName, ModuleName, ModuleOrder, ShowWhenNew) values ('testDesigned', 'testDesignA', 1, false), ('testDesigned', 'testDesignB', 2, true);
+
+-- Add-ons (tests/AddonsTests.cs, db/95_services.sql): the post-process of the test packages.
+insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('testAddonSetup', 1, 'testaddon_setup');
+insert into sysProcessParam (ProcessName, ParamName, DataType, PropertyOrder) values ('testAddonSetup', 'Greeting', 'string', 1);
+drop table if exists sysTestAddonSetup;
+create table sysTestAddonSetup (Greeting text);
+create or replace function testaddon_setup(greeting text) returns void language sql as $$
+    insert into sysTestAddonSetup values ($1) $$;

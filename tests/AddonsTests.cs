@@ -1,0 +1,103 @@
+using System;
+using System.IO;
+using System.IO.Compression;
+using System.Linq;
+using System.Text;
+using Microsoft.VisualStudio.TestTools.UnitTesting;
+using OBRIVIA.Data;
+using OBRIVIA.Objects;
+using OBRIVIA.Processing;
+using OBRIVIA.Stubs.Market;
+using OBRIVIA.UI;
+using File = System.IO.File;
+using OBRIVIA.Utilities.General;
+
+namespace OBRIVIA.Tests
+{
+    /// <summary>Addons (db/95_services.sql): packages made here, from the add-on market stand-in (module testMarket) or a local file.</summary>
+    [TestClass]
+    public class AddonsTests
+    {
+        [TestInitialize]
+        public void RegisterCurrent() => ServiceProvider.Provider.AddService(typeof(ICurrent), new AddonMarketTests.CrmCurrent());
+
+        private static string AppPath(string path) => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, path);
+
+        /// <summary>An add-on package: its nuspec, Config/Addon.json (a script resource, a post-process) and the script under Data/.</summary>
+        private static byte[] Package(string id, string version, string script)
+        {
+            var stream = new MemoryStream();
+            using (var zip = new ZipArchive(stream, ZipArchiveMode.Create, true))
+            {
+                void Add(string name, string text)
+                {
+                    using (var writer = new StreamWriter(zip.CreateEntry(name).Open(), Encoding.UTF8))
+                    {
+                        writer.Write(text);
+                    }
+                }
+                Add(id + ".nuspec", $"<?xml version=\"1.0\"?><package><metadata><id>{id}</id><version>{version}</version><authors>tests</authors><description>{id}</description></metadata></package>");
+                Add("Config/Addon.json", "{\"Name\": \"" + id + "\", \"Type\": \"agent\", \"ObriviaVersionMin\": \"1.0\", \"ProductVersionMin\": \"1.0\", " +
+                    "\"Resources\": [{\"Path\": \"Data/scripts/hello.js\", \"Scope\": \"code\"}], " +
+                    "\"PostProcess\": [{\"Order\": 1, \"ProcessName\": \"testAddonSetup\", \"Params\": {\"Greeting\": \"" + id + " " + version + "\"}}]}");
+                Add("Data/scripts/hello.js", script);
+            }
+            return stream.ToArray();
+        }
+
+        private static ProcessManager.ProcessHelper Install(string nuget)
+        {
+            var values = new[] { new KeyValuePairs("nuget", nuget) };
+            return new ProcessManager("sysInstallAddon", Session.LogIn("admin")).run(null, ref values);
+        }
+
+        private static string LocalPackage(string id, string version, string script)
+        {
+            string path = "App_Data/Addons/" + id + "." + version + ".nupkg";
+            Directory.CreateDirectory(Path.GetDirectoryName(AppPath(path)));
+            File.WriteAllBytes(AppPath(path), Package(id, version, script));
+            return path;
+        }
+
+        [TestMethod]
+        public void InstallAddonDeploysAMarketPackageRunsItsPostProcessAndRefusesTheSameVersionAgain()
+        {
+            Session.LogIn("admin");
+            using (var market = new MarketStandIn("http://127.0.0.1:18095/"))
+            {
+                market.AddModule("testAddon", "Test addon", "1.0.0", new[] { "crm" }, Package("testAddon", "1.0.0", "hello('1.0');"));
+                Assert.IsTrue(AddonMarket.DownloadAddon("testMarket", "testAddon", "1.0.0"));
+            }
+
+            var ret = Install("App_Data/Addons/testAddon-1.0.0.zip");
+            var again = Install(LocalPackage("testAddon", "1.0.0", "hello('again');"));
+
+            Assert.IsTrue(ret.Success, ret.LastException?.ToString());
+            Assert.AreEqual("hello('1.0');", File.ReadAllText(AppPath("App/Agents/testAddon/scripts/hello.js")));
+            Assert.IsFalse(File.Exists(AppPath("App_Data/Addons/testAddon-1.0.0.zip")), "the package is removed once installed");
+            var db = new DataManager("obrivia");
+            Assert.AreEqual("testAddon 1.0.0", db.GetValue("select string_agg(Greeting, ',') from sysTestAddonSetup where Greeting like 'testAddon %'"));
+            Assert.AreEqual("1.0.0", db.GetValue("select Version from Modules where ModuleName = 'testAddon'"));
+            Assert.IsFalse(again.Success);
+            StringAssert.Contains(again.LastException.Message, "Current version of addon testAddon is installed already");
+            Assert.AreEqual("hello('1.0');", File.ReadAllText(AppPath("App/Agents/testAddon/scripts/hello.js")));
+            Assert.AreEqual("1 0", string.Join(" ", db.DataTable("select success from Addon_Log where name = 'testAddon' order by id").Rows.Cast<System.Data.DataRow>().Select(r => r[0])));
+        }
+
+        [TestMethod]
+        public void UpdateThenUninstallAddonReplacesAndRemovesItsFilesAndItsRecord()
+        {
+            Assert.IsTrue(Install(LocalPackage("testGone", "1.0.0", "gone('1.0');")).Success);
+            var update = Install(LocalPackage("testGone", "1.2.0", "gone('1.2');"));
+            Assert.IsTrue(update.Success, update.LastException?.ToString());
+            Assert.AreEqual("gone('1.2');", File.ReadAllText(AppPath("App/Agents/testGone/scripts/hello.js")));
+
+            var confToken = Session.LogIn("admin");
+            var ret = new ProcessManager("sysUninstallAddon", confToken).run(new EntityObject("Addons", "Name = 'testGone'", confToken));
+
+            Assert.IsTrue(ret.Success, ret.LastException?.ToString());
+            Assert.IsFalse(Directory.Exists(AppPath("App/Agents/testGone")));
+            Assert.AreEqual(0L, Convert.ToInt64(new DataManager("obrivia").GetValue("select count(*) from Modules where ModuleName = 'testGone'")));
+        }
+    }
+}
