@@ -258,7 +258,7 @@ insert into sysModule (ModuleName, ObjectName, ObjectFilter, TimelineSettingName
 
 -- Expenses (001 GastoTest.vb, db/74_gastos.sql): an employee whose reference is a number, as the expense processes write it.
 insert into sysUser (UserName, Email, Reference, RoleId, RoleName) values ('empleado', 'empleado@localhost', '7', 2, 'Users');
-insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection, DefaultChild) values ('sysTestItems', 'sysTestItem', 'ItemId', 'ItemId', true, 'sysTestItem');
+insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection, DefaultChild, Description) values ('sysTestItems', 'sysTestItem', 'ItemId', 'ItemId', true, 'sysTestItem', 'All pies');
 insert into sysModule (ModuleName, ObjectName, TemplateId, Descrip, GridBarId, ToolbarId) values ('testList', 'sysTestItems', 'testItemsGrid', 'Items', 'testBar', 'testBar');
 insert into sysModule (ModuleName, TypeId, SQLSentence, ConnStringID, Descrip) values ('testListSql', 'Sql', 'select Name, Quantity from sysTestItem where ItemId < -1', 'DataConnectionString', 'Pies');
 insert into Objects_Templates (TemplateId, Active, IsDefault, ObjectName, TemplateType, Description, Header, Body, Footer, WhereSentence) values
@@ -336,10 +336,26 @@ insert into oflPushMessage (messageId, copyNumber, UserName, deviceToken, Platfo
     (1, 2, 'admin', 'device-b', 'ios', 'Visit', 'New visit', 'openVisit(1)', true),
     (2, 1, 'user', '', 'android', 'Order', 'New order', '', false);
 insert into PWA_OFFLINE_OBJECT values ('ofltest', 'oflAppConfiguration', true, true);
+-- SysProcess.3 and .4 (tests/SysProcess3Tests.cs, SysProcess4Tests.cs): an object's gallery of three images, the ERP
+-- variables of both users (admin: reference R1/S1, whose tables are in ERP2; user: none), R1/S1's session statements,
+-- a procedure to edit and the stored process it is linked to, and the texts to translate.
+insert into _xSys_ImgImages (IdObject, IdImage, Area, ObjectName, Priority, "default") values
+    ('sp3Obj', '7', 'sp3A1', 'sp3Obj', 1, 1), ('sp3Obj', '7', 'sp3A2', 'sp3Obj', 2, 0), ('sp3Obj', '7', 'sp3A3', 'sp3Obj', 3, 0);
+insert into sysUserVar (UserName, VarName, VarValue) values
+    ('admin', 'USER_ERP', 'false'), ('admin', 'USER_REF', 'R1'), ('admin', 'USER_SUBREF', 'S1'), ('user', 'USER_ERP', 'false'), ('user', 'USER_REF', null), ('user', 'USER_SUBREF', null);
+insert into sysERPUser (Reference, TablePrefix) values ('R1', 'ERP2');
+insert into sysERPLoginContext (Project, Reference, SubReference, Step, PreSQLContext, SQLContext, PostSQLContext) values
+    ('CRM', 'R1', 'S1', 1, null, 'set search_path to public', null), ('CRM', 'R1', 'S1', 2, null, 'set datestyle to ISO', null),
+    ('CRM', 'PORTAL', 'PORTAL', 1, 'set timezone to UTC', 'set search_path to public', 'reset timezone');
+insert into Procedure_Protect (YourName, onConnection, linkedConfig, ProcessName, ProcessType) values ('sp4_old', 'DataConnectionString', 'sp4Proc', 'sp4Proc', 1);
+insert into sysProcess (ProcessName, ProcessType, ProcedureName, ConnStringId) values ('sp4Proc', 1, 'sp4_new', 'DataConnectionString');
+insert into sysTranslation (Area, Text, Language, Translation) values ('UI_AREA', 'Save', 'en', 'Save'), ('UI_AREA', 'Close', 'en', 'Close'), ('UI_AREA', 'Close', 'fr', 'Fermer');
 insert into sysHelpPage values ('testHelp', 'es', 'Ayuda', 'Texto'), ('testHelp', 'en', 'Help', 'Text');
 insert into sysExternalAuth values ('EXTAPI', 'testApi', 'http://127.0.0.1:18099/api', 'token-1');
 insert into sysPage (PageName, Descrip) values ('testDesigned', 'Designed');
 insert into sysPageModule (PageName, ModuleName, ModuleOrder, ShowWhenNew) values ('testDesigned', 'testDesignA', 1, false), ('testDesigned', 'testDesignB', 2, true);
+insert into flxFilter_SearchCriteria values ('testFindPies', 'sysTestItem', 'Pies', 'Name', 1), ('testFindUsers', 'sysUser', 'Users', 'UserName, Email', 2);
+
 
 -- Add-ons (tests/AddonsTests.cs, db/95_services.sql): the post-process of the test packages.
 insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('testAddonSetup', 1, 'testaddon_setup');
