@@ -10,7 +10,7 @@ create or replace function contains(col text, word text) returns boolean languag
 alter table sysObjectDataView add column if not exists PrimaryKeys text;
 
 drop table if exists oflAppConfiguration, oflAppVariable, oflAppCategory, oflAppText, oflAppScript, sysApplication, ofapp_oflAppData, ofapp_oflSync,
-    oflPushMessage, oflLocation cascade;
+    oflPushMessage, oflLocation, oflAppObject cascade;
 
 -- An app (its name ends in .app): active or not, the process run on its received packets, its INI file, a query of custom data.
 create table oflAppConfiguration (
@@ -28,6 +28,8 @@ create table oflAppCategory (AppName text, Name text not null, iName text not nu
 create table oflAppText (AppName text not null, Kind text not null, Text text not null default '', IsFile boolean not null default false, FilePath text);
 create table oflAppScript (AppName text, DefaultValue text);
 create table sysApplication (Name text primary key, Description text);
+-- The objects an app's mobile database holds.
+create table oflAppObject (AppName text not null, ObjectName text not null, primary key (AppName, ObjectName));
 
 -- What a device sends: a sync (its header) and its packets, one per table and page (PacketType Data, Doc for oflDocuments, Img for oflImages).
 create table ofapp_oflSync (
@@ -154,9 +156,9 @@ create or replace function syssp_ETLFacility_LSAM(json jsonb) returns void langu
     from jsonb_to_recordset($1) as l("UserId" text, "Date" timestamp, "Latitude" text, "Longitude" text, "Altitude" text, "Accuracy" int, "Speed" text, "ActivityType" text, "Battery" text)
 $$;
 
--- The objects an app's mobile database holds (the PWA's offline objects) with their tables; Offline.GetAPPDataSchema runs it.
+-- The objects an app's mobile database holds, with their tables; Offline.GetAPPDataSchema runs it.
 create or replace function flxget_entityobjects(AppName text) returns table (ObjectName text, TableName text) language sql as $$
-    select o.ObjectName::text, o.TableName from PWA_OFFLINE_OBJECT p join sysObject o on o.ObjectName = p.ObjectName where p.Active and p.Offline order by o.ObjectName
+    select o.ObjectName::text, o.TableName from oflAppObject a join sysObject o on o.ObjectName = a.ObjectName where a.AppName = $1 order by o.ObjectName
 $$;
 
 delete from sysObject where ObjectName in ('oflAppConfiguration', 'sysApplication', 'oflSync', 'oflSyncs', 'oflAppData');

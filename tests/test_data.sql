@@ -304,8 +304,8 @@ create or replace function systestpie_double(itemid int) returns void language s
 
 
 -- Offline (tests/OfflineTests.cs): the app demo.app (active; its packets go to ofltestReceived through the process
--- ofltestAfterSync) and off.app (inactive); their resources; two syncs; queued pushes (one to no device); an offline
--- object for the mobile schema.
+-- ofltestAfterSync) and off.app (inactive); their resources; two syncs; queued pushes (one to no device); an object of
+-- its mobile database.
 insert into oflAppConfiguration (Name, Active, eventAfterSync, FileName) values ('demo.app', true, 'ofltestAfterSync', 'download/contactos.csv'), ('off.app', false, null, null);
 insert into oflAppVariable values ('demo.app', 'Visits', 'Sales'), ('demo.app', 'Orders', 'Sales');
 insert into oflAppCategory (AppName, Name, iName, cName) values ('demo.app', 'Clients', 'users', 'blue'), (null, 'Home', 'home', 'grey');
@@ -335,7 +335,7 @@ insert into oflPushMessage (messageId, copyNumber, UserName, deviceToken, Platfo
     (1, 1, 'admin', 'device-a', 'android', 'Visit', 'New visit', 'openVisit(1)', true),
     (1, 2, 'admin', 'device-b', 'ios', 'Visit', 'New visit', 'openVisit(1)', true),
     (2, 1, 'user', '', 'android', 'Order', 'New order', '', false);
-insert into PWA_OFFLINE_OBJECT values ('ofltest', 'oflAppConfiguration', true, true);
+insert into oflAppObject values ('demo.app', 'oflAppConfiguration');
 insert into sysHelpPage values ('testHelp', 'es', 'Ayuda', 'Texto'), ('testHelp', 'en', 'Help', 'Text');
 insert into sysExternalAuth values ('EXTAPI', 'testApi', 'http://127.0.0.1:18099/api', 'token-1');
 insert into sysPage (PageName, Descrip) values ('testDesigned', 'Designed');
