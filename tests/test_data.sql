@@ -304,8 +304,8 @@ create or replace function systestpie_double(itemid int) returns void language s
 
 
 -- Offline (tests/OfflineTests.cs): the app demo.app (active; its packets go to ofltestReceived through the process
--- ofltestAfterSync) and off.app (inactive); their resources; two syncs; queued pushes (one to no device); an offline
--- object for the mobile schema.
+-- ofltestAfterSync) and off.app (inactive); their resources; two syncs; queued pushes (one to no device); an object of
+-- its mobile database.
 insert into oflAppConfiguration (Name, Active, eventAfterSync, FileName) values ('demo.app', true, 'ofltestAfterSync', 'download/contactos.csv'), ('off.app', false, null, null);
 insert into oflAppVariable values ('demo.app', 'Visits', 'Sales'), ('demo.app', 'Orders', 'Sales');
 insert into oflAppCategory (AppName, Name, iName, cName) values ('demo.app', 'Clients', 'users', 'blue'), (null, 'Home', 'home', 'grey');
@@ -350,6 +350,8 @@ insert into sysERPLoginContext (Project, Reference, SubReference, Step, PreSQLCo
 insert into Procedure_Protect (YourName, onConnection, linkedConfig, ProcessName, ProcessType) values ('sp4_old', 'DataConnectionString', 'sp4Proc', 'sp4Proc', 1);
 insert into sysProcess (ProcessName, ProcessType, ProcedureName, ConnStringId) values ('sp4Proc', 1, 'sp4_new', 'DataConnectionString');
 insert into sysTranslation (Area, Text, Language, Translation) values ('UI_AREA', 'Save', 'en', 'Save'), ('UI_AREA', 'Close', 'en', 'Close'), ('UI_AREA', 'Close', 'fr', 'Fermer');
+
+insert into oflAppObject values ('demo.app', 'oflAppConfiguration');
 insert into sysHelpPage values ('testHelp', 'es', 'Ayuda', 'Texto'), ('testHelp', 'en', 'Help', 'Text');
 insert into sysExternalAuth values ('EXTAPI', 'testApi', 'http://127.0.0.1:18099/api', 'token-1');
 insert into sysPage (PageName, Descrip) values ('testDesigned', 'Designed');
