@@ -86,7 +86,7 @@ namespace OBRIVIA.Tests
                 Assert.AreEqual("600333444 Cita a las 12|600111222 Cita a las 10", string.Join("|", gateway.Messages.Select(m => $"{m["to"]} {m["text"]}")));
             }
             Assert.AreEqual("The SMS has no telephone", Db.GetValue("select sError from flxSMS where id = -23"));
-            Assert.AreEqual(0L, Convert.ToInt64(Db.GetValue("select count(*) from flxSMS where id = -24 and dSent is not null")));
+            Assert.AreEqual(0, Convert.ToInt64(Db.GetValue("select count(*) from flxSMS where id = -24 and dSent is not null")));
         }
 
         [TestMethod]
@@ -110,7 +110,7 @@ namespace OBRIVIA.Tests
             CollectionAssert.AreEqual(new[] { "Altas admin SES-ADMIN", "Altas user SES-USER" },
                 Db.DataTable("select n.sTitle, u.sofUser, u.rSES_USERID from sIINotifications n join sIINotificationsUsers u on u.sIINoticesID = n.sIINoticesID where n.rNCT_ID = 'alta' order by u.sofUser").Rows.Cast<DataRow>()
                     .Select(r => $"{r[0]} {r[1]} {r[2]}").ToArray());
-            Assert.AreEqual(1L, Convert.ToInt64(Db.GetValue("select count(*) from flxSMS where nTelephone = '600777888' and bProcesado = 1")));
+            Assert.AreEqual(1, Convert.ToInt64(Db.GetValue("select count(*) from flxSMS where nTelephone = '600777888' and bProcesado = 1")));
             Assert.AreEqual("", Db.GetValue("select sFuncSelect || sFuncSelectNotice from sMAILNotices where token = 'testQueue'"));
         }
 

@@ -160,7 +160,7 @@ namespace OBRIVIA.Tests
 
             Assert.IsTrue(Notify.SetNoticeIsRead(null));
 
-            Assert.AreEqual(0L, Value("select count(*) from config_noticias_usuarios where not leido and codigo_usuario = " + token.UserSecurity.UserId));
+            Assert.AreEqual(0, Value("select count(*) from config_noticias_usuarios where not leido and codigo_usuario = " + token.UserSecurity.UserId));
         }
     }
 }

@@ -76,14 +76,14 @@ namespace OBRIVIA.Tests
             item["Quantity"] = 2;
 
             Assert.IsTrue(item.Insert(), item.LastException?.Message);
-            Assert.AreEqual(1L, new DataManager().GetValue("select count(*) from sysTestSavedLog where Name = @Name", new BaseCollection { { "@Name", item["Name"] } }), "the after-insert process logs the row");
+            Assert.AreEqual(1, new DataManager().GetValue("select count(*) from sysTestSavedLog where Name = @Name", new BaseCollection { { "@Name", item["Name"] } }), "the after-insert process logs the row");
 
             var negative = new EntityObject("sysTestSaved", confToken);
             negative["Name"] = "negative";
             negative["Quantity"] = -1;
             Assert.IsFalse(negative.Insert());
             StringAssert.Contains(negative.LastException.Message, "below zero");
-            Assert.AreEqual(0L, new DataManager().GetValue("select count(*) from sysTestItem where Name = 'negative'"));
+            Assert.AreEqual(0, new DataManager().GetValue("select count(*) from sysTestItem where Name = 'negative'"));
 
             item["Quantity"] = 3;
             Assert.IsTrue(item.Update(), "a process that asks the browser pauses the save");

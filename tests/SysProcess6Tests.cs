@@ -70,8 +70,8 @@ namespace OBRIVIA.Tests
             var ret = Run("sysEnableOfflineRequirements");
 
             Assert.IsTrue(ret.Success, ret.LastException?.Message);
-            Assert.AreEqual(11L, Value("select count(*) from SYSTEM_PARAMETER_VALUES"));
-            Assert.AreEqual(8L, Value("select count(*) from PWA_BACKGROUND"));
+            Assert.AreEqual(11, Value("select count(*) from SYSTEM_PARAMETER_VALUES"));
+            Assert.AreEqual(8, Value("select count(*) from PWA_BACKGROUND"));
             Assert.AreEqual("sysOfflineObject", Value("select ObjectName from PWA_OFFLINE_OBJECT where OfflineObjectId = 'OFFLINE_OBJECT'"));
             ret = Run("sysEnableOfflineRequirements");
             Assert.AreEqual("ErrOfflineRequirementsCouldNot", ret.LastException.Message);

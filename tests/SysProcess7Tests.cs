@@ -32,7 +32,7 @@ namespace OBRIVIA.Tests
             var ret = new ProcessManager("sysInsertImportSetting", confToken).run(entity);
 
             Assert.AreEqual("hidden string oi.lo is not part of the project", ret.LastException.Message);
-            Assert.AreEqual(1L, Value("select count(*) from sysImportSetting where Name = 'Clients'"));
+            Assert.AreEqual(1, Value("select count(*) from sysImportSetting where Name = 'Clients'"));
         }
 
         [TestMethod]
@@ -50,7 +50,7 @@ namespace OBRIVIA.Tests
             var ret = Run("sysDeleteImportSetting", "sysImportSetting", "ImportSettingId = -2");
 
             Assert.AreEqual("hidden string oi.ld is not part of the project", ret.LastException.Message);
-            Assert.AreEqual(0L, Value("select count(*) from sysImportSetting where ImportSettingId = -2"));
+            Assert.AreEqual(0, Value("select count(*) from sysImportSetting where ImportSettingId = -2"));
         }
 
         [TestMethod]
@@ -72,7 +72,7 @@ namespace OBRIVIA.Tests
             var ret = Run("sysDeleteLocalStorage", "sysLocalStorage", "StorageId = -1");
 
             Assert.AreEqual("hidden string oi.lR is not part of the project", ret.LastException.Message);
-            Assert.AreEqual(0L, Value("select count(*) from sysLocalStorage where StorageId = -1"));
+            Assert.AreEqual(0, Value("select count(*) from sysLocalStorage where StorageId = -1"));
         }
 
         [TestMethod]

@@ -69,7 +69,7 @@ namespace OBRIVIA.Tests
             var error = Assert.ThrowsException<LocalizedException>(() => UI.Security.SetSecurity("sysTestItem", "-3", null, "CanUpdate", "true", "7", null));
 
             Assert.IsInstanceOfType(error.InnerException, typeof(UnauthorizedAccessException));
-            Assert.AreEqual(0L, new DataManager().GetValue("select count(*) from sysSecurity where SecurityKey = '-3'"));
+            Assert.AreEqual(0, new DataManager().GetValue("select count(*) from sysSecurity where SecurityKey = '-3'"));
         }
 
         [TestMethod]

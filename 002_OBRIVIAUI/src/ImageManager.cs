@@ -976,7 +976,7 @@ namespace OBRIVIA.UI
                                 Errors.imageError = false;
                             }
 
-                            if (Convert.ToInt32(GENImage.DataManager.GetValue("SELECT COUNT(1) FROM GENImageFLX WHERE imagePath = '" + SqlValue(path) + "'")) == 0 && System.IO.File.Exists(GlobalVars.ConfToken.MapImagePath(path)))
+                            if ((Int32)(GENImage.DataManager.GetValue("SELECT COUNT(1) FROM GENImageFLX WHERE imagePath = '" + SqlValue(path) + "'")) == 0 && System.IO.File.Exists(GlobalVars.ConfToken.MapImagePath(path)))
                             {
                                 System.IO.File.Delete(GlobalVars.ConfToken.MapImagePath(path));
                             }
@@ -1446,7 +1446,7 @@ namespace OBRIVIA.UI
 
                         if (value.DataManager.ExecuteStored("GetRecordToDeleteSeg", theRow))
                         {
-                            if (Convert.ToInt32(value.DataManager.GetValue("SELECT COUNT(1) FROM GENImageFLX WHERE imagePath = '" + SqlValue(path) + "'")) == 0 && System.IO.File.Exists(GlobalVars.ConfToken.MapImagePath(path)))
+                            if ((Int32)(value.DataManager.GetValue("SELECT COUNT(1) FROM GENImageFLX WHERE imagePath = '" + SqlValue(path) + "'")) == 0 && System.IO.File.Exists(GlobalVars.ConfToken.MapImagePath(path)))
                             {
                                 System.IO.File.Delete(GlobalVars.ConfToken.MapImagePath(path));
                             }

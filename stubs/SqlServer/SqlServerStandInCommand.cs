@@ -13,7 +13,8 @@
 //    EXEC N @a = x, @b -> SELECT * FROM N(a => x, @b); in each SELECT (also nested): TOP n -> LIMIT n at
 //    the end of its own scope, list items alias = expr -> expr AS alias; CROSS APPLY -> CROSS JOIN LATERAL;
 //    OUTER APPLY (...) alias -> LEFT JOIN LATERAL (...) alias ON true; a SELECT [DISTINCT] expr ... [ORDER BY o]
-//    FOR XML PATH('') -> SELECT string_agg([DISTINCT] (expr)::text, '' [ORDER BY o]) ...; then the statement-level
+//    FOR XML PATH('') -> SELECT string_agg([DISTINCT] (expr)::text, '' [ORDER BY o]) ...; COUNT(...) -> COUNT(...)::int (an
+//    int, as SQL Server's); then the statement-level
 //    forms of SqlServerStandInBatch.cs; the table hint [WITH](NOLOCK) is dropped, CONVERT(UNIQUEIDENTIFIER, 'x') is a cast
 //    to uuid. Comments and literals are left alone.
 using System;
@@ -226,6 +227,7 @@ namespace OBRIVIA.Stubs.SqlServer
         static readonly Regex forXmlRx = new Regex(@"\bFOR\s+XML\s+PATH\s*\(\s*\u0001\u0001\s*\)", RegexOptions.IgnoreCase);
         static readonly Regex distinctRx = new Regex(@"\G\s*DISTINCT\s+", RegexOptions.IgnoreCase);
         static readonly Regex orderRx = new Regex(@"\bORDER\s+BY\b", RegexOptions.IgnoreCase);
+        static readonly Regex countRx = new Regex(@"\bCOUNT\s*\(", RegexOptions.IgnoreCase);
         static readonly Regex applyRx = new Regex(@"\b(?:(OUTER)|CROSS)\s+APPLY\b", RegexOptions.IgnoreCase);
         static readonly Regex openRx = new Regex(@"\G\s*[\w.]*\s*\(");
         static readonly Regex applyAliasRx = new Regex(@"\G\s*(?:AS\s+)?\w+", RegexOptions.IgnoreCase);
@@ -293,6 +295,8 @@ namespace OBRIVIA.Stubs.SqlServer
                         i = j + 1;
                     }
             }
+            foreach (Match c in countRx.Matches(m))
+                edits.Add((End(c.Index + c.Length, depth[c.Index + c.Length]) + 1, 0, "::int"));
             foreach (Match a in applyRx.Matches(m))
             {
                 edits.Add((a.Index, a.Length, a.Groups[1].Success ? "LEFT JOIN LATERAL" : "CROSS JOIN LATERAL"));
