@@ -30,7 +30,7 @@ namespace OBRIVIA.Tests
             var ret = InsertSkin("admin", "Navy");
 
             Assert.IsTrue(ret.Success, ret.LastException?.Message);
-            Assert.AreEqual(1L, Value("select count(*) from sysSkin where Name = 'Navy'"));
+            Assert.AreEqual(1, Value("select count(*) from sysSkin where Name = 'Navy'"));
             Assert.IsNull(MyCache.GetItem("skinLayout"));
         }
 

@@ -131,7 +131,7 @@ namespace OBRIVIA.Tests
             StringAssert.Contains(ret.JSCode, "|sp3Clone|-1|");
             Assert.AreEqual("Clone", Value("select Description from sysObject where ObjectName = 'sp3Clone'"));
             Assert.AreEqual("sp3Clone", Value("select DefaultChild from sysObject where ObjectName = 'sp3Clones'"));
-            Assert.AreEqual(2L, Value("select count(*) from sysObjectRelation where ObjectName = 'sp3Clone'"));
+            Assert.AreEqual(2, Value("select count(*) from sysObjectRelation where ObjectName = 'sp3Clone'"));
         }
 
         [TestMethod]
@@ -280,7 +280,7 @@ namespace OBRIVIA.Tests
             var ret = Run("sysRemoveImage", new EntityObject("sysImageLink", "Area = '" + image.imageId + "'", confToken));
 
             Assert.IsTrue(ret.Success, ret.LastException?.Message);
-            Assert.AreEqual(0L, Value("select count(*) from GENIMAGEFLX where ObjectId = '-22'"));
+            Assert.AreEqual(0, Value("select count(*) from GENIMAGEFLX where ObjectId = '-22'"));
         }
 
         private static UI.DocumentManager.DocumentResult Upload(string name)
@@ -297,8 +297,8 @@ namespace OBRIVIA.Tests
             var ret = Run("sysRemoveDocument", new EntityObject("sysDocumentLink", "IdDocument = '" + removed.docGuid + "'", confToken));
 
             Assert.IsTrue(ret.Success, ret.LastException?.Message);
-            Assert.AreEqual(1L, Value("select count(*) from sysDocReferenceView where ObjectName = 'crm_Oportunidad' and ObjectId = '-21'"));
-            Assert.AreEqual(0L, Value("select count(*) from sysDocReferenceView where DocGuid = '" + removed.docGuid + "'"));
+            Assert.AreEqual(1, Value("select count(*) from sysDocReferenceView where ObjectName = 'crm_Oportunidad' and ObjectId = '-21'"));
+            Assert.AreEqual(0, Value("select count(*) from sysDocReferenceView where DocGuid = '" + removed.docGuid + "'"));
         }
 
         [TestMethod]

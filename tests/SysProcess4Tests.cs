@@ -39,7 +39,7 @@ namespace OBRIVIA.Tests
             values[0].Value = "SELECT 1";
             ret = new ProcessManager("sysEditStoredProcedure", confToken).run(new EntityObject("Procedure_Protect", "sp4_new", confToken), ref values);
             Assert.AreEqual("The text does not create a stored procedure.", ret.LastException.Message);
-            Assert.AreEqual(1L, Value("select count(*) from pg_proc where proname = 'sp4_new'"), "refused in its transaction: the procedure stays");
+            Assert.AreEqual(1, Value("select count(*) from pg_proc where proname = 'sp4_new'"), "refused in its transaction: the procedure stays");
         }
 
         [TestMethod]
@@ -51,7 +51,7 @@ namespace OBRIVIA.Tests
             var connection = GlobalVars.ConfToken.UserSecurity.ConnectionStrings["DataConnectionString"];
             CollectionAssert.AreEqual(new[] { "set search_path to public", "set datestyle to ISO" }, connection.SQLContext);
             Assert.IsNull(connection.PreSQLContext);
-            Assert.IsTrue((long)Value("select count(*) from sysERPSession where Reference = 'R1' and SubReference = 'S1'") > 0);
+            Assert.IsTrue((int)Value("select count(*) from sysERPSession where Reference = 'R1' and SubReference = 'S1'") > 0);
         }
 
         [TestMethod]
@@ -93,7 +93,7 @@ namespace OBRIVIA.Tests
             var ret = Run("sysAfterLogoffERP", "admin");
 
             Assert.IsTrue(ret.Success, ret.LastException?.Message);
-            Assert.AreEqual(0L, Value("select count(*) from sysERPSession where Reference = 'R1'"));
+            Assert.AreEqual(0, Value("select count(*) from sysERPSession where Reference = 'R1'"));
         }
 
         [TestMethod]
