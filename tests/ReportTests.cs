@@ -104,5 +104,16 @@ namespace OBRIVIA.Tests
             Assert.IsTrue(excel.Success);
             CollectionAssert.AreEqual(new[] { "name|quantity", "pie c|4", "pie b|3", "pie a|2" }, Sheet(excel.Link));
         }
+
+        [TestMethod]
+        public void ACollectionsListIsExportedWithTheFilterAndOrderAsked()
+        {
+            Session.LogIn("admin");
+
+            var excel = Report.GetExcelExport("sysTestItems", "ItemId < -1", "testItemsListXls", "Quantity > 2", null,
+                new List<PropertyOrder> { new PropertyOrder { PropertyName = "Quantity", Asc = false } }, "");
+
+            CollectionAssert.AreEqual(new[] { "itemid|name|quantity", "-4|pie c|4", "-3|pie b|3" }, Sheet(excel.Link));
+        }
     }
 }

@@ -285,7 +285,8 @@ insert into sysReport (ReportName, Description, ReportTypeId, PreWhere, Layout) 
 insert into sysReportParam (ReportName, ParamName, DefaultValue) values ('itemSheet', 'Owner', '{Name}');
 insert into sysObjectDataView (ObjectName, ViewName, SQLSentence) values ('sysTestItem', 'doubled', 'select ItemId, Name, Quantity * 2 as Doubled from sysTestItem');
 insert into Aux_ObjectsSilverlightMap (AuxCode, Description, ExecProc) values ('itemsXls', 'items of {Name}', 'doubled');
-insert into Rpt_ExcelExport (Id, Title, EntityType, ConnId, SQLQuery) values ('testItemsXls', 'Items', 'Entity', 'DataConnectionString', 'select ItemId, Name, Quantity from sysTestItem');
+insert into Rpt_ExcelExport (Id, Title, EntityType, ConnId, SQLQuery) values ('testItemsXls', 'Items', 'Entity', 'DataConnectionString', 'select ItemId, Name, Quantity from sysTestItem'),
+    ('testItemsListXls', 'List', 'Collection', null, null);
 
 -- Sys's tests (tests/SysTests.cs): the Desktop interface's skin and its variables (db/76_sys.sql).
 update config_interfaz set skin = 'testSkin' where interfaz = 'Desktop';
