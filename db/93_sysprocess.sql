@@ -121,13 +121,21 @@ delete from sysObject where ObjectName in ('AuditioningPlan', 'AuditingTable');
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, ConnStringId) values
     ('AuditioningPlan', 'AuditingPlan', 'PlanId', 'PlanId', 'ConfConnectionString'),
     ('AuditingTable', 'AuditingPlan', 'PlanId', 'PlanId', 'ConfConnectionString');
-insert into sysObjectProperty (ObjectName, PropertyName, SQLSentence, SQLValueField) values
-    ('AuditioningPlan', 'DepartmentSelect', 'select distinct Department from AuditingPlan [AuditingPlan]', 'Department'),
-    ('AuditioningPlan', 'EvaluateeSelect', 'select distinct Evaluatee from AuditingPlan [AuditingPlan]', 'Evaluatee'),
-    ('AuditioningPlan', 'EvaluatorSelect', 'select distinct Evaluator from AuditingPlan [AuditingPlan]', 'Evaluator'),
-    ('AuditioningPlan', 'SelectedFormsSelect', 'select FormName from AuditingPlan [AuditingPlan] where Selected', 'FormName'),
-    ('AuditioningPlan', 'UnSelectedFormsSelect', 'select FormName from AuditingPlan [AuditingPlan] where not Selected', 'FormName'),
-    ('AuditioningPlan', 'HoverPlaceholdersSelect', 'select distinct Placeholder from AuditingPlan [AuditingPlan]', 'Placeholder');
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, SQLSentence, SQLValueField) values
+    ('AuditioningPlan', 'DepartmentSelect', 'System.String', 'select distinct Department from AuditingPlan [AuditingPlan]', 'Department'),
+    ('AuditioningPlan', 'EvaluateeSelect', 'System.String', 'select distinct Evaluatee from AuditingPlan [AuditingPlan]', 'Evaluatee'),
+    ('AuditioningPlan', 'EvaluatorSelect', 'System.String', 'select distinct Evaluator from AuditingPlan [AuditingPlan]', 'Evaluator'),
+    ('AuditioningPlan', 'SelectedFormsSelect', 'System.String', 'select FormName from AuditingPlan [AuditingPlan] where Selected', 'FormName'),
+    ('AuditioningPlan', 'UnSelectedFormsSelect', 'System.String', 'select FormName from AuditingPlan [AuditingPlan] where not Selected', 'FormName'),
+    ('AuditioningPlan', 'HoverPlaceholdersSelect', 'System.String', 'select distinct Placeholder from AuditingPlan [AuditingPlan]', 'Placeholder'),
+    ('AuditioningPlan', 'ObjectName', 'System.String', null, null),
+    ('AuditioningPlan', 'AuditingTableActionListSelect', 'System.Boolean', null, null),
+    ('AuditioningPlan', 'SortSelect', 'System.Boolean', null, null),
+    ('AuditioningPlan', 'PaginationEnabledSelect', 'System.Boolean', null, null),
+    ('AuditioningPlan', 'EnableHoverSelect', 'System.Boolean', null, null);
+-- The form runs its logic when the company, a view or a toggle changes.
+update sysObjectProperty set OnChangeProcessName = 'sysProcessDependeciesTimeline' where ObjectName = 'AuditioningPlan'
+    and PropertyName in ('ObjectName', 'DepartmentSelect', 'EvaluateeSelect', 'AuditingTableActionListSelect', 'SortSelect', 'PaginationEnabledSelect', 'EnableHoverSelect');
 insert into sysObjectProperty (ObjectName, PropertyName, SQLValueField)
     select 'AuditingTable', p, 'ColumnName' from unnest(array['EvaluatorFilterSelect', 'EvaluatorAscColumnSelect', 'EvaluatorDescColumnSelect', 'EvaluatorDefaultColumnSelect',
         'EvaluateeFilterSelect', 'EvaluateeAscColumnSelect', 'EvaluateeDescColumnSelect', 'EvaluateeDefaultColumnSelect', 'EvaluateeLocationColumnSelect',

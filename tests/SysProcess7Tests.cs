@@ -101,24 +101,33 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
-        public void ProcessDependeciesTimelineFiltersTheSelectsByCompanyAndListsTheViewsColumns()
+        public void ProcessDependeciesTimelineListsTheChosenViewsColumnsAndShowsTheFieldsTheTogglesAsk()
         {
             Session.LogIn("admin");
-            var sender = new ProcessManager.FormSender
-            {
-                FormValues = new BaseCollection { { "ObjectName", "sysTestProject" }, { "DepartmentSelect", "ByName" }, { "EvaluateeSelect", null },
-                    { "AuditingTableActionListSelect", true }, { "SortSelect", false }, { "PaginationEnabledSelect", true }, { "EnableHoverSelect", false } }
-            };
+            var form = new[] { new KeyValuePairs("ObjectName", "sysTestProject"), new KeyValuePairs("DepartmentSelect", "ByName"), new KeyValuePairs("EvaluateeSelect", null),
+                new KeyValuePairs("AuditingTableActionListSelect", true), new KeyValuePairs("SortSelect", false), new KeyValuePairs("PaginationEnabledSelect", true), new KeyValuePairs("EnableHoverSelect", false) };
+
+            var actions = UI.Edit.ProcessDependencies("AuditioningPlan", "", "", "DepartmentSelect", form);
+
+            CollectionAssert.AreEqual(new[] { "name", "projectid" }, actions.First(a => a.PropertyName == "EvaluatorFilterSelect").newSqlItems.Select(i => i["ColumnName"]).ToArray());
+            Assert.IsFalse(actions.Any(a => a.PropertyName == "EvaluateeFilterSelect"), "only the evaluator's view changed");
+            actions = UI.Edit.ProcessDependencies("AuditioningPlan", "", "", "SortSelect", form);
+            Assert.IsFalse(actions.First(a => a.PropertyName == "EvaluatorSelect").newVisibility, "action list on, sort off");
+            Assert.IsTrue(actions.First(a => a.PropertyName == "ParamsSelect").changeVisibility);
+        }
+
+        [TestMethod]
+        public void ProcessDependeciesTimelineFiltersTheSelectsByTheCompany()
+        {
+            Session.LogIn("admin");
+            var sender = new ProcessManager.FormSender { FormValues = new BaseCollection { { "ObjectName", "sysTestProject" }, { "DepartmentSelect", null }, { "EvaluateeSelect", null },
+                { "AuditingTableActionListSelect", false }, { "SortSelect", false }, { "PaginationEnabledSelect", false }, { "EnableHoverSelect", false } } };
             var ret = new ProcessManager.ProcessHelper();
 
             var actions = SysProcess.ProcessDependeciesTimeline(sender, ref ret);
 
             Assert.IsTrue(ret.Success, ret.LastException?.Message);
             Assert.AreEqual("select distinct Department from AuditingPlan [AuditingPlan] where ([AuditingPlan].[Company]='sysTestProject')", actions.First(a => a.PropertyName == "DepartmentSelect").newSQL);
-            CollectionAssert.AreEqual(new[] { "name", "projectid" }, actions.First(a => a.PropertyName == "EvaluatorFilterSelect").newSqlItems.Select(i => i["ColumnName"]).ToArray());
-            CollectionAssert.AreEqual(new[] { "projectid", "name" }, actions.First(a => a.PropertyName == "EvaluateeFilterSelect").newSqlItems.Select(i => i["ColumnName"]).ToArray());
-            Assert.IsFalse(actions.First(a => a.PropertyName == "EvaluatorSelect" && a.changeVisibility).newVisibility, "action list on, sort off");
-            Assert.IsTrue(actions.First(a => a.PropertyName == "FilterSelect").newVisibility, "action list and paging on");
         }
     }
 }
