@@ -213,9 +213,9 @@ create or replace function dbo.funDameIdDocSesion() returns int language sql as 
     select max(IdDoc) from Ahora_Sesion where Usuario = session_user
 $$;
 
--- SQL Server's catalog, as far as the given SQL reads it.
+-- SQL Server's catalog, as far as the given SQL reads it (names compared without case, as SQL Server does).
 create or replace view sys.columns as
-    select a.attname::text as name, a.attrelid::int as object_id from pg_attribute a where a.attnum > 0 and not a.attisdropped;
+    select a.attname::text collate ci as name, a.attrelid::int as object_id from pg_attribute a where a.attnum > 0 and not a.attisdropped;
 create or replace function object_id(name text) returns int language sql as $$ select to_regclass(lower(name))::oid::int $$;
 
 -- Processes run as stored procedures.

@@ -10,7 +10,7 @@ create or replace function contains(col text, word text) returns boolean languag
 alter table sysObjectDataView add column if not exists PrimaryKeys text;
 
 drop table if exists oflAppConfiguration, oflAppVariable, oflAppCategory, oflAppText, oflAppScript, sysApplication, ofapp_oflAppData, ofapp_oflSync,
-    oflPushMessage, oflLocation, oflAppObject cascade;
+    oflPushMessage, oflLocation, oflAppObject, ofapp_oflDocuments cascade;
 
 -- An app (its name ends in .app): active or not, the process run on its received packets, its INI file, a query of custom data.
 create table oflAppConfiguration (
@@ -56,7 +56,18 @@ create table ofapp_oflAppData (
     PacketType text not null,
     DataValue text not null,
     CreatedDate timestamp not null default clock_timestamp(),
-    ProcessedDate boolean
+    ProcessedDate boolean,
+    ReceivedDocs text
+);
+-- The documents an app's process took from a sync (ofapp_oflAppData has ReceivedDocs): each is written, after the
+-- process, to a file named DocGuid in the folder ObjectName (view ExecFlushDocuments), then removed.
+create table ofapp_oflDocuments (
+    DocGuid text primary key,
+    ObjectName text not null,
+    ObjectId text,
+    Name text,
+    B64 text not null,
+    SyncData text
 );
 
 -- Push messages queued for the devices (a message, in one copy per device), and the devices' locations.
@@ -161,13 +172,17 @@ create or replace function flxget_entityobjects(AppName text) returns table (Obj
     select o.ObjectName::text, o.TableName from oflAppObject a join sysObject o on o.ObjectName = a.ObjectName where a.AppName = $1 order by o.ObjectName
 $$;
 
-delete from sysObject where ObjectName in ('oflAppConfiguration', 'sysApplication', 'oflSync', 'oflSyncs', 'oflAppData');
+delete from sysObject where ObjectName in ('oflAppConfiguration', 'sysApplication', 'oflSync', 'oflSyncs', 'oflAppData', 'oflDocuments');
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild) values
     ('oflAppConfiguration', 'oflAppConfiguration', 'Name', null, 'DataConnectionString', false, null),
     ('sysApplication', 'sysApplication', 'Name', null, 'DataConnectionString', false, null),
     ('oflSync', 'ofapp_oflSync', 'SyncId', null, 'DataConnectionString', false, null),
     ('oflSyncs', 'ofapp_oflSync', 'SyncId', null, 'DataConnectionString', true, 'oflSync'),
-    ('oflAppData', 'ofapp_oflAppData', 'Id', 'Id', 'DataConnectionString', false, null);
+    ('oflAppData', 'ofapp_oflAppData', 'Id', 'Id', 'DataConnectionString', false, null),
+    ('oflDocuments', 'ofapp_oflDocuments', 'DocGuid', null, 'DataConnectionString', true, null);
+delete from sysObjectDataView where ObjectName = 'oflDocuments';
+insert into sysObjectDataView (ObjectName, ViewName, SQLSentence) values
+    ('oflDocuments', 'ExecFlushDocuments', 'select DocGuid, ObjectName, B64 from ofapp_oflDocuments where SyncData is not null');
 insert into sysObjectProperty (ObjectName, PropertyName) values ('oflAppConfiguration', 'FileName');
 delete from sysObjectRelation where ObjectName in ('oflSync', 'oflSyncs');
 insert into sysObjectRelation (ObjectName, RelationName, RelatedObject, ParentFields, ChildFields, MenuVisible) values

@@ -110,6 +110,17 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void ReadDocumentWithoutAModelPostsToTheUnfilledModelRouteAndFails()
+        {
+            Upload("read-nomodel.txt", "Total: 3");
+
+            var ret = Run("FormRecognizer_ReadDocument", "EndPoint", Endpoint, "SubscriptionKey", "k", "SasUrl", "https://obrivia.blob.core.windows.net/documents/read-nomodel.txt?sp=r", "apiVersion", "2022-08-31");
+
+            Assert.IsFalse(ret.Success);
+            StringAssert.Contains(ret.LastException.Message, "Model with 'id={modelId}' not found.");
+        }
+
+        [TestMethod]
         public void ReadDocumentTypeInvoiceGivesEveryFieldOfTheDocument()
         {
             Upload("inv.txt", "Invoice Id: F-1\nAmount Due: 99");

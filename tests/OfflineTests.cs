@@ -76,12 +76,16 @@ namespace OBRIVIA.Tests
         [TestMethod]
         public void SyncDataHandsTheSyncsPacketsToTheAppsProcessAndMarksItProcessed()
         {
+            Directory.CreateDirectory("/tmp/obrivia-offline");
+            File.Delete("/tmp/obrivia-offline/visits\\ofltest-doc");
             var ret = Run("SyncData", "oflSync", "SyncId = 'ofltest-1'");
 
             Assert.IsTrue(ret.Success, ret.LastException?.Message);
             Assert.AreEqual("A,B,C", string.Join(",", Rows("select Row->>'client' from ofltestReceived where TableName = 'visits' order by 1").Rows.Cast<DataRow>().Select(r => r[0])));
             Assert.AreEqual(true, Rows("select ProcessedDate from ofapp_oflSync where SyncId = 'ofltest-1'").Rows[0][0]);
-            StringAssert.StartsWith(ret.WarningMessage, "Error executing next process: ", "the documents' step reads SQL Server's sys.columns");
+            Assert.AreEqual("hola", File.ReadAllText("/tmp/obrivia-offline/visits\\ofltest-doc"), "written by a path of Windows' separator");
+            Assert.AreEqual(0, Rows("select * from ofapp_oflDocuments").Rows.Count);
+            StringAssert.StartsWith(ret.WarningMessage, "Error executing next process: ", "the form documents' step selects with {SqlFrom(...)}");
         }
 
         [TestMethod]

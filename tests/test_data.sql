@@ -303,8 +303,8 @@ create or replace function systestpie_double(itemid int) returns void language s
     update sysTestItem set Quantity = Quantity * 2 where ItemId = systestpie_double.itemid $$;
 
 
--- Offline (tests/OfflineTests.cs): the app demo.app (active; its packets go to ofltestReceived through the process
--- ofltestAfterSync) and off.app (inactive); their resources; two syncs; queued pushes (one to no device); an object of
+-- Offline (tests/OfflineTests.cs): the app demo.app (active; its packets go to ofltestReceived, its documents to
+-- files under /tmp/obrivia-offline, through the process ofltestAfterSync) and off.app (inactive); their resources; two syncs; queued pushes (one to no device); an object of
 -- its mobile database.
 insert into oflAppConfiguration (Name, Active, eventAfterSync, FileName) values ('demo.app', true, 'ofltestAfterSync', 'download/contactos.csv'), ('off.app', false, null, null);
 insert into oflAppVariable values ('demo.app', 'Visits', 'Sales'), ('demo.app', 'Orders', 'Sales');
@@ -316,12 +316,21 @@ insert into ofapp_oflSync (SyncId, AppName, UserName, SyncType) values ('ofltest
 insert into ofapp_oflAppData (SyncId, AppName, UserName, TableName, PageNumber, PacketType, DataValue) values
     ('ofltest-1', 'demo.app', 'admin', 'visits', 1, 'Data', '[{"client":"A"},{"client":"B"}]'),
     ('ofltest-1', 'demo.app', 'admin', 'visits', 2, 'Data', '[{"client":"C"}]'),
+    ('ofltest-1', 'demo.app', 'admin', 'oflDocuments', 1, 'Doc', '[{"DocGuid":"ofltest-doc","ObjectName":"visits","B64":"aG9sYQ=="}]'),
     ('ofltest-2', 'demo.app', 'admin', 'orders', 1, 'Data', '[{"order":7}]');
 drop table if exists ofltestReceived;
 create table ofltestReceived (TableName text, Row jsonb);
-create or replace function ofltestAfterSync(ReceivedData text) returns table (TableName text, Rows bigint) language plpgsql as $$
+create or replace function ofltestAfterSync(ReceivedData text, REceivedDocs text) returns table (TableName text, Rows bigint) language plpgsql as $$
 declare packet text;
 begin
+    foreach packet in array string_to_array(coalesce($2, ''), '^') loop
+        if packet <> '' then
+            insert into ofapp_oflDocuments (DocGuid, ObjectName, B64, SyncData)
+            select d->>'DocGuid', '/tmp/obrivia-offline/' || (d->>'ObjectName'), d->>'B64', 'received'
+            from jsonb_array_elements((replace(substr(packet, position('_>' in packet) + 2), '|', ',') || ']')::jsonb) d
+            on conflict (DocGuid) do update set B64 = excluded.B64, SyncData = excluded.SyncData;
+        end if;
+    end loop;
     foreach packet in array string_to_array(coalesce($1, ''), '^') loop
         if packet <> '' then
             insert into ofltestReceived select split_part(packet, '_>', 1), jsonb_array_elements((replace(substr(packet, position('_>' in packet) + 2), '|', ',') || ']')::jsonb);
@@ -330,7 +339,7 @@ begin
     return query select r.TableName, count(*) from ofltestReceived r group by r.TableName;
 end $$;
 insert into sysProcess (ProcessName, ProcessType, ProcedureName, ConnStringId) values ('ofltestAfterSync', 1, 'ofltestAfterSync', 'DataConnectionString');
-insert into sysProcessParam (ProcessName, ParamName) values ('ofltestAfterSync', 'ReceivedData');
+insert into sysProcessParam (ProcessName, ParamName) values ('ofltestAfterSync', 'ReceivedData'), ('ofltestAfterSync', 'REceivedDocs');
 insert into oflPushMessage (messageId, copyNumber, UserName, deviceToken, Platform, Title, Text, JSCode, CausesSync) values
     (1, 1, 'admin', 'device-a', 'android', 'Visit', 'New visit', 'openVisit(1)', true),
     (1, 2, 'admin', 'device-b', 'ios', 'Visit', 'New visit', 'openVisit(1)', true),
