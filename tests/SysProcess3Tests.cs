@@ -131,7 +131,7 @@ namespace OBRIVIA.Tests
             StringAssert.Contains(ret.JSCode, "|sp3Clone|-1|");
             Assert.AreEqual("Clone", Value("select Description from sysObject where ObjectName = 'sp3Clone'"));
             Assert.AreEqual("sp3Clone", Value("select DefaultChild from sysObject where ObjectName = 'sp3Clones'"));
-            Assert.AreEqual(2L, Value("select count(*) from sysObjectRelation where ObjectName = 'sp3Clone'"));
+            Assert.AreEqual(2, Value("select count(*) from sysObjectRelation where ObjectName = 'sp3Clone'"));
         }
 
         [TestMethod]
@@ -244,6 +244,25 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void InsertOrUpdateProcessCompilesACSharpProcessIntoTheBinFolder()
+        {
+            var confToken = Session.LogIn("admin");
+            new DataManager("CORE").ExecuteSql("delete from sysProcess where ProcessName = 'sp3Code'");
+            var entity = new EntityObject("IMP_PROCESSES", confToken);
+            entity["ProcessName"] = "sp3Code";
+            entity["ProcessType"] = 6;
+            entity["SourceCode"] = "public class Sp3CodeProcess { public static bool Run() { return true; } }";
+
+            var ret = Run("sysInsertOrUpdateProcess", entity);
+
+            Assert.IsTrue(ret.Success, ret.LastException?.Message);
+            Assert.IsTrue(System.IO.File.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bin", "Sp3CodeProcess.dll")));
+            entity = new EntityObject("IMP_PROCESSES", "sp3Code", confToken);
+            entity["SourceCode"] = "public class Sp3CodeProcess { not C# }";
+            Assert.IsFalse(Run("sysInsertOrUpdateProcess", entity).Success, "code that does not compile is not saved");
+        }
+
+        [TestMethod]
         public void CreateProcessParametersWritesACodeProcesssParameters()
         {
             var confToken = Session.LogIn("admin");
@@ -280,7 +299,7 @@ namespace OBRIVIA.Tests
             var ret = Run("sysRemoveImage", new EntityObject("sysImageLink", "Area = '" + image.imageId + "'", confToken));
 
             Assert.IsTrue(ret.Success, ret.LastException?.Message);
-            Assert.AreEqual(0L, Value("select count(*) from GENIMAGEFLX where ObjectId = '-22'"));
+            Assert.AreEqual(0, Value("select count(*) from GENIMAGEFLX where ObjectId = '-22'"));
         }
 
         private static UI.DocumentManager.DocumentResult Upload(string name)
@@ -297,8 +316,8 @@ namespace OBRIVIA.Tests
             var ret = Run("sysRemoveDocument", new EntityObject("sysDocumentLink", "IdDocument = '" + removed.docGuid + "'", confToken));
 
             Assert.IsTrue(ret.Success, ret.LastException?.Message);
-            Assert.AreEqual(1L, Value("select count(*) from sysDocReferenceView where ObjectName = 'crm_Oportunidad' and ObjectId = '-21'"));
-            Assert.AreEqual(0L, Value("select count(*) from sysDocReferenceView where DocGuid = '" + removed.docGuid + "'"));
+            Assert.AreEqual(1, Value("select count(*) from sysDocReferenceView where ObjectName = 'crm_Oportunidad' and ObjectId = '-21'"));
+            Assert.AreEqual(0, Value("select count(*) from sysDocReferenceView where DocGuid = '" + removed.docGuid + "'"));
         }
 
         [TestMethod]

@@ -287,7 +287,7 @@ insert into sysObjectDataView (ObjectName, ViewName, SQLSentence) values ('sysTe
 insert into Aux_ObjectsSilverlightMap (AuxCode, Description, ExecProc) values ('itemsXls', 'items of {Name}', 'doubled');
 insert into Rpt_ExcelExport (Id, Title, EntityType, ConnId, SQLQuery) values ('testItemsXls', 'Items', 'Entity', 'DataConnectionString', 'select ItemId, Name, Quantity from sysTestItem');
 
--- Sys's tests (tests/SysTests.cs): the Desktop interface's skin and its variables (db/76_skins.sql).
+-- Sys's tests (tests/SysTests.cs): the Desktop interface's skin and its variables (db/76_sys.sql).
 update config_interfaz set skin = 'testSkin' where interfaz = 'Desktop';
 insert into sysSkinVariable (SkinId, VarName, VarValue) values ('testSkin', 'PrimaryColor', '#00f'), ('testSkin', 'FontSize', '14px');
 -- The REST calls (WA_Entity) on the pies: a row object over sysTestItem whose Name is required, its collection, and a
@@ -366,3 +366,13 @@ insert into sysExternalAuth values ('EXTAPI', 'testApi', 'http://127.0.0.1:18099
 insert into sysPage (PageName, Descrip) values ('testDesigned', 'Designed');
 insert into sysPageModule (PageName, ModuleName, ModuleOrder, ShowWhenNew) values ('testDesigned', 'testDesignA', 1, false), ('testDesigned', 'testDesignB', 2, true);
 insert into flxFilter_SearchCriteria values ('testFindPies', 'sysTestItem', 'Pies', 'Name', 1), ('testFindUsers', 'sysUser', 'Users', 'UserName, Email', 2);
+
+
+-- Add-ons (tests/AddonsTests.cs, db/95_services.sql): the post-process of the test packages.
+insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('testAddonSetup', 1, 'testaddon_setup');
+insert into sysProcessParam (ProcessName, ParamName, DataType, PropertyOrder) values ('testAddonSetup', 'Greeting', 'string', 1);
+drop table if exists sysTestAddonSetup;
+create table sysTestAddonSetup (Greeting text);
+create or replace function testaddon_setup(greeting text) returns void language sql as $$
+    insert into sysTestAddonSetup values ($1) $$;
+
