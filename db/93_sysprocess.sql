@@ -366,3 +366,9 @@ insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
 -- SysProcess.2: an OAuth callback's token stored for a webhook (its names are hidden strings).
 delete from sysProcess where ProcessName = 'sysSaveObriviaAuth';
 insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values ('sysSaveObriviaAuth', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'SaveObriviaAuth');
+
+-- SysProcess.7's report import and Visual Studio check (both stop at their hidden strings).
+delete from sysProcess where ProcessName in ('sysImportDevExpressERP', 'sysIsRunningInVisualStudio');
+insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
+    ('sysImportDevExpressERP', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'ImportDevExpressERP'),
+    ('sysIsRunningInVisualStudio', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'IsRunningInVisualStudio');

@@ -92,6 +92,22 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void ImportDevExpressERPStopsAtItsUser()
+        {
+            var ret = Run("sysImportDevExpressERP", null, null, "admin", new KeyValuePairs("Path", "~/Reports/"), new KeyValuePairs("Reports", "[{\"file\":\"~/upload/r1.repx\"}]"));
+
+            Assert.AreEqual("hidden string oi.a is not part of the project", ret.LastException.Message);
+        }
+
+        [TestMethod]
+        public void IsRunningInVisualStudioStopsAtItsDataKey()
+        {
+            var ret = Run("sysIsRunningInVisualStudio", null, null);
+
+            Assert.AreEqual("hidden string oi.lU is not part of the project", ret.LastException.Message);
+        }
+
+        [TestMethod]
         public void ProcessDependeciesConnStringStopsAtItsConnectionField()
         {
             var sender = new ProcessManager.FormSender { PropertyName = null };
