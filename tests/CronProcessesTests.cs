@@ -92,9 +92,11 @@ namespace OBRIVIA.Tests
         [TestMethod]
         public void BuildMailAndNoticesQueuesEachSourcesRowsAndReportsTheSourceWithoutConnection()
         {
+            Db.ExecuteSql("insert into flxOrderDetail values (-1, 'contrato.pdf'); insert into flxITfD_Document values ('DOC1', 'altas\\contrato.pdf', -1), ('DOC2', 'altas\\normas.pdf', null)");
             Db.ExecuteSql("insert into sMAILNotices (token, sofConnection, sFuncSelect, sFuncSelectOk, sFuncSelectNotice, sFuncSelectNoticeOk, sFuncSelectSms) values " +
                 "('testQueue', 'ConfConnectionString', " +
-                "'select ''b1'' as rCAM_ID, UserName || ''@example.com'' as omEmailDest, ''Bienvenida'' as omContent, ''<p>Hola</p>'' as omBody, ''Alta'' as omSubject from sysUser where UserName in (''admin'', ''user'')', " +
+                "'select ''b1'' as rCAM_ID, UserName || ''@example.com'' as omEmailDest, ''Bienvenida'' as omContent, ''<p>Hola</p>'' as omBody, ''Alta'' as omSubject, " +
+                "case when UserName = ''admin'' then ''DOC1|DOC2|NONE'' else '''' end as attach from sysUser where UserName in (''admin'', ''user'')', " +
                 "'update sMAILNotices set sFuncSelect = '''' where token = ''testQueue''', " +
                 "'select ''Tienes 2 altas'' as nInfos, ''alta'' as rNCT_ID, localtimestamp as dDate, localtimestamp as dShow, 0 as bIsMail, 0 as bProcessed, ''Altas'' as sTitle, ''admin;user'' as sofUser', " +
                 "'update sMAILNotices set sFuncSelectNotice = '''' where token = ''testQueue''', " +
@@ -110,6 +112,9 @@ namespace OBRIVIA.Tests
             CollectionAssert.AreEqual(new[] { "Altas admin SES-ADMIN", "Altas user SES-USER" },
                 Db.DataTable("select n.sTitle, u.sofUser, u.rSES_USERID from sIINotifications n join sIINotificationsUsers u on u.sIINoticesID = n.sIINoticesID where n.rNCT_ID = 'alta' order by u.sofUser").Rows.Cast<DataRow>()
                     .Select(r => $"{r[0]} {r[1]} {r[2]}").ToArray());
+            CollectionAssert.AreEqual(new[] { "admin@example.com contrato.pdf Documents/altas/contrato.pdf", "admin@example.com normas.pdf Documents/altas/normas.pdf" },
+                Db.DataTable("select m.omEmailDest, a.object, a.path from sIINotificationsAttachments a join flxEmail m on m.id = a.infoid where m.rCAM_ID = 'b1' order by a.object").Rows.Cast<DataRow>()
+                    .Select(r => $"{r[0]} {r[1]} {r[2].ToString().Replace(AppDomain.CurrentDomain.BaseDirectory, "").TrimStart('/')}").ToArray());
             Assert.AreEqual(1, Convert.ToInt64(Db.GetValue("select count(*) from flxSMS where nTelephone = '600777888' and bProcesado = 1")));
             Assert.AreEqual("", Db.GetValue("select sFuncSelect || sFuncSelectNotice from sMAILNotices where token = 'testQueue'"));
         }
