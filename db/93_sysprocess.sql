@@ -354,6 +354,8 @@ insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, ConnStri
     ('sysDocumentLink', 'sysDocumentLink', 'IdDocument', null, 'DataConnectionString'),
     ('sysImageLink', 'sysImageLink', 'Area', null, 'DataConnectionString'),
     ('sysSkin', 'sysSkin', 'SkinId', 'SkinId', 'ConfConnectionString');
+-- A new skin is saved by its own process (it also reloads a designer's cached layout).
+update sysObject set InsertProcessName = 'sysInsertSkin' where ObjectName = 'sysSkin';
 delete from sysObjectRight where ObjectName = 'sysSkin';
 insert into sysObjectRight (ObjectName, RoleId, CanInsert, CanUpdate, CanDelete) values ('sysSkin', 2, true, false, false);
 

@@ -13,13 +13,13 @@ namespace OBRIVIA.Tests
     {
         private static object Value(string sql) => new DataManager("CORE").GetValue(sql);
 
-        private static ProcessManager.ProcessHelper InsertSkin(string userName, string name)
+        /// <summary>Saves a new skin as a form does (Entity.InsertEntity): the object's insert process, sysInsertSkin, saves it.</summary>
+        private static void InsertSkin(string userName, string name)
         {
-            var confToken = Session.LogIn(userName);
-            var skin = new EntityObject("sysSkin", confToken);
+            var skin = new EntityObject("sysSkin", Session.LogIn(userName));
             skin["Name"] = name;
             skin["Css"] = "body { color: navy; }";
-            return new ProcessManager("sysInsertSkin", confToken).run(skin);
+            Assert.IsTrue(skin.Insert(), skin.LastException?.Message);
         }
 
         [TestMethod]
@@ -27,9 +27,8 @@ namespace OBRIVIA.Tests
         {
             MyCache.AddItem("skinLayout", "old", -1);
 
-            var ret = InsertSkin("admin", "Navy");
+            InsertSkin("admin", "Navy");
 
-            Assert.IsTrue(ret.Success, ret.LastException?.Message);
             Assert.AreEqual(1, Value("select count(*) from sysSkin where Name = 'Navy'"));
             Assert.IsNull(MyCache.GetItem("skinLayout"));
         }
@@ -39,9 +38,8 @@ namespace OBRIVIA.Tests
         {
             MyCache.AddItem("skinLayout", "old", -1);
 
-            var ret = InsertSkin("user", "Plain");
+            InsertSkin("user", "Plain");
 
-            Assert.IsTrue(ret.Success, ret.LastException?.Message);
             Assert.AreEqual("old", MyCache.GetItem("skinLayout"));
         }
 

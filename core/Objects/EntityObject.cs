@@ -383,13 +383,25 @@ namespace OBRIVIA.Objects
         public Dictionary<string, ObjectReport> Reports(string reportName) => ObjectReport.Load(ConfToken, ObjectName, reportName);
 
         public bool Insert(bool closeConnection = true, string lastProcessName = null, string lastAfterProcessName = null, bool runProcesses = true)
-            => Save(runProcesses, Configuration.BeforeInsert, Configuration.AfterInsert, lastProcessName, lastAfterProcessName, () => InsertProcess(TableName));
+            => Save(runProcesses, Configuration.BeforeInsert, Configuration.AfterInsert, lastProcessName, lastAfterProcessName, () => Statement(Configuration.InsertProcessName, () => InsertProcess(TableName)));
 
         public bool Update(bool closeConnection = true, string lastProcessName = null, string lastAfterProcessName = null)
-            => Save(true, Configuration.BeforeUpdate, Configuration.AfterUpdate, lastProcessName, lastAfterProcessName, () => UpdateProcess());
+            => Save(true, Configuration.BeforeUpdate, Configuration.AfterUpdate, lastProcessName, lastAfterProcessName, () => Statement(Configuration.UpdateProcessName, () => UpdateProcess()));
 
         public bool Delete(bool closeConnection = true, string lastProcessName = null, string lastAfterProcessName = null)
-            => Save(true, Configuration.BeforeDelete, Configuration.AfterDelete, lastProcessName, lastAfterProcessName, () => DeleteProcess(TableName));
+            => Save(true, Configuration.BeforeDelete, Configuration.AfterDelete, lastProcessName, lastAfterProcessName, () => Statement(Configuration.DeleteProcessName, () => DeleteProcess(TableName)));
+
+        /// <summary>The statement of a save: the process the object names for it (which saves the row itself), else the SQL.</summary>
+        private bool Statement(string processName, Func<bool> sql)
+        {
+            if (Util.IsBlank(processName))
+            {
+                return sql();
+            }
+            ProcessManager.ProcessHelper result = new ProcessManager(processName, ConfToken).run(this);
+            LastException = result.Success ? null : result.LastException ?? new LocalizedException("Process " + processName + " did not succeed.");
+            return result.Success;
+        }
 
         /// <summary>
         /// Runs the object's before processes (a chain), the statement, then its after processes. A process that fails
