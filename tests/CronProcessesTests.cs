@@ -45,17 +45,16 @@ namespace OBRIVIA.Tests
             DateTime started = DateTime.Now.AddSeconds(-1);
             string file = Path.Combine(Path.GetTempPath(), "cron-factura.txt");
             File.WriteAllText(file, "factura 7");
-            Db.ExecuteSql("insert into flxEmail (id, omEmailDest, omContent, omBody, rCAM_ID, signature, omOrigen, sofLanguage, omSubject, bProcesado) values " +
-                "(-11, 'ana@example.com', 'Factura cron', '<p>Adjunta</p>', 'c1', '<p>-- Obrivia</p>', '', 'es', 'Factura', 1), " +
-                "(-12, 'luis@example.com', 'Aviso cron', '<p>Hola</p>', 'c1', '', '', 'es', 'Aviso', 1), " +
-                "(-13, 'eva@example.com', 'Perdido cron', '<p>Sin fichero</p>', 'c1', '', '', 'es', 'Perdido', 1), " +
-                "(-14, 'no@example.com', 'Borrador cron', '<p>No</p>', 'c1', '', '', 'es', 'Borrador', 0)");
-            Db.ExecuteSql("insert into sIINotificationsAttachments (infoid, path, object) values (-11, @Path, 'factura.txt'), (-13, '/tmp/no-such-file.pdf', 'x.pdf')",
-                new BaseCollection { { "@Path", file } });
-
-            // The job's SmtpClient reads the App.config's SMTP settings: the scheduler fires it under that config system.
+            // The job's SmtpClient reads the App.config's SMTP settings: the mails are queued and sent under that config system.
             MailPickup.WithAppConfig(() =>
             {
+                Db.ExecuteSql("insert into flxEmail (id, omEmailDest, omContent, omBody, rCAM_ID, signature, omOrigen, sofLanguage, omSubject, bProcesado) values " +
+                    "(-11, 'ana@example.com', 'Factura cron', '<p>Adjunta</p>', 'c1', '<p>-- Obrivia</p>', '', 'es', 'Factura', 1), " +
+                    "(-12, 'luis@example.com', 'Aviso cron', '<p>Hola</p>', 'c1', '', '', 'es', 'Aviso', 1), " +
+                    "(-13, 'eva@example.com', 'Perdido cron', '<p>Sin fichero</p>', 'c1', '', '', 'es', 'Perdido', 1), " +
+                    "(-14, 'no@example.com', 'Borrador cron', '<p>No</p>', 'c1', '', '', 'es', 'Borrador', 0)");
+                Db.ExecuteSql("insert into sIINotificationsAttachments (infoid, path, object) values (-11, @Path, 'factura.txt'), (-13, '/tmp/no-such-file.pdf', 'x.pdf')",
+                    new BaseCollection { { "@Path", file } });
                 TriggerJob("SendMails");
                 WaitFor("select count(*) from flxEmail where id in (-11, -12, -13) and (dSent is not null or sError is not null)", 3);
                 return true;
