@@ -10,7 +10,7 @@ create or replace function contains(col text, word text) returns boolean languag
 alter table sysObjectDataView add column if not exists PrimaryKeys text;
 
 drop table if exists oflAppConfiguration, oflAppVariable, oflAppCategory, oflAppText, oflAppScript, sysApplication, ofapp_oflAppData, ofapp_oflSync,
-    oflPushMessage, oflLocation, oflAppObject, ofapp_oflDocuments cascade;
+    oflPushMessage, oflLocation, oflAppObject, ofapp_oflDocuments, ofapp_oflDataApp, ofapp_oflImages cascade;
 
 -- An app (its name ends in .app): active or not, the process run on its received packets, its INI file, a query of custom data.
 create table oflAppConfiguration (
@@ -69,6 +69,9 @@ create table ofapp_oflDocuments (
     B64 text not null,
     SyncData text
 );
+-- Likewise the app's own data files (view ExecFlushDataApp), and the images an app's process took for forms' images.
+create table ofapp_oflDataApp (DocGuid text primary key, ObjectName text not null, B64 text not null, SyncData text);
+create table ofapp_oflImages (ImageId text primary key, ObjectName text not null, ObjectId text, B64 text, SyncData text);
 
 -- Push messages queued for the devices (a message, in one copy per device), and the devices' locations.
 create table oflPushMessage (
@@ -179,10 +182,13 @@ insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, ConnStri
     ('oflSync', 'ofapp_oflSync', 'SyncId', null, 'DataConnectionString', false, null),
     ('oflSyncs', 'ofapp_oflSync', 'SyncId', null, 'DataConnectionString', true, 'oflSync'),
     ('oflAppData', 'ofapp_oflAppData', 'Id', 'Id', 'DataConnectionString', false, null),
-    ('oflDocuments', 'ofapp_oflDocuments', 'DocGuid', null, 'DataConnectionString', true, null);
-delete from sysObjectDataView where ObjectName = 'oflDocuments';
+    ('oflDocuments', 'ofapp_oflDocuments', 'DocGuid', null, 'DataConnectionString', true, null),
+    ('oflDataApp', 'ofapp_oflDataApp', 'DocGuid', null, 'DataConnectionString', true, null),
+    ('oflImages', 'ofapp_oflImages', 'ImageId', null, 'DataConnectionString', true, null);
+delete from sysObjectDataView where ObjectName in ('oflDocuments', 'oflDataApp');
 insert into sysObjectDataView (ObjectName, ViewName, SQLSentence) values
-    ('oflDocuments', 'ExecFlushDocuments', 'select DocGuid, ObjectName, B64 from ofapp_oflDocuments where SyncData is not null');
+    ('oflDocuments', 'ExecFlushDocuments', 'select DocGuid, ObjectName, B64 from ofapp_oflDocuments where SyncData is not null'),
+    ('oflDataApp', 'ExecFlushDataApp', 'select DocGuid, ObjectName, B64 from ofapp_oflDataApp where SyncData is not null');
 insert into sysObjectProperty (ObjectName, PropertyName) values ('oflAppConfiguration', 'FileName');
 delete from sysObjectRelation where ObjectName in ('oflSync', 'oflSyncs');
 insert into sysObjectRelation (ObjectName, RelationName, RelatedObject, ParentFields, ChildFields, MenuVisible) values

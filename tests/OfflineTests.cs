@@ -85,7 +85,7 @@ namespace OBRIVIA.Tests
             Assert.AreEqual(true, Rows("select ProcessedDate from ofapp_oflSync where SyncId = 'ofltest-1'").Rows[0][0]);
             Assert.AreEqual("hola", File.ReadAllText("/tmp/obrivia-offline/visits\\ofltest-doc"), "written by a path of Windows' separator");
             Assert.AreEqual(0, Rows("select * from ofapp_oflDocuments").Rows.Count);
-            StringAssert.StartsWith(ret.WarningMessage, "Error executing next process: ", "the form documents' step selects with {SqlFrom(...)}");
+            Assert.IsNull(ret.WarningMessage);
         }
 
         [TestMethod]

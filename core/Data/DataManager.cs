@@ -108,13 +108,19 @@ namespace OBRIVIA.Data
         {
             using (DbCommand command = Open().CreateCommand())
             {
-                command.CommandText = sql;
+                command.CommandText = type == CommandType.Text ? ObjectMarkers(sql) : sql;
                 command.CommandType = type;
                 command.CommandTimeout = Timeout;
                 command.Transaction = transaction;
                 AddParameters(command, parameters);
                 return action(command);
             }
+        }
+
+        /// <summary>The SQL with each {SqlFrom(object)} marker read as "* FROM" the object's table, by the session's configuration.</summary>
+        private static string ObjectMarkers(string sql)
+        {
+            return sql.Contains("{SqlFrom(") ? System.Text.RegularExpressions.Regex.Replace(sql, @"\{SqlFrom\((\w+)\)\}", m => "* FROM " + GlobalVars.ConfToken.ObjectsConfiguration[m.Groups[1].Value].TableName) : sql;
         }
 
         /// <summary>Copies name, value and type of each given parameter into the provider's own.</summary>
