@@ -111,7 +111,7 @@ namespace OBRIVIA.Stubs.SqlServer
                     if (starts.Contains(word)) kind = Kind.Statement;
                 }
                 else if (current == null || current.Kind != Kind.Statement || afterSemicolon) kind = Kind.Statement;
-                else if (starts.Contains(word) && previous != "ON" && !(word == "DROP" && first == "ALTER")
+                else if (starts.Contains(word) && previous != "ON" && previous != "DO" && !(word == "DROP" && first == "ALTER")
                     && !(word == "SELECT" && (new[] { "INSERT", "WITH", "CREATE" }.Contains(first) || unions.Contains(previous))))
                     kind = Kind.Statement;
                 previous = word;
