@@ -84,3 +84,6 @@ insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
     ('crm_Gasto_Delete', 'BrireZa', 'BrireZa.Gasto', 'DeleteGasto'),
     ('crm_Gasto_Linea_Delete', 'BrireZa', 'BrireZa.Gasto', 'DeleteLineaGasto'),
     ('crm_Gasto_Linea_Update', 'BrireZa', 'BrireZa.Gasto', 'UpdateLineaGasto');
+-- An expense and its lines are deleted and changed by their own processes, which check their state first.
+update sysObject set DeleteProcessName = 'crm_Gasto_Delete' where ObjectName = 'crm_Gasto';
+update sysObject set UpdateProcessName = 'crm_Gasto_Linea_Update', DeleteProcessName = 'crm_Gasto_Linea_Delete' where ObjectName = 'crm_Gasto_Linea';

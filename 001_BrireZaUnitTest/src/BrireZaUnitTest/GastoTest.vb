@@ -94,16 +94,19 @@ Namespace BrireZaUnitTest
             Dim lIdGasto = Generar()
             Assert.IsTrue(Ejecutar("crm_Gasto_Linea_Avanzar", Linea(lIdGasto, 1)).Success)
 
-            Dim lBorrarGasto = Ejecutar("crm_Gasto_Delete", New EntityObject("crm_Gasto", "IdGasto=" & lIdGasto, _empleado))
-            Assert.AreEqual("No puede eliminar gastos que contengan líneas en estado aceptado, enviado o recibido", lBorrarGasto.LastException.Message)
+            ' Deleting and changing go through the objects' own processes, as a form's save does.
+            Dim lGasto As New EntityObject("crm_Gasto", "IdGasto=" & lIdGasto, _empleado)
+            Assert.IsFalse(lGasto.Delete())
+            Assert.AreEqual("No puede eliminar gastos que contengan líneas en estado aceptado, enviado o recibido", lGasto.LastException.Message)
             Dim lAceptada = Linea(lIdGasto, 1)
             lAceptada("ImporteTotal") = 99
-            Assert.AreEqual("No puede modificar el importe de una línea aceptada o enviada", Ejecutar("crm_Gasto_Linea_Update", lAceptada).LastException.Message)
+            Assert.IsFalse(lAceptada.Update())
+            Assert.AreEqual("No puede modificar el importe de una línea aceptada o enviada", lAceptada.LastException.Message)
 
             Dim lGenerada = Linea(lIdGasto, 2)
             lGenerada("ImporteTotal") = 20
-            Assert.IsTrue(Ejecutar("crm_Gasto_Linea_Update", lGenerada).Success)
-            Assert.IsTrue(Ejecutar("crm_Gasto_Linea_Delete", Linea(lIdGasto, 2)).Success)
+            Assert.IsTrue(lGenerada.Update(), lGenerada.LastException?.Message)
+            Assert.IsTrue(Linea(lIdGasto, 2).Delete())
             Assert.AreEqual("2::7", Estados(lIdGasto))
         End Sub
 
