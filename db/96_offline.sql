@@ -170,11 +170,6 @@ create or replace function syssp_ETLFacility_LSAM(json jsonb) returns void langu
     from jsonb_to_recordset($1) as l("UserId" text, "Date" timestamp, "Latitude" text, "Longitude" text, "Altitude" text, "Accuracy" int, "Speed" text, "ActivityType" text, "Battery" text)
 $$;
 
--- The objects an app's mobile database holds, with their tables; Offline.GetAPPDataSchema runs it.
-create or replace function flxget_entityobjects(AppName text) returns table (ObjectName text, TableName text) language sql as $$
-    select o.ObjectName::text, o.TableName from oflAppObject a join sysObject o on o.ObjectName = a.ObjectName where a.AppName = $1 order by o.ObjectName
-$$;
-
 delete from sysObject where ObjectName in ('oflAppConfiguration', 'sysApplication', 'oflSync', 'oflSyncs', 'oflAppData', 'oflDocuments');
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, ConnStringId, IsCollection, DefaultChild) values
     ('oflAppConfiguration', 'oflAppConfiguration', 'Name', null, 'DataConnectionString', false, null),
@@ -195,8 +190,8 @@ insert into sysObjectRelation (ObjectName, RelationName, RelatedObject, ParentFi
     ('oflSync', 'oflAppData', 'oflAppData', 'SyncId', 'SyncId', false),
     ('oflSyncs', 'oflAppData', 'oflAppData', 'SyncId', 'SyncId', false);
 
-insert into sysProcess (ProcessName, ProcessType, ProcedureName, ConnStringId) values ('flxget_entityobjects', 1, 'flxget_entityobjects', 'DataConnectionString');
-insert into sysProcessParam (ProcessName, ParamName) values ('flxget_entityobjects', 'AppName');
+-- The objects of an app's mobile database and their data views (Offline.GetAPPDataSchema runs it).
+insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values ('flxget_entityobjects', 'OBRIVIA.Core', 'OBRIVIA.Processing.MobileSchema', 'EntityObjects');
 
 insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName)
 select 'Offline_' || m, 'OBRIVIA.Processes', 'OBRIVIA.Offline', m from unnest(array[

@@ -98,12 +98,15 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
-        public void GetAPPDataSchemaStopsWithoutTheDataViewsList()
+        public void GetAPPDataSchemaDescribesTheAppsObjectsTablesAndViews()
         {
             var ret = Run("GetAPPDataSchema", "oflSync", "SyncId = 'ofltest-1'");
 
-            Assert.IsFalse(ret.Success);
-            StringAssert.Contains(ret.LastException.Message, "dataviews_list");
+            Assert.IsTrue(ret.Success, ret.LastException?.ToString());
+            var schema = ((List<Offline.MobileObjectSchema>)ret.Data["MobileEntitySchema"]).Single();
+            Assert.AreEqual("oflAppConfiguration oflAppConfiguration FileName:False,Name:True", $"{schema.ObjectName} {schema.Table.TableName} " + string.Join(",", schema.Table.Properties.Select(p => p.PropertyName + ":" + p.IsPrimary)));
+            var view = schema.Views.Single();
+            Assert.AreEqual("ofltestActiveApps Name:True,FileName:False", view.TableName + " " + string.Join(",", view.Properties.Select(p => p.PropertyName + ":" + p.IsPrimary)));
         }
 
         [TestMethod]

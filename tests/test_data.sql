@@ -362,6 +362,7 @@ insert into sysProcess (ProcessName, ProcessType, ProcedureName, ConnStringId) v
 insert into sysTranslation (Area, Text, Language, Translation) values ('UI_AREA', 'Save', 'en', 'Save'), ('UI_AREA', 'Close', 'en', 'Close'), ('UI_AREA', 'Close', 'fr', 'Fermer');
 
 insert into oflAppObject values ('demo.app', 'oflAppConfiguration');
+insert into sysObjectDataView (ObjectName, ViewName, SQLSentence, PrimaryKeys) values ('oflAppConfiguration', 'ofltestActiveApps', 'select Name as "Name", FileName as "FileName" from oflAppConfiguration where Active', 'Name');
 insert into sysHelpPage values ('testHelp', 'es', 'Ayuda', 'Texto'), ('testHelp', 'en', 'Help', 'Text');
 insert into sysExternalAuth values ('EXTAPI', 'testApi', 'http://127.0.0.1:18099/api', 'token-1');
 insert into sysPage (PageName, Descrip) values ('testDesigned', 'Designed');
