@@ -61,34 +61,17 @@ namespace OBRIVIA.Utilities.SQL
         public static string AddWhere(string sql, string where, bool parenthesize = false)
         {
             where = WithoutKeyword(where);
-            int depth = 0, wherePos = -1, endPos = sql.Length;
-            for (int i = 0; i < sql.Length; i++)
+            int wherePos = -1, endPos = sql.Length;
+            foreach (Match clause in TopLevelClauses(sql))
             {
-                char c = sql[i];
-                if (c == '\'')
+                if (clause.Value.ToLower() == "where")
                 {
-                    i = sql.IndexOf('\'', i + 1);
-                    if (i < 0)
-                    {
-                        break;
-                    }
+                    wherePos = clause.Index + clause.Length;
+                    endPos = sql.Length;
                 }
-                else if (c == '(' || c == ')')
+                else if (endPos == sql.Length)
                 {
-                    depth += c == '(' ? 1 : -1;
-                }
-                else if (depth == 0 && (i == 0 || !char.IsLetterOrDigit(sql[i - 1]) && sql[i - 1] != '_'))
-                {
-                    Match clause = Clause.Match(sql, i);
-                    if (clause.Success && clause.Value.ToLower() == "where")
-                    {
-                        wherePos = i + clause.Length;
-                        endPos = sql.Length;
-                    }
-                    else if (clause.Success && endPos == sql.Length)
-                    {
-                        endPos = i;
-                    }
+                    endPos = clause.Index;
                 }
             }
             string filter = parenthesize ? "(" + where + ")" : where;
@@ -103,7 +86,21 @@ namespace OBRIVIA.Utilities.SQL
         /// <summary>The sentence without its own order by (its last clause outside parentheses and quotes), if it has one.</summary>
         public static string RemoveOrderBy(string sql)
         {
-            int depth = 0, orderPos = -1;
+            int orderPos = -1;
+            foreach (Match clause in TopLevelClauses(sql))
+            {
+                if (clause.Value.ToLower().StartsWith("order"))
+                {
+                    orderPos = clause.Index;
+                }
+            }
+            return orderPos < 0 ? sql : sql.Substring(0, orderPos).TrimEnd();
+        }
+
+        /// <summary>The sentence's clauses (where, group by, having, order by) outside parentheses and quotes, in order.</summary>
+        private static IEnumerable<Match> TopLevelClauses(string sql)
+        {
+            int depth = 0;
             for (int i = 0; i < sql.Length; i++)
             {
                 char c = sql[i];
@@ -112,7 +109,7 @@ namespace OBRIVIA.Utilities.SQL
                     i = sql.IndexOf('\'', i + 1);
                     if (i < 0)
                     {
-                        break;
+                        yield break;
                     }
                 }
                 else if (c == '(' || c == ')')
@@ -122,13 +119,12 @@ namespace OBRIVIA.Utilities.SQL
                 else if (depth == 0 && (i == 0 || !char.IsLetterOrDigit(sql[i - 1]) && sql[i - 1] != '_'))
                 {
                     Match clause = Clause.Match(sql, i);
-                    if (clause.Success && clause.Value.ToLower().StartsWith("order"))
+                    if (clause.Success)
                     {
-                        orderPos = i;
+                        yield return clause;
                     }
                 }
             }
-            return orderPos < 0 ? sql : sql.Substring(0, orderPos).TrimEnd();
         }
 
         /// <summary>The sentence ordered by orderBy (e.g. "2 ASC, 1 DESC") instead of its own order by.</summary>

@@ -33,6 +33,16 @@ Namespace BrireZaUnitTest
                 values ('VIS', 'Visita', 1, 'ACT', -21, '2030-01-14', '10:00', '11:00', '2030-01-14', 60, 1) returning IdSeguimiento"))
         End Function
 
+        ''' <summary>A new call of employee 1 about the opportunity -21.</summary>
+        Private Function Llamada() As EntityObject
+            Dim lSeg As New EntityObject("crm_Actuacion", Me._conftoken)
+            lSeg("Clave") = "VIS"
+            lSeg("Descrip") = "Llamada"
+            lSeg("IdEmpleado") = 1
+            lSeg("IdOportunidad") = -21
+            Return lSeg
+        End Function
+
         Private Function Ejecutar(aProceso As String, aEntidad As IEntity, ParamArray aParametros() As KeyValuePairs) As ProcessManager.ProcessHelper
             Dim lRet = New ProcessManager(aProceso, Me._conftoken).run(aEntidad, aParametros, False)
             Assert.IsTrue(lRet.Success, If(lRet.LastException?.ToString(), lRet.WarningMessage))
@@ -54,24 +64,14 @@ Namespace BrireZaUnitTest
         End Sub
 
         <TestMethod()> Public Sub ActuacionCreadaParaOportunidad()
-            Dim lSeg As New EntityObject("crm_Actuacion", Me._conftoken)
-            lSeg("Clave") = "VIS"
-            lSeg("Descrip") = "Llamada"
-            lSeg("IdEmpleado") = 1
-            lSeg("IdOportunidad") = -21
-            Ejecutar("crm_Actuacion_Insert", lSeg)
+            Ejecutar("crm_Actuacion_Insert", Llamada())
             Assert.AreEqual("ACT/-21", CStr(Valor("select IdCliente || '/' || IdContacto from Seguimiento where IdOportunidad = -21")))
         End Sub
 
         ''' <summary>Created for an employee whose Office calendar integration is on: the follow-up is queued for Office.</summary>
         <TestMethod()> Public Sub ActuacionCreadaEnColaParaOffice()
             Integrar("office", "crm_Office_Eventos", -999, 1)
-            Dim lSeg As New EntityObject("crm_Actuacion", Me._conftoken)
-            lSeg("Clave") = "VIS"
-            lSeg("Descrip") = "Llamada"
-            lSeg("IdEmpleado") = 1
-            lSeg("IdOportunidad") = -21
-            Ejecutar("crm_Actuacion_Insert", lSeg)
+            Ejecutar("crm_Actuacion_Insert", Llamada())
             Assert.AreEqual("0", CStr(Valor("select string_agg(e.ActualizadoOffice::text, ',') from crm_Office_Eventos e join Seguimiento s on s.IdSeguimiento = e.IdCrmSeguimiento where s.IdOportunidad = -21")))
         End Sub
 
