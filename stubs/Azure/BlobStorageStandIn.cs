@@ -14,9 +14,8 @@ using System.Xml.Linq;
 
 namespace OBRIVIA.Stubs.Azure
 {
-    public class BlobStorageStandIn : IDisposable
+    public class BlobStorageStandIn : ListenerStandIn
     {
-        private readonly HttpListener listener = new HttpListener();
         private readonly Dictionary<string, Blob> blobs = new Dictionary<string, Blob>();
 
         private class Blob
@@ -29,9 +28,7 @@ namespace OBRIVIA.Stubs.Azure
         /// <summary>Listens on the prefix, e.g. http://127.0.0.1:5091/.</summary>
         public BlobStorageStandIn(string prefix)
         {
-            listener.Prefixes.Add(prefix);
-            listener.Start();
-            listener.BeginGetContext(Serve, null);
+            Listen(prefix);
         }
 
         /// <summary>The content of the blob account/container/name, or null.</summary>
@@ -47,11 +44,8 @@ namespace OBRIVIA.Stubs.Azure
             lock (blobs) { return blobs.Keys.Where(k => k.StartsWith(start + prefix)).Select(k => k.Substring(start.Length)).ToList(); }
         }
 
-        private void Serve(IAsyncResult result)
+        protected override void Answer(HttpListenerContext context)
         {
-            HttpListenerContext context;
-            try { context = listener.EndGetContext(result); } catch (Exception) { return; }
-            listener.BeginGetContext(Serve, null);
             var request = context.Request;
             var response = context.Response;
             var body = new MemoryStream();
@@ -144,7 +138,5 @@ namespace OBRIVIA.Stubs.Azure
         {
             return Encoding.UTF8.GetBytes(new XElement("Error", new XElement("Code", code), new XElement("Message", message)).ToString());
         }
-
-        public void Dispose() => listener.Close();
     }
 }

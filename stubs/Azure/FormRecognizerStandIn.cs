@@ -16,9 +16,8 @@ using Newtonsoft.Json.Linq;
 
 namespace OBRIVIA.Stubs.Azure
 {
-    public class FormRecognizerStandIn : IDisposable
+    public class FormRecognizerStandIn : ListenerStandIn
     {
-        private readonly HttpListener listener = new HttpListener();
         private readonly BlobStorageStandIn storage;
         private readonly Dictionary<string, JObject> models = new Dictionary<string, JObject>();
         private readonly Dictionary<string, JObject> operations = new Dictionary<string, JObject>();
@@ -27,16 +26,11 @@ namespace OBRIVIA.Stubs.Azure
         public FormRecognizerStandIn(string prefix, BlobStorageStandIn storage)
         {
             this.storage = storage;
-            listener.Prefixes.Add(prefix);
-            listener.Start();
-            listener.BeginGetContext(Serve, null);
+            Listen(prefix);
         }
 
-        private void Serve(IAsyncResult result)
+        protected override void Answer(HttpListenerContext context)
         {
-            HttpListenerContext context;
-            try { context = listener.EndGetContext(result); } catch (Exception) { return; }
-            listener.BeginGetContext(Serve, null);
             var request = context.Request;
             string body = new StreamReader(request.InputStream, Encoding.UTF8).ReadToEnd();
             string path = Uri.UnescapeDataString(request.Url.AbsolutePath).TrimEnd('/');
@@ -60,11 +54,8 @@ namespace OBRIVIA.Stubs.Azure
             {
                 answer = Error(400, "InvalidRequest", e.Message);
             }
-            var bytes = Encoding.UTF8.GetBytes(answer.Value?.ToString() ?? "");
             context.Response.StatusCode = answer.Key;
-            context.Response.ContentType = "application/json";
-            context.Response.OutputStream.Write(bytes, 0, bytes.Length);
-            context.Response.Close();
+            Reply(context.Response, "application/json", answer.Value?.ToString() ?? "");
         }
 
         private KeyValuePair<int, JToken> Post(string path, string v3, JObject body, string endpoint, HttpListenerResponse response)
@@ -158,7 +149,5 @@ namespace OBRIVIA.Stubs.Azure
         {
             return new KeyValuePair<int, JToken>(status, new JObject { ["error"] = new JObject { ["code"] = code, ["message"] = message } });
         }
-
-        public void Dispose() => listener.Close();
     }
 }

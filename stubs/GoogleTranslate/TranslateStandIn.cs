@@ -11,17 +11,14 @@ using Newtonsoft.Json.Linq;
 
 namespace OBRIVIA.Stubs.GoogleTranslate
 {
-    public class TranslateStandIn : IDisposable
+    public class TranslateStandIn : ListenerStandIn
     {
-        private readonly HttpListener listener = new HttpListener();
         private readonly ConcurrentDictionary<string, string> glossary = new ConcurrentDictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 
         /// <summary>Listens on the prefix, e.g. http://127.0.0.1:5094/.</summary>
         public TranslateStandIn(string prefix)
         {
-            listener.Prefixes.Add(prefix);
-            listener.Start();
-            listener.BeginGetContext(Serve, null);
+            Listen(prefix);
         }
 
         /// <summary>The text's translation into the language (e.g. "fr").</summary>
@@ -30,32 +27,27 @@ namespace OBRIVIA.Stubs.GoogleTranslate
             glossary[language + "\n" + text] = translation;
         }
 
-        private void Serve(IAsyncResult result)
+        protected override void Answer(HttpListenerContext context)
         {
-            HttpListenerContext context;
-            try { context = listener.EndGetContext(result); } catch (Exception) { return; }
-            listener.BeginGetContext(Serve, null);
             string body;
             using (var reader = new System.IO.StreamReader(context.Request.InputStream, Encoding.UTF8))
                 body = reader.ReadToEnd();
             var form = Fields(body);
             string key = Fields(context.Request.Url.Query.TrimStart('?')).Where(f => f.Key == "key").Select(f => f.Value).FirstOrDefault();
             string target = form.Where(f => f.Key == "target").Select(f => f.Value).FirstOrDefault();
-            byte[] answer;
+            string answer;
             if (string.IsNullOrEmpty(key) || string.IsNullOrEmpty(target))
             {
                 context.Response.StatusCode = 400;
-                answer = Encoding.UTF8.GetBytes("{\"error\":{\"code\":400,\"message\":\"Missing key or target.\"}}");
+                answer = "{\"error\":{\"code\":400,\"message\":\"Missing key or target.\"}}";
             }
             else
             {
                 var translations = new JArray(form.Where(f => f.Key == "q").Select(f =>
                     new JObject { ["translatedText"] = glossary.TryGetValue(target + "\n" + f.Value, out string translated) ? translated : f.Value }));
-                answer = Encoding.UTF8.GetBytes(new JObject { ["data"] = new JObject { ["translations"] = translations } }.ToString());
+                answer = new JObject { ["data"] = new JObject { ["translations"] = translations } }.ToString();
             }
-            context.Response.ContentType = "application/json";
-            context.Response.OutputStream.Write(answer, 0, answer.Length);
-            context.Response.Close();
+            Reply(context.Response, "application/json", answer);
         }
 
         /// <summary>The name=value pairs of a form or query, in order, decoded.</summary>
@@ -66,7 +58,5 @@ namespace OBRIVIA.Stubs.GoogleTranslate
         }
 
         private static string Decode(string text) => Uri.UnescapeDataString(text.Replace('+', ' '));
-
-        public void Dispose() => listener.Close();
     }
 }

@@ -13,9 +13,8 @@ using Newtonsoft.Json.Linq;
 
 namespace OBRIVIA.Stubs.Graph
 {
-    public class GraphStandIn : IDisposable
+    public class GraphStandIn : ListenerStandIn
     {
-        private readonly HttpListener listener = new HttpListener();
         private readonly HashSet<string> tokens = new HashSet<string>();
         private readonly Dictionary<string, Dictionary<string, JObject>> items = new Dictionary<string, Dictionary<string, JObject>>
         {
@@ -25,9 +24,7 @@ namespace OBRIVIA.Stubs.Graph
         /// <summary>Listens on the prefix, e.g. http://127.0.0.1:5081/.</summary>
         public GraphStandIn(string prefix)
         {
-            listener.Prefixes.Add(prefix);
-            listener.Start();
-            listener.BeginGetContext(Serve, null);
+            Listen(prefix);
         }
 
         /// <summary>The stored contact or event of that id, or null.</summary>
@@ -36,11 +33,8 @@ namespace OBRIVIA.Stubs.Graph
             lock (items) { return items[resource].TryGetValue(id, out var item) ? item : null; }
         }
 
-        private void Serve(IAsyncResult result)
+        protected override void Answer(HttpListenerContext context)
         {
-            HttpListenerContext context;
-            try { context = listener.EndGetContext(result); } catch (Exception) { return; }
-            listener.BeginGetContext(Serve, null);
             var request = context.Request;
             string body = new StreamReader(request.InputStream, Encoding.UTF8).ReadToEnd();
             string path = request.Url.AbsolutePath;
@@ -53,11 +47,8 @@ namespace OBRIVIA.Stubs.Graph
                 else if (path == "/v1.0/$batch" && request.HttpMethod == "POST") answer = Batch(JObject.Parse(body));
                 else answer = Run(request.HttpMethod, path.Substring(5), null, request.QueryString);
             }
-            var bytes = Encoding.UTF8.GetBytes(answer.Value?.ToString() ?? "");
             context.Response.StatusCode = answer.Key;
-            context.Response.ContentType = "application/json";
-            context.Response.OutputStream.Write(bytes, 0, bytes.Length);
-            context.Response.Close();
+            Reply(context.Response, "application/json", answer.Value?.ToString() ?? "");
         }
 
         private KeyValuePair<int, JToken> Token(Dictionary<string, string> form)
@@ -126,7 +117,5 @@ namespace OBRIVIA.Stubs.Graph
         {
             return new KeyValuePair<int, JToken>(status, new JObject { ["error"] = new JObject { ["code"] = status.ToString(), ["message"] = message } });
         }
-
-        public void Dispose() => listener.Close();
     }
 }

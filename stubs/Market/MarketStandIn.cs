@@ -8,18 +8,15 @@ using Newtonsoft.Json.Linq;
 
 namespace OBRIVIA.Stubs.Market
 {
-    public class MarketStandIn : IDisposable
+    public class MarketStandIn : ListenerStandIn
     {
-        private readonly HttpListener listener = new HttpListener();
         private readonly JArray modules = new JArray();
         private readonly Dictionary<string, byte[]> zips = new Dictionary<string, byte[]>();
 
         /// <summary>Listens on the prefix, e.g. http://127.0.0.1:18095/.</summary>
         public MarketStandIn(string prefix)
         {
-            listener.Prefixes.Add(prefix);
-            listener.Start();
-            listener.BeginGetContext(Serve, null);
+            Listen(prefix);
         }
 
         public void AddModule(string id, string name, string version, string[] tags, byte[] zip = null)
@@ -30,11 +27,8 @@ namespace OBRIVIA.Stubs.Market
                 zips[$"/api/module/{id}/{version}/{id}-{version}.zip"] = zip;
         }
 
-        private void Serve(IAsyncResult result)
+        protected override void Answer(HttpListenerContext context)
         {
-            HttpListenerContext context;
-            try { context = listener.EndGetContext(result); } catch (Exception) { return; }
-            listener.BeginGetContext(Serve, null);
             string path = context.Request.Url.AbsolutePath;
             byte[] body = null;
             if (path == "/api/modules")
@@ -47,7 +41,5 @@ namespace OBRIVIA.Stubs.Market
                 context.Response.OutputStream.Write(body, 0, body.Length);
             context.Response.Close();
         }
-
-        public void Dispose() => listener.Close();
     }
 }

@@ -13,14 +13,13 @@ using System.Xml.Linq;
 
 namespace OBRIVIA.Stubs.Push
 {
-    public class PushStandIn : IDisposable
+    public class PushStandIn : ListenerStandIn
     {
         private static readonly XNamespace Soap = "http://schemas.xmlsoap.org/soap/envelope/";
         private static readonly XNamespace Service = "http://tempuri.org/";
         private static readonly XNamespace Contract = "http://schemas.datacontract.org/2004/07/AhoraPushService";
         private static readonly XNamespace Arrays = "http://schemas.microsoft.com/2003/10/Serialization/Arrays";
         private static readonly XNamespace Instance = "http://www.w3.org/2001/XMLSchema-instance";
-        private readonly HttpListener listener = new HttpListener();
         private readonly List<Sent> sent = new List<Sent>();
 
         /// <summary>A push sent to one device.</summary>
@@ -34,9 +33,7 @@ namespace OBRIVIA.Stubs.Push
         /// <summary>Listens on the prefix, e.g. http://127.0.0.1:5094/.</summary>
         public PushStandIn(string prefix)
         {
-            listener.Prefixes.Add(prefix);
-            listener.Start();
-            listener.BeginGetContext(Serve, null);
+            Listen(prefix);
         }
 
         /// <summary>The pushes sent, in order.</summary>
@@ -45,11 +42,8 @@ namespace OBRIVIA.Stubs.Push
             get { lock (sent) { return sent.ToList(); } }
         }
 
-        private void Serve(IAsyncResult result)
+        protected override void Answer(HttpListenerContext context)
         {
-            HttpListenerContext context;
-            try { context = listener.EndGetContext(result); } catch (Exception) { return; }
-            listener.BeginGetContext(Serve, null);
             XElement answer;
             try
             {
@@ -62,10 +56,8 @@ namespace OBRIVIA.Stubs.Push
                 context.Response.StatusCode = 500;
                 answer = new XElement(Soap + "Fault", new XElement("faultcode", "s:Client"), new XElement("faultstring", e.Message));
             }
-            var bytes = Encoding.UTF8.GetBytes(new XElement(Soap + "Envelope", new XAttribute(XNamespace.Xmlns + "s", Soap), new XElement(Soap + "Body", answer)).ToString(SaveOptions.DisableFormatting));
-            context.Response.ContentType = "text/xml; charset=utf-8";
-            context.Response.OutputStream.Write(bytes, 0, bytes.Length);
-            context.Response.Close();
+            var envelope = new XElement(Soap + "Envelope", new XAttribute(XNamespace.Xmlns + "s", Soap), new XElement(Soap + "Body", answer));
+            Reply(context.Response, "text/xml; charset=utf-8", envelope.ToString(SaveOptions.DisableFormatting));
         }
 
         private XElement Send(XElement call)
@@ -95,7 +87,5 @@ namespace OBRIVIA.Stubs.Push
                 new XElement(Contract + "IsSent", error == null),
                 new XElement(Contract + "Response", new XAttribute(XNamespace.Xmlns + "b", Arrays), numbers.Select(n => new XElement(Arrays + "int", n)))));
         }
-
-        public void Dispose() => listener.Close();
     }
 }

@@ -11,9 +11,8 @@ using Newtonsoft.Json.Linq;
 
 namespace OBRIVIA.Stubs.Rss
 {
-    public class RssStandIn : IDisposable
+    public class RssStandIn : ListenerStandIn
     {
-        private readonly HttpListener listener = new HttpListener();
         private readonly string[] titles;
         private readonly Dictionary<string, string[]> versions = new Dictionary<string, string[]>();
 
@@ -21,9 +20,7 @@ namespace OBRIVIA.Stubs.Rss
         public RssStandIn(string prefix, params string[] titles)
         {
             this.titles = titles;
-            listener.Prefixes.Add(prefix);
-            listener.Start();
-            listener.BeginGetContext(Serve, null);
+            Listen(prefix);
         }
 
         /// <summary>Serves the product's versions at {product}/versions.json, each with the product's icon.</summary>
@@ -32,11 +29,8 @@ namespace OBRIVIA.Stubs.Rss
             versions[product] = productVersions;
         }
 
-        private void Serve(IAsyncResult result)
+        protected override void Answer(HttpListenerContext context)
         {
-            HttpListenerContext context;
-            try { context = listener.EndGetContext(result); } catch (Exception) { return; }
-            listener.BeginGetContext(Serve, null);
             var segments = context.Request.Url.AbsolutePath.Trim('/').Split('/');
             if (segments.Last() == "versions.json")
             {
@@ -53,20 +47,12 @@ namespace OBRIVIA.Stubs.Rss
                         }))
                     })
                 };
-                byte[] answer = Encoding.UTF8.GetBytes(json.ToString());
-                context.Response.ContentType = "application/json";
-                context.Response.OutputStream.Write(answer, 0, answer.Length);
-                context.Response.Close();
+                Reply(context.Response, "application/json", json.ToString());
                 return;
             }
             var feed = new XElement("rss", new XAttribute("version", "2.0"),
                 new XElement("channel", new XElement("title", "Stand-in feed"), titles.Select(title => new XElement("item", new XElement("title", title)))));
-            byte[] body = Encoding.UTF8.GetBytes(feed.ToString());
-            context.Response.ContentType = "application/rss+xml";
-            context.Response.OutputStream.Write(body, 0, body.Length);
-            context.Response.Close();
+            Reply(context.Response, "application/rss+xml", feed.ToString());
         }
-
-        public void Dispose() => listener.Close();
     }
 }

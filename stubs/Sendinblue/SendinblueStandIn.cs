@@ -14,9 +14,8 @@ using Newtonsoft.Json.Linq;
 
 namespace OBRIVIA.Stubs.Sendinblue
 {
-    public class SendinblueStandIn : IDisposable
+    public class SendinblueStandIn : ListenerStandIn
     {
-        private readonly HttpListener listener = new HttpListener();
         private readonly Dictionary<string, Account> accounts = new Dictionary<string, Account>();
 
         /// <summary>One account's data.</summary>
@@ -34,9 +33,7 @@ namespace OBRIVIA.Stubs.Sendinblue
         /// <summary>Listens on the prefix, e.g. http://127.0.0.1:5093/.</summary>
         public SendinblueStandIn(string prefix)
         {
-            listener.Prefixes.Add(prefix);
-            listener.Start();
-            listener.BeginGetContext(Serve, null);
+            Listen(prefix);
         }
 
         /// <summary>The data kept for that api-key.</summary>
@@ -52,11 +49,8 @@ namespace OBRIVIA.Stubs.Sendinblue
             }
         }
 
-        private void Serve(IAsyncResult result)
+        protected override void Answer(HttpListenerContext context)
         {
-            HttpListenerContext context;
-            try { context = listener.EndGetContext(result); } catch (Exception) { return; }
-            listener.BeginGetContext(Serve, null);
             var request = context.Request;
             string body = new StreamReader(request.InputStream, Encoding.UTF8).ReadToEnd();
             string key = request.Headers["api-key"];
@@ -79,11 +73,8 @@ namespace OBRIVIA.Stubs.Sendinblue
             {
                 answer = Error(400, "bad_request", e.Message);
             }
-            var bytes = Encoding.UTF8.GetBytes(answer.Value?.ToString() ?? "");
             context.Response.StatusCode = answer.Key;
-            context.Response.ContentType = "application/json";
-            context.Response.OutputStream.Write(bytes, 0, bytes.Length);
-            context.Response.Close();
+            Reply(context.Response, "application/json", answer.Value?.ToString() ?? "");
         }
 
         private KeyValuePair<int, JToken> Run(Account account, string method, string[] path, JObject body, NameValueCollection query)
@@ -270,7 +261,5 @@ namespace OBRIVIA.Stubs.Sendinblue
         {
             return new KeyValuePair<int, JToken>(status, new JObject { ["code"] = code, ["message"] = message });
         }
-
-        public void Dispose() => listener.Close();
     }
 }

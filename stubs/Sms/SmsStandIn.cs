@@ -10,17 +10,14 @@ using Newtonsoft.Json.Linq;
 
 namespace OBRIVIA.Stubs.Sms
 {
-    public class SmsStandIn : IDisposable
+    public class SmsStandIn : ListenerStandIn
     {
-        private readonly HttpListener listener = new HttpListener();
         private readonly List<JObject> messages = new List<JObject>();
 
         /// <summary>Listens on the prefix, e.g. http://127.0.0.1:5083/.</summary>
         public SmsStandIn(string prefix)
         {
-            listener.Prefixes.Add(prefix);
-            listener.Start();
-            listener.BeginGetContext(Serve, null);
+            Listen(prefix);
         }
 
         /// <summary>The messages received so far.</summary>
@@ -29,11 +26,8 @@ namespace OBRIVIA.Stubs.Sms
             get { lock (messages) { return new List<JObject>(messages); } }
         }
 
-        private void Serve(IAsyncResult result)
+        protected override void Answer(HttpListenerContext context)
         {
-            HttpListenerContext context;
-            try { context = listener.EndGetContext(result); } catch (Exception) { return; }
-            listener.BeginGetContext(Serve, null);
             string answer;
             if (context.Request.HttpMethod == "POST")
             {
@@ -57,12 +51,7 @@ namespace OBRIVIA.Stubs.Sms
             {
                 answer = new JArray(Messages).ToString();
             }
-            byte[] body = Encoding.UTF8.GetBytes(answer);
-            context.Response.ContentType = "application/json";
-            context.Response.OutputStream.Write(body, 0, body.Length);
-            context.Response.Close();
+            Reply(context.Response, "application/json", answer);
         }
-
-        public void Dispose() => listener.Close();
     }
 }
