@@ -238,16 +238,24 @@ namespace OBRIVIA.Data
         public DataTable DataTable(string sql, int page, int rows, List<DbParameter> parameters)
         {
             DataTable table = DataTable(sql, parameters);
-            if (table == null)
+            if (table != null)
             {
-                return null;
+                KeepRows(table, (Math.Max(page, 1) - 1) * rows, rows);
             }
-            DataTable paged = table.Clone();
-            for (int i = (Math.Max(page, 1) - 1) * rows; i < table.Rows.Count && i < Math.Max(page, 1) * rows; i++)
+            return table;
+        }
+
+        /// <summary>Keeps count rows of the table, from the first given; the others are taken out.</summary>
+        private static void KeepRows(DataTable table, int first, int count)
+        {
+            for (int i = table.Rows.Count - 1; i >= 0; i--)
             {
-                paged.ImportRow(table.Rows[i]);
+                if (i < first || i >= first + count)
+                {
+                    table.Rows.RemoveAt(i);
+                }
             }
-            return paged;
+            table.AcceptChanges();
         }
 
         /// <summary>A parameter of the connection's provider.</summary>
@@ -301,7 +309,6 @@ namespace OBRIVIA.Data
         /// <summary>The tables of the batch, each holding the page (from 0) of pageSize of its rows.</summary>
         public DataSet DataSet(string sql, int page, int pageSize)
         {
-            int startRecord = page * pageSize, maxRecords = pageSize;
             DataSet set = DataSet(sql);
             if (set == null)
             {
@@ -309,14 +316,7 @@ namespace OBRIVIA.Data
             }
             foreach (DataTable table in set.Tables)
             {
-                for (int i = table.Rows.Count - 1; i >= 0; i--)
-                {
-                    if (i < startRecord || i >= startRecord + maxRecords)
-                    {
-                        table.Rows.RemoveAt(i);
-                    }
-                }
-                table.AcceptChanges();
+                KeepRows(table, page * pageSize, pageSize);
             }
             return set;
         }
