@@ -43,56 +43,46 @@ Namespace BrireZaUnitTest
             Assert.AreEqual(0, CInt(lRow("ActualizadoOffice")))
         End Sub
 
+        Dim _datos As New DataManager("ConfConnectionString")
+
+        ''' <summary>Takes away the user's tokens, integrations and queued contacts that a test left.</summary>
+        <TestCleanup()> Public Sub Limpiar()
+            _datos.ExecuteSql("delete from AspNetUsers_Tokens where Id = @Id; delete from AspNetUsers_Integrations where Id = @Id; delete from crm_Office_Contactos where IdUsuario = @Id", Params())
+            _datos.Close()
+        End Sub
+
+        Private Function Params() As BaseCollection
+            Return New BaseCollection From {{"@Id", Me._conftoken.UserSecurity.UserId}}
+        End Function
+
         ''' <summary>The user's Office contacts (one synced first) are counted, read and handed to the page.</summary>
         <TestMethod()> Public Sub ContactosDeOfficeLeidos()
             Sync("contacts", "crm_Office_Contactos", "IdCrmContacto", DateTime.Now.AddHours(-1), "crm_office_contactos", True)
-            Dim lData As New DataManager("ConfConnectionString")
-            Dim lParams As New BaseCollection From {{"@Id", Me._conftoken.UserSecurity.UserId}}
-            Try
-                lData.ExecuteSql("insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, 'office-contacts', 1);
-                    insert into AspNetUsers_Tokens (Id, TokenType, AccessToken, RefreshToken, ExpiryDate) values (@Id, 'office-contacts', 'not-issued', 'refresh', now() - interval '1 hour')", lParams)
-                Dim lRet = New ProcessManager("sysOffice_GetContacts", Me._conftoken).run(Nothing)
-                Assert.IsTrue(lRet.Success, lRet.LastException?.ToString())
-                StringAssert.StartsWith(lRet.JSCode, "obrivia.crm.showOfficeContacts(")
-                StringAssert.Contains(lRet.JSCode, "Ana Office")
-            Finally
-                lData.ExecuteSql("delete from AspNetUsers_Tokens where Id = @Id; delete from AspNetUsers_Integrations where Id = @Id", lParams)
-                lData.Close()
-            End Try
+            _datos.ExecuteSql("insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, 'office-contacts', 1);
+                insert into AspNetUsers_Tokens (Id, TokenType, AccessToken, RefreshToken, ExpiryDate) values (@Id, 'office-contacts', 'not-issued', 'refresh', now() - interval '1 hour')", Params())
+            Dim lRet = New ProcessManager("sysOffice_GetContacts", Me._conftoken).run(Nothing)
+            Assert.IsTrue(lRet.Success, lRet.LastException?.ToString())
+            StringAssert.StartsWith(lRet.JSCode, "obrivia.crm.showOfficeContacts(")
+            StringAssert.Contains(lRet.JSCode, "Ana Office")
         End Sub
 
         ''' <summary>Connecting the account activates both integrations, also one that was switched off.</summary>
         <TestMethod()> Public Sub CuentaConectada()
-            Dim lData As New DataManager("ConfConnectionString")
-            Dim lParams As New BaseCollection From {{"@Id", Me._conftoken.UserSecurity.UserId}}
-            Try
-                lData.ExecuteSql("delete from AspNetUsers_Integrations where Id = @Id; insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, 'office-calendar', 0)", lParams)
-                Dim lRet = New ProcessManager("crm_Office_Conectar", Me._conftoken).run(Nothing)
-                Assert.IsTrue(lRet.Success, lRet.LastException?.ToString())
-                Assert.AreEqual("office-calendar,office-contacts", CStr(lData.GetValue("select string_agg(TokenType, ',' order by TokenType) from AspNetUsers_Integrations where Id = @Id and Active = 1", lParams)))
-            Finally
-                lData.ExecuteSql("delete from AspNetUsers_Integrations where Id = @Id", lParams)
-                lData.Close()
-            End Try
+            _datos.ExecuteSql("delete from AspNetUsers_Integrations where Id = @Id; insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, 'office-calendar', 0)", Params())
+            Dim lRet = New ProcessManager("crm_Office_Conectar", Me._conftoken).run(Nothing)
+            Assert.IsTrue(lRet.Success, lRet.LastException?.ToString())
+            Assert.AreEqual("office-calendar,office-contacts", CStr(_datos.GetValue("select string_agg(TokenType, ',' order by TokenType) from AspNetUsers_Integrations where Id = @Id and Active = 1", Params())))
         End Sub
 
         ''' <summary>A contact added to Office is queued once; adding it again queues the same row for the next sync.</summary>
         <TestMethod()> Public Sub ContactoEnColaParaOffice()
-            Dim lData As New DataManager("ConfConnectionString")
-            Dim lParams As New BaseCollection From {{"@Id", Me._conftoken.UserSecurity.UserId}}
-            Dim lClean = "delete from AspNetUsers_Integrations where Id = @Id; delete from crm_Office_Contactos where IdUsuario = @Id;"
-            Try
-                lData.ExecuteSql(lClean & "insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, 'office-contacts', 1)", lParams)
-                Dim lContacto As New OBRIVIA.Objects.EntityObject("crm_Contacto", "IdContacto = -1", Me._conftoken)
-                Assert.IsTrue(New ProcessManager("crm_Office_AnadirContacto", Me._conftoken).run(lContacto).Success)
-                lData.ExecuteSql("update crm_Office_Contactos set ActualizadoOffice = 1 where IdUsuario = @Id", lParams)
-                Dim lRet = New ProcessManager("crm_Office_AnadirContacto", Me._conftoken).run(lContacto)
-                Assert.IsTrue(lRet.Success, lRet.LastException?.ToString())
-                Assert.AreEqual("-1:0", CStr(lData.GetValue("select string_agg(IdCrmContacto || ':' || ActualizadoOffice, ',') from crm_Office_Contactos where IdUsuario = @Id", lParams)))
-            Finally
-                lData.ExecuteSql(lClean, lParams)
-                lData.Close()
-            End Try
+            _datos.ExecuteSql("delete from crm_Office_Contactos where IdUsuario = @Id; insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, 'office-contacts', 1)", Params())
+            Dim lContacto As New OBRIVIA.Objects.EntityObject("crm_Contacto", "IdContacto = -1", Me._conftoken)
+            Assert.IsTrue(New ProcessManager("crm_Office_AnadirContacto", Me._conftoken).run(lContacto).Success)
+            _datos.ExecuteSql("update crm_Office_Contactos set ActualizadoOffice = 1 where IdUsuario = @Id", Params())
+            Dim lRet = New ProcessManager("crm_Office_AnadirContacto", Me._conftoken).run(lContacto)
+            Assert.IsTrue(lRet.Success, lRet.LastException?.ToString())
+            Assert.AreEqual("-1:0", CStr(_datos.GetValue("select string_agg(IdCrmContacto || ':' || ActualizadoOffice, ',') from crm_Office_Contactos where IdUsuario = @Id", Params())))
         End Sub
 
         ''' <summary>
