@@ -1,7 +1,9 @@
 -- The UI's forms (002's Edit, View, File, Image, Upload), after 72_ui.sql.
 -- An object's form: sysObject.LoadProcessName (a form-logic process run when the form opens: a stored
 --   procedure given the form as <xml objName=""><property name="" value=""/>...</xml> (Xml) and the user's
---   variables (ContextVars), answering one row per FormAction: PropertyName, changeValue, newValue, ...),
+--   variables (ContextVars), answering one row per FormAction: PropertyName, changeValue, newValue, ...; or .NET
+--   code, whose sysProcess row names its assembly by its file under the application's folder, bin/Name, as the
+--   form loads it),
 --   Description (the title, {Column} for the row's values), SchemaName, Offline.
 -- Its properties (sysObjectProperty): DataType a .NET type name (System.String, System.Int32, ...), Label,
 --   DefaultValue (@today, @now, {Column}, {UserId}, ...), ControlType (textbox, dropdown, autocomplete, modal,

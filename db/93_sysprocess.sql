@@ -92,7 +92,7 @@ insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, ConnStri
 delete from sysProcess where ProcessName in ('sysProcessDependeciesConnString', 'sysChangePhoto', 'sysUpdateUser', 'sysInsertImportSetting', 'sysUpdateImportSetting',
     'sysDeleteImportSetting', 'sysUpdateLocalStorage', 'sysDeleteLocalStorage', 'sysProcessDependeciesTimeline');
 insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
-    ('sysProcessDependeciesConnString', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'ProcessDependeciesConnString'),
+    ('sysProcessDependeciesConnString', 'bin/OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'ProcessDependeciesConnString'),
     ('sysChangePhoto', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'ChangePhoto'),
     ('sysUpdateUser', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'UpdateUser'),
     ('sysInsertImportSetting', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'InsertImportSetting'),
@@ -100,7 +100,7 @@ insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
     ('sysDeleteImportSetting', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'DeleteImportSetting'),
     ('sysUpdateLocalStorage', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'UpdateLocalStorage'),
     ('sysDeleteLocalStorage', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'DeleteLocalStorage'),
-    ('sysProcessDependeciesTimeline', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'ProcessDependeciesTimeline');
+    ('sysProcessDependeciesTimeline', 'bin/OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'ProcessDependeciesTimeline');
 
 -- The auditing plan form (SysProcess.FormLogic's ProcessDependeciesTimeline): a plan's company and the views it
 -- evaluates. AuditioningPlan's selects list a company's departments, people and forms; AuditingTable's column
@@ -146,7 +146,7 @@ delete from sysProcess where ProcessName in ('sysGetTableChanges', 'sysSendMail'
 insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
     ('sysGetTableChanges', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'GetTableChanges'),
     ('sysSendMail', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'SendMail'),
-    ('sysUnlockKeyFieldsLoadProcess', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'UnlockKeyFieldsLoadProcess');
+    ('sysUnlockKeyFieldsLoadProcess', 'bin/OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'UnlockKeyFieldsLoadProcess');
 
 -- SysProcess.4. A user's own variables (UserSecurity.DefaultVars, beside the user's columns): an ERP login's
 -- USER_ERP, USER_REF and USER_SUBREF. The ERP's users (their tables' prefix: blank or 001, the user's own ERP

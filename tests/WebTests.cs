@@ -43,6 +43,8 @@ namespace OBRIVIA.Tests
                 Post("api/Storage/Save", "{\"Properties\": [{\"Key\": \"web\", \"Value\": \"" + value + "\"}]}");
                 var stored = JArray.Parse(Post("api/Storage/Load", "{}"));
                 Assert.AreEqual(value, (string)stored.Single(row => (string)row["Key"] == "web")["Value"]);
+                var form = JObject.Parse(Post("api/Edit/GetEditTemplate", "{\"ObjectName\": \"sysTestProjectForm\", \"ObjectWhere\": null, \"ModuleName\": null, \"Defaults\": null, \"TemplateId\": null, \"Clone\": false}"));
+                Assert.IsFalse((bool)form["Properties"]["ProjectId"]["Locked"], "the form's load process, from bin/ of Web/, unlocks a new record's key");
             }
             finally
             {

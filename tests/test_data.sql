@@ -142,6 +142,9 @@ insert into sysObject (ObjectName, TableName, KeyFields, Description) values ('s
 insert into sysObjectRelation (ObjectName, RelationName, RelatedObject, Description, ParentFields, ChildFields, MenuOrder) values
     ('sysTestProject', 'sysTestTask', 'sysTestTask', 'Tasks', 'ProjectId', 'ProjectId', 1), ('sysTestProject', 'namesakes', 'sysTestProject', 'Namesakes', 'Name', 'Name', 2);
 insert into sysTestProject values (-1, 'Alpha'), (-2, 'Beta');
+-- A projects' form whose load process unlocks a new record's key (tests/WebTests.cs).
+insert into sysObject (ObjectName, TableName, KeyFields, LoadProcessName) values ('sysTestProjectForm', 'sysTestProject', 'ProjectId', 'sysUnlockKeyFieldsLoadProcess');
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder, Locked) values ('sysTestProjectForm', 'ProjectId', 'System.Int32', 1, true), ('sysTestProjectForm', 'Name', 'System.String', 2, false);
 insert into sysTestTask values (-1, -1, 'Plan', 'todo', 2, 'ann', '2030-05-06 09:00', '2030-05-06 11:00'), (-2, -1, 'Build', 'todo', 1, 'bob', '2030-05-07 09:00', '2030-05-08 18:00'),
     (-3, -1, 'Test', 'done', 1, 'ann', '2030-05-09 09:00', '2030-05-09 12:00'), (-4, -2, 'Ship', 'todo', 1, 'bob', '2030-05-10 09:00', '2030-05-10 10:00'),
     (-5, -2, 'Polish', 'todo', 2, null, null, null);

@@ -124,9 +124,12 @@ namespace OBRIVIA.Processing
                 .FirstOrDefault();
         }
 
+        /// <summary>The process's assembly by name; its row names it as a form loads it, by its file under the application's folder ("bin/OBRIVIA.Processes").</summary>
+        private string AssemblyName => System.IO.Path.GetFileName(Config.File);
+
         private bool RunMethod(IEntity entity, KeyValuePairs[] values, ref ProcessHelper helper)
         {
-            MethodInfo method = Method(Assembly.Load(Config.File).GetType(Config.ClassName, true), values)
+            MethodInfo method = Method(Assembly.Load(AssemblyName).GetType(Config.ClassName, true), values)
                 ?? throw new MissingMethodException(Config.ClassName, Config.MethodName);
             ParameterInfo[] parameters = method.GetParameters();
             var args = new object[parameters.Length];
@@ -210,8 +213,8 @@ namespace OBRIVIA.Processing
             }
             try
             {
-                string file = System.IO.Path.Combine(binPath ?? "", Config.File + ".dll");
-                Assembly assembly = System.IO.File.Exists(file) ? Assembly.LoadFrom(file) : Assembly.Load(Config.File);
+                string file = System.IO.Path.Combine(binPath ?? "", AssemblyName + ".dll");
+                Assembly assembly = System.IO.File.Exists(file) ? Assembly.LoadFrom(file) : Assembly.Load(AssemblyName);
                 MethodInfo method = Method(assembly.GetType(Config.ClassName, true), new KeyValuePairs[0]);
                 if (method == null)
                 {
