@@ -162,7 +162,7 @@ namespace OBRIVIA.Tests
 
             var inserted = Entity.InsertEntity("sysTestItem", new[] { new KeyValuePairs("Name", "tart"), new KeyValuePairs("Quantity", "7") });
             var updated = Entity.UpdateEntity("sysTestItem", inserted.ObjectWhere, new[] { new KeyValuePairs("Quantity", "8") });
-            var read = Entity.ReadEntity("sysTestItem", updated.ObjectWhere);
+            var read = Entity.ReadEntity("sysTestItem", new Encryption().Encrypt(updated.ObjectWhere));
             string confirm = Entity.GetDeleteConfirm("sysTestItem", inserted.ObjectWhere);
             Entity.Delete("sysTestItem", inserted.ObjectWhere);
 

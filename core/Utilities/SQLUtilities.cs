@@ -47,9 +47,14 @@ namespace OBRIVIA.Utilities.SQL
             return table;
         }
 
-        /// <summary>A filter as callers write it, with or without a leading where ("WHERE Id = 1" or "Id = 1"), without it.</summary>
+        /// <summary>
+        /// A filter as callers write it, with or without a leading where ("WHERE Id = 1" or "Id = 1"), or encrypted as the UI
+        /// hands it to the browser (a list row's FLxGridRowFilter), plain and without the keyword.
+        /// </summary>
         internal static string WithoutKeyword(string where)
         {
+            var encryption = new Cryptography.Encryption();
+            where = encryption.IsEncrypted(where) ? encryption.DeCrypt(where) : where;
             return Util.IsBlank(where) ? where : Regex.Replace(where, @"^\s*where\s+", "", RegexOptions.IgnoreCase);
         }
 

@@ -13,13 +13,21 @@ namespace OBRIVIA.Utilities.Cryptography
     {
         private static readonly byte[] Salt = Encoding.UTF8.GetBytes("OBRIVIA.Encryption");
 
-        private readonly byte[] key;
+        private byte[] key;
 
-        public Encryption()
+        /// <summary>The key, derived when first needed: IsEncrypted turns most plain texts away without it.</summary>
+        private byte[] Key
         {
-            using (var derive = new Rfc2898DeriveBytes(Config.AppSettings["EncryptionKey"].Value, Salt, 1000))
+            get
             {
-                key = derive.GetBytes(32);
+                if (key == null)
+                {
+                    using (var derive = new Rfc2898DeriveBytes(Config.AppSettings["EncryptionKey"].Value, Salt, 1000))
+                    {
+                        key = derive.GetBytes(32);
+                    }
+                }
+                return key;
             }
         }
 
@@ -27,7 +35,7 @@ namespace OBRIVIA.Utilities.Cryptography
         {
             using (var aes = Aes.Create())
             {
-                aes.Key = key;
+                aes.Key = Key;
                 aes.GenerateIV();
                 using (var output = new MemoryStream())
                 {
@@ -47,7 +55,7 @@ namespace OBRIVIA.Utilities.Cryptography
             byte[] data = Convert.FromBase64String(text);
             using (var aes = Aes.Create())
             {
-                aes.Key = key;
+                aes.Key = Key;
                 byte[] iv = new byte[16];
                 Array.Copy(data, iv, 16);
                 aes.IV = iv;
