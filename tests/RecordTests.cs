@@ -209,9 +209,11 @@ namespace OBRIVIA.Tests
             var page = Entity.GetView("sysTestItems", "", "", "1", "2", "sysTestItem.ItemId < -1", "Quantity desc");
             int count = Entity.GetViewCount("sysTestItems", "", null, "sysTestItem.ItemId < -1");
             var columns = Entity.GetViewColumnsNames("sysTestItems", "");
+            var cards = Entity.GetView("sysTestTask", "", "taskCards", "0", "10", "ProjectId = -2", "TaskId");
 
             CollectionAssert.AreEqual(new[] { "pie a" }, page.Select(row => (string)row["Name"]).ToArray());
             Assert.AreEqual(3, count);
+            CollectionAssert.AreEqual(new[] { "POLISH", "SHIP" }, cards.Select(row => (string)row["caption"]).ToArray(), "a new row's view");
             CollectionAssert.AreEqual(new[] { "itemid", "name", "quantity" }, columns.Select(column => ((string)column.Values.First()).ToLower()).ToArray());
         }
 

@@ -153,12 +153,12 @@ namespace OBRIVIA.Objects
         }
 
         /// <summary>
-        /// The rows of the object's view (its table when it has no view of that name) that the entity's filter (none for a new row) and addWhere select,
+        /// The rows of the object's view (its table when it has no view of that name) that the entity's filter (none for a new row) and addWhere (which may begin with where) select,
         /// ordered by orderBy: page (from 0) of pageSize rows. The callers in the build pass no connection, value or options.
         /// </summary>
         public DataTable GetDataView(string viewName, int page, int pageSize, string addWhere = null, string orderBy = null, string connection = null, object value = null, object options = null, bool cached = false)
         {
-            DataTable table = DataManager.DataTable("select * from " + Configuration.ViewSource(viewName) + " where (" + (Where ?? "1 = 1") + ")" + (Util.IsBlank(addWhere) ? "" : " and (" + addWhere + ")")
+            DataTable table = DataManager.DataTable("select * from " + Configuration.ViewSource(viewName) + " where (" + (Util.IsBlank(Where) ? "1 = 1" : Where) + ")" + (Util.IsBlank(addWhere) ? "" : " and (" + Utilities.SQL.SQLUtilities.WithoutKeyword(addWhere) + ")")
                 + (Util.IsBlank(orderBy) ? "" : " order by " + orderBy)) ?? throw DataManager.LastException;
             DataTable rows = table.Clone();
             foreach (DataRow row in table.Rows.Cast<DataRow>().Skip(page * pageSize).Take(pageSize))
