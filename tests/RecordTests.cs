@@ -257,7 +257,7 @@ namespace OBRIVIA.Tests
             var inserted = WA_Entity.InsertEntity("sysTestPie", JObject.Parse("{\"Name\": \"flan\", \"Quantity\": 5}"));
             string id = inserted.Properties["ItemId"].Value.ToString();
             var updated = WA_Entity.UpdateEntity("sysTestPie", JObject.Parse("{\"Quantity\": 6}"), id);
-            var run = WA_Entity.ExecProcess("sysTestPieDouble", new JObject(), "sysTestPie", id);
+            var run = WA_Entity.ExecProcess("sysTestPieDouble", JObject.Parse("{\"Factor\": 2}"), "sysTestPie", id);
             var read = WA_Entity.GetEntity("sysTestPie", id);
             WA_Entity.DeleteEntity("sysTestPie", id);
 

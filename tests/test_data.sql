@@ -292,16 +292,16 @@ insert into Rpt_ExcelExport (Id, Title, EntityType, ConnId, SQLQuery) values ('t
 update config_interfaz set skin = 'testSkin' where interfaz = 'Desktop';
 insert into sysSkinVariable (SkinId, VarName, VarValue) values ('testSkin', 'PrimaryColor', '#00f'), ('testSkin', 'FontSize', '14px');
 -- The REST calls (WA_Entity) on the pies: a row object over sysTestItem whose Name is required, its collection, and a
--- process the REST calls may run (it doubles a pie's quantity).
+-- process the REST calls may run (it multiplies a pie's quantity by the factor given).
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, WebAPICanInsert, WebAPICanView, WebAPICanEdit, WebAPICanDelete, WebAPICanViewCollection)
     values ('sysTestPie', 'sysTestItem', 'ItemId', 'ItemId', true, true, true, true, true);
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection, DefaultChild) values ('sysTestPies', 'sysTestItem', 'ItemId', 'ItemId', true, 'sysTestPie');
 insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder, Label, IsRequired) values
     ('sysTestPie', 'ItemId', 'System.Int32', 1, 'Id', false), ('sysTestPie', 'Name', 'System.String', 2, 'Pie', true), ('sysTestPie', 'Quantity', 'System.Int32', 3, 'How many', false);
 insert into sysProcess (ProcessName, ProcessType, ProcedureName, WebApiCanView) values ('sysTestPieDouble', 1, 'systestpie_double', true);
-insert into sysProcessParam (ProcessName, ParamName, PropertyOrder) values ('sysTestPieDouble', 'ItemId', 1);
-create or replace function systestpie_double(itemid int) returns void language sql as $$
-    update sysTestItem set Quantity = Quantity * 2 where ItemId = systestpie_double.itemid $$;
+insert into sysProcessParam (ProcessName, ParamName, PropertyOrder) values ('sysTestPieDouble', 'ItemId', 1), ('sysTestPieDouble', 'Factor', 2);
+create or replace function systestpie_double(itemid int, factor int) returns void language sql as $$
+    update sysTestItem set Quantity = Quantity * systestpie_double.factor where ItemId = systestpie_double.itemid $$;
 
 
 -- Offline (tests/OfflineTests.cs): the app demo.app (active; its packets go to ofltestReceived, its documents to

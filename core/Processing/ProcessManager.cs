@@ -276,6 +276,23 @@ namespace OBRIVIA.Processing
             return Convert.ChangeType(value, type, CultureInfo.InvariantCulture);
         }
 
+        /// <summary>
+        /// A value for a stored procedure. The web API hands on its JSON values as they came (JTokens): each goes as its text
+        /// (an object or array as JSON, a JSON null as null), which the procedure converts to its parameter's type.
+        /// </summary>
+        private static object StoredValue(object value)
+        {
+            if (!(value is Newtonsoft.Json.Linq.JToken json))
+            {
+                return value;
+            }
+            if (json is Newtonsoft.Json.Linq.JValue plain)
+            {
+                return plain.Value == null ? null : Convert.ToString(plain.Value, CultureInfo.InvariantCulture);
+            }
+            return json.ToString(Newtonsoft.Json.Formatting.None);
+        }
+
         /// <summary>Each configured parameter takes the named value, else the entity's column of that name.</summary>
         private bool RunStored(IEntity entity, KeyValuePairs[] values, ProcessHelper helper)
         {
@@ -284,7 +301,7 @@ namespace OBRIVIA.Processing
             foreach (var param in Config.Params.Values.Where(p => !p.DetachedFromDB))
             {
                 KeyValuePairs pair = values.FirstOrDefault(p => string.Equals(p.Key, param.Name, StringComparison.OrdinalIgnoreCase));
-                parameters.Add("@" + param.Name, pair != null ? pair.Value : row != null && row.Tables[0].Columns.Contains(param.Name) ? ((EntityObject)entity)[param.Name] : null);
+                parameters.Add("@" + param.Name, pair != null ? StoredValue(pair.Value) : row != null && row.Tables[0].Columns.Contains(param.Name) ? ((EntityObject)entity)[param.Name] : null);
             }
             var dm = ConfToken.GetDataManager(Config.ConnStringId);
             DataTable result = null;
