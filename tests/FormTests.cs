@@ -80,6 +80,27 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void AViewsListGivesTheRowsOfTheValueTypedThroughItsFilter()
+        {
+            Session.LogIn("admin");
+
+            var rows = Edit.GetComboDataView("sysTestTask", "taskCards", "Caption", "bu", 0, "10", null, "lower(Caption) like @filter", null);
+
+            CollectionAssert.AreEqual(new[] { "BUILD" }, rows.Select(row => row["caption"]).ToArray());
+        }
+
+        [TestMethod]
+        public void TheDesignerIsOfferedTheTableColumnsThatHaveNoProperty()
+        {
+            Session.LogIn("admin");
+
+            var columns = Edit.GetNewProperties("crm_Oportunidad");
+
+            CollectionAssert.Contains(columns, "idempresa");
+            CollectionAssert.DoesNotContain(columns, "Descrip");
+        }
+
+        [TestMethod]
         public void DependenciesAndTheOnChangeProcessAnswerTheFormsChanges()
         {
             Session.LogIn("admin");

@@ -170,6 +170,12 @@ namespace OBRIVIA.Objects.Settings
                 Properties.Add((string)property["PropertyName"], ObjectProperty.FromRow<ObjectProperty>(property));
             }
             CompleteKeys();
+            // The table's other columns are properties too, without a definition (the designer offers them to be defined).
+            DataTable columns = new DataManager(DataManager.Resolve(ConnStringId, user?.ConnectionStrings)).DataTable("select * from " + TableName + " where 1 = 0");
+            foreach (DataColumn column in columns?.Columns.Cast<DataColumn>().Where(column => !Properties.ContainsKey(column.ColumnName)) ?? Enumerable.Empty<DataColumn>())
+            {
+                Properties.Add(column.ColumnName, new ObjectProperty(column.ColumnName) { ObjectName = ObjectName, DataType = column.DataType.FullName });
+            }
             foreach (DataRow dependency in dm.DataTable("select * from sysObjectPropertyDependency where ObjectName = @ObjectName", name).Rows)
             {
                 var depending = new ObjectDependantProperty();
