@@ -9,6 +9,7 @@ using OBRIVIA.PushService;
 using OBRIVIA.QuartzSheduler;
 using OBRIVIA.Stubs.Routing;
 using OBRIVIA.Stubs.SignalR;
+using OBRIVIA.Utilities;
 
 namespace OBRIVIA.WebStart
 {
@@ -23,6 +24,19 @@ namespace OBRIVIA.WebStart
             ServiceProvider.Provider.AddService(typeof(IPush), new AhoraPush(Config.AppSettings["PushServiceUrl"].Value));
             StandInRoute.Register();
             JobScheduler.AsyncHelper.Sync(() => JobScheduler.Start(new DataManager("CORE")));
+        }
+
+        /// <summary>
+        /// A file that Download offers to be removed after its download goes once it is sent (the static files' handler
+        /// sends it whole, DownloadHandler from memory).
+        /// </summary>
+        protected void Application_EndRequest(object sender, EventArgs e)
+        {
+            string link = Request.AppRelativeCurrentExecutionFilePath.Substring(2) + Request.Url.Query;
+            if (Response.StatusCode == 200)
+            {
+                Download.Offered(link)?.Downloaded(link);
+            }
         }
     }
 

@@ -23,6 +23,9 @@
 --   own by mode (sysObjectTemplate: Mode eo or view, IsDefault). A report's parameters form may run a form-logic
 --   process (sysReport.LoadProcessName, db/76_reports.sql).
 -- A module may name the template its form shows (TemplateId).
+-- A view's parameters (View.GenerateViewParameters, the process sysGenerateViewParameters on a row of
+--   FYSys_ViewExtensions): a FYSys_ViewParameters row for each {{column}} of the row's class text (extensionclass), by
+--   its namespace, assembly and column (extensionid).
 
 alter table sysObject add column if not exists LoadProcessName text, add column if not exists Description text,
     add column if not exists Offline boolean not null default false, add column if not exists SchemaName text;
@@ -49,7 +52,8 @@ alter table sysModule add column if not exists TemplateId text;
 
 alter table flxFilter_SearchProperties add column if not exists Type text;
 
-drop table if exists sysObjectPropertyDependency, sysObjectTemplate, OBRIVIA_Configurations, flxFilter_SearchDependencies;
+drop table if exists sysObjectPropertyDependency, sysObjectTemplate, OBRIVIA_Configurations, flxFilter_SearchDependencies,
+    FYSys_ViewExtensions, FYSys_ViewParameters;
 
 create table sysObjectPropertyDependency (
     ObjectName text collate ci not null,
@@ -86,6 +90,29 @@ create table sysObjectTemplate (
     Footer text,
     primary key (ObjectName, TemplateId)
 );
+
+create table FYSys_ViewExtensions (
+    customNameSpace text not null,
+    assemblyName text not null,
+    extensionclass text not null default '',
+    primary key (customNameSpace, assemblyName)
+);
+
+create table FYSys_ViewParameters (
+    extensionid text generated always as (customNameSpace || '_' || assemblyName || '_' || columnName) stored primary key,
+    customNameSpace text not null,
+    assemblyName text not null,
+    columnName text not null,
+    parameterName text not null,
+    parameterType text not null default 'String',
+    parameterDomain text
+);
+
+insert into sysObject (ObjectName, TableName, KeyFields, ConnStringId) values
+    ('FYSys_ViewExtensions', 'FYSys_ViewExtensions', 'customNameSpace, assemblyName', 'ConfConnectionString'),
+    ('FYSys_ViewParameters', 'FYSys_ViewParameters', 'extensionid', 'ConfConnectionString');
+insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values ('sysGenerateViewParameters', 'OBRIVIA.UI', 'OBRIVIA.UI.View', 'GenerateViewParameters');
+insert into sysObjectProcess (ObjectName, ProcessName, MenuText) values ('FYSys_ViewExtensions', 'sysGenerateViewParameters', 'Generate parameters');
 
 create table OBRIVIA_Configurations (
     NAME text collate ci primary key,

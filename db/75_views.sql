@@ -20,8 +20,11 @@
 --   (connection "Common"): the object whose rows are the items, their start, end and group properties; an advanced one
 --   reads its items and groups from views of the object (ItemViewName, GroupViewName; {_Where} in the latter takes the
 --   record's filter); ItemContentTemplate and CustomOptions go to the browser, MaxItems bounds the items (5000 if null).
--- CONFIG_NODOS_MAPA_RED: a row's network map: the row (ID = MAXID + 1) and its relations (sysObjectRelation) as nodes,
---   a link from the row to each; a relation's node names the relation and the row's filter (Network's details).
+--   A timeline's search is read through the object Searches: the lists' searches (flxFilter_Searches) by SearchId, with
+--   their own condition as SearchWhere.
+-- CONFIG_NODOS_MAPA_RED: a row's network map: the row (ID = MAXID + 1, under its own title) and its relations
+--   (sysObjectRelation) as nodes, a link from the row to each; a relation's node names the relation and the row's
+--   filter (Network's details).
 
 alter table sysModule add column if not exists ChartSettingName text, add column if not exists ChartTypeId text,
     add column if not exists Labels text, add column if not exists ChartValues text, add column if not exists Series text,
@@ -135,6 +138,10 @@ create table cgTimelineSetting (
     OnMovingFunction text, OnMoveFunction text, OnDropObjectOnItemFunction text, OnDeleteFunction text, OnAddFunction text,
     CustomOptions text not null default '', DefaultTime int not null default 0, MaxItems int
 );
+drop view if exists Searches;
+create view Searches as select flxFilter_Searches_Id as SearchId, flxFilter_Searches_AppliesTo as SearchWhere from flxFilter_Searches;
+delete from sysObject where ObjectName = 'Searches';
+insert into sysObject (ObjectName, TableName, KeyFields, ConnStringId) values ('Searches', 'Searches', 'SearchId', 'ConfConnectionString');
 create or replace function cgGetTimelineSetting(TimelineSettingName text) returns setof cgTimelineSetting language sql as $$
     select * from cgTimelineSetting t where t.TimelineSettingName = cgGetTimelineSetting.TimelineSettingName $$;
 
@@ -142,9 +149,18 @@ create or replace function CONFIG_NODOS_MAPA_RED(NOMBREOBJETO text, WHEREOBJETO 
 declare
     nodos refcursor := 'NODOS_MAPA_RED';
     vinculos refcursor := 'VINCULOS_MAPA_RED';
+    descripcion text;
+    tabla text;
+    campo record;
 begin
+    select coalesce(o.Description, o.ObjectName), o.TableName into descripcion, tabla from sysObject o where o.ObjectName = NOMBREOBJETO;
+    if WHEREOBJETO <> '' then
+        for campo in execute format('select c.* from (select * from %s where %s limit 1) t, jsonb_each_text(to_jsonb(t)) c', tabla, WHEREOBJETO) loop
+            descripcion := regexp_replace(descripcion, '(?<!\\)\{' || campo.key || '\}', replace(coalesce(campo.value, ''), '\', '\\'), 'gi');
+        end loop;
+    end if;
     open nodos for
-        select MAXID + 1 as "ID", coalesce(o.Description, o.ObjectName) as "DESCRIPCION", o.ObjectName as "NOMBREOBJETO", WHEREOBJETO as "WHEREOBJETO"
+        select MAXID + 1 as "ID", descripcion as "DESCRIPCION", o.ObjectName as "NOMBREOBJETO", WHEREOBJETO as "WHEREOBJETO"
         from sysObject o where o.ObjectName = NOMBREOBJETO
         union all
         select MAXID + 1 + row_number() over (order by r.MenuOrder, r.RelationName)::int, coalesce(r.Description, r.RelationName), r.RelationName, WHEREOBJETO

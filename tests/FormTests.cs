@@ -1,8 +1,11 @@
 using System;
 using System.Linq;
 using Microsoft.VisualStudio.TestTools.UnitTesting;
+using OBRIVIA.Data;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Interfaces.SignalR.Events;
+using OBRIVIA.Objects;
+using OBRIVIA.Processing;
 using OBRIVIA.Stubs.SignalR;
 using OBRIVIA.UI;
 using OBRIVIA.Utilities.General;
@@ -134,6 +137,22 @@ namespace OBRIVIA.Tests
             Session.LogIn("user");
             var denied = Assert.ThrowsException<LocalizedException>(() => View.GetViewTemplate("crm_Oportunidad", "IdOportunidad = -92", "crm_OportunidadFicha", null, null));
             StringAssert.Contains(denied.Message, "no access");
+        }
+
+        [TestMethod]
+        public void AViewsParametersAreMadeOnceForEachColumnOfItsClass()
+        {
+            var confToken = Session.LogIn("admin");
+            var extension = new EntityObject("FYSys_ViewExtensions", "", confToken);
+            extension["customNameSpace"] = "Tests";
+            extension["assemblyName"] = Guid.NewGuid().ToString("N");
+            extension["extensionclass"] = "class {{Name}} : {{Quantity}}, {{Name}}";
+            Assert.IsTrue(extension.Insert(), extension.LastException?.Message);
+
+            Assert.IsTrue(new ProcessManager("sysGenerateViewParameters", confToken).run(extension).Success);
+
+            Assert.AreEqual("Name String,Quantity String", new DataManager("obrivia").GetValue("select string_agg(columnName || ' ' || parameterType, ',' order by columnName) from FYSys_ViewParameters where assemblyName = @a",
+                new BaseCollection { { "@a", extension["assemblyName"] } }));
         }
 
         [TestMethod]

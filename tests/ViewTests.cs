@@ -1,6 +1,7 @@
 using System;
 using System.Linq;
 using Microsoft.VisualStudio.TestTools.UnitTesting;
+using OBRIVIA.Data;
 using OBRIVIA.Exceptions;
 using OBRIVIA.UI;
 using OBRIVIA.Utilities.Cryptography;
@@ -56,7 +57,7 @@ namespace OBRIVIA.Tests
 
             var map = Network.GetData("sysTestProject", "ProjectId = -1", null, false, 0, 10, null, null);
 
-            CollectionAssert.AreEqual(new[] { "11 Projects sysTestProject", "12 Tasks sysTestTask", "13 Namesakes namesakes" },
+            CollectionAssert.AreEqual(new[] { "11 Project Alpha sysTestProject", "12 Tasks sysTestTask", "13 Namesakes namesakes" },
                 map.Nodes.Select(n => n[BaseModule.KEY_ID] + " " + n["DESCRIPCION"] + " " + n["NOMBREOBJETO"]).ToArray());
             Assert.IsTrue(map.Nodes.All(n => (string)n["WHEREOBJETO"] == "ProjectId = -1"));
             CollectionAssert.AreEqual(new[] { "11-12", "11-13" }, map.Edges.Select(e => e["DESDE"] + "-" + e["HASTA"]).ToArray());
@@ -175,6 +176,17 @@ namespace OBRIVIA.Tests
             Assert.AreEqual("rename", timeline.Toolbar["rename"].ButtonName);
             var error = Assert.ThrowsException<LocalizedException>(() => Timeline.GetTimeline(null, "testTimeline", "sysTestTask", "ProjectId = -1", null, null));
             StringAssert.StartsWith(error.Message, "The object filter is not in the expected encrypted form.");
+        }
+
+        [TestMethod]
+        public void TimelineSearchKeepsTheItemsItsValuesSelect()
+        {
+            Session.LogIn("admin");
+            string searchId = Convert.ToString(new DataManager("obrivia").GetValue("select flxFilter_Searches_Id from flxFilter_Searches where flxFilter_Searches_Name = 'Tasks'"));
+
+            var timeline = Timeline.GetTimeline(null, "testTimeline", "sysTestTask", new Encryption().Encrypt("ProjectId = -1"), searchId, new[] { new filterHelper { PropertyName = "Status", Value = "todo" } });
+
+            CollectionAssert.AreEqual(new[] { "Build", "Plan" }, timeline.Items.Select(i => (string)i["Title"]).OrderBy(t => t).ToArray());
         }
     }
 }

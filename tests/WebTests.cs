@@ -14,40 +14,67 @@ namespace OBRIVIA.Tests
     [TestClass]
     public class WebTests
     {
-        [TestMethod]
-        public void TheHostLogsInAndCallsTheUI()
+        static Process host;
+        static HttpClient client;
+
+        [ClassInitialize]
+        public static void StartHost(TestContext context)
         {
             var root = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../.."));
             var free = new TcpListener(IPAddress.Loopback, 0);
             free.Start();
             var port = ((IPEndPoint)free.LocalEndpoint).Port;
             free.Stop();
-            var host = Process.Start(new ProcessStartInfo("mono", $"\"{root}/bin/WebHost/OBRIVIA.WebHost.exe\" \"{root}/Web\" {port}") { UseShellExecute = false, RedirectStandardOutput = true });
-            try
-            {
-                string line;
-                while ((line = host.StandardOutput.ReadLine()) != null && !line.StartsWith("Listening on")) { }
-                Assert.IsNotNull(line, "the host did not start");
+            host = Process.Start(new ProcessStartInfo("mono", $"\"{root}/bin/WebHost/OBRIVIA.WebHost.exe\" \"{root}/Web\" {port}") { UseShellExecute = false, RedirectStandardOutput = true });
+            string line;
+            while ((line = host.StandardOutput.ReadLine()) != null && !line.StartsWith("Listening on")) { }
+            Assert.IsNotNull(line, "the host did not start");
 
-                var client = new HttpClient(new HttpClientHandler { CookieContainer = new CookieContainer() }) { BaseAddress = new Uri(line.Substring("Listening on ".Length)) };
-                string Post(string path, string json)
-                {
-                    var response = client.PostAsync(path, new StringContent(json, Encoding.UTF8, "application/json")).Result;
-                    var body = response.Content.ReadAsStringAsync().Result;
-                    Assert.IsTrue(response.IsSuccessStatusCode, path + ": " + body);
-                    return body;
-                }
+            client = new HttpClient(new HttpClientHandler { CookieContainer = new CookieContainer() }) { BaseAddress = new Uri(line.Substring("Listening on ".Length)) };
+            Post("api/login", "{\"UserName\": \"admin\"}");
+        }
 
-                Post("api/login", "{\"UserName\": \"admin\"}");
-                var value = Guid.NewGuid().ToString("N");
-                Post("api/Storage/Save", "{\"Properties\": [{\"Key\": \"web\", \"Value\": \"" + value + "\"}]}");
-                var stored = JArray.Parse(Post("api/Storage/Load", "{}"));
-                Assert.AreEqual(value, (string)stored.Single(row => (string)row["Key"] == "web")["Value"]);
-            }
-            finally
-            {
-                host.Kill();
-            }
+        [ClassCleanup]
+        public static void StopHost()
+        {
+            host?.Kill();
+        }
+
+        static string Post(string path, string json)
+        {
+            var response = client.PostAsync(path, new StringContent(json, Encoding.UTF8, "application/json")).Result;
+            var body = response.Content.ReadAsStringAsync().Result;
+            Assert.IsTrue(response.IsSuccessStatusCode, path + ": " + body);
+            return body;
+        }
+
+        [TestMethod]
+        public void TheHostLogsInAndCallsTheUI()
+        {
+            var value = Guid.NewGuid().ToString("N");
+            Post("api/Storage/Save", "{\"Properties\": [{\"Key\": \"web\", \"Value\": \"" + value + "\"}]}");
+            var stored = JArray.Parse(Post("api/Storage/Load", "{}"));
+            Assert.AreEqual(value, (string)stored.Single(row => (string)row["Key"] == "web")["Value"]);
+        }
+
+        [TestMethod]
+        public void AnImageSavedOutsideTheApplicationIsServedByItsLink()
+        {
+            var image = JObject.Parse(Post("api/Image/SaveFile", "{\"Mode\": \"eo\", \"ObjectName\": \"sysTestPictures\", \"PropertyName\": \"Picture\", \"FileName\": \"front.png\", \"Base64\": \"aG9sYQ==\", "
+                + "\"CurrentValue\": null, \"FormValues\": [{\"Key\": \"ItemId\", \"Value\": \"" + Guid.NewGuid().ToString("N") + "\"}], \"Name\": \"front.png\"}"));
+
+            Assert.AreEqual("hola", client.GetStringAsync(((string)image["Text"]).TrimStart('~', '/')).Result);
+        }
+
+        [TestMethod]
+        public void AnExportedWorkbookIsRemovedOnceDownloaded()
+        {
+            var excel = JObject.Parse(Post("api/Report/GetExcelExport", "{\"ObjectName\": \"sysTestReportItems\", \"ObjectWhere\": \"ItemId < -1\", \"ModuleName\": \"testItemsXls\", \"AdditionalWhere\": null, "
+                + "\"InactiveFields\": null, \"OrderInfo\": null, \"ViewId\": \"\"}"));
+            string link = ((string)excel["Link"]).Split('\'')[1].TrimStart('/');
+
+            Assert.AreEqual("PK", Encoding.ASCII.GetString(client.GetByteArrayAsync(link).Result, 0, 2));
+            Assert.AreEqual(HttpStatusCode.NotFound, client.GetAsync(link).Result.StatusCode);
         }
     }
 }

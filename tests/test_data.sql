@@ -138,7 +138,7 @@ insert into crm_Oportunidades (IdOportunidad, IdCliente, Descrip) values (-22, '
 drop table if exists sysTestTask, sysTestProject;
 create table sysTestProject (ProjectId int primary key, Name text);
 create table sysTestTask (TaskId int primary key, ProjectId int, Title text, Status text, Position int, Resource text, StartDate timestamp, EndDate timestamp);
-insert into sysObject (ObjectName, TableName, KeyFields, Description) values ('sysTestProject', 'sysTestProject', 'ProjectId', 'Projects'), ('sysTestTask', 'sysTestTask', 'TaskId', 'Task {Title}');
+insert into sysObject (ObjectName, TableName, KeyFields, Description) values ('sysTestProject', 'sysTestProject', 'ProjectId', 'Project {Name}'), ('sysTestTask', 'sysTestTask', 'TaskId', 'Task {Title}');
 insert into sysObjectRelation (ObjectName, RelationName, RelatedObject, Description, ParentFields, ChildFields, MenuOrder) values
     ('sysTestProject', 'sysTestTask', 'sysTestTask', 'Tasks', 'ProjectId', 'ProjectId', 1), ('sysTestProject', 'namesakes', 'sysTestProject', 'Namesakes', 'Name', 'Name', 2);
 insert into sysTestProject values (-1, 'Alpha'), (-2, 'Beta');
@@ -378,3 +378,8 @@ create table sysTestAddonSetup (Greeting text);
 create or replace function testaddon_setup(greeting text) returns void language sql as $$
     insert into sysTestAddonSetup values ($1) $$;
 
+
+-- Downloads through the host (tests/WebTests.cs): an image kept in a folder of the server, outside the application.
+insert into sysObject (ObjectName, TableName, KeyFields) values ('sysTestPictures', 'sysTestItem', 'ItemId');
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, ControlType, DetachedFromDB, ExtensionId, RootPath, RootPathType) values
+    ('sysTestPictures', 'Picture', 'System.String', 'image', true, 'ImageExtensions', '/tmp/obrivia-images/{ItemId}', 'physicalResourcesPath');
