@@ -178,9 +178,13 @@ create table QRTZ_LOCKS (
     primary key (SCHED_NAME, LOCK_NAME)
 );
 
--- The job object and JobScheduler's processes on it (.NET, OBRIVIA.Processes).
-delete from sysObject where ObjectName = 'QUARTZ_SCHEDULER_JOBS';
-insert into sysObject (ObjectName, TableName, KeyFields, ConnStringId) values ('QUARTZ_SCHEDULER_JOBS', 'QUARTZ_SCHEDULER_JOBS', 'objidr,objgroup', 'CORE');
+-- The job object and JobScheduler's processes on it (.NET, OBRIVIA.Processes); sysJobs, the jobs as 005's Office
+-- and Google configurations switch them: a job's name and whether the scheduler loads it.
+create view Jobs as select objidr as JobName, objgroup as JobGroup, objkey as Enabled from QUARTZ_SCHEDULER_JOBS;
+delete from sysObject where ObjectName in ('QUARTZ_SCHEDULER_JOBS', 'sysJobs');
+insert into sysObject (ObjectName, TableName, KeyFields, ConnStringId, IsCollection) values
+    ('QUARTZ_SCHEDULER_JOBS', 'QUARTZ_SCHEDULER_JOBS', 'objidr,objgroup', 'CORE', false),
+    ('sysJobs', 'Jobs', 'JobName,JobGroup', 'DataConnectionString', true);
 
 delete from sysProcess where ProcessName in ('QUARTZ_SCHEDULER__InsertJob', 'QUARTZ_SCHEDULER__UpdateJob', 'QUARTZ_SCHEDULER__DeleteJob', 'QUARTZ_SCHEDULER__TriggerJob');
 insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values

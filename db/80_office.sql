@@ -65,25 +65,8 @@ create table Seguimiento (
 alter table Empleados_Datos add column if not exists E_Mail text;
 alter table Clientes_Datos add column if not exists NumTelefono text, add column if not exists Direccion text;
 
-create table crm_Office_Contactos (
-    Id serial primary key,
-    IdCrmContacto int not null,
-    IdOfficeContacto text,
-    IdUsuario text not null,
-    FechaActualizacion timestamp,
-    ActualizadoOffice int not null default 0,
-    BorrarOffice int not null default 0
-);
-
-create table crm_Office_Eventos (
-    Id serial primary key,
-    IdCrmSeguimiento int not null,
-    IdOfficeEvento text,
-    IdUsuario text not null,
-    FechaActualizacion timestamp,
-    ActualizadoOffice int not null default 0,
-    BorrarOffice int not null default 0
-);
+-- The queues: the script that turning Office on runs.
+\ir ../Web/crm/scripts/OfficeConfiguration.sql
 
 -- The sync jobs' processes (named as the jobs that OfficeConfiguration enables).
 delete from sysProcess where ProcessName in ('crm_office_contactos', 'crm_office_actuaciones');

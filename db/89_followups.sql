@@ -12,26 +12,11 @@ alter table Seguimiento
 alter table Seguimiento_Claves add column if not exists Vcalendar boolean not null default false;
 
 create or replace view AspNetUsers as select UserId::text as Id, UserName, Email, Reference from sysUser;
+-- The services whose tokens users hold, as Google's configuration adds its two.
+create table if not exists AspNetUsers_TokenTypes (TokenType text primary key, Description text, Icon text, Active int not null default 1);
 
-create table if not exists crm_Google_Contactos (
-    Id serial primary key,
-    IdCrmContacto int not null,
-    IdGoogleContacto text,
-    IdUsuario text not null,
-    FechaActualizacion timestamp,
-    ActualizadoGoogle int not null default 0,
-    BorrarGoogle int not null default 0
-);
-
-create table if not exists crm_Google_Eventos (
-    Id serial primary key,
-    IdCrmSeguimiento int not null,
-    IdGoogleEvento text,
-    IdUsuario text not null,
-    FechaActualizacion timestamp,
-    ActualizadoGoogle int not null default 0,
-    BorrarGoogle int not null default 0
-);
+-- The queues: the script that turning Google on runs.
+\ir ../Web/crm/scripts/GoogleConfiguration.sql
 
 delete from sysObject where ObjectName in ('crm_Actuacion', 'crm_Actuaciones');
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection) values

@@ -1,7 +1,9 @@
 // Stand-in for Microsoft Graph and its login (Microsoft identity platform), which can't be reached here:
 // an HttpListener on 127.0.0.1 that issues tokens (POST {tenant}/oauth2/v2.0/token), keeps contacts and
 // events in memory for the holders of those tokens (v1.0/me/contacts, with @odata.count for $count=true,
-// v1.0/me/events) and answers v1.0/$batch by running each sub-request (POST, PATCH, DELETE by id).
+// v1.0/me/events) and answers v1.0/$batch by running each sub-request (POST, PATCH, DELETE by id). Its sign-in
+// page ({tenant}/oauth2/v2.0/authorize) names the application and the permissions asked; v1.0/applications/{id}
+// reads and updates (PATCH) an application's registration, its web redirect URIs kept in memory.
 using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
@@ -16,6 +18,7 @@ namespace OBRIVIA.Stubs.Graph
     public class GraphStandIn : ListenerStandIn
     {
         private readonly HashSet<string> tokens = new HashSet<string>();
+        private readonly Dictionary<string, JObject> applications = new Dictionary<string, JObject>();
         private readonly Dictionary<string, Dictionary<string, JObject>> items = new Dictionary<string, Dictionary<string, JObject>>
         {
             { "contacts", new Dictionary<string, JObject>() }, { "events", new Dictionary<string, JObject>() }
@@ -38,6 +41,11 @@ namespace OBRIVIA.Stubs.Graph
             var request = context.Request;
             string body = new StreamReader(request.InputStream, Encoding.UTF8).ReadToEnd();
             string path = request.Url.AbsolutePath;
+            if (path.EndsWith("/oauth2/v2.0/authorize"))
+            {
+                SignIn(context);
+                return;
+            }
             KeyValuePair<int, JToken> answer;
             lock (items)
             {
@@ -45,6 +53,7 @@ namespace OBRIVIA.Stubs.Graph
                 else if (!path.StartsWith("/v1.0/")) answer = Error(404, "Not found");
                 else if (!tokens.Contains((request.Headers["Authorization"] ?? "").Replace("Bearer ", ""))) answer = Error(401, "Access token is missing or invalid");
                 else if (path == "/v1.0/$batch" && request.HttpMethod == "POST") answer = Batch(JObject.Parse(body));
+                else if (path.StartsWith("/v1.0/applications/")) answer = Application(request.HttpMethod, path.Substring(19), body);
                 else answer = Run(request.HttpMethod, path.Substring(5), null, request.QueryString);
             }
             context.Response.StatusCode = answer.Key;
@@ -67,6 +76,28 @@ namespace OBRIVIA.Stubs.Graph
                 ["token_type"] = "Bearer", ["scope"] = scope, ["expires_in"] = 3600,
                 ["access_token"] = token, ["refresh_token"] = Guid.NewGuid().ToString("N")
             });
+        }
+
+        /// <summary>The sign-in page: the application and the permissions it asks for, and a form back to its redirect URI with the state.</summary>
+        private static void SignIn(HttpListenerContext context)
+        {
+            var query = context.Request.QueryString;
+            Reply(context.Response, "text/html", "<html><body><h1>Sign in</h1><p>" + WebUtility.HtmlEncode(query["client_id"]) + " asks for: " + WebUtility.HtmlEncode(query["scope"])
+                + "</p><form action=\"" + WebUtility.HtmlEncode(query["redirect_uri"]) + "\"><input name=\"login_hint\"><input type=\"hidden\" name=\"state\" value=\"" + WebUtility.HtmlEncode(query["state"])
+                + "\"><button>Sign in</button></form></body></html>");
+        }
+
+        /// <summary>An application's registration, with no redirect URIs until a PATCH gives its web part.</summary>
+        private KeyValuePair<int, JToken> Application(string method, string id, string body)
+        {
+            if (!applications.TryGetValue(id, out var application))
+            {
+                application = applications[id] = new JObject { ["id"] = id, ["web"] = new JObject { ["redirectUris"] = new JArray() } };
+            }
+            if (method == "GET") return new KeyValuePair<int, JToken>(200, application);
+            if (method != "PATCH") return Error(405, "Method not allowed");
+            application.Merge(JObject.Parse(body), new JsonMergeSettings { MergeArrayHandling = MergeArrayHandling.Replace });
+            return new KeyValuePair<int, JToken>(204, null);
         }
 
         private KeyValuePair<int, JToken> Batch(JObject batch)

@@ -172,6 +172,20 @@ Namespace BrireZaUnitTest
             Assert.AreEqual("google-calendar,google-contacts", CStr(Valor($"select string_agg(TokenType, ',' order by TokenType) from AspNetUsers_Integrations where Active = 1 and Id = '{Me._conftoken.UserSecurity.UserId}'")))
         End Sub
 
+        ''' <summary>Turning Google on switches the setting on, adds its token types, the contacts for this user only, and enables their sync job.</summary>
+        <TestMethod()> Public Sub GoogleActivado()
+            _datos.ExecuteSql("insert into QUARTZ_SCHEDULER_JOBS (objidr, objgroup, objProcessName, objUser, objcronexpression, objkey) values ('crm_google_contacts', 'crm', 'crm_google_contacts', 'admin', '0 0/5 * * * ?', false)")
+            Try
+                Ejecutar("crm_Google_Configuracion", Nothing, New KeyValuePairs("ActiveGoogleCalendar", False), New KeyValuePairs("ActiveGoogleContacts", True), New KeyValuePairs("GoogleCalendarAllUsers", False), New KeyValuePairs("GoogleContactsAllUsers", False))
+                Assert.AreEqual("True", Valor("select SettingValue from Settings where SettingName = 'GoogleIntegration'"))
+                Assert.AreEqual("google-calendar,google-contacts", Valor("select string_agg(TokenType, ',' order by TokenType) from AspNetUsers_TokenTypes"))
+                Assert.AreEqual(Me._conftoken.UserSecurity.UserId, Valor("select string_agg(Id, ',') from AspNetUsers_Integrations where TokenType = 'google-contacts' and Active = 1"))
+                Assert.AreEqual(True, Valor("select objkey from QUARTZ_SCHEDULER_JOBS where objidr = 'crm_google_contacts'"))
+            Finally
+                _datos.ExecuteSql("delete from QUARTZ_SCHEDULER_JOBS where objidr = 'crm_google_contacts'; delete from AspNetUsers_Integrations where TokenType like 'google-%'; delete from AspNetUsers_TokenTypes; update Settings set SettingValue = 'False' where SettingName = 'GoogleIntegration'")
+            End Try
+        End Sub
+
         ''' <summary>A contact added to Google is queued for the next sync; adding it again queues the same row again.</summary>
         <TestMethod()> Public Sub ContactoEnColaParaGoogle()
             Assert.IsTrue(_datos.ExecuteSql("insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, 'google-contacts', 1)", Params()))

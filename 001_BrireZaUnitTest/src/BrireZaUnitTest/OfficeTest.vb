@@ -85,6 +85,37 @@ Namespace BrireZaUnitTest
             Assert.AreEqual("-1:0", CStr(_datos.GetValue("select string_agg(IdCrmContacto || ':' || ActualizadoOffice, ',') from crm_Office_Contactos where IdUsuario = @Id", Params())))
         End Sub
 
+        ''' <summary>Consent for a service whose token the user lacks sends the page to the stand-in's sign-in page (here for a redirect URI set in the settings).</summary>
+        <TestMethod()> Public Sub ConsentimientoLlevaAlInicioDeSesion()
+            OBRIVIA.Config.AppSettings("OfficeRedirectionURI") = New System.Configuration.KeyValueConfigurationElement("OfficeRedirectionURI", "http://127.0.0.1/OfficeReturn.aspx")
+            Try
+                Dim lRet = New ProcessManager("sysOffice_GetConsent", Me._conftoken).run(Nothing, {New KeyValuePairs("Service", "contacts")}, False)
+                Assert.IsTrue(lRet.Success, lRet.LastException?.ToString())
+                StringAssert.StartsWith(lRet.JSCode, "location.href = 'http://127.0.0.1:5081/obrivia/oauth2/v2.0/authorize?client_id=obrivia-crm&response_type=code&redirect_uri=http:%2f%2f127.0.0.1%2fOfficeReturn.aspx&scope=offline_access")
+            Finally
+                OBRIVIA.Config.AppSettings.Remove("OfficeRedirectionURI")
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' Turning Office on registers the application's redirect URI (registering it again only warns), switches the
+        ''' setting on, the calendar for all users and the contacts for this one, and enables the contacts' sync job.
+        ''' </summary>
+        <TestMethod()> Public Sub IntegracionActivada()
+            _datos.ExecuteSql("insert into QUARTZ_SCHEDULER_JOBS (objidr, objgroup, objProcessName, objUser, objcronexpression, objkey) values ('crm_office_contactos', 'crm', 'crm_office_contactos', 'admin', '0 0/5 * * * ?', false)")
+            Try
+                Dim lRet = New ProcessManager("crm_Office_Configuracion", Me._conftoken).run(Nothing, {New KeyValuePairs("ActiveCalendar", True), New KeyValuePairs("ActiveContacts", True), New KeyValuePairs("CalendarAllUsers", True), New KeyValuePairs("ContactsAllUsers", False)}, False)
+                Assert.IsTrue(lRet.Success, lRet.LastException?.ToString())
+                Assert.AreEqual(ConfGeneral.Office_Url_Already_Exists, New ProcessManager("sysOffice_AddRedirectURIs", Me._conftoken).run(Nothing).WarningMessage)
+                Assert.AreEqual("True", _datos.GetValue("select SettingValue from Settings where SettingName = 'OfficeIntegration'"))
+                Assert.AreEqual(CLng(_datos.GetValue("select count(*) from AspNetUsers")), CLng(_datos.GetValue("select sum(Active) from AspNetUsers_Integrations where TokenType = 'office-calendar'")))
+                Assert.AreEqual(Me._conftoken.UserSecurity.UserId, _datos.GetValue("select string_agg(Id, ',') from AspNetUsers_Integrations where TokenType = 'office-contacts' and Active = 1"))
+                Assert.AreEqual(True, _datos.GetValue("select objkey from QUARTZ_SCHEDULER_JOBS where objidr = 'crm_office_contactos'"))
+            Finally
+                _datos.ExecuteSql("delete from QUARTZ_SCHEDULER_JOBS where objidr = 'crm_office_contactos'; delete from AspNetUsers_Integrations where TokenType like 'office-%'; update Settings set SettingValue = 'False' where SettingName = 'OfficeIntegration'")
+            End Try
+        End Sub
+
         ''' <summary>
         ''' Queues CRM row -1 in the table for the user, with an active integration and a token that
         ''' expires at pExpiry, runs the job's process and returns the queue row with the token's expiry.
