@@ -34,6 +34,14 @@ do $$ begin execute format('alter database %I set search_path = public, dbo', cu
 
 create or replace function stuff(text, integer, integer, text) returns text language sql as $$ select overlay($1 placing $4 from $2 for $3) $$;
 
--- sys.tables: the names of the database's tables, compared without case.
+-- SQL Server's catalog as its callers read it: sys.tables (the names of the database's tables, compared and matched by
+-- LIKE without case: citext, as a nondeterministic collation takes no LIKE), their schemas and indexes, the databases and
+-- DB_NAME(); a database's level is SQL Server 2016's (130), whose T-SQL the stand-in adapts.
+create extension if not exists citext;
 create schema if not exists sys;
-create or replace view sys.tables as select table_name::text collate ci as name from information_schema.tables where table_schema = 'public';
+create or replace view sys.tables as select table_name::citext as name, format('%I.%I', table_schema, table_name)::regclass::oid::int as object_id,
+    table_schema::text::regnamespace::oid::int as schema_id from information_schema.tables where table_schema = 'public';
+create or replace view sys.schemas as select nspname::text collate ci as name, oid::int as schema_id from pg_namespace;
+create or replace view sys.indexes as select indrelid::int as object_id, indisprimary::int as is_primary_key from pg_index;
+create or replace view sys.databases as select datname::text collate ci as name, 130 as compatibility_level from pg_database;
+create or replace function db_name() returns text language sql as $$ select current_database()::text $$;

@@ -23,9 +23,11 @@ namespace OBRIVIA.Tests
 
         private static string AppPath(string path) => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, path);
 
-        /// <summary>An add-on package: its nuspec, Config/Addon.json (a script resource, a post-process) and the script under Data/.</summary>
-        private static byte[] Package(string id, string version, string script)
+        /// <summary>An add-on package: its nuspec, Config/Addon.json (a script resource, a post-process) and the script under Data/;
+        /// with a post-deployment script, also a .dacpac that carries it, of scope application on the tenant connCustom.</summary>
+        private static byte[] Package(string id, string version, string script, string postDeploy = null)
         {
+            string dacpac = postDeploy == null ? "" : ", {\"Path\": \"Data/db.dacpac\", \"Scope\": \"application\", \"TargetConnectionString\": \"connCustom\", \"UninstallPrefix\": \"" + id + "_\"}";
             var stream = new MemoryStream();
             using (var zip = new ZipArchive(stream, ZipArchiveMode.Create, true))
             {
@@ -38,9 +40,17 @@ namespace OBRIVIA.Tests
                 }
                 Add(id + ".nuspec", $"<?xml version=\"1.0\"?><package><metadata><id>{id}</id><version>{version}</version><authors>tests</authors><description>{id}</description></metadata></package>");
                 Add("Config/Addon.json", "{\"Name\": \"" + id + "\", \"Type\": \"agent\", \"ObriviaVersionMin\": \"1.0\", \"ProductVersionMin\": \"1.0\", " +
-                    "\"Resources\": [{\"Path\": \"Data/scripts/hello.js\", \"Scope\": \"code\"}], " +
+                    "\"Resources\": [{\"Path\": \"Data/scripts/hello.js\", \"Scope\": \"code\"}" + dacpac + "], " +
                     "\"PostProcess\": [{\"Order\": 1, \"ProcessName\": \"testAddonSetup\", \"Params\": {\"Greeting\": \"" + id + " " + version + "\"}}]}");
                 Add("Data/scripts/hello.js", script);
+                if (postDeploy != null)
+                {
+                    using (var db = new ZipArchive(zip.CreateEntry("Data/db.dacpac").Open(), ZipArchiveMode.Create))
+                    using (var writer = new StreamWriter(db.CreateEntry("postdeploy.sql").Open(), Encoding.UTF8))
+                    {
+                        writer.Write(postDeploy);
+                    }
+                }
             }
             return stream.ToArray();
         }
@@ -51,11 +61,11 @@ namespace OBRIVIA.Tests
             return new ProcessManager("sysInstallAddon", Session.LogIn("admin")).run(null, ref values);
         }
 
-        private static string LocalPackage(string id, string version, string script)
+        private static string LocalPackage(string id, string version, string script, string postDeploy = null)
         {
             string path = "App_Data/Addons/" + id + "." + version + ".nupkg";
             Directory.CreateDirectory(Path.GetDirectoryName(AppPath(path)));
-            File.WriteAllBytes(AppPath(path), Package(id, version, script));
+            File.WriteAllBytes(AppPath(path), Package(id, version, script, postDeploy));
             return path;
         }
 
@@ -98,6 +108,18 @@ namespace OBRIVIA.Tests
             Assert.IsTrue(ret.Success, ret.LastException?.ToString());
             Assert.IsFalse(Directory.Exists(AppPath("App/Agents/testGone")));
             Assert.AreEqual(0L, Convert.ToInt64(new DataManager("obrivia").GetValue("select count(*) from Modules where ModuleName = 'testGone'")));
+        }
+
+        [TestMethod]
+        public void InstallAddonRunsItsDacpacScriptsOnTheTenantAndUninstallsIt()
+        {
+            var ret = Install(LocalPackage("testDac", "1.0.0", "dac();", "CREATE TABLE testDac_Note (Id int PRIMARY KEY, Note varchar(50))\r\nGO\r\nINSERT INTO testDac_Note (Id, Note) VALUES (1, 'deployed')"));
+
+            Assert.IsTrue(ret.Success, ret.LastException?.ToString());
+            Assert.AreEqual("deployed", new DataManager("connCustom").GetValue("select Note from testDac_Note where Id = 1"));
+            var confToken = Session.LogIn("admin");
+            var gone = new ProcessManager("sysUninstallAddon", confToken).run(new EntityObject("Addons", "Name = 'testDac'", confToken));
+            Assert.IsTrue(gone.Success, gone.LastException?.ToString());
         }
     }
 }
