@@ -80,12 +80,12 @@ create table GENENTITY (
     imgext text not null,
     limImagesSize int,
     limImageDir boolean not null default true,
-    ImageDefaultClass text,
+    ImageDefaultClass uuid,
     mantenerExtImage boolean not null default true
 );
 
 create table GENIMAGECLASSFLX (
-    ImageClassId text primary key,
+    ImageClassId uuid primary key,
     Descrip text not null
 );
 
@@ -96,7 +96,7 @@ create table GENIMAGEFLX (
     Name text,
     descrip text,
     ImagePath text not null,
-    ImageClassId text references GENIMAGECLASSFLX,
+    ImageClassId uuid references GENIMAGECLASSFLX,
     MainImage boolean not null default false,
     OrderNumber int not null default 0,
     CreationDate timestamp
@@ -105,7 +105,7 @@ create table GENIMAGEFLX (
 create function InsertFLeXYImage(ObjectName text, ObjectId text, Name text, descrip text, ImagePath text, ImageClassId text, CreationDate text)
 returns setof GENIMAGEFLX language sql as $$
     insert into GENIMAGEFLX (ObjectName, ObjectId, Name, descrip, ImagePath, ImageClassId, MainImage, OrderNumber, CreationDate)
-    select $1, $2, $3, $4, $5, $6, count(*) = 0, coalesce(max(i.OrderNumber), 0) + 1, $7::timestamp
+    select $1, $2, $3, $4, $5, $6::uuid, count(*) = 0, coalesce(max(i.OrderNumber), 0) + 1, $7::timestamp
     from GENIMAGEFLX i where i.ObjectName = $1 and i.ObjectId = $2
     returning *;
 $$;
@@ -122,7 +122,8 @@ insert into sysObject (ObjectName, TableName, KeyFields, IsCollection, DefaultCh
 insert into sysObjectRight (ObjectName, RoleId, CanInsert, CanUpdate, CanDelete) values
     ('GENENTITY', 2, false, false, false), ('GENIMAGEFLX', 2, true, true, true), ('GENIMAGEFLXCollection', 2, true, true, true);
 
-insert into GENIMAGECLASSFLX (ImageClassId, Descrip) values ('1', 'Fotos'), ('2', 'Planos'), ('4', 'General');
+insert into GENIMAGECLASSFLX (ImageClassId, Descrip) values
+    ('00000000-0000-0000-0000-000000000001', 'Fotos'), ('00000000-0000-0000-0000-000000000002', 'Planos'), ('00000000-0000-0000-0000-000000000004', 'General');
 -- An opportunity's pictures: png or jpg up to 5 MB, in Oportunidades/{IdOportunidad}/ of the images folder.
 insert into GENENTITY (EntityName, TableTy, ImgMainPath, imgext, limImagesSize, ImageDefaultClass)
-values ('crm_Oportunidad', 'IdOportunidad', 'Oportunidades', '.png|.jpg', 5, '1');
+values ('crm_Oportunidad', 'IdOportunidad', 'Oportunidades', '.png|.jpg', 5, '00000000-0000-0000-0000-000000000001');

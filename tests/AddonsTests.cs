@@ -24,7 +24,7 @@ namespace OBRIVIA.Tests
         private static string AppPath(string path) => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, path);
 
         /// <summary>An add-on package: its nuspec, Config/Addon.json (a script resource, a post-process) and the script under Data/.</summary>
-        private static byte[] Package(string id, string version, string script)
+        private static byte[] Package(string id, string version, string script, string versionMins = "\"ObriviaVersionMin\": \"1.0\", \"ProductVersionMin\": \"1.0\"")
         {
             var stream = new MemoryStream();
             using (var zip = new ZipArchive(stream, ZipArchiveMode.Create, true))
@@ -37,7 +37,7 @@ namespace OBRIVIA.Tests
                     }
                 }
                 Add(id + ".nuspec", $"<?xml version=\"1.0\"?><package><metadata><id>{id}</id><version>{version}</version><authors>tests</authors><description>{id}</description></metadata></package>");
-                Add("Config/Addon.json", "{\"Name\": \"" + id + "\", \"Type\": \"agent\", \"ObriviaVersionMin\": \"1.0\", \"ProductVersionMin\": \"1.0\", " +
+                Add("Config/Addon.json", "{\"Name\": \"" + id + "\", \"Type\": \"agent\", " + versionMins + ", " +
                     "\"Resources\": [{\"Path\": \"Data/scripts/hello.js\", \"Scope\": \"code\"}], " +
                     "\"PostProcess\": [{\"Order\": 1, \"ProcessName\": \"testAddonSetup\", \"Params\": {\"Greeting\": \"" + id + " " + version + "\"}}]}");
                 Add("Data/scripts/hello.js", script);
@@ -51,11 +51,11 @@ namespace OBRIVIA.Tests
             return new ProcessManager("sysInstallAddon", Session.LogIn("admin")).run(null, ref values);
         }
 
-        private static string LocalPackage(string id, string version, string script)
+        private static string LocalPackage(string id, string version, string script, string versionMins = "\"ObriviaVersionMin\": \"1.0\", \"ProductVersionMin\": \"1.0\"")
         {
             string path = "App_Data/Addons/" + id + "." + version + ".nupkg";
             Directory.CreateDirectory(Path.GetDirectoryName(AppPath(path)));
-            File.WriteAllBytes(AppPath(path), Package(id, version, script));
+            File.WriteAllBytes(AppPath(path), Package(id, version, script, versionMins));
             return path;
         }
 
@@ -82,6 +82,16 @@ namespace OBRIVIA.Tests
             StringAssert.Contains(again.LastException.Message, "Current version of addon testAddon is installed already");
             Assert.AreEqual("hello('1.0');", File.ReadAllText(AppPath("App/Agents/testAddon/scripts/hello.js")));
             Assert.AreEqual("1 0", string.Join(" ", db.DataTable("select success from Addon_Log where name = 'testAddon' order by id").Rows.Cast<System.Data.DataRow>().Select(r => r[0])));
+        }
+
+        [TestMethod]
+        public void InstallAddonOutsideAVersionRangeIsRefusedNamingTheCurrentVersion()
+        {
+            var obrivia = Install(LocalPackage("testOld", "1.0.0", "old();", "\"ObriviaVersionMin\": \"99.0\""));
+            var product = Install(LocalPackage("testOld", "1.0.0", "old();", "\"ProductVersionMax\": \"0.9\""));
+
+            StringAssert.Contains(obrivia.LastException.Message, "The current version of Obrivia (1.0.0.0) falls outside the supported range.Required Obrivia Version Range: 1.0.0.0.x to Min.99.0.");
+            StringAssert.Contains(product.LastException.Message, "The current version of CRM (1.0) falls outside the supported range.Required Product Version Range: 1.0.x to Max.0.9.");
         }
 
         [TestMethod]

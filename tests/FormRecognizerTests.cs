@@ -89,13 +89,17 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
-        public void CreateAndReadDocumentWithoutAModelGetsTheUnfilledModelRoutesErrorAndLeavesTheBlob()
+        public void CreateAndReadDocumentWithoutAModelReadsTheLayoutAndWithAnUnknownModelFailsLeavingTheBlob()
         {
             string files = "[{\"FileName\":\"plain\",\"FileExtension\":\".txt\",\"FileContents\":\"" + System.Convert.ToBase64String(Encoding.UTF8.GetBytes("Total: 1")) + "\"}]";
 
-            var ret = Run("FormRecognizer_CreateAndReadDocument", "Files", files, "Response", null);
+            var read = Run("FormRecognizer_CreateAndReadDocument", "Files", files, "Response", null);
+            var unknown = Run("FormRecognizer_CreateAndReadDocument", "Files", files, "ModelId", "nomodel", "Response", null);
 
-            StringAssert.Contains(((RestResponse)ret.Data["Response"]).Content, "Model with 'id={modelId}' not found.");
+            Assert.IsTrue(read.Success, read.LastException?.Message);
+            Assert.AreEqual("prebuilt-layout", (string)Content(read)["analyzeResult"]["documentResults"][0]["docType"]);
+            Assert.IsFalse(unknown.Success);
+            StringAssert.Contains(((RestResponse)unknown.Data["Response"]).Content, "Model with 'id=nomodel' not found.");
             Assert.IsNotNull(storage.Read("obrivia", "documents", "plain.txt"), "the blob stays when the analysis fails");
         }
 
@@ -110,14 +114,14 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
-        public void ReadDocumentWithoutAModelPostsToTheUnfilledModelRouteAndFails()
+        public void ReadDocumentWithoutAModelReadsTheLayout()
         {
             Upload("read-nomodel.txt", "Total: 3");
 
             var ret = Run("FormRecognizer_ReadDocument", "EndPoint", Endpoint, "SubscriptionKey", "k", "SasUrl", "https://obrivia.blob.core.windows.net/documents/read-nomodel.txt?sp=r", "apiVersion", "2022-08-31");
 
-            Assert.IsFalse(ret.Success);
-            StringAssert.Contains(ret.LastException.Message, "Model with 'id={modelId}' not found.");
+            Assert.IsTrue(ret.Success, ret.LastException?.Message);
+            Assert.AreEqual("prebuilt-layout 3", $"{Content(ret)["analyzeResult"]["modelId"]} {Content(ret)["analyzeResult"]["documents"][0]["fields"]["Total"]["content"]}");
         }
 
         [TestMethod]
@@ -130,6 +134,10 @@ namespace OBRIVIA.Tests
             Assert.IsTrue(ret.Success, ret.LastException?.Message);
             var result = Content(ret)["analyzeResult"]["documentResults"][0];
             Assert.AreEqual("prebuilt-invoice F-1 99", $"{result["docType"]} {result["fields"]["Invoice Id"]["valueString"]} {result["fields"]["Amount Due"]["valueString"]}");
+            var v3 = Run("FormRecognizer_ReadDocumentTypeInvoice", "EndPoint", Endpoint, "SubscriptionKey", "k", "SasUrl", "https://obrivia.blob.core.windows.net/documents/inv.txt?sp=r&sig=x", "apiVersion", "2022-08-31");
+            Assert.AreEqual("prebuilt-invoice", (string)Content(v3)["analyzeResult"]["modelId"]);
+            var missing = Run("FormRecognizer_ReadDocumentTypeInvoice", "EndPoint", Endpoint, "SubscriptionKey", "k", "SasUrl", "https://obrivia.blob.core.windows.net/documents/none.txt?sp=r", "apiVersion", "");
+            Assert.IsFalse(missing.Success, "a missing blob is an error");
         }
 
         [TestMethod]
@@ -147,7 +155,7 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
-        public void TrainModelWithTheLabelFileTakesTheFormADocumentsAndTheBuildRouteSendsBrokenJson()
+        public void TrainModelWithTheLabelFileTakesTheFormADocumentsAndTheBuildRouteBuildsTheModel()
         {
             Upload("formA/1.txt", "Date: 1/1\nClient: C");
             Upload("other/2.txt", "Unrelated: u");
@@ -157,7 +165,7 @@ namespace OBRIVIA.Tests
 
             Assert.IsTrue(ret.Success, ret.LastException?.Message);
             CollectionAssert.AreEqual(new[] { "Date", "Client" }, Content(ret)["trainResult"]["fields"].Select(f => (string)f["fieldName"]).ToArray());
-            Assert.IsFalse(build.Success, "the documentModels:build body misses its closing brace");
+            Assert.IsTrue(build.Success, build.LastException?.Message);
         }
 
         [TestMethod]

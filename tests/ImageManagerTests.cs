@@ -41,27 +41,27 @@ namespace OBRIVIA.Tests
             }
         }
 
-        private static string[] List() => ImageManager.GetImages("-21", "crm_Oportunidad").OrderBy(i => i.orderNumber).Select(i => i.name + " " + i.classId + " " + i.mainImage + " " + i.orderNumber).ToArray();
+        private static string[] List() => ImageManager.GetImages("-21", "crm_Oportunidad").OrderBy(i => i.orderNumber).Select(i => i.name + " " + i.classDescrip + " " + i.mainImage + " " + i.orderNumber).ToArray();
 
         [TestMethod]
         public void UploadedImagesAreListedInOrderTheFirstOneMain()
         {
             Upload("front.png", Color.Red);
-            Upload("plan.png", Color.Blue, "2");
+            Assert.AreEqual("Planos", Upload("plan.png", Color.Blue, "00000000-0000-0000-0000-000000000002").classDescrip);
             Upload("plan.png", Color.Green);
 
-            CollectionAssert.AreEqual(new[] { "front 1 True 1", "plan 2 False 2", "plan_1 1 False 3" }, List());
+            CollectionAssert.AreEqual(new[] { "front Fotos True 1", "plan Planos False 2", "plan_1 Fotos False 3" }, List());
             Assert.AreEqual("FOTOS PLANOS GENERAL", string.Join(" ", ImageManager.GetClassification().Select(c => c.Descrip)));
         }
 
         [TestMethod]
         public void ImagesAreReorderedZippedAndRemoved()
         {
-            Upload("front.png", Color.Red);
+            var front = Upload("front.png", Color.Red);
             var plan = Upload("plan.png", Color.Blue);
 
-            ImageManager.UpdateImage(plan.imageId, true, 0, "crm_Oportunidad");
-            CollectionAssert.AreEqual(new[] { "plan 1 True 0", "front 1 True 1" }, List());
+            Assert.AreEqual(front.imageId, ImageManager.UpdateImage(plan.imageId, false, 0, "crm_Oportunidad").imageId, "the answer names the main image");
+            CollectionAssert.AreEqual(new[] { "plan Fotos False 0", "front Fotos True 1" }, List());
 
             string script = ImageManager.DownloadAllImages("crm_Oportunidad", "-21").javacode;
             using (var zip = ZipFile.OpenRead(GlobalVars.ConfToken.MapPath(script.Split('\'')[1])))

@@ -92,11 +92,12 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
-        public void GetTemplatesListsTheEmailCampaigns()
+        public void GetTemplatesListsTheAccountsTemplates()
         {
-            Campaign("template campaign");
+            Account.Templates.Add(new JObject { ["id"] = 900, ["name"] = "welcome" });
+            Campaign("not a template");
 
-            Assert.IsTrue(Body(Run("GetTemplates", "options", new JObject()))["campaigns"].Any(c => (string)c["name"] == "template campaign"));
+            Assert.AreEqual("welcome", string.Join(",", Body(Run("GetTemplates", "options", new JObject()))["templates"].Select(t => (string)t["name"])));
         }
 
         [TestMethod]

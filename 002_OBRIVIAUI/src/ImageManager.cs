@@ -230,7 +230,7 @@ namespace OBRIVIA.UI
                         innerResults.name = register["Name"].ToString();
                         innerResults.descrip = register["descrip"].ToString();
                         innerResults.classId = Convert.ToString(register["ImageClassId"]);
-                        innerResults.classDescrip = Convert.ToString(collection.DataManager.GetValue(string.Format("SELECT Descrip FROM GENIMAGECLASSFLX WHERE ImageClassId=CONVERT(uniqueidentifier,{0})", Convert.ToString(register["ImageClassId"]))));
+                        innerResults.classDescrip = Convert.ToString(collection.DataManager.GetValue(string.Format("SELECT Descrip FROM GENIMAGECLASSFLX WHERE ImageClassId=CONVERT(uniqueidentifier,'{0}')", Convert.ToString(register["ImageClassId"]))));
                         innerResults.mainImage = Convert.ToBoolean(register["MainImage"]);
                         innerResults.orderNumber = Convert.ToInt16(register["OrderNumber"]);
                         Download download = new Download()
@@ -514,7 +514,7 @@ namespace OBRIVIA.UI
                                             Errors.name = dr["Name"].ToString();
                                             Errors.descrip = dr["descrip"].ToString();
                                             Errors.classId = Convert.ToString(dr["ImageClassId"]);
-                                            Errors.classDescrip = Convert.ToString(TheEntityFLX.DataManager.GetValue(string.Format("SELECT Descrip FROM GENIMAGECLASSFLX WHERE ImageClassId=CONVERT(uniqueidentifier,{0})", Convert.ToString(dr["ImageClassId"]))));
+                                            Errors.classDescrip = Convert.ToString(TheEntityFLX.DataManager.GetValue(string.Format("SELECT Descrip FROM GENIMAGECLASSFLX WHERE ImageClassId=CONVERT(uniqueidentifier,'{0}')", Convert.ToString(dr["ImageClassId"]))));
                                             Errors.mainImage = Convert.ToBoolean(dr["MainImage"]);
                                             Errors.orderNumber = Convert.ToInt16(dr["OrderNumber"]);
                                             Download download = new Download()
@@ -1177,7 +1177,7 @@ namespace OBRIVIA.UI
 
                     if (GENImage.Update())
                     {
-                        Errors.imageId = Convert.ToString(GENImage.DataManager.GetValue(string.Format("SELECT ImageId FROM GENIMAGEFLX WHERE ObjectName='{0}' AND ObjectId='{1}' AND MainImage = 'Si'", SqlValue(ObjName), SqlValue(ObjId))));
+                        Errors.imageId = Convert.ToString(GENImage.DataManager.GetValue(string.Format("SELECT ImageId FROM GENIMAGEFLX WHERE ObjectName='{0}' AND ObjectId='{1}' AND MainImage = '1'", SqlValue(ObjName), SqlValue(ObjId))));
                         return Errors;
                     }
                     else

@@ -526,7 +526,7 @@ namespace OBRIVIA
                 if ((!Util.IsBlank(requiredMin) && currentVersion < requiredMin) || (!Util.IsBlank(requiredMax) && currentVersion > requiredMax))
                 {
                     Translator tset = new Translator();
-                    System.String m = tset.Translate("This addon cannot be installed: The current version of {0} ({1}) falls outside the supported range.", eTranslation_Areas.Messages);
+                    System.String m = string.Format(tset.Translate("This addon cannot be installed: The current version of {0} ({1}) falls outside the supported range.", eTranslation_Areas.Messages), "Obrivia", currentVersion);
                     m += string.Format("Required {0} Range: {1}.x", tset.Translate("Obrivia Version", eTranslation_Areas.SysTran), currentVersion);
                     if (requiredMin != null) m += string.Format(" to {0}.{1}", tset.Translate("Min", eTranslation_Areas.SysTran), requiredMin);
                     if (requiredMax != null) m += string.Format(" to {0}.{1}", tset.Translate("Max", eTranslation_Areas.SysTran), requiredMax);
@@ -541,8 +541,8 @@ namespace OBRIVIA
                 if ((!Util.IsBlank(requiredMinProduct) && currentProduct < requiredMinProduct) || (!Util.IsBlank(requiredMaxProduct) && currentProduct > requiredMaxProduct))
                 {
                     Translator tset = new Translator();
-                    System.String m = tset.Translate("This addon cannot be installed: The current version of {0} ({1}) falls outside the supported range.", eTranslation_Areas.Messages);
-                    m += string.Format("Required {0} Range: {1}.x", tset.Translate("Obrivia Version", eTranslation_Areas.SysTran), currentProduct);
+                    System.String m = string.Format(tset.Translate("This addon cannot be installed: The current version of {0} ({1}) falls outside the supported range.", eTranslation_Areas.Messages), cc.LGetCurrentProduct(), currentProduct);
+                    m += string.Format("Required {0} Range: {1}.x", tset.Translate("Product Version", eTranslation_Areas.SysTran), currentProduct);
                     if (requiredMinProduct != null) m += string.Format(" to {0}.{1}", tset.Translate("Min", eTranslation_Areas.SysTran), requiredMinProduct);
                     if (requiredMaxProduct != null) m += string.Format(" to {0}.{1}", tset.Translate("Max", eTranslation_Areas.SysTran), requiredMaxProduct);
                     m += ".";
@@ -604,10 +604,10 @@ namespace OBRIVIA
                 foreach (var batch in batches)
                 {
                     if (!Util.IsBlank(batch) 
-                        && !batch.ToLower().Contains("IF NOT EXISTS")
-                        && !batch.ToLower().Contains("BEGIN")
-                        && !batch.ToLower().TrimStart().StartsWith("SET ")
-                        && !batch.ToLower().TrimStart().StartsWith("USE ")
+                        && !batch.ToLower().Contains("if not exists")
+                        && !batch.ToLower().Contains("begin")
+                        && !batch.ToLower().TrimStart().StartsWith("set ")
+                        && !batch.ToLower().TrimStart().StartsWith("use ")
                         )
                     {
                         dm.ExecuteSql(batch);

@@ -64,8 +64,7 @@ namespace OBRIVIA
                 apiVersion = Config.AppSettings[AppSettingsData.TAG.key_FORMRECOGNIZER_APIVERSION].Value;
             try
             {
-                GetJsonDocument(Files, ModelId, ref Response, Endpoint, SubscriptionKey, storageName, storageKey, containerName, apiVersion, ref Ret);
-                Ret.Success = true;
+                Ret.Success = GetJsonDocument(Files, ModelId, ref Response, Endpoint, SubscriptionKey, storageName, storageKey, containerName, apiVersion, ref Ret);
             }
             catch (Exception ex)
             {
@@ -311,13 +310,13 @@ namespace OBRIVIA
                 // '&' in the SAS URL is written as %26 inside the JSON body.
                 parameter = new ParamApi { Name = "application/json", Value = "{\"source\":\"" + Regex.Replace(SasUrl, "&", "%26") + "\"}" };
                 parameters.Add(parameter);
-                Response = APIActions(EndPoint + "/formrecognizer/v2.1/custom/models/{modelId}/analyze", headers, parameters, "POST");
+                Response = APIActions(EndPoint + "/formrecognizer/v2.1/layout/analyze", headers, parameters, "POST");
             }
             else
             {
                 parameter = new ParamApi { Name = "application/json", Value = "{\"urlSource\":\"" + Regex.Replace(SasUrl, "&", "%26") + "\"}" };
                 parameters.Add(parameter);
-                Response = APIActions(EndPoint + "/formrecognizer/documentModels/{modelId}:analyze?api-version=2022-08-31", headers, parameters, "POST");
+                Response = APIActions(EndPoint + "/formrecognizer/documentModels/prebuilt-layout:analyze?api-version=2022-08-31", headers, parameters, "POST");
             }
             // The analysis request returns no result directly; the URL to poll comes back in the
             // Operation-Location header. If that header repeats, the last match wins, and the name
@@ -381,7 +380,7 @@ namespace OBRIVIA
                 {
                     parameter = new ParamApi { Name = "application/json", Value = "{\"urlSource\":\"" + Regex.Replace(SasUrl, "&", "%26") + "\"}" };
                     parameters.Add(parameter);
-                    Response = APIActions(EndPoint + "/formrecognizer/documentModels/prebuilt-healthInsuranceCard.us:analyze?api-version=2022-08-31", headers, parameters, "POST");
+                    Response = APIActions(EndPoint + "/formrecognizer/documentModels/prebuilt-invoice:analyze?api-version=2022-08-31", headers, parameters, "POST");
                 }
                 for (int i = 0; i <= Response.Headers.Count - 1; i++)
                 {
@@ -415,7 +414,6 @@ namespace OBRIVIA
                     // cannot tell it apart from success by the return value alone.
                     Ret.LastException = new LocalizedException("No existió una URI para la petición o algún mensaje de error en la api/Content de la response: " + Response.Content, LocalizedException.SeverityTypes.Error);
                     Ret.Success = false;
-                    Ret.Success = true;
                     return true;
                 }
             }
@@ -514,7 +512,7 @@ namespace OBRIVIA
                 {
                     // This body fixes the model id and description, so every build with a
                     // non-default version targets the same model id.
-                    parameter = new ParamApi { Name = "application/json", Value = "{\"description\":\"Model RENRALOR\",\"modelId\":\"renralor-v43\",\"buildMode\":\"template\",\"azureBlobSource\":{\"containerUrl\":\"" + Regex.Replace(SasUrl, "&", "%26") + "\"}" };
+                    parameter = new ParamApi { Name = "application/json", Value = "{\"description\":\"Model RENRALOR\",\"modelId\":\"renralor-v43\",\"buildMode\":\"template\",\"azureBlobSource\":{\"containerUrl\":\"" + Regex.Replace(SasUrl, "&", "%26") + "\"}}" };
                     parameters.Add(parameter);
                     Response = APIActions(EndPoint + "/formrecognizer/documentModels:build?api-version=2022-08-31", headers, parameters, "POST");
                 }

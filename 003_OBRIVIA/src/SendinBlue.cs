@@ -304,9 +304,7 @@ namespace OBRIVIA
                         Params.Add(query_param);
                     }
 
-                    // Despite its name and summary, this calls the email campaigns endpoint, just
-                    // as GetEmailCampaigns does.
-                    response = SendinBlue.APIActions(@"https://api.sendinblue.com/v3/emailCampaigns", headers, Params);
+                    response = SendinBlue.APIActions(@"https://api.sendinblue.com/v3/smtp/templates", headers, Params);
                 }
                 else
                 {

@@ -3,7 +3,7 @@
 // it reads a document's text (a PDF's text strings, else its lines) and takes each "Name: Value" line as a
 // field. Training a model on a container keeps the field names of its documents; a custom model's analysis
 // gives those fields, a prebuilt model's gives every field. It serves the routes 003's FormRecognizer calls,
-// v2.1 (custom/train, custom/models, custom/models/{id}/analyze, prebuilt/invoice/analyze) and
+// v2.1 (custom/train, custom/models, custom/models/{id}/analyze, prebuilt/invoice/analyze, layout/analyze) and
 // documentModels (list, {id}:analyze, :build), each POST answering 202 with an Operation-Location to poll.
 using System;
 using System.Collections.Generic;
@@ -60,7 +60,7 @@ namespace OBRIVIA.Stubs.Azure
 
         private KeyValuePair<int, JToken> Post(string path, string v3, JObject body, string endpoint, HttpListenerResponse response)
         {
-            Match analyze = Regex.Match(path, @"^/formrecognizer/(?:v2\.1/custom/models/(?<model>[^/]+)/analyze|v2\.1/prebuilt/(?<prebuilt>invoice)/analyze|documentModels/(?<model>[^/:]+):analyze)$");
+            Match analyze = Regex.Match(path, @"^/formrecognizer/(?:v2\.1/custom/models/(?<model>[^/]+)/analyze|v2\.1/(?:prebuilt/)?(?<prebuilt>invoice|layout)/analyze|documentModels/(?<model>[^/:]+):analyze)$");
             string operationPath;
             JObject operation;
             if (analyze.Success)

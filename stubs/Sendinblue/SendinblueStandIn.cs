@@ -1,8 +1,9 @@
 // Stand-in for the Sendinblue API (v3), which can't be reached here: an HttpListener on 127.0.0.1 that keeps,
 // for each api-key, its contacts, lists, contact attributes, e-mail campaigns and the transactional mails it
-// was sent, in memory. It serves the routes 003's SendinBlue calls: contacts, contacts/{id or email},
+// was sent, and the templates made in the account (POST smtp/templates, as a user does), in memory. It serves
+// the routes 003's SendinBlue calls: contacts, contacts/{id or email},
 // contacts/lists[/{id}[/contacts/add|remove]], contacts/folders/{id}/lists, contacts/attributes[/{category}/{name}],
-// senders (those that sent a mail or campaign), smtp/email, emailCampaigns[/{id}[/status|sendNow|sendTest]].
+// senders (those that sent a mail or campaign), smtp/email, smtp/templates, emailCampaigns[/{id}[/status|sendNow|sendTest]].
 using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
@@ -26,6 +27,7 @@ namespace OBRIVIA.Stubs.Sendinblue
             public readonly Dictionary<int, JObject> Campaigns = new Dictionary<int, JObject>();
             public readonly List<JObject> Attributes = new List<JObject>();
             public readonly List<JObject> Mails = new List<JObject>();
+            public readonly List<JObject> Templates = new List<JObject>();
             public readonly Dictionary<string, JObject> Senders = new Dictionary<string, JObject>(StringComparer.OrdinalIgnoreCase);
             public int LastId;
         }
@@ -123,6 +125,14 @@ namespace OBRIVIA.Stubs.Sendinblue
                     return new KeyValuePair<int, JToken>(200, new JObject { ["senders"] = new JArray(account.Senders.Values) });
                 case "POST smtp/email":
                     return SendMail(account, body);
+                case "GET smtp/templates":
+                    return Page(account.Templates, "templates", query);
+                case "POST smtp/templates":
+                    if (string.IsNullOrEmpty((string)body["templateName"]) || string.IsNullOrEmpty((string)body["subject"])) return Error(400, "missing_parameter", "templateName and subject are required");
+                    int templateId = ++account.LastId;
+                    account.Templates.Add(new JObject { ["id"] = templateId, ["name"] = body["templateName"], ["subject"] = body["subject"], ["isActive"] = body["isActive"] ?? false,
+                        ["sender"] = body["sender"], ["htmlContent"] = body["htmlContent"] });
+                    return new KeyValuePair<int, JToken>(201, new JObject { ["id"] = templateId });
                 case "GET emailCampaigns":
                     return Page(account.Campaigns.Values.Where(c => query["status"] == null || (string)c["status"] == query["status"]), "campaigns", query);
                 case "POST emailCampaigns":
