@@ -123,10 +123,10 @@ namespace OBRIVIA.Tests
         [TestMethod]
         public void InstallAddonRunsItsDacpacScriptsOnTheTenantAndUninstallsIt()
         {
-            var ret = Install(LocalPackage("testDac", "1.0.0", "dac();", postDeploy: "CREATE TABLE testDac_Note (Id int PRIMARY KEY, Note varchar(50))\r\nGO\r\nINSERT INTO testDac_Note (Id, Note) VALUES (1, 'deployed')"));
+            var ret = Install(LocalPackage("testDac", "1.0.0", "dac();", postDeploy: "CREATE TABLE testDac_Note (Id int PRIMARY KEY, Note varchar(50))\r\nGO\r\nINSERT INTO testDac_Note (Id, Note) VALUES (1, 'deployed')\r\nGO\r\nIF NOT EXISTS (SELECT 1 FROM testDac_Note WHERE Id = 2) INSERT INTO testDac_Note (Id, Note) VALUES (2, 'skipped')"));
 
             Assert.IsTrue(ret.Success, ret.LastException?.ToString());
-            Assert.AreEqual("deployed", new DataManager("connCustom").GetValue("select Note from testDac_Note where Id = 1"));
+            Assert.AreEqual("deployed", new DataManager("connCustom").GetValue("select string_agg(Note, ',') from testDac_Note"), "a batch with IF NOT EXISTS is skipped");
             var confToken = Session.LogIn("admin");
             var gone = new ProcessManager("sysUninstallAddon", confToken).run(new EntityObject("Addons", "Name = 'testDac'", confToken));
             Assert.IsTrue(gone.Success, gone.LastException?.ToString());
