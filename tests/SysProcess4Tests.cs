@@ -29,15 +29,15 @@ namespace OBRIVIA.Tests
         public void EditStoredProcedureReplacesTheProcedureAndWritesItsParameters()
         {
             var confToken = Session.LogIn("admin");
-            var values = new[] { new KeyValuePairs("ProcedureText", "CREATE PROCEDURE sp4_new(a int, b text) LANGUAGE sql AS $$ select 1 $$") };
+            var values = new[] { new KeyValuePairs("ProcedureText", "CREATE PROCEDURE sp4_New(a int, b text) LANGUAGE sql AS $$ select 1 $$") };
 
             var ret = new ProcessManager("sysEditStoredProcedure", confToken).run(new EntityObject("Procedure_Protect", "sp4_old", confToken), ref values);
 
             Assert.IsTrue(ret.Success, ret.LastException?.Message);
-            Assert.AreEqual("sp4_new", Value("select YourName from Procedure_Protect where linkedConfig = 'sp4Proc'"));
-            Assert.AreEqual("a,b", Value("select string_agg(ParamName, ',' order by ParamName) from IMP_PROCESS_PARAMS where ProcessName = 'sp4Proc'"));
+            Assert.AreEqual("sp4_New", Value("select YourName from Procedure_Protect where linkedConfig = 'sp4Proc'"));
+            Assert.AreEqual("a,b", Value("select string_agg(ParamName, ',' order by ParamName) from IMP_PROCESS_PARAMS where ProcessName = 'sp4Proc'"), "PostgreSQL keeps the name in lower case");
             values[0].Value = "SELECT 1";
-            ret = new ProcessManager("sysEditStoredProcedure", confToken).run(new EntityObject("Procedure_Protect", "sp4_new", confToken), ref values);
+            ret = new ProcessManager("sysEditStoredProcedure", confToken).run(new EntityObject("Procedure_Protect", "sp4_New", confToken), ref values);
             Assert.AreEqual("The text does not create a stored procedure.", ret.LastException.Message);
             Assert.AreEqual(1, Value("select count(*) from pg_proc where proname = 'sp4_new'"), "refused in its transaction: the procedure stays");
         }

@@ -361,7 +361,7 @@ insert into sysERPLoginContext (Project, Reference, SubReference, Step, PreSQLCo
     ('CRM', 'R1', 'S1', 1, null, 'set search_path to public', null), ('CRM', 'R1', 'S1', 2, null, 'set datestyle to ISO', null),
     ('CRM', 'PORTAL', 'PORTAL', 1, 'set timezone to UTC', 'set search_path to public', 'reset timezone');
 insert into Procedure_Protect (YourName, onConnection, linkedConfig, ProcessName, ProcessType) values ('sp4_old', 'DataConnectionString', 'sp4Proc', 'sp4Proc', 1);
-insert into sysProcess (ProcessName, ProcessType, ProcedureName, ConnStringId) values ('sp4Proc', 1, 'sp4_new', 'DataConnectionString');
+insert into sysProcess (ProcessName, ProcessType, ProcedureName, ConnStringId) values ('sp4Proc', 1, 'sp4_New', 'DataConnectionString');
 insert into sysTranslation (Area, Text, Language, Translation) values ('UI_AREA', 'Save', 'en', 'Save'), ('UI_AREA', 'Close', 'en', 'Close'), ('UI_AREA', 'Close', 'fr', 'Fermer');
 
 insert into oflAppObject values ('demo.app', 'oflAppConfiguration');

@@ -199,7 +199,7 @@ namespace OBRIVIA.Processing
             {
                 var dm = ConfToken.GetDataManager(Config.ConnStringId);
                 DataTable declared = dm.DataTable("select p.parameter_name, p.data_type from information_schema.parameters p join information_schema.routines r on r.specific_name = p.specific_name " +
-                    "where r.routine_name = @Name and p.parameter_mode in ('IN', 'INOUT') order by p.ordinal_position", new BaseCollection { { "@Name", Config.StoredName } });
+                    "where lower(r.routine_name) = lower(@Name) and p.parameter_mode in ('IN', 'INOUT') order by p.ordinal_position", new BaseCollection { { "@Name", Config.StoredName } });
                 if (declared == null)
                 {
                     return false;
