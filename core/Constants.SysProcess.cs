@@ -39,7 +39,7 @@ namespace OBRIVIA
         public const string BUSINESS_PROC_ALIAS = "Alias";
         public const string BUSINESS_PROC_DATA = "Data";
         public const string LOCALIZATION_SUCCESFULLY_WRITTEN = "Scripts written to ";
-        public const string LOCALIZATION_UNSUCCESFULLY_WRITTEN = "The scripts' folder was not found: they are downloaded as a zip";
+        public const string LOCALIZATION_UNSUCCESFULLY_WRITTEN = "The scripts folder was not found: they are downloaded as a zip";
         public const string JS_CONCAT_RESOLVE_URL = "window.open('{0}');";
         public const string SYSPROCESS_EXPORT_FOLDER = "ScriptExportFolder";
         public const string SYSPROCESS_ROOT_LOCAL_EXPORT = "~/";

@@ -115,6 +115,10 @@ namespace OBRIVIA.Tests
                 StringAssert.Contains(script, "FUNCTION public.l1(obrivia_prj text");
                 StringAssert.Contains(script, "\nGO\n");
             }
+            values[1].Value = false;
+            values[2].Value = false;
+            ret = new ProcessManager("sysScriptDatabase", confToken).run(new EntityObject("Procedure_Protect", confToken), ref values);
+            StringAssert.Matches(ret.JSCode, new Regex(@"^window\.open\('/temp/Script_\w+\.zip'\);\s*console\.log\('[^']*'\);$"), "no scripts folder: the zip opens, and the message stays one string");
         }
     }
 }
