@@ -3,7 +3,7 @@
 
 drop table if exists Parametros, Lornevan_configuracion, Ceesi_configuracion, Ahora_Sesion, conta_ejercicios, Moneda,
     Listas_Precios_Cli, Empleados_Datos, Clientes_Datos_Economicos, Clientes_Datos_Comerciales, Clientes_Datos,
-    Articulos, crm_Oportunidades, crm_Oportunidades_a_Seguir, Ofertas_Cli_Lineas, Ofertas_Cli_Cabecera, Clientes_Series cascade;
+    Articulos, crm_Oportunidades, crm_Oportunidades_a_Seguir, crm_Oportunidades_Tipos, crm_Objetivos_Meses_OpTipos, Ofertas_Cli_Lineas, Ofertas_Cli_Cabecera, Clientes_Series cascade;
 create schema if not exists dbo;
 create schema if not exists sys;
 
@@ -50,7 +50,8 @@ create table Clientes_Datos (
     Bloqueado boolean not null default false,
     IdCompañia int,
     IdContacto int,
-    IdContactoF int
+    IdContactoF int,
+    Notas text
 );
 
 create table Clientes_Datos_Economicos (
@@ -108,6 +109,26 @@ create table crm_Oportunidades_a_Seguir (
     IdEmpleado int not null,
     IdOportunidad int not null,
     primary key (IdEmpleado, IdOportunidad)
+);
+
+-- The opportunity types, and an employee's monthly objectives by opportunity type.
+create table crm_Oportunidades_Tipos (IdTipo int primary key, Descrip text);
+create table crm_Objetivos_Meses_OpTipos (
+    IdDoc serial primary key,
+    IdEmpleado int not null,
+    Year int not null,
+    Month int not null,
+    IdTipoOportunidad int not null,
+    CantOpNuevas int not null default 0,
+    ImpOpNuevas numeric not null default 0,
+    CantOpAct int not null default 0,
+    ImpOpAct numeric not null default 0,
+    CantOpGanadas int not null default 0,
+    ImpOpGanadas numeric not null default 0,
+    CreadoPorId int,
+    ModificadoPorId int,
+    FechaCreacion timestamp,
+    FechaModificacion timestamp
 );
 
 -- A quote; its CRM columns are read and written through the view crm_Ofertas.

@@ -30,6 +30,7 @@ $$;
 
 create table Contactos (
     IdContacto serial primary key,
+    Clave int,
     IdCliente text,
     Nombre text,
     Cargo text,
@@ -41,9 +42,13 @@ create table Contactos (
     TelefonoTrabajo text,
     TelefonoMovil text,
     TelefonoCasa text,
-    E_Mail text
+    E_Mail text,
+    EnvioInformacion int not null default 0
 );
 create view crm_Clientes_Contactos as select * from Contactos;
+-- A contact's key (Clave), by which the lists find it in crm_Clientes_Contactos, is its IdContacto.
+create or replace function contactos_clave() returns trigger language plpgsql as $$ begin new.Clave := new.IdContacto; return new; end $$;
+create trigger contactos_clave before insert on Contactos for each row execute function contactos_clave();
 
 create table Seguimiento_Claves (Clave text primary key, Descrip text);
 

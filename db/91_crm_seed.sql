@@ -1,7 +1,7 @@
 -- Seed rows of the CRM: its objects and processes, global parameters, fiscal years, the session row
 -- and the employee that the administrator is (sysUser.Reference).
 
-delete from sysObject where ObjectName in ('crm_Cliente', 'crm_Empleado', 'crm_Articulo', 'crm_Oportunidad', 'crm_Oportunidad_a_seguir', 'crm_Oferta', 'crm_Oferta_linea');
+delete from sysObject where ObjectName in ('crm_Cliente', 'crm_Empleado', 'crm_Articulo', 'crm_Oportunidad', 'crm_Oportunidad_a_seguir', 'crm_Oferta', 'crm_Oferta_linea', 'crm_Oportunidad_Tipo', 'crm_Objetivo_Mes');
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField) values
     ('crm_Cliente', 'Clientes_Datos', 'IdCliente', null),
     ('crm_Empleado', 'Empleados_Datos', 'IdEmpleado', 'IdEmpleado'),
@@ -9,7 +9,9 @@ insert into sysObject (ObjectName, TableName, KeyFields, IdentityField) values
     ('crm_Oportunidad', 'crm_Oportunidades', 'IdOportunidad', 'IdOportunidad'),
     ('crm_Oportunidad_a_seguir', 'crm_Oportunidades_a_Seguir', 'IdEmpleado,IdOportunidad', null),
     ('crm_Oferta', 'Ofertas_Cli_Cabecera', 'IdOferta,Revision', 'IdOferta'),
-    ('crm_Oferta_linea', 'Ofertas_Cli_Lineas', 'IdLinea', 'IdLinea');
+    ('crm_Oferta_linea', 'Ofertas_Cli_Lineas', 'IdLinea', 'IdLinea'),
+    ('crm_Oportunidad_Tipo', 'crm_Oportunidades_Tipos', 'IdTipo', null),
+    ('crm_Objetivo_Mes', 'crm_Objetivos_Meses_OpTipos', 'IdDoc', 'IdDoc');
 
 delete from sysProcess where ProcessName in ('crm_oportunidad_avanza', 'crm_oportunidades_finalizar', 'crm_oportunidad_Seguir', 'CRM_Oportunidad_Generar_Oferta_DLL', 'crm_Oferta_CambiaEstado_Visar', 'crm_EmpleadoBaja');
 insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values

@@ -79,6 +79,10 @@ union all select n, (select UserId from sysUser where UserName = 'user') from un
 insert into Contactos (IdContacto, Nombre, E_Mail) values (-11, 'Ana Lista', 'ana.lista@example.com'), (-12, 'Blas Lista', 'blas.lista@example.com');
 insert into crm_Listas (IdLista, Descrip) values (-11, 'Clientes'), (-12, 'Boletín');
 
+-- 001's ObjetivoTest.vb (db/40_crm.sql): three opportunity types and an employee's objective for the first.
+insert into crm_Oportunidades_Tipos (IdTipo, Descrip) values (-1, 'Nueva'), (-2, 'Renovación'), (-3, 'Ampliación');
+insert into crm_Objetivos_Meses_OpTipos (IdDoc, IdEmpleado, Year, Month, IdTipoOportunidad, CantOpNuevas, ImpOpNuevas) values (-1, 1, 2030, 3, -1, 4, 1000);
+
 -- IP lockouts of tests/ObjectProcessTests.cs (db/88_objectprocesses.sql).
 insert into sysIPLockout (IPAddress, FailedAttempts, LockedUntil) values ('10.0.0.1', 3, null), ('10.0.0.2', 5, '2030-01-01 10:00'), ('10.0.0.3', 2, null), ('10.0.0.4', 1, null);
 

@@ -69,7 +69,7 @@ Namespace BrireZaUnitTest
             Dim lContactos As New EntityCollection("crm_Contactos", "IdContacto in (-11, -12)", Me._conftoken)
             Assert.IsTrue(New ProcessManager("crm_Lista_AnadirABajas", Me._conftoken).run(lContactos, {New KeyValuePairs("IdMotivo", Nothing)}, False).Success)
             Assert.AreEqual(2, CInt(_datos.GetValue("select count(*) from crm_Listas_Bajas where IdContacto in (-11, -12)")))
-            Dim lRet = New ProcessManager("crm_Lista_QuitarDeBajas", Me._conftoken).run(New EntityCollection("crm_Contactos", "IdContacto = -11", Me._conftoken))
+            Dim lRet = Ejecutar("crm_Lista_QuitarObjDeBajas", New EntityObject("crm_Contacto", "IdContacto=-11", Me._conftoken))
             Assert.IsTrue(lRet.Success, lRet.WarningMessage)
             Assert.AreEqual("-12", CStr(_datos.GetValue("select string_agg(IdContacto::text, ',') from crm_Listas_Bajas where IdContacto in (-11, -12)")))
         End Sub
