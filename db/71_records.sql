@@ -1,5 +1,5 @@
 -- Searches, filters and saved searches of the lists (OBRIVIA.Filtering, List.cs, Kanban.cs).
--- A search: a flxFilter_Searches row (its id, the object it filters, its own condition in AppliesTo, where
+-- A search: a flxFilter_Searches row (its id, a guid, the object it filters, its own condition in AppliesTo, where
 --   @UserId stands for the user) and its properties in flxFilter_SearchProperties (the object and property
 --   a value is given for, compared by Operator: =, like, in (values separated by |), <, <=, >, >=).
 -- The global search: a flxFilter_SearchCriteria row per object (the fields, separated by commas, that the
@@ -7,7 +7,7 @@
 -- A saved search: a user's values of a search (flxGridSearch), generic ones seen by every user.
 
 create table flxFilter_Searches (
-    flxFilter_Searches_Id text collate ci primary key,
+    flxFilter_Searches_Id uuid primary key,
     flxFilter_Searches_Name text,
     flxFilter_Searches_ObjectName text collate ci not null,
     flxFilter_Searches_AppliesTo text
@@ -19,7 +19,7 @@ create view flxv_search as
     from flxFilter_Searches;
 
 create table flxFilter_SearchProperties (
-    SearchId text collate ci not null references flxFilter_Searches on delete cascade,
+    SearchId uuid not null references flxFilter_Searches on delete cascade,
     ObjectName text collate ci,
     PropertyName text collate ci not null,
     Operator text not null default '=',
@@ -53,7 +53,7 @@ create table sysObjectJoin (
 
 create table flxGridSearch (
     GridSearchId serial primary key,
-    SearchId text collate ci not null references flxFilter_Searches on delete cascade,
+    SearchId uuid not null references flxFilter_Searches on delete cascade,
     ObjectName text collate ci not null,
     UserId text not null,
     GridSearchName text not null,

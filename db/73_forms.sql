@@ -65,7 +65,7 @@ create table sysObjectPropertyDependency (
 );
 
 create table flxFilter_SearchDependencies (
-    SearchId text collate ci not null references flxFilter_Searches on delete cascade,
+    SearchId uuid not null references flxFilter_Searches on delete cascade,
     PropertyName text collate ci not null,
     DependantObjectName text collate ci,
     DependantPropertyName text collate ci not null,

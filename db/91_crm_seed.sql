@@ -100,13 +100,13 @@ insert into sysObjectTemplate (ObjectName, TemplateId, Mode, IsDefault, Descript
     ('crm_Oportunidad', 'compact', 'eo', false, 'Compact', 'FORM', '', '{{FY_FIELDS}}', ''),
     ('crm_Oportunidad', 'card', 'view', true, 'Card', 'VIEW', '<h2>{{FY_TITLE}}</h2>', '{{FY_FIELDS}}', '');
 -- The opportunities' search by state and client; the clients' list shows those with opportunities in the state chosen.
-insert into flxFilter_Searches values ('crm_OportunidadEstadoCliente', 'By state and client', 'crm_Oportunidad', null) on conflict do nothing;
+insert into flxFilter_Searches values ('91000000-0000-4000-8000-000000000001', 'By state and client', 'crm_Oportunidad', null) on conflict do nothing;
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder, Type) values
-    ('crm_OportunidadEstadoCliente', 'crm_Oportunidad', 'IdEstado', '=', 1, 'dropdown'),
-    ('crm_OportunidadEstadoCliente', 'crm_Oportunidad', 'IdCliente', '=', 2, 'dropdown')
+    ('91000000-0000-4000-8000-000000000001', 'crm_Oportunidad', 'IdEstado', '=', 1, 'dropdown'),
+    ('91000000-0000-4000-8000-000000000001', 'crm_Oportunidad', 'IdCliente', '=', 2, 'dropdown')
 on conflict do nothing;
 insert into flxFilter_SearchDependencies (SearchId, PropertyName, DependantPropertyName, SQLComboFilter) values
-    ('crm_OportunidadEstadoCliente', 'IdEstado', 'IdCliente', 'IdCliente in (select IdCliente from crm_Oportunidades where IdEstado = {IdEstado})');
+    ('91000000-0000-4000-8000-000000000001', 'IdEstado', 'IdCliente', 'IdCliente in (select IdCliente from crm_Oportunidades where IdEstado = {IdEstado})');
 -- The parameters form of an employee's leave: the employee (the user's own by default), the reason and the date.
 update sysProcess set ProcessDescrip = 'Employee leaves', RunButtonText = 'Register' where ProcessName = 'crm_EmpleadoBaja';
 update sysProcessParam set Label = 'Employee', ControlType = 'dropdown', DefaultValue = '{Reference}', IsRequired = true,

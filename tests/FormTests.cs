@@ -108,12 +108,12 @@ namespace OBRIVIA.Tests
         {
             Session.LogIn("admin");
 
-            var lost = Edit.ProcessFilterDependencies("crm_OportunidadEstadoCliente", "crm_Oportunidad", "crm_Oportunidad", "IdEstado", new[] { new KeyValuePairs("IdEstado", "2") }).Single();
+            var lost = Edit.ProcessFilterDependencies("91000000-0000-4000-8000-000000000001", "crm_Oportunidad", "crm_Oportunidad", "IdEstado", new[] { new KeyValuePairs("IdEstado", "2") }).Single();
             Assert.AreEqual("IdCliente", lost.PropertyName);
             var lostClients = lost.newSqlItems.Select(row => row["value"]).ToList();
             CollectionAssert.Contains(lostClients, "CBR", "the clients with a lost opportunity");
             CollectionAssert.DoesNotContain(lostClients, "ACT");
-            var won = Edit.ProcessFilterDependencies("crm_OportunidadEstadoCliente", "crm_Oportunidad", "crm_Oportunidad", "IdEstado", new[] { new KeyValuePairs("IdEstado", "1") }).Single();
+            var won = Edit.ProcessFilterDependencies("91000000-0000-4000-8000-000000000001", "crm_Oportunidad", "crm_Oportunidad", "IdEstado", new[] { new KeyValuePairs("IdEstado", "1") }).Single();
             CollectionAssert.Contains(won.newSqlItems.Select(row => row["value"]).ToList(), "ACT");
             StringAssert.Contains(new Utilities.Cryptography.Encryption().DeCrypt(won.newSQL), "IdEstado = '1'");
         }

@@ -42,7 +42,7 @@ namespace OBRIVIA.Tests
                 new filterHelper { PropertyName = "Unknown", Value = "x" }
             };
 
-            string where = Search.GetSearchWhere("testSearch", "sysTestItem.ItemId < 0", filters, "sysTestItem", token.UserSecurity.UserId);
+            string where = Search.GetSearchWhere("7e570000-0000-4000-8000-000000000001", "sysTestItem.ItemId < 0", filters, "sysTestItem", token.UserSecurity.UserId);
 
             CollectionAssert.AreEquivalent(new[] { "pie a", "pie c" }, new EntityCollection("sysTestItem", where, token).Select(item => (string)item["Name"]).ToArray());
         }
@@ -120,7 +120,7 @@ namespace OBRIVIA.Tests
             Session.LogIn("admin");
             var filters = new[] { new filterHelper { PropertyName = "Name", Value = "pie" }, new filterHelper { PropertyName = "Quantity", Value = "2|4" } };
 
-            var searched = List.GetList("sysTestItems", "", "testList", "", 0, null, null, "", "testSearch", filters, "", "", 10);
+            var searched = List.GetList("sysTestItems", "", "testList", "", 0, null, null, "", "7e570000-0000-4000-8000-000000000001", filters, "", "", 10);
             var preset = List.GetList("sysTestItems", "", "testList", "", 0, null, null, "", null, null, "", "", 10, "big", null, new[] { new KeyValuePairs("Least", 3) });
 
             CollectionAssert.AreEquivalent(new[] { "pie a", "pie c" }, searched.Template.TableData.Select(row => (string)row["Name"]).ToArray());
@@ -150,8 +150,8 @@ namespace OBRIVIA.Tests
             var filters = List.LoadFilters("sysTestItems");
             var saved = List.LoadUserSavedSearches("sysTestItems");
 
-            CollectionAssert.AreEqual(new[] { "Name", "Quantity" }, filters["testSearch"].Properties.Keys.ToArray());
-            Assert.AreEqual("How many", filters["testSearch"].Properties["Quantity"].Config.Label);
+            CollectionAssert.AreEqual(new[] { "Name", "Quantity" }, filters["7e570000-0000-4000-8000-000000000001"].Properties.Keys.ToArray());
+            Assert.AreEqual("How many", filters["7e570000-0000-4000-8000-000000000001"].Properties["Quantity"].Config.Label);
             CollectionAssert.AreEquivalent(new[] { "My pies", "Everyone's" }, saved.Values.Select(search => search.Name).ToArray());
             Assert.ThrowsException<LocalizedException>(() => List.GetList("sysTestItems", "", "noSuchModule", "", 0, null, null, "", null, null, "", ""));
         }
@@ -237,7 +237,7 @@ namespace OBRIVIA.Tests
         {
             var user = Session.LogIn("user").UserSecurity;
 
-            var saved = Entity.InsertEntity("flxGridSearch", new[] { new KeyValuePairs("SearchId", "testSearch"), new KeyValuePairs("ObjectName", "sysTestItems"),
+            var saved = Entity.InsertEntity("flxGridSearch", new[] { new KeyValuePairs("SearchId", "7e570000-0000-4000-8000-000000000001"), new KeyValuePairs("ObjectName", "sysTestItems"),
                 new KeyValuePairs("UserId", user.UserId), new KeyValuePairs("GridSearchName", "Small ones"), new KeyValuePairs("GridSearchValues", "[{\"PropertyName\": \"Quantity\", \"Value\": \"2\"}]") });
             var names = List.LoadUserSavedSearches("sysTestItems").Values.Select(search => search.Name).ToArray();
             Entity.Delete("flxGridSearch", saved.ObjectWhere);
@@ -285,7 +285,7 @@ namespace OBRIVIA.Tests
             Session.LogIn("admin");
             var order = new List<PropertyOrder> { new PropertyOrder { PropertyName = "Name", Asc = false } };
 
-            var search = List.GetSearch("sysTestItems", "", "testList", "", 0, order, "sysTestItem.ItemId < -1", "", "testSearch", new[] { new filterHelper { PropertyName = "Quantity", Value = "2|3" } });
+            var search = List.GetSearch("sysTestItems", "", "testList", "", 0, order, "sysTestItem.ItemId < -1", "", "7e570000-0000-4000-8000-000000000001", new[] { new filterHelper { PropertyName = "Quantity", Value = "2|3" } });
             var ids = List.GetBagPage("sysTestItem", "sysTestItem.ItemId < -1", "sysTestItem.Quantity > 2");
 
             Assert.AreEqual("IsErpSearch", search.Template.TemplateType);

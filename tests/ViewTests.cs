@@ -110,7 +110,7 @@ namespace OBRIVIA.Tests
         {
             Session.LogIn("admin");
 
-            var board = Kanban.GetKanban("sysTestProject", "ProjectId = -1", "testKanban", null, "testTaskSearch", new[] { new filterHelper { PropertyName = "Status", Value = "todo" } });
+            var board = Kanban.GetKanban("sysTestProject", "ProjectId = -1", "testKanban", null, "7e570000-0000-4000-8000-000000000002", new[] { new filterHelper { PropertyName = "Status", Value = "todo" } });
 
             CollectionAssert.AreEqual(new[] { "BUILD", "PLAN" }, board.Cards.Select(c => c["Caption"]).ToArray());
         }

@@ -166,9 +166,9 @@ insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder
     ('sysTestItem', 'ItemId', 'System.Int32', 1), ('sysTestItem', 'Name', 'System.String', 2), ('sysTestItem', 'Quantity', 'System.Int32', 3)
 on conflict do nothing;
 update sysObjectProperty set Label = 'How many' where ObjectName = 'sysTestItem' and PropertyName = 'Quantity';
-insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
+insert into flxFilter_Searches values ('7e570000-0000-4000-8000-000000000001', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
-    ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);
+    ('7e570000-0000-4000-8000-000000000001', 'sysTestItem', 'Name', 'like', 1), ('7e570000-0000-4000-8000-000000000001', 'sysTestItem', 'Quantity', 'in', 2);
 -- A row saved with the object's processes before and after (tests/ObjectsTests.cs): the check refuses a quantity below
 -- zero, the after-insert process logs the row's name; an update first asks the browser.
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, BeforeInsert, AfterInsert, BeforeUpdate) values ('sysTestSaved', 'sysTestItem', 'ItemId', 'ItemId', 'sysTestSavedCheck', 'sysTestSavedLog', 'sysTestAsk');
@@ -202,8 +202,8 @@ insert into flxApp_KanbanSettings (flxApp_KanbanSettings_Name, flxApp_KanbanSett
 values ('testBoard', 'Board {Name}', 'Project {ProjectId}', 'statusColumns', 'Descrip', 'ColumnId', 'sysTestTask', 'taskCards', 'TaskId', 'Status', 'Caption', '<b>{Caption}</b>', 'sysTestTaskMove', 'Done');
 insert into flxApp_KanbanSettingsOrders values ('testBoard', 'Position', 1, 'asc'), ('testBoard', 'TaskId', 2, 'desc');
 insert into flxApp_Kanban values ('testBoard', '-1', '-2,-1,-3');
-insert into flxFilter_Searches values ('testTaskSearch', 'Tasks', 'sysTestTask', 'sysTestTask.Position < 3');
-insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values ('testTaskSearch', 'sysTestTask', 'Status', '=', 1);
+insert into flxFilter_Searches values ('7e570000-0000-4000-8000-000000000002', 'Tasks', 'sysTestTask', 'sysTestTask.Position < 3');
+insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values ('7e570000-0000-4000-8000-000000000002', 'sysTestTask', 'Status', '=', 1);
 insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values ('sysTestTask', 'Status', 'System.String', 2);
 insert into sysModule (ModuleName, ObjectName, ObjectFilter, KanbanSettingsName, ToolbarId) values ('testKanban', '$self', '$record', 'testBoard', 'testBar'), ('testKanbanNone', '$self', '$record', null, null);
 insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestTaskMove', 1, 'systesttask_move');
@@ -265,9 +265,9 @@ insert into Objects_Templates (TemplateId, Active, IsDefault, ObjectName, Templa
     ('testItemsGrid', 1, 1, 'sysTestItems', 'IsErpGrid', 'Pies', '<table>{{Tlbr-|testBar}}', '<tr><td>{Name}</td></tr>', '</table>', 'sysTestItem.ItemId < -1');
 insert into flxs_Preset (presetname, objectname, title, objectwhere, ord) values ('big', 'sysTestItem', 'Big ones', 'Quantity >= @#Least#@', 1);
 insert into flxGridSearch (SearchId, ObjectName, UserId, GridSearchName, GridSearchValues, IsGeneric)
-    select 'testSearch', 'sysTestItems', UserId::text, 'My pies', '[{"PropertyName": "Name", "Value": "pie"}]', false from sysUser where UserName = 'admin'
-    union all select 'testSearch', 'sysTestItems', '0', 'Everyone''s', '[]', true
-    union all select 'testSearch', 'sysTestItems', UserId::text, 'Not mine', '[]', false from sysUser where UserName = 'user';
+    select '7e570000-0000-4000-8000-000000000001'::uuid, 'sysTestItems', UserId::text, 'My pies', '[{"PropertyName": "Name", "Value": "pie"}]', false from sysUser where UserName = 'admin'
+    union all select '7e570000-0000-4000-8000-000000000001', 'sysTestItems', '0', 'Everyone''s', '[]', true
+    union all select '7e570000-0000-4000-8000-000000000001', 'sysTestItems', UserId::text, 'Not mine', '[]', false from sysUser where UserName = 'user';
 update sysObject set DeleteConfirm = 'Delete {Count} items?' where ObjectName = 'sysTestItems';
 update sysObject set DeleteConfirm = 'Delete {Name}?' where ObjectName = 'sysTestItem';
 insert into sysObjectProcess (ObjectName, ProcessName, MenuText, Defaults, IsButton) values ('sysTestItem', 'sysTestCount', 'Count {Name}', '{"Least": "{Least}"}', true);
@@ -378,3 +378,18 @@ create table sysTestAddonSetup (Greeting text);
 create or replace function testaddon_setup(greeting text) returns void language sql as $$
     insert into sysTestAddonSetup values ($1) $$;
 
+
+-- The form designer (tests/DesignerTests.cs, db/77_designer.sql): an object, a process and a report whose forms it lays
+-- out, one row each, and a search over the object.
+drop table if exists sysTestDesign;
+create table sysTestDesign (DesignId int primary key, Name text, Notes text);
+insert into sysObject (ObjectName, TableName, KeyFields) values ('sysTestDesign', 'sysTestDesign', 'DesignId');
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, PositionY) values
+    ('sysTestDesign', 'DesignId', 'System.Int32', 0), ('sysTestDesign', 'Name', 'System.String', 1), ('sysTestDesign', 'Notes', 'System.String', 2);
+insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestDesignRun', 1, 'systestdesign_run');
+insert into sysProcessParam (ProcessName, ParamName, PositionY) values ('sysTestDesignRun', 'First', 0), ('sysTestDesignRun', 'Second', 1);
+insert into sysReport (ReportName, Layout) values ('sysTestDesignSheet', '<Report Title="Designs" />');
+insert into sysReportParam (ReportName, ParamName, PositionY) values ('sysTestDesignSheet', 'From', 0), ('sysTestDesignSheet', 'To', 1);
+insert into flxFilter_Searches values ('7e570000-0000-4000-8000-000000000003', 'Designs', 'sysTestDesign', null);
+insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, PropertyOrder) values
+    ('7e570000-0000-4000-8000-000000000003', 'sysTestDesign', 'Name', 1), ('7e570000-0000-4000-8000-000000000003', 'sysTestDesign', 'Notes', 2);

@@ -1953,6 +1953,7 @@ namespace OBRIVIA.UI
                     if (!Ent.Insert(true))
                         throw new LocalizedException(Ent.LastException, Resources.Function_DetachPropInsert_Msg, new string[1] { PropertyName.ToUpper() });
 
+                    GlobalVars.ConfToken.ObjectsConfiguration.Reload(ObjectName, ObjectSettings.eReloadType.Properties);
                     return true;
                 }
                 else
@@ -2054,6 +2055,8 @@ namespace OBRIVIA.UI
                                 throw new LocalizedException(Ent.LastException, Resources.Function_DetachPropInsert_Msg, new string[1] { newProp.ToUpper() });
                         }
                     }
+
+                    GlobalVars.ConfToken.ObjectsConfiguration.Reload(ObjectName, ObjectSettings.eReloadType.Properties);
                 }
                 else
                 {

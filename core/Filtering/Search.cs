@@ -30,7 +30,7 @@ namespace OBRIVIA.Filtering
                 conditions.Add("(" + searchWhere.Replace("@UserId", SQLUtilities.FormatField(typeof(string), userId)) + ")");
             }
             var dm = new DataManager(GlobalVars.ConfToken.ConnStringId);
-            DataTable properties = dm.DataTable("select ObjectName, PropertyName, Operator from flxFilter_SearchProperties where SearchId = @SearchId order by PropertyOrder", new BaseCollection { { "@SearchId", searchId } })
+            DataTable properties = dm.DataTable("select ObjectName, PropertyName, Operator from flxFilter_SearchProperties where SearchId = @SearchId order by PropertyOrder", new BaseCollection { { "@SearchId", new Guid(searchId) } })
                 ?? throw dm.LastException;
             foreach (filterHelper filter in filterValues ?? new filterHelper[0])
             {

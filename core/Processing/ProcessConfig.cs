@@ -72,6 +72,7 @@ namespace OBRIVIA.Objects.Settings
                 processParam.Configure(param);
                 Params.Add(processParam.Name, processParam);
             }
+            ObjectProperty.AddDependencies(Params, dm.DataTable("select * from sysProcessParamDependency where ProcessName = @ProcessName", name));
         }
     }
 

@@ -170,15 +170,7 @@ namespace OBRIVIA.Objects.Settings
                 Properties.Add((string)property["PropertyName"], ObjectProperty.FromRow<ObjectProperty>(property));
             }
             CompleteKeys();
-            foreach (DataRow dependency in dm.DataTable("select * from sysObjectPropertyDependency where ObjectName = @ObjectName", name).Rows)
-            {
-                var depending = new ObjectDependantProperty();
-                ObjectProperty.Fill(depending, dependency);
-                if (Properties.TryGetValue(depending.PropertyName, out ObjectProperty property))
-                {
-                    property.DependingProperties.Add(depending);
-                }
-            }
+            ObjectProperty.AddDependencies(Properties, dm.DataTable("select * from sysObjectPropertyDependency where ObjectName = @ObjectName", name));
 
             foreach (DataRow relation in dm.DataTable("select RelationName, RelatedObject, Description, ParentFields, ChildFields from sysObjectRelation where ObjectName = @ObjectName order by MenuOrder", name).Rows)
             {
@@ -249,6 +241,7 @@ namespace OBRIVIA.Objects.Settings
         public int PositionX { get; set; }
         public int PositionY { get; set; }
         public int Height { get; set; } = 1;
+        public int Width { get; set; }
         /// <summary>The SQL that gives the property's values to choose from (a drop-down's items), as configured.</summary>
         public string _SQlSentence { get; set; }
         public string _SQLEditSentence { get; set; }
@@ -316,6 +309,20 @@ namespace OBRIVIA.Objects.Settings
                 if (property != null && property.CanWrite && row[column] != DBNull.Value)
                 {
                     property.SetValue(target, Convert.ChangeType(row[column], property.PropertyType, CultureInfo.InvariantCulture));
+                }
+            }
+        }
+
+        /// <summary>Adds each row of dependencies (sysObjectPropertyDependency's columns) to its property's DependingProperties.</summary>
+        internal static void AddDependencies(ObjectPropertyCollection properties, DataTable dependencies)
+        {
+            foreach (DataRow dependency in dependencies.Rows)
+            {
+                var depending = new ObjectDependantProperty();
+                Fill(depending, dependency);
+                if (properties.TryGetValue(depending.PropertyName, out ObjectProperty property))
+                {
+                    property.DependingProperties.Add(depending);
                 }
             }
         }

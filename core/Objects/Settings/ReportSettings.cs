@@ -40,10 +40,13 @@ namespace OBRIVIA.Objects.Settings
             ReportTypeId = Util.ObjectToStr(report.Rows[0]["ReportTypeId"]);
             Layout = Util.ObjectToStr(report.Rows[0]["Layout"]);
             LoadProcessName = Util.ObjectToStr(report.Rows[0]["LoadProcessName"]);
-            foreach (DataRow param in dm.DataTable("select ParamName, DataType, DefaultValue from sysReportParam where ReportName = @ReportName order by ParamOrder", name).Rows)
+            foreach (DataRow param in dm.DataTable("select * from sysReportParam where ReportName = @ReportName order by ParamOrder", name).Rows)
             {
-                Params.Add((string)param["ParamName"], new ObjectReportsParam { Name = (string)param["ParamName"], DataType = (string)param["DataType"], DefaultValue = Util.ObjectToStr(param["DefaultValue"]) });
+                var reportParam = ObjectProperty.FromRow<ObjectReportsParam>(param);
+                reportParam.DefaultValue = Util.ObjectToStr(param["DefaultValue"]);
+                Params.Add(reportParam.Name, reportParam);
             }
+            ObjectProperty.AddDependencies(Params, dm.DataTable("select * from sysReportParamDependency where ReportName = @ReportName", name));
         }
     }
 }

@@ -42,8 +42,8 @@ namespace OBRIVIA.Objects.Settings
                 + "where s.flxFilter_Searches_ObjectName = @ObjectName", name) ?? throw dm.LastException;
             foreach (DataRow search in (dm.DataTable("select flxFilter_Searches_Id, flxFilter_Searches_Name, flxFilter_Searches_AppliesTo from flxFilter_Searches where flxFilter_Searches_ObjectName = @ObjectName order by flxFilter_Searches_Id", name) ?? throw dm.LastException).Rows)
             {
-                var settings = new SearchSettings { SearchId = (string)search[0], Name = Util.ObjectToStr(search[1]), AppliesTo = Util.ObjectToStr(search[2]), Properties = new SearchPropertyCollection() };
-                foreach (DataRow property in properties.Rows.Cast<DataRow>().Where(row => string.Equals((string)row["SearchId"], settings.SearchId, StringComparison.OrdinalIgnoreCase)))
+                var settings = new SearchSettings { SearchId = Convert.ToString(search[0]), Name = Util.ObjectToStr(search[1]), AppliesTo = Util.ObjectToStr(search[2]), Properties = new SearchPropertyCollection() };
+                foreach (DataRow property in properties.Rows.Cast<DataRow>().Where(row => string.Equals(Convert.ToString(row["SearchId"]), settings.SearchId, StringComparison.OrdinalIgnoreCase)))
                 {
                     settings.Properties.Add((string)property["PropertyName"], new SearchProperty
                     {
@@ -52,7 +52,7 @@ namespace OBRIVIA.Objects.Settings
                         Operator = (string)property["Operator"],
                         Type = Util.ObjectToStr(property["Type"]),
                         DependingFilterProperties = dependencies.Rows.Cast<DataRow>()
-                            .Where(row => string.Equals((string)row["SearchId"], settings.SearchId, StringComparison.OrdinalIgnoreCase) && string.Equals((string)row["PropertyName"], (string)property["PropertyName"], StringComparison.OrdinalIgnoreCase))
+                            .Where(row => string.Equals(Convert.ToString(row["SearchId"]), settings.SearchId, StringComparison.OrdinalIgnoreCase) && string.Equals((string)row["PropertyName"], (string)property["PropertyName"], StringComparison.OrdinalIgnoreCase))
                             .Select(row => new ObjectDependantFilterProperty
                             {
                                 DependantObjectName = Util.IsBlank(row["DependantObjectName"]) ? objectName : (string)row["DependantObjectName"],
