@@ -162,7 +162,7 @@ namespace OBRIVIA.Tests
 
             var inserted = Entity.InsertEntity("sysTestItem", new[] { new KeyValuePairs("Name", "tart"), new KeyValuePairs("Quantity", "7") });
             var updated = Entity.UpdateEntity("sysTestItem", inserted.ObjectWhere, new[] { new KeyValuePairs("Quantity", "8") });
-            var read = Entity.ReadEntity("sysTestItem", updated.ObjectWhere);
+            var read = Entity.ReadEntity("sysTestItem", new Encryption().Encrypt(updated.ObjectWhere));
             string confirm = Entity.GetDeleteConfirm("sysTestItem", inserted.ObjectWhere);
             Entity.Delete("sysTestItem", inserted.ObjectWhere);
 
@@ -209,9 +209,11 @@ namespace OBRIVIA.Tests
             var page = Entity.GetView("sysTestItems", "", "", "1", "2", "sysTestItem.ItemId < -1", "Quantity desc");
             int count = Entity.GetViewCount("sysTestItems", "", null, "sysTestItem.ItemId < -1");
             var columns = Entity.GetViewColumnsNames("sysTestItems", "");
+            var cards = Entity.GetView("sysTestTask", "", "taskCards", "0", "10", "ProjectId = -2", "TaskId");
 
             CollectionAssert.AreEqual(new[] { "pie a" }, page.Select(row => (string)row["Name"]).ToArray());
             Assert.AreEqual(3, count);
+            CollectionAssert.AreEqual(new[] { "POLISH", "SHIP" }, cards.Select(row => (string)row["caption"]).ToArray(), "a new row's view");
             CollectionAssert.AreEqual(new[] { "itemid", "name", "quantity" }, columns.Select(column => ((string)column.Values.First()).ToLower()).ToArray());
         }
 
@@ -255,7 +257,7 @@ namespace OBRIVIA.Tests
             var inserted = WA_Entity.InsertEntity("sysTestPie", JObject.Parse("{\"Name\": \"flan\", \"Quantity\": 5}"));
             string id = inserted.Properties["ItemId"].Value.ToString();
             var updated = WA_Entity.UpdateEntity("sysTestPie", JObject.Parse("{\"Quantity\": 6}"), id);
-            var run = WA_Entity.ExecProcess("sysTestPieDouble", new JObject(), "sysTestPie", id);
+            var run = WA_Entity.ExecProcess("sysTestPieDouble", JObject.Parse("{\"Factor\": 2}"), "sysTestPie", id);
             var read = WA_Entity.GetEntity("sysTestPie", id);
             WA_Entity.DeleteEntity("sysTestPie", id);
 
