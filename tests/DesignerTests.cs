@@ -53,6 +53,12 @@ namespace OBRIVIA.Tests
             Assert.AreEqual("Grand total 4", total.Label + " " + total.Width);
             Assert.IsTrue(total.DetachedFromDB);
             Assert.AreEqual(form.Values.Where(p => p != total).Max(p => p.PositionY + p.Height), total.PositionY, "below the others");
+
+            Assert.IsTrue(Edit.AddNewFields("sysTestDesign", "Amount", (int)Edit.EFieldTypeTemplate.Decimal182));
+            var amount = Edit.GetEditConfig("sysTestDesign").Properties["Amount"];
+            Assert.IsTrue(amount.HasDefinition, "the new column's definition");
+            Assert.AreEqual("Amount " + (total.PositionY + 1), amount.Label + " " + amount.PositionY);
+            CollectionAssert.DoesNotContain(Edit.GetNewProperties("sysTestDesign"), "amount");
         }
 
         [TestMethod]
