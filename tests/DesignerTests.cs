@@ -59,6 +59,8 @@ namespace OBRIVIA.Tests
             Assert.IsTrue(amount.HasDefinition, "the new column's definition");
             Assert.AreEqual("Amount " + (total.PositionY + 1), amount.Label + " " + amount.PositionY);
             CollectionAssert.DoesNotContain(Edit.GetNewProperties("sysTestDesign"), "amount");
+            Assert.IsTrue(Edit.AddNewProperties("sysTestDesigns", new[] { "amount" }));
+            Assert.AreEqual("Amount", Edit.GetEditConfig("sysTestDesigns").Properties["amount"].Label, "the row's definition, the column named as the table names it");
         }
 
         [TestMethod]

@@ -384,11 +384,12 @@ insert into sysObject (ObjectName, TableName, KeyFields) values ('sysTestPicture
 insert into sysObjectProperty (ObjectName, PropertyName, DataType, ControlType, DetachedFromDB, ExtensionId, RootPath, RootPathType) values
     ('sysTestPictures', 'Picture', 'System.String', 'image', true, 'ImageExtensions', '/tmp/obrivia-images/{ItemId}', 'physicalResourcesPath');
 
--- The form designer (tests/DesignerTests.cs, db/77_designer.sql): an object, a process and a report whose forms it lays
--- out, one row each, and a search over the object.
+-- The form designer (tests/DesignerTests.cs, db/77_designer.sql): an object (and a collection of it), a process and a
+-- report whose forms it lays out, one row each, and a search over the object.
 drop table if exists sysTestDesign;
 create table sysTestDesign (DesignId int primary key, Name text, Notes text);
-insert into sysObject (ObjectName, TableName, KeyFields) values ('sysTestDesign', 'sysTestDesign', 'DesignId');
+insert into sysObject (ObjectName, TableName, KeyFields, IsCollection, DefaultChild) values ('sysTestDesign', 'sysTestDesign', 'DesignId', false, null),
+    ('sysTestDesigns', 'sysTestDesign', 'DesignId', true, 'sysTestDesign');
 insert into sysObjectProperty (ObjectName, PropertyName, DataType, PositionY) values
     ('sysTestDesign', 'DesignId', 'System.Int32', 0), ('sysTestDesign', 'Name', 'System.String', 1), ('sysTestDesign', 'Notes', 'System.String', 2);
 insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestDesignRun', 1, 'systestdesign_run');
