@@ -58,6 +58,14 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void AFormRunsItsLoadProcessFromTheApplicationsBin()
+        {
+            var form = JObject.Parse(Post("api/Edit/GetEditTemplate", "{\"ObjectName\": \"sysTestProjectForm\", \"ObjectWhere\": null, \"ModuleName\": null, \"Defaults\": null, \"TemplateId\": null, \"Clone\": false}"));
+
+            Assert.IsFalse((bool)form["Properties"]["ProjectId"]["Locked"], "the form's load process, from bin/ of Web/, unlocks a new record's key");
+        }
+
+        [TestMethod]
         public void AnImageSavedOutsideTheApplicationIsServedByItsLink()
         {
             var image = JObject.Parse(Post("api/Image/SaveFile", "{\"Mode\": \"eo\", \"ObjectName\": \"sysTestPictures\", \"PropertyName\": \"Picture\", \"FileName\": \"front.png\", \"Base64\": \"aG9sYQ==\", "
