@@ -1,8 +1,11 @@
 using System;
 using System.Linq;
 using Microsoft.VisualStudio.TestTools.UnitTesting;
+using OBRIVIA.Data;
 using OBRIVIA.Exceptions;
 using OBRIVIA.Interfaces.SignalR.Events;
+using OBRIVIA.Objects;
+using OBRIVIA.Processing;
 using OBRIVIA.Stubs.SignalR;
 using OBRIVIA.UI;
 using OBRIVIA.Utilities.General;
@@ -80,6 +83,27 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void AViewsListGivesTheRowsOfTheValueTypedThroughItsFilter()
+        {
+            Session.LogIn("admin");
+
+            var rows = Edit.GetComboDataView("sysTestTask", "taskCards", "Caption", "bu", 0, "10", null, "lower(Caption) like @filter", null);
+
+            CollectionAssert.AreEqual(new[] { "BUILD" }, rows.Select(row => row["caption"]).ToArray());
+        }
+
+        [TestMethod]
+        public void TheDesignerIsOfferedTheTableColumnsThatHaveNoProperty()
+        {
+            Session.LogIn("admin");
+
+            var columns = Edit.GetNewProperties("crm_Oportunidad");
+
+            CollectionAssert.Contains(columns, "idempresa");
+            CollectionAssert.DoesNotContain(columns, "Descrip");
+        }
+
+        [TestMethod]
         public void DependenciesAndTheOnChangeProcessAnswerTheFormsChanges()
         {
             Session.LogIn("admin");
@@ -108,12 +132,12 @@ namespace OBRIVIA.Tests
         {
             Session.LogIn("admin");
 
-            var lost = Edit.ProcessFilterDependencies("crm_OportunidadEstadoCliente", "crm_Oportunidad", "crm_Oportunidad", "IdEstado", new[] { new KeyValuePairs("IdEstado", "2") }).Single();
+            var lost = Edit.ProcessFilterDependencies("91000000-0000-4000-8000-000000000001", "crm_Oportunidad", "crm_Oportunidad", "IdEstado", new[] { new KeyValuePairs("IdEstado", "2") }).Single();
             Assert.AreEqual("IdCliente", lost.PropertyName);
             var lostClients = lost.newSqlItems.Select(row => row["value"]).ToList();
             CollectionAssert.Contains(lostClients, "CBR", "the clients with a lost opportunity");
             CollectionAssert.DoesNotContain(lostClients, "ACT");
-            var won = Edit.ProcessFilterDependencies("crm_OportunidadEstadoCliente", "crm_Oportunidad", "crm_Oportunidad", "IdEstado", new[] { new KeyValuePairs("IdEstado", "1") }).Single();
+            var won = Edit.ProcessFilterDependencies("91000000-0000-4000-8000-000000000001", "crm_Oportunidad", "crm_Oportunidad", "IdEstado", new[] { new KeyValuePairs("IdEstado", "1") }).Single();
             CollectionAssert.Contains(won.newSqlItems.Select(row => row["value"]).ToList(), "ACT");
             StringAssert.Contains(new Utilities.Cryptography.Encryption().DeCrypt(won.newSQL), "IdEstado = '1'");
         }
@@ -134,6 +158,22 @@ namespace OBRIVIA.Tests
             Session.LogIn("user");
             var denied = Assert.ThrowsException<LocalizedException>(() => View.GetViewTemplate("crm_Oportunidad", "IdOportunidad = -92", "crm_OportunidadFicha", null, null));
             StringAssert.Contains(denied.Message, "no access");
+        }
+
+        [TestMethod]
+        public void AViewsParametersAreMadeOnceForEachColumnOfItsClass()
+        {
+            var confToken = Session.LogIn("admin");
+            var extension = new EntityObject("FYSys_ViewExtensions", "", confToken);
+            extension["customNameSpace"] = "Tests";
+            extension["assemblyName"] = Guid.NewGuid().ToString("N");
+            extension["extensionclass"] = "class {{Name}} : {{Quantity}}, {{Name}}";
+            Assert.IsTrue(extension.Insert(), extension.LastException?.Message);
+
+            Assert.IsTrue(new ProcessManager("sysGenerateViewParameters", confToken).run(extension).Success);
+
+            Assert.AreEqual("Name String,Quantity String", new DataManager("obrivia").GetValue("select string_agg(columnName || ' ' || parameterType, ',' order by columnName) from FYSys_ViewParameters where assemblyName = @a",
+                new BaseCollection { { "@a", extension["assemblyName"] } }));
         }
 
         [TestMethod]

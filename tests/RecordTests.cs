@@ -42,7 +42,7 @@ namespace OBRIVIA.Tests
                 new filterHelper { PropertyName = "Unknown", Value = "x" }
             };
 
-            string where = Search.GetSearchWhere("testSearch", "sysTestItem.ItemId < 0", filters, "sysTestItem", token.UserSecurity.UserId);
+            string where = Search.GetSearchWhere("7e570000-0000-4000-8000-000000000001", "sysTestItem.ItemId < 0", filters, "sysTestItem", token.UserSecurity.UserId);
 
             CollectionAssert.AreEquivalent(new[] { "pie a", "pie c" }, new EntityCollection("sysTestItem", where, token).Select(item => (string)item["Name"]).ToArray());
         }
@@ -120,7 +120,7 @@ namespace OBRIVIA.Tests
             Session.LogIn("admin");
             var filters = new[] { new filterHelper { PropertyName = "Name", Value = "pie" }, new filterHelper { PropertyName = "Quantity", Value = "2|4" } };
 
-            var searched = List.GetList("sysTestItems", "", "testList", "", 0, null, null, "", "testSearch", filters, "", "", 10);
+            var searched = List.GetList("sysTestItems", "", "testList", "", 0, null, null, "", "7e570000-0000-4000-8000-000000000001", filters, "", "", 10);
             var preset = List.GetList("sysTestItems", "", "testList", "", 0, null, null, "", null, null, "", "", 10, "big", null, new[] { new KeyValuePairs("Least", 3) });
 
             CollectionAssert.AreEquivalent(new[] { "pie a", "pie c" }, searched.Template.TableData.Select(row => (string)row["Name"]).ToArray());
@@ -150,8 +150,8 @@ namespace OBRIVIA.Tests
             var filters = List.LoadFilters("sysTestItems");
             var saved = List.LoadUserSavedSearches("sysTestItems");
 
-            CollectionAssert.AreEqual(new[] { "Name", "Quantity" }, filters["testSearch"].Properties.Keys.ToArray());
-            Assert.AreEqual("How many", filters["testSearch"].Properties["Quantity"].Config.Label);
+            CollectionAssert.AreEqual(new[] { "Name", "Quantity" }, filters["7e570000-0000-4000-8000-000000000001"].Properties.Keys.ToArray());
+            Assert.AreEqual("How many", filters["7e570000-0000-4000-8000-000000000001"].Properties["Quantity"].Config.Label);
             CollectionAssert.AreEquivalent(new[] { "My pies", "Everyone's" }, saved.Values.Select(search => search.Name).ToArray());
             Assert.ThrowsException<LocalizedException>(() => List.GetList("sysTestItems", "", "noSuchModule", "", 0, null, null, "", null, null, "", ""));
         }
@@ -162,7 +162,7 @@ namespace OBRIVIA.Tests
 
             var inserted = Entity.InsertEntity("sysTestItem", new[] { new KeyValuePairs("Name", "tart"), new KeyValuePairs("Quantity", "7") });
             var updated = Entity.UpdateEntity("sysTestItem", inserted.ObjectWhere, new[] { new KeyValuePairs("Quantity", "8") });
-            var read = Entity.ReadEntity("sysTestItem", updated.ObjectWhere);
+            var read = Entity.ReadEntity("sysTestItem", new Encryption().Encrypt(updated.ObjectWhere));
             string confirm = Entity.GetDeleteConfirm("sysTestItem", inserted.ObjectWhere);
             Entity.Delete("sysTestItem", inserted.ObjectWhere);
 
@@ -209,9 +209,11 @@ namespace OBRIVIA.Tests
             var page = Entity.GetView("sysTestItems", "", "", "1", "2", "sysTestItem.ItemId < -1", "Quantity desc");
             int count = Entity.GetViewCount("sysTestItems", "", null, "sysTestItem.ItemId < -1");
             var columns = Entity.GetViewColumnsNames("sysTestItems", "");
+            var cards = Entity.GetView("sysTestTask", "", "taskCards", "0", "10", "ProjectId = -2", "TaskId");
 
             CollectionAssert.AreEqual(new[] { "pie a" }, page.Select(row => (string)row["Name"]).ToArray());
             Assert.AreEqual(3, count);
+            CollectionAssert.AreEqual(new[] { "POLISH", "SHIP" }, cards.Select(row => (string)row["caption"]).ToArray(), "a new row's view");
             CollectionAssert.AreEqual(new[] { "itemid", "name", "quantity" }, columns.Select(column => ((string)column.Values.First()).ToLower()).ToArray());
         }
 
@@ -237,7 +239,7 @@ namespace OBRIVIA.Tests
         {
             var user = Session.LogIn("user").UserSecurity;
 
-            var saved = Entity.InsertEntity("flxGridSearch", new[] { new KeyValuePairs("SearchId", "testSearch"), new KeyValuePairs("ObjectName", "sysTestItems"),
+            var saved = Entity.InsertEntity("flxGridSearch", new[] { new KeyValuePairs("SearchId", "7e570000-0000-4000-8000-000000000001"), new KeyValuePairs("ObjectName", "sysTestItems"),
                 new KeyValuePairs("UserId", user.UserId), new KeyValuePairs("GridSearchName", "Small ones"), new KeyValuePairs("GridSearchValues", "[{\"PropertyName\": \"Quantity\", \"Value\": \"2\"}]") });
             var names = List.LoadUserSavedSearches("sysTestItems").Values.Select(search => search.Name).ToArray();
             Entity.Delete("flxGridSearch", saved.ObjectWhere);
@@ -255,7 +257,7 @@ namespace OBRIVIA.Tests
             var inserted = WA_Entity.InsertEntity("sysTestPie", JObject.Parse("{\"Name\": \"flan\", \"Quantity\": 5}"));
             string id = inserted.Properties["ItemId"].Value.ToString();
             var updated = WA_Entity.UpdateEntity("sysTestPie", JObject.Parse("{\"Quantity\": 6}"), id);
-            var run = WA_Entity.ExecProcess("sysTestPieDouble", new JObject(), "sysTestPie", id);
+            var run = WA_Entity.ExecProcess("sysTestPieDouble", JObject.Parse("{\"Factor\": 2}"), "sysTestPie", id);
             var read = WA_Entity.GetEntity("sysTestPie", id);
             WA_Entity.DeleteEntity("sysTestPie", id);
 
@@ -285,7 +287,7 @@ namespace OBRIVIA.Tests
             Session.LogIn("admin");
             var order = new List<PropertyOrder> { new PropertyOrder { PropertyName = "Name", Asc = false } };
 
-            var search = List.GetSearch("sysTestItems", "", "testList", "", 0, order, "sysTestItem.ItemId < -1", "", "testSearch", new[] { new filterHelper { PropertyName = "Quantity", Value = "2|3" } });
+            var search = List.GetSearch("sysTestItems", "", "testList", "", 0, order, "sysTestItem.ItemId < -1", "", "7e570000-0000-4000-8000-000000000001", new[] { new filterHelper { PropertyName = "Quantity", Value = "2|3" } });
             var ids = List.GetBagPage("sysTestItem", "sysTestItem.ItemId < -1", "sysTestItem.Quantity > 2");
 
             Assert.AreEqual("IsErpSearch", search.Template.TemplateType);

@@ -142,10 +142,13 @@ insert into crm_Oportunidades (IdOportunidad, IdCliente, Descrip) values (-22, '
 drop table if exists sysTestTask, sysTestProject;
 create table sysTestProject (ProjectId int primary key, Name text);
 create table sysTestTask (TaskId int primary key, ProjectId int, Title text, Status text, Position int, Resource text, StartDate timestamp, EndDate timestamp);
-insert into sysObject (ObjectName, TableName, KeyFields, Description) values ('sysTestProject', 'sysTestProject', 'ProjectId', 'Projects'), ('sysTestTask', 'sysTestTask', 'TaskId', 'Task {Title}');
+insert into sysObject (ObjectName, TableName, KeyFields, Description) values ('sysTestProject', 'sysTestProject', 'ProjectId', 'Project {Name}'), ('sysTestTask', 'sysTestTask', 'TaskId', 'Task {Title}');
 insert into sysObjectRelation (ObjectName, RelationName, RelatedObject, Description, ParentFields, ChildFields, MenuOrder) values
     ('sysTestProject', 'sysTestTask', 'sysTestTask', 'Tasks', 'ProjectId', 'ProjectId', 1), ('sysTestProject', 'namesakes', 'sysTestProject', 'Namesakes', 'Name', 'Name', 2);
 insert into sysTestProject values (-1, 'Alpha'), (-2, 'Beta');
+-- A projects' form whose load process unlocks a new record's key (tests/WebTests.cs).
+insert into sysObject (ObjectName, TableName, KeyFields, LoadProcessName) values ('sysTestProjectForm', 'sysTestProject', 'ProjectId', 'sysUnlockKeyFieldsLoadProcess');
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder, Locked) values ('sysTestProjectForm', 'ProjectId', 'System.Int32', 1, true), ('sysTestProjectForm', 'Name', 'System.String', 2, false);
 insert into sysTestTask values (-1, -1, 'Plan', 'todo', 2, 'ann', '2030-05-06 09:00', '2030-05-06 11:00'), (-2, -1, 'Build', 'todo', 1, 'bob', '2030-05-07 09:00', '2030-05-08 18:00'),
     (-3, -1, 'Test', 'done', 1, 'ann', '2030-05-09 09:00', '2030-05-09 12:00'), (-4, -2, 'Ship', 'todo', 1, 'bob', '2030-05-10 09:00', '2030-05-10 10:00'),
     (-5, -2, 'Polish', 'todo', 2, null, null, null);
@@ -170,9 +173,9 @@ insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder
     ('sysTestItem', 'ItemId', 'System.Int32', 1), ('sysTestItem', 'Name', 'System.String', 2), ('sysTestItem', 'Quantity', 'System.Int32', 3)
 on conflict do nothing;
 update sysObjectProperty set Label = 'How many' where ObjectName = 'sysTestItem' and PropertyName = 'Quantity';
-insert into flxFilter_Searches values ('testSearch', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
+insert into flxFilter_Searches values ('7e570000-0000-4000-8000-000000000001', 'Items', 'sysTestItem', 'sysTestItem.ItemId < 0');
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values
-    ('testSearch', 'sysTestItem', 'Name', 'like', 1), ('testSearch', 'sysTestItem', 'Quantity', 'in', 2);
+    ('7e570000-0000-4000-8000-000000000001', 'sysTestItem', 'Name', 'like', 1), ('7e570000-0000-4000-8000-000000000001', 'sysTestItem', 'Quantity', 'in', 2);
 -- A row saved with the object's processes before and after (tests/ObjectsTests.cs): the check refuses a quantity below
 -- zero, the after-insert process logs the row's name; an update first asks the browser.
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, BeforeInsert, AfterInsert, BeforeUpdate) values ('sysTestSaved', 'sysTestItem', 'ItemId', 'ItemId', 'sysTestSavedCheck', 'sysTestSavedLog', 'sysTestAsk');
@@ -206,8 +209,8 @@ insert into flxApp_KanbanSettings (flxApp_KanbanSettings_Name, flxApp_KanbanSett
 values ('testBoard', 'Board {Name}', 'Project {ProjectId}', 'statusColumns', 'Descrip', 'ColumnId', 'sysTestTask', 'taskCards', 'TaskId', 'Status', 'Caption', '<b>{Caption}</b>', 'sysTestTaskMove', 'Done');
 insert into flxApp_KanbanSettingsOrders values ('testBoard', 'Position', 1, 'asc'), ('testBoard', 'TaskId', 2, 'desc');
 insert into flxApp_Kanban values ('testBoard', '-1', '-2,-1,-3');
-insert into flxFilter_Searches values ('testTaskSearch', 'Tasks', 'sysTestTask', 'sysTestTask.Position < 3');
-insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values ('testTaskSearch', 'sysTestTask', 'Status', '=', 1);
+insert into flxFilter_Searches values ('7e570000-0000-4000-8000-000000000002', 'Tasks', 'sysTestTask', 'sysTestTask.Position < 3');
+insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values ('7e570000-0000-4000-8000-000000000002', 'sysTestTask', 'Status', '=', 1);
 insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values ('sysTestTask', 'Status', 'System.String', 2);
 insert into sysModule (ModuleName, ObjectName, ObjectFilter, KanbanSettingsName, ToolbarId) values ('testKanban', '$self', '$record', 'testBoard', 'testBar'), ('testKanbanNone', '$self', '$record', null, null);
 insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestTaskMove', 1, 'systesttask_move');
@@ -269,9 +272,9 @@ insert into Objects_Templates (TemplateId, Active, IsDefault, ObjectName, Templa
     ('testItemsGrid', 1, 1, 'sysTestItems', 'IsErpGrid', 'Pies', '<table>{{Tlbr-|testBar}}', '<tr><td>{Name}</td></tr>', '</table>', 'sysTestItem.ItemId < -1');
 insert into flxs_Preset (presetname, objectname, title, objectwhere, ord) values ('big', 'sysTestItem', 'Big ones', 'Quantity >= @#Least#@', 1);
 insert into flxGridSearch (SearchId, ObjectName, UserId, GridSearchName, GridSearchValues, IsGeneric)
-    select 'testSearch', 'sysTestItems', UserId::text, 'My pies', '[{"PropertyName": "Name", "Value": "pie"}]', false from sysUser where UserName = 'admin'
-    union all select 'testSearch', 'sysTestItems', '0', 'Everyone''s', '[]', true
-    union all select 'testSearch', 'sysTestItems', UserId::text, 'Not mine', '[]', false from sysUser where UserName = 'user';
+    select '7e570000-0000-4000-8000-000000000001'::uuid, 'sysTestItems', UserId::text, 'My pies', '[{"PropertyName": "Name", "Value": "pie"}]', false from sysUser where UserName = 'admin'
+    union all select '7e570000-0000-4000-8000-000000000001', 'sysTestItems', '0', 'Everyone''s', '[]', true
+    union all select '7e570000-0000-4000-8000-000000000001', 'sysTestItems', UserId::text, 'Not mine', '[]', false from sysUser where UserName = 'user';
 update sysObject set DeleteConfirm = 'Delete {Count} items?' where ObjectName = 'sysTestItems';
 update sysObject set DeleteConfirm = 'Delete {Name}?' where ObjectName = 'sysTestItem';
 insert into sysObjectProcess (ObjectName, ProcessName, MenuText, Defaults, IsButton) values ('sysTestItem', 'sysTestCount', 'Count {Name}', '{"Least": "{Least}"}', true);
@@ -296,16 +299,16 @@ insert into Rpt_ExcelExport (Id, Title, EntityType, ConnId, SQLQuery) values ('t
 update config_interfaz set skin = 'testSkin' where interfaz = 'Desktop';
 insert into sysSkinVariable (SkinId, VarName, VarValue) values ('testSkin', 'PrimaryColor', '#00f'), ('testSkin', 'FontSize', '14px');
 -- The REST calls (WA_Entity) on the pies: a row object over sysTestItem whose Name is required, its collection, and a
--- process the REST calls may run (it doubles a pie's quantity).
+-- process the REST calls may run (it multiplies a pie's quantity by the factor given).
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, WebAPICanInsert, WebAPICanView, WebAPICanEdit, WebAPICanDelete, WebAPICanViewCollection)
     values ('sysTestPie', 'sysTestItem', 'ItemId', 'ItemId', true, true, true, true, true);
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection, DefaultChild) values ('sysTestPies', 'sysTestItem', 'ItemId', 'ItemId', true, 'sysTestPie');
 insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder, Label, IsRequired) values
     ('sysTestPie', 'ItemId', 'System.Int32', 1, 'Id', false), ('sysTestPie', 'Name', 'System.String', 2, 'Pie', true), ('sysTestPie', 'Quantity', 'System.Int32', 3, 'How many', false);
 insert into sysProcess (ProcessName, ProcessType, ProcedureName, WebApiCanView) values ('sysTestPieDouble', 1, 'systestpie_double', true);
-insert into sysProcessParam (ProcessName, ParamName, PropertyOrder) values ('sysTestPieDouble', 'ItemId', 1);
-create or replace function systestpie_double(itemid int) returns void language sql as $$
-    update sysTestItem set Quantity = Quantity * 2 where ItemId = systestpie_double.itemid $$;
+insert into sysProcessParam (ProcessName, ParamName, PropertyOrder) values ('sysTestPieDouble', 'ItemId', 1), ('sysTestPieDouble', 'Factor', 2);
+create or replace function systestpie_double(itemid int, factor int) returns void language sql as $$
+    update sysTestItem set Quantity = Quantity * systestpie_double.factor where ItemId = systestpie_double.itemid $$;
 
 
 -- Offline (tests/OfflineTests.cs): the app demo.app (active; its packets go to ofltestReceived, its documents to
@@ -382,3 +385,24 @@ create table sysTestAddonSetup (Greeting text);
 create or replace function testaddon_setup(greeting text) returns void language sql as $$
     insert into sysTestAddonSetup values ($1) $$;
 
+
+-- Downloads through the host (tests/WebTests.cs): an image kept in a folder of the server, outside the application.
+insert into sysObject (ObjectName, TableName, KeyFields) values ('sysTestPictures', 'sysTestItem', 'ItemId');
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, ControlType, DetachedFromDB, ExtensionId, RootPath, RootPathType) values
+    ('sysTestPictures', 'Picture', 'System.String', 'image', true, 'ImageExtensions', '/tmp/obrivia-images/{ItemId}', 'physicalResourcesPath');
+
+-- The form designer (tests/DesignerTests.cs, db/77_designer.sql): an object (and a collection of it), a process and a
+-- report whose forms it lays out, one row each, and a search over the object.
+drop table if exists sysTestDesign;
+create table sysTestDesign (DesignId int primary key, Name text, Notes text);
+insert into sysObject (ObjectName, TableName, KeyFields, IsCollection, DefaultChild) values ('sysTestDesign', 'sysTestDesign', 'DesignId', false, null),
+    ('sysTestDesigns', 'sysTestDesign', 'DesignId', true, 'sysTestDesign');
+insert into sysObjectProperty (ObjectName, PropertyName, DataType, PositionY) values
+    ('sysTestDesign', 'DesignId', 'System.Int32', 0), ('sysTestDesign', 'Name', 'System.String', 1), ('sysTestDesign', 'Notes', 'System.String', 2);
+insert into sysProcess (ProcessName, ProcessType, ProcedureName) values ('sysTestDesignRun', 1, 'systestdesign_run');
+insert into sysProcessParam (ProcessName, ParamName, PositionY) values ('sysTestDesignRun', 'First', 0), ('sysTestDesignRun', 'Second', 1);
+insert into sysReport (ReportName, Layout) values ('sysTestDesignSheet', '<Report Title="Designs" />');
+insert into sysReportParam (ReportName, ParamName, PositionY) values ('sysTestDesignSheet', 'From', 0), ('sysTestDesignSheet', 'To', 1);
+insert into flxFilter_Searches values ('7e570000-0000-4000-8000-000000000003', 'Designs', 'sysTestDesign', null);
+insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, PropertyOrder) values
+    ('7e570000-0000-4000-8000-000000000003', 'sysTestDesign', 'Name', 1), ('7e570000-0000-4000-8000-000000000003', 'sysTestDesign', 'Notes', 2);

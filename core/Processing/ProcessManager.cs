@@ -124,9 +124,12 @@ namespace OBRIVIA.Processing
                 .FirstOrDefault();
         }
 
+        /// <summary>The process's assembly by name; its row names it as a form loads it, by its file under the application's folder ("bin/OBRIVIA.Processes").</summary>
+        private string AssemblyName => System.IO.Path.GetFileName(Config.File);
+
         private bool RunMethod(IEntity entity, KeyValuePairs[] values, ref ProcessHelper helper)
         {
-            MethodInfo method = Method(Assembly.Load(Config.File).GetType(Config.ClassName, true), values)
+            MethodInfo method = Method(Assembly.Load(AssemblyName).GetType(Config.ClassName, true), values)
                 ?? throw new MissingMethodException(Config.ClassName, Config.MethodName);
             ParameterInfo[] parameters = method.GetParameters();
             var args = new object[parameters.Length];
@@ -210,8 +213,8 @@ namespace OBRIVIA.Processing
             }
             try
             {
-                string file = System.IO.Path.Combine(binPath ?? "", Config.File + ".dll");
-                Assembly assembly = System.IO.File.Exists(file) ? Assembly.LoadFrom(file) : Assembly.Load(Config.File);
+                string file = System.IO.Path.Combine(binPath ?? "", AssemblyName + ".dll");
+                Assembly assembly = System.IO.File.Exists(file) ? Assembly.LoadFrom(file) : Assembly.Load(AssemblyName);
                 MethodInfo method = Method(assembly.GetType(Config.ClassName, true), new KeyValuePairs[0]);
                 if (method == null)
                 {
@@ -276,6 +279,23 @@ namespace OBRIVIA.Processing
             return Convert.ChangeType(value, type, CultureInfo.InvariantCulture);
         }
 
+        /// <summary>
+        /// A value for a stored procedure. The web API hands on its JSON values as they came (JTokens): each goes as its text
+        /// (an object or array as JSON, a JSON null as null), which the procedure converts to its parameter's type.
+        /// </summary>
+        private static object StoredValue(object value)
+        {
+            if (!(value is Newtonsoft.Json.Linq.JToken json))
+            {
+                return value;
+            }
+            if (json is Newtonsoft.Json.Linq.JValue plain)
+            {
+                return plain.Value == null ? null : Convert.ToString(plain.Value, CultureInfo.InvariantCulture);
+            }
+            return json.ToString(Newtonsoft.Json.Formatting.None);
+        }
+
         /// <summary>Each configured parameter takes the named value, else the entity's column of that name.</summary>
         private bool RunStored(IEntity entity, KeyValuePairs[] values, ProcessHelper helper)
         {
@@ -284,7 +304,7 @@ namespace OBRIVIA.Processing
             foreach (var param in Config.Params.Values.Where(p => !p.DetachedFromDB))
             {
                 KeyValuePairs pair = values.FirstOrDefault(p => string.Equals(p.Key, param.Name, StringComparison.OrdinalIgnoreCase));
-                parameters.Add("@" + param.Name, pair != null ? pair.Value : row != null && row.Tables[0].Columns.Contains(param.Name) ? ((EntityObject)entity)[param.Name] : null);
+                parameters.Add("@" + param.Name, pair != null ? StoredValue(pair.Value) : row != null && row.Tables[0].Columns.Contains(param.Name) ? ((EntityObject)entity)[param.Name] : null);
             }
             var dm = ConfToken.GetDataManager(Config.ConnStringId);
             DataTable result = null;
