@@ -1,24 +1,32 @@
-// Stand-in for the MailChimp.Net package, which no registry here serves: MailChimpManager keeps each
-// account's lists, members and campaigns in this process's memory, by API key. A key without its
-// data-centre part ("key-us1") is refused, as the service refuses it. Only the members the callers use.
+// Stand-in for the MailChimp.Net package, which no registry here serves: as the package does, MailChimpManager
+// sends each call to the MailChimp API (3.0) of the key's data centre (https://{dc}.api.mailchimp.com for a key
+// "key-{dc}"), with the key as Basic authorization, in the background; an answer that is not a success becomes a
+// MailChimpException with the API's detail and errors. A key without its data centre is refused, as the service
+// refuses it. A run routes the address to the MailChimp stand-in (stubs/Routing, MailChimpStandIn). Only the
+// members the callers use.
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
+using System.Net;
+using System.Security.Cryptography;
+using System.Text;
 using System.Threading.Tasks;
 using MailChimp.Net.Core;
 using MailChimp.Net.Models;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using Newtonsoft.Json.Serialization;
 
 namespace MailChimp.Net
 {
     public class MailChimpManager
     {
-        internal class Account
+        internal static readonly JsonSerializer Json = JsonSerializer.Create(new JsonSerializerSettings
         {
-            public readonly Dictionary<string, (List List, Dictionary<string, Member> Members)> Lists = new Dictionary<string, (List, Dictionary<string, Member>)>();
-            public readonly List<Campaign> Campaigns = new List<Campaign>();
-        }
-
-        static readonly Dictionary<string, Account> accounts = new Dictionary<string, Account>();
+            ContractResolver = new DefaultContractResolver { NamingStrategy = new SnakeCaseNamingStrategy() },
+            NullValueHandling = NullValueHandling.Ignore
+        });
         readonly string apiKey;
 
         public ListLogic Lists => new ListLogic(this);
@@ -28,20 +36,40 @@ namespace MailChimp.Net
 
         public MailChimpManager(string apiKey) => this.apiKey = apiKey;
 
-        // Runs the request on the key's account, in the background as the package's calls are.
-        internal Task<T> Run<T>(Func<Account, T> request) => Task.Run(() =>
+        // Runs the request in the background, as the package's calls are.
+        internal Task<T> Run<T>(Func<T> request) => Task.Run(request);
+
+        // Sends one request to the API and answers its JSON (null when empty).
+        internal JToken Call(string method, string path, object body = null)
         {
             if (apiKey == null || !System.Text.RegularExpressions.Regex.IsMatch(apiKey, @"^\w+-\w+$"))
-                throw new MailChimpException("API Key Invalid", new List<MailChimpError>());
-            lock (accounts)
+                throw new MailChimpException("API Key Invalid", new List<MailChimpError>(), 401);
+            using (var client = new WebClient { Encoding = Encoding.UTF8 })
             {
-                if (!accounts.TryGetValue(apiKey, out Account account)) accounts[apiKey] = account = new Account();
-                return request(account);
+                client.Headers[HttpRequestHeader.Authorization] = "Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes("anystring:" + apiKey));
+                client.Headers[HttpRequestHeader.ContentType] = "application/json";
+                string address = "https://" + apiKey.Split('-')[1] + ".api.mailchimp.com/3.0/" + path;
+                try
+                {
+                    string answer = method == "GET" ? client.DownloadString(address) : client.UploadString(address, method, body == null ? "" : JObject.FromObject(body, Json).ToString());
+                    return answer == "" ? null : JToken.Parse(answer);
+                }
+                catch (WebException e) when (e.Response != null)
+                {
+                    JObject problem = JObject.Parse(new StreamReader(e.Response.GetResponseStream()).ReadToEnd());
+                    throw new MailChimpException((string)problem["detail"], problem["errors"].ToObject<List<MailChimpError>>(Json), (int)problem["status"]);
+                }
             }
-        });
+        }
 
-        internal static Dictionary<string, Member> ListMembers(Account account, string listId) => account.Lists.TryGetValue(listId ?? "", out var list)
-            ? list.Members : throw new MailChimpException("The requested resource could not be found.", new List<MailChimpError> { new MailChimpError { Field = "list_id", Message = "No list " + listId } });
+        // A member's id at the API: the MD5 of the lower-case address.
+        internal static string Hash(string emailAddress)
+        {
+            using (var md5 = MD5.Create())
+            {
+                return string.Concat(md5.ComputeHash(Encoding.UTF8.GetBytes(emailAddress.ToLowerInvariant())).Select(b => b.ToString("x2")));
+            }
+        }
     }
 
     public class ListLogic
@@ -49,14 +77,9 @@ namespace MailChimp.Net
         readonly MailChimpManager manager;
         internal ListLogic(MailChimpManager manager) => this.manager = manager;
 
-        public Task<IEnumerable<List>> GetAllAsync() => manager.Run(a => a.Lists.Values.Select(l => l.List).ToList().AsEnumerable());
+        public Task<IEnumerable<List>> GetAllAsync() => manager.Run(() => manager.Call("GET", "lists")["lists"].ToObject<IEnumerable<List>>(MailChimpManager.Json));
 
-        public Task<List> AddOrUpdateAsync(List list) => manager.Run(a =>
-        {
-            list.Id = list.Id ?? Guid.NewGuid().ToString("N").Substring(0, 10);
-            a.Lists[list.Id] = (list, a.Lists.TryGetValue(list.Id, out var old) ? old.Members : new Dictionary<string, Member>(StringComparer.OrdinalIgnoreCase));
-            return list;
-        });
+        public Task<List> AddOrUpdateAsync(List list) => manager.Run(() => manager.Call("POST", "lists", list).ToObject<List>(MailChimpManager.Json));
     }
 
     public class MemberLogic
@@ -64,11 +87,22 @@ namespace MailChimp.Net
         readonly MailChimpManager manager;
         internal MemberLogic(MailChimpManager manager) => this.manager = manager;
 
-        public Task<bool> ExistsAsync(string listId, string emailAddress) => manager.Run(a => MailChimpManager.ListMembers(a, listId).ContainsKey(emailAddress));
+        public Task<bool> ExistsAsync(string listId, string emailAddress) => manager.Run(() =>
+        {
+            try
+            {
+                return manager.Call("GET", "lists/" + listId + "/members/" + MailChimpManager.Hash(emailAddress)) != null;
+            }
+            catch (MailChimpException e) when (e.Status == 404)
+            {
+                return false;
+            }
+        });
 
-        public Task<Member> AddOrUpdateAsync(string listId, Member member) => manager.Run(a => MailChimpManager.ListMembers(a, listId)[member.EmailAddress] = member);
+        public Task<Member> AddOrUpdateAsync(string listId, Member member) => manager.Run(() =>
+            manager.Call("PUT", "lists/" + listId + "/members/" + MailChimpManager.Hash(member.EmailAddress), member).ToObject<Member>(MailChimpManager.Json));
 
-        public Task DeleteAsync(string listId, string emailAddress) => manager.Run(a => MailChimpManager.ListMembers(a, listId).Remove(emailAddress));
+        public Task DeleteAsync(string listId, string emailAddress) => manager.Run(() => manager.Call("DELETE", "lists/" + listId + "/members/" + MailChimpManager.Hash(emailAddress)));
     }
 
     public class CampaignLogic
@@ -76,29 +110,11 @@ namespace MailChimp.Net
         readonly MailChimpManager manager;
         internal CampaignLogic(MailChimpManager manager) => this.manager = manager;
 
-        public Task<IEnumerable<Campaign>> GetAllAsync() => manager.Run(a => a.Campaigns.ToList().AsEnumerable());
+        public Task<IEnumerable<Campaign>> GetAllAsync() => manager.Run(() => manager.Call("GET", "campaigns")["campaigns"].ToObject<IEnumerable<Campaign>>(MailChimpManager.Json));
 
-        public Task<Campaign> AddAsync(Campaign campaign) => manager.Run(a =>
-        {
-            MailChimpManager.ListMembers(a, campaign.Recipients?.ListId);
-            if (string.IsNullOrWhiteSpace(campaign.Settings?.SubjectLine))
-                throw new MailChimpException("Invalid Resource", new List<MailChimpError> { new MailChimpError { Field = "settings.subject_line", Message = "This value should not be blank." } });
-            campaign.Id = Guid.NewGuid().ToString("N").Substring(0, 10);
-            campaign.Status = "save";
-            a.Campaigns.Add(campaign);
-            return campaign;
-        });
+        public Task<Campaign> AddAsync(Campaign campaign) => manager.Run(() => manager.Call("POST", "campaigns", campaign).ToObject<Campaign>(MailChimpManager.Json));
 
-        // Sends to the list's subscribed members whose address is one of the segment's.
-        public Task SendAsync(string campaignId) => manager.Run(a =>
-        {
-            Campaign campaign = a.Campaigns.Single(c => c.Id == campaignId);
-            var segment = campaign.Recipients.SegmentOptions;
-            campaign.EmailsSent = MailChimpManager.ListMembers(a, campaign.Recipients.ListId).Values.Count(m => m.Status == "subscribed"
-                && (segment == null || segment.Conditions.Any(c => string.Equals(c.Value, m.EmailAddress, StringComparison.OrdinalIgnoreCase))));
-            campaign.Status = "sent";
-            return campaign;
-        });
+        public Task SendAsync(string campaignId) => manager.Run(() => manager.Call("POST", "campaigns/" + campaignId + "/actions/send"));
     }
 
     public class ContentLogic
@@ -106,7 +122,8 @@ namespace MailChimp.Net
         readonly MailChimpManager manager;
         internal ContentLogic(MailChimpManager manager) => this.manager = manager;
 
-        public Task<ContentRequest> AddOrUpdateAsync(string campaignId, ContentRequest content) => manager.Run(a => a.Campaigns.Single(c => c.Id == campaignId).Content = content);
+        public Task<ContentRequest> AddOrUpdateAsync(string campaignId, ContentRequest content) => manager.Run(() =>
+            manager.Call("PUT", "campaigns/" + campaignId + "/content", content).ToObject<ContentRequest>(MailChimpManager.Json));
     }
 }
 
@@ -116,11 +133,13 @@ namespace MailChimp.Net.Core
     {
         public string Detail { get; }
         public List<MailChimpError> Errors { get; }
+        public int Status { get; }
 
-        public MailChimpException(string detail, List<MailChimpError> errors) : base(detail)
+        public MailChimpException(string detail, List<MailChimpError> errors, int status) : base(detail)
         {
             Detail = detail;
             Errors = errors;
+            Status = status;
         }
     }
 }
@@ -160,6 +179,7 @@ namespace MailChimp.Net.Models
     public class Recipient
     {
         public string ListId { get; set; }
+        [Newtonsoft.Json.JsonProperty("segment_opts")]
         public SegmentOptions SegmentOptions { get; set; }
     }
 

@@ -2,16 +2,30 @@ Imports MailChimp.Net
 Imports OBRIVIA.Data
 Imports OBRIVIA.Objects
 Imports OBRIVIA.Processing
+Imports OBRIVIA.Stubs.MailChimp
+Imports OBRIVIA.Stubs.Routing
 Imports OBRIVIA.Utilities.General
 Imports Microsoft.VisualStudio.TestTools.UnitTesting
 
 Namespace BrireZaUnitTest
     ''' <summary>
-    ''' The contact lists and their MailChimp account (the MailChimp.Net stand-in, stubs/MailChimp), on the
-    ''' contacts and lists -11 and -12 of tests/test_data.sql; each test that connects an account makes its own.
+    ''' The contact lists and their MailChimp account (the MailChimp.Net stand-in, stubs/MailChimp, routed to the
+    ''' MailChimp stand-in at the address of its StandIn setting), on the contacts and lists -11 and -12 of
+    ''' tests/test_data.sql; each test that connects an account makes its own.
     ''' </summary>
     <TestClass()> Public Class Lista
         Inherits Global.BrireZaUnitTest.Testing.UnitTest
+
+        Shared MailChimpApi As MailChimpStandIn
+
+        <ClassInitialize()> Public Shared Sub ArrancarMailChimp(context As TestContext)
+            MailChimpApi = New MailChimpStandIn(OBRIVIA.Config.AppSettings("StandIn:https://us1.api.mailchimp.com").Value & "/")
+            StandInRoute.Register()
+        End Sub
+
+        <ClassCleanup()> Public Shared Sub PararMailChimp()
+            MailChimpApi.Dispose()
+        End Sub
 
         Dim _datos As New DataManager("DataConnectionString")
 
