@@ -1,7 +1,7 @@
 -- Seed rows of the CRM: its objects and processes, global parameters, fiscal years, the session row
 -- and the employee that the administrator is (sysUser.Reference).
 
-delete from sysObject where ObjectName in ('crm_Cliente', 'crm_Empleado', 'crm_Articulo', 'crm_Oportunidad', 'crm_Oportunidad_a_seguir', 'crm_Oferta', 'crm_Oferta_linea');
+delete from sysObject where ObjectName in ('crm_Cliente', 'crm_Empleado', 'crm_Articulo', 'crm_Oportunidad', 'crm_Oportunidad_a_seguir', 'crm_Oferta', 'crm_Oferta_linea', 'crm_Oportunidad_Tipo', 'crm_Objetivo_Mes');
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField) values
     ('crm_Cliente', 'Clientes_Datos', 'IdCliente', null),
     ('crm_Empleado', 'Empleados_Datos', 'IdEmpleado', 'IdEmpleado'),
@@ -9,7 +9,9 @@ insert into sysObject (ObjectName, TableName, KeyFields, IdentityField) values
     ('crm_Oportunidad', 'crm_Oportunidades', 'IdOportunidad', 'IdOportunidad'),
     ('crm_Oportunidad_a_seguir', 'crm_Oportunidades_a_Seguir', 'IdEmpleado,IdOportunidad', null),
     ('crm_Oferta', 'Ofertas_Cli_Cabecera', 'IdOferta,Revision', 'IdOferta'),
-    ('crm_Oferta_linea', 'Ofertas_Cli_Lineas', 'IdLinea', 'IdLinea');
+    ('crm_Oferta_linea', 'Ofertas_Cli_Lineas', 'IdLinea', 'IdLinea'),
+    ('crm_Oportunidad_Tipo', 'crm_Oportunidades_Tipos', 'IdTipo', null),
+    ('crm_Objetivo_Mes', 'crm_Objetivos_Meses_OpTipos', 'IdDoc', 'IdDoc');
 
 delete from sysProcess where ProcessName in ('crm_oportunidad_avanza', 'crm_oportunidades_finalizar', 'crm_oportunidad_Seguir', 'CRM_Oportunidad_Generar_Oferta_DLL', 'crm_Oferta_CambiaEstado_Visar', 'crm_EmpleadoBaja');
 insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
@@ -100,13 +102,13 @@ insert into sysObjectTemplate (ObjectName, TemplateId, Mode, IsDefault, Descript
     ('crm_Oportunidad', 'compact', 'eo', false, 'Compact', 'FORM', '', '{{FY_FIELDS}}', ''),
     ('crm_Oportunidad', 'card', 'view', true, 'Card', 'VIEW', '<h2>{{FY_TITLE}}</h2>', '{{FY_FIELDS}}', '');
 -- The opportunities' search by state and client; the clients' list shows those with opportunities in the state chosen.
-insert into flxFilter_Searches values ('crm_OportunidadEstadoCliente', 'By state and client', 'crm_Oportunidad', null) on conflict do nothing;
+insert into flxFilter_Searches values ('91000000-0000-4000-8000-000000000001', 'By state and client', 'crm_Oportunidad', null) on conflict do nothing;
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder, Type) values
-    ('crm_OportunidadEstadoCliente', 'crm_Oportunidad', 'IdEstado', '=', 1, 'dropdown'),
-    ('crm_OportunidadEstadoCliente', 'crm_Oportunidad', 'IdCliente', '=', 2, 'dropdown')
+    ('91000000-0000-4000-8000-000000000001', 'crm_Oportunidad', 'IdEstado', '=', 1, 'dropdown'),
+    ('91000000-0000-4000-8000-000000000001', 'crm_Oportunidad', 'IdCliente', '=', 2, 'dropdown')
 on conflict do nothing;
 insert into flxFilter_SearchDependencies (SearchId, PropertyName, DependantPropertyName, SQLComboFilter) values
-    ('crm_OportunidadEstadoCliente', 'IdEstado', 'IdCliente', 'IdCliente in (select IdCliente from crm_Oportunidades where IdEstado = {IdEstado})');
+    ('91000000-0000-4000-8000-000000000001', 'IdEstado', 'IdCliente', 'IdCliente in (select IdCliente from crm_Oportunidades where IdEstado = {IdEstado})');
 -- The parameters form of an employee's leave: the employee (the user's own by default), the reason and the date.
 update sysProcess set ProcessDescrip = 'Employee leaves', RunButtonText = 'Register' where ProcessName = 'crm_EmpleadoBaja';
 update sysProcessParam set Label = 'Employee', ControlType = 'dropdown', DefaultValue = '{Reference}', IsRequired = true,
