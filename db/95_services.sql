@@ -161,6 +161,10 @@ insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, ConnStri
     ('sIINotificationsUsers', 'sIINotificationsUsers', 'id', 'id', 'ConfConnectionString', false),
     ('sMAILNotices', 'sMAILNotices', 'token', null, 'ConfConnectionString', true),
     ('sysCronTrigger', 'sysCronTrigger', 'TriggerName', null, 'ConfConnectionString', false);
+-- The objects' own saves: a job row's reloads or clears the scheduler (JobScheduler), a cron trigger's stores only a valid expression.
+update sysObject set InsertProcessName = 'QUARTZ_SCHEDULER__InsertJob', UpdateProcessName = 'QUARTZ_SCHEDULER__UpdateJob', DeleteProcessName = 'QUARTZ_SCHEDULER__DeleteJob'
+    where ObjectName = 'QUARTZ_SCHEDULER_JOBS';
+update sysObject set InsertProcessName = 'sysInsertCronTrigger', UpdateProcessName = 'sysUpdateCronTrigger' where ObjectName = 'sysCronTrigger';
 
 delete from sysProcess where ProcessName in ('cronSendMails', 'cronSendSms', 'cronBuildMailAndNotices', 'sysCheckCronExpression', 'sysInsertCronTrigger', 'sysUpdateCronTrigger');
 insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values

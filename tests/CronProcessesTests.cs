@@ -164,21 +164,16 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
-        public void InsertAndUpdateCronTriggerStoreOnlyAValidExpression()
+        public void ACronTriggersFormStoresOnlyAValidExpression()
         {
-            var confToken = Session.LogIn("admin");
-            var trigger = new EntityObject("sysCronTrigger", confToken) { ["TriggerName"] = "testNightly", ["oCronExpression"] = "0 0 2 * * ?" };
-            var wrong = new EntityObject("sysCronTrigger", confToken) { ["TriggerName"] = "testWrong", ["oCronExpression"] = "every night" };
+            Session.LogIn("admin");
 
-            Assert.IsTrue(new ProcessManager("sysInsertCronTrigger", confToken).run(trigger).Success);
-            Assert.IsFalse(new ProcessManager("sysInsertCronTrigger", confToken).run(wrong).Success);
-            var stored = new EntityObject("sysCronTrigger", "TriggerName = 'testNightly'", confToken);
-            stored["oCronExpression"] = "0 30 3 * * ?";
-            Assert.IsTrue(new ProcessManager("sysUpdateCronTrigger", confToken).run(stored).Success);
-            stored["oCronExpression"] = "0 30 25 * * ?";
-            var refused = new ProcessManager("sysUpdateCronTrigger", confToken).run(stored);
+            UI.Entity.InsertEntity("sysCronTrigger", new[] { new KeyValuePairs("TriggerName", "testNightly"), new KeyValuePairs("oCronExpression", "0 0 2 * * ?") });
+            Assert.ThrowsException<Exceptions.LocalizedException>(() => UI.Entity.InsertEntity("sysCronTrigger", new[] { new KeyValuePairs("TriggerName", "testWrong"), new KeyValuePairs("oCronExpression", "every night") }));
+            UI.Entity.UpdateEntity("sysCronTrigger", "TriggerName = 'testNightly'", new[] { new KeyValuePairs("oCronExpression", "0 30 3 * * ?") });
+            var refused = Assert.ThrowsException<Exceptions.LocalizedException>(() => UI.Entity.UpdateEntity("sysCronTrigger", "TriggerName = 'testNightly'", new[] { new KeyValuePairs("oCronExpression", "0 30 25 * * ?") }));
 
-            Assert.IsFalse(refused.Success);
+            StringAssert.Contains(refused.Message, "Hour");
             Assert.AreEqual("0 30 3 * * ?", Db.GetValue("select string_agg(oCronExpression, ',') from sysCronTrigger where TriggerName like 'test%'"));
         }
     }

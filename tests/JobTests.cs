@@ -1,11 +1,13 @@
 using System;
 using System.Data;
 using System.Diagnostics;
+using System.Linq;
 using System.Threading;
 using Microsoft.VisualStudio.TestTools.UnitTesting;
 using OBRIVIA.Data;
 using OBRIVIA.QuartzSheduler;
 using OBRIVIA.Utilities.General;
+using Quartz;
 using Quartz.Impl;
 
 namespace OBRIVIA.Tests
@@ -56,6 +58,35 @@ namespace OBRIVIA.Tests
 
             Assert.IsFalse((bool)run["HasError"], (string)run["Message"]);
             Assert.AreEqual("scheduled", new DataManager("CORE").GetValue("select Name from sysTestItem where ItemId = -1"));
+        }
+
+        [TestMethod]
+        public void AJobRowSavedThroughItsObjectIsScheduledRescheduledAndUnscheduled()
+        {
+            Session.LogIn("admin");
+            var scheduler = SchedulerRepository.Instance.Lookup("ProcessScheduler").Result;
+            var key = new JobKey("testSaved", "tests");
+            string Cron() => (scheduler.GetTriggersOfJob(key).Result.SingleOrDefault() as ICronTrigger)?.CronExpressionString;
+            void WaitFor(string cron)
+            {
+                var watch = Stopwatch.StartNew();
+                while (Cron() != cron && watch.Elapsed.TotalSeconds < 15)
+                {
+                    Thread.Sleep(200);
+                }
+                Assert.AreEqual(cron, Cron());
+            }
+
+            UI.Entity.InsertEntity("QUARTZ_SCHEDULER_JOBS", new[] { new KeyValuePairs("objidr", "testSaved"), new KeyValuePairs("objgroup", "tests"), new KeyValuePairs("objProcessName", "sysTestRename"),
+                new KeyValuePairs("objprocessparams", "[{\"param\": \"Name\", \"value\": \"scheduled\"}]"), new KeyValuePairs("objObjectName", "sysTestItem"), new KeyValuePairs("objObjectWhere", "ItemId = -1"),
+                new KeyValuePairs("objUser", "admin"), new KeyValuePairs("objcronexpression", "0 0 0 1 1 ? 2099") });
+            WaitFor("0 0 0 1 1 ? 2099");
+            scheduler.TriggerJob(key).Wait();
+            Assert.IsFalse((bool)EndedRun("testSaved")["HasError"]);
+            UI.Entity.UpdateEntity("QUARTZ_SCHEDULER_JOBS", "objidr = 'testSaved' and objgroup = 'tests'", new[] { new KeyValuePairs("objcronexpression", "0 0 0 2 2 ? 2099") });
+            WaitFor("0 0 0 2 2 ? 2099");
+            UI.Entity.DeleteEntity("QUARTZ_SCHEDULER_JOBS", "objidr = 'testSaved' and objgroup = 'tests'");
+            WaitFor(null);
         }
 
         [TestMethod]

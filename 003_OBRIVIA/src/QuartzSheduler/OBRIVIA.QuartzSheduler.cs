@@ -252,8 +252,8 @@ namespace OBRIVIA.QuartzSheduler
 																dtEndTime,
 																Util.ConvertToBoolean(oRow[@"objfireInmediatly"]));
 
-					// Schedule the job using the job and trigger:
-					await iScheduler.ScheduleJob(job, trigger);
+					// Schedule the job using the job and trigger (replacing the one the job store already keeps):
+					await iScheduler.ScheduleJob(job, new[] { trigger }, true);
 				}
 			}
 			catch (Exception ex)
