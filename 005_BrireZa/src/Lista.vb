@@ -217,7 +217,7 @@ Public Class Lista
                             Dim MailChimpManager As New Global.MailChimp.Net.MailChimpManager(Sysconf.Item("Value").ToString())
                             Dim flag As Boolean = MailChimpManager.Members.ExistsAsync(MailChimpListId, email).Result
                             If flag Then
-                                MailChimp.GeneratePotentialContacts(Ret, Entity.DataManager, " C.IdContacto='" & Entity.Item("IdContacto") & "'")
+                                MailChimp.GeneratePotentialContacts(Ret, Entity.DataManager, " WHERE C.IdContacto='" & Entity.Item("IdContacto") & "'")
                                 OBRIVIA.FlxMailChimp.DeleteContactFromList(
                                                 New EntityObject("sysMailChimp_Contact", "EmailAddress = '" & Replace(CStr(email), "'", "''") & "'", Ret.ConfToken),
                                                 Ret, MailChimpListId

@@ -113,6 +113,7 @@ Namespace BrireZaUnitTest
             Assert.IsTrue(Anadir(-11, -12).Success)
             Dim lRet = Ejecutar("crm_Lista_QuitarContacto", New EntityObject("crm_Lista_Contacto", "IdLista=-12 and IdContacto=-11", Me._conftoken))
             Assert.IsTrue(lRet.Success, lRet.WarningMessage)
+            Assert.IsNull(lRet.LastException, "the contact's potential-contact row is made again")
             Assert.IsFalse(lCuenta.Members.ExistsAsync(lListId, "ana.lista@example.com").Result)
             Assert.AreEqual(0, CInt(_datos.GetValue("select count(*) from crm_Listas_Contactos where IdLista = -12")))
         End Sub
