@@ -189,7 +189,8 @@ insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
     ('sysDownloadTemplate', 'OBRIVIA.Processes', 'OBRIVIA.SysImports', 'DownloadTemplate');
 
 -- Addons: each install's log (Addon_Log: AddonLog opens a row once the add-on's code is deployed,
--- AddonLogFinish closes it or records a failed attempt), the installed add-ons (Modules: ModuleName, Version,
+-- AddonLogFinish closes it or records a failed attempt; the success row of the installed version is the one with
+-- is_non_res 0, which InstallAddon compares a new version with), the installed add-ons (Modules: ModuleName, Version,
 -- dont_modify for those that may not be changed), vEntity that InstallAddon checks, and the object Addons
 -- ("Addon.json": the installed version) that UninstallAddon runs on.
 drop view if exists vEntity, vAddons;
@@ -211,6 +212,8 @@ create table Addon_Log (
 
 create view vEntity as select ModuleName as name, dont_modify from Modules;
 create view vAddons as select ModuleName as Name, Version as "Addon.json" from Modules where Version is not null;
+-- Uninstalling (a delete through vAddons) leaves no installed version in the log, so the add-on can be installed again.
+create rule vAddons_uninstall as on delete to vAddons do also update Addon_Log set is_non_res = 1 where name = old.Name;
 
 create or replace function AddonLog(name text, _backup text) returns void language sql as $$
     insert into Addon_Log (name, var_version) values ($1, $2)
@@ -226,6 +229,7 @@ begin
         insert into Addon_Log (name, var_version, executed, success, config, error_message) values ($1, $2, $3::int, $4::int, $5, $6);
     end if;
     if $4 then
+        update Addon_Log l set is_non_res = 1 where l.name = $1 and l.success = 1 and l.id < (select max(o.id) from Addon_Log o where o.name = $1 and o.success = 1);
         insert into Modules (ModuleName, Version) values ($1, $2) on conflict (ModuleName) do update set Version = excluded.Version;
     end if;
 end $$;

@@ -111,6 +111,7 @@ namespace OBRIVIA.Tests
             var update = Install(LocalPackage("testGone", "1.2.0", "gone('1.2');"));
             Assert.IsTrue(update.Success, update.LastException?.ToString());
             Assert.AreEqual("gone('1.2');", File.ReadAllText(AppPath("App/Agents/testGone/scripts/hello.js")));
+            Assert.IsFalse(Install(LocalPackage("testGone", "1.2.0", "gone('again');")).Success, "the installed version, 1.2.0, is the one compared");
 
             var confToken = Session.LogIn("admin");
             var ret = new ProcessManager("sysUninstallAddon", confToken).run(new EntityObject("Addons", "Name = 'testGone'", confToken));
@@ -118,6 +119,7 @@ namespace OBRIVIA.Tests
             Assert.IsTrue(ret.Success, ret.LastException?.ToString());
             Assert.IsFalse(Directory.Exists(AppPath("App/Agents/testGone")));
             Assert.AreEqual(0L, Convert.ToInt64(new DataManager("obrivia").GetValue("select count(*) from Modules where ModuleName = 'testGone'")));
+            Assert.IsTrue(Install(LocalPackage("testGone", "1.2.0", "gone('1.2');")).Success, "an add-on uninstalled installs again");
         }
 
         [TestMethod]
