@@ -10,7 +10,7 @@ namespace OBRIVIA
 {
     /// <summary>
     /// The application's settings, connection strings and data providers, read once from its config
-    /// file (Web.config or App.config). Read before any HTTP context exists: under Mono, System.Web
+    /// file (web.config or App.config). Read before any HTTP context exists: under Mono, System.Web
     /// outside a hosted application replaces the config system with one that can't read App.config.
     /// </summary>
     public static class Config

@@ -1,6 +1,6 @@
 #!/bin/bash
 # Starts the program: installs Mono if missing, brings the database up and loads it (scripts/db.sh),
-# builds everything, starts the outside services' stand-ins that Web.config points at (Microsoft Graph
+# builds everything, starts the outside services' stand-ins that web.config points at (Microsoft Graph
 # on 127.0.0.1:5081, SMTP on 127.0.0.1:2525 writing to /tmp/obrivia-mail, the SMS gateway on
 # 127.0.0.1:5083, Azure Blob Storage on :5091, Form Recognizer on :5092, Sendinblue on :5093, the push
 # service on :5094, Google Translate on :5095, MailChimp on :5096) and serves

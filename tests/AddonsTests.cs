@@ -25,7 +25,7 @@ namespace OBRIVIA.Tests
 
         /// <summary>An add-on package: its nuspec, Config/Addon.json (a script resource, a post-process) and the script under Data/;
         /// with a post-deployment script, also a .dacpac that carries it, of scope application on the tenant connCustom.</summary>
-        private static byte[] Package(string id, string version, string script, string versionMins = "\"ObriviaVersionMin\": \"1.0\", \"ProductVersionMin\": \"1.0\"", string postDeploy = null)
+        internal static byte[] Package(string id, string version, string script, string versionMins = "\"ObriviaVersionMin\": \"1.0\", \"ProductVersionMin\": \"1.0\"", string postDeploy = null)
         {
             string dacpac = postDeploy == null ? "" : ", {\"Path\": \"Data/db.dacpac\", \"Scope\": \"application\", \"TargetConnectionString\": \"connCustom\", \"UninstallPrefix\": \"" + id + "_\"}";
             var stream = new MemoryStream();

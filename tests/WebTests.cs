@@ -66,6 +66,28 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void AnAddonsUpgradeRecyclesTheApplication()
+        {
+            var web = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../Web"));
+            JObject Install(string version)
+            {
+                string package = "App_Data/Addons/webUp." + version + ".nupkg";
+                Directory.CreateDirectory(Path.Combine(web, "App_Data/Addons"));
+                File.WriteAllBytes(Path.Combine(web, package), AddonsTests.Package("webUp", version, "up();"));
+                Post("api/login", "{\"UserName\": \"admin\"}");
+                return JObject.Parse(Post("api/Process/ExecProcessChain", "{\"processName\": \"sysInstallAddon\", \"objectName\": null, \"objectWhere\": null, \"processParams\": [{\"Key\": \"nuget\", \"Value\": \"" + package + "\"}]}"));
+            }
+
+            Assert.IsTrue((bool)Install("1.0.0")["Success"]);
+            var upgrade = Install("1.1.0");
+
+            Assert.IsTrue((bool)upgrade["Success"], upgrade.ToString());
+            Assert.AreEqual(JTokenType.Null, upgrade["WarningMessage"].Type, "web.config moved away and back: the application recycled");
+            Assert.IsTrue(File.Exists(Path.Combine(web, "web.config")));
+            Post("api/login", "{\"UserName\": \"admin\"}");
+        }
+
+        [TestMethod]
         public void AnImageSavedOutsideTheApplicationIsServedByItsLink()
         {
             var image = JObject.Parse(Post("api/Image/SaveFile", "{\"Mode\": \"eo\", \"ObjectName\": \"sysTestPictures\", \"PropertyName\": \"Picture\", \"FileName\": \"front.png\", \"Base64\": \"aG9sYQ==\", "

@@ -1,4 +1,4 @@
-// Stand-in launcher: starts, on 127.0.0.1, the stand-ins of the outside services that Web.config points
+// Stand-in launcher: starts, on 127.0.0.1, the stand-ins of the outside services that web.config points
 // the web start at (Microsoft Graph, SMTP, the SMS gateway, Azure Blob Storage and Form Recognizer,
 // Sendinblue, the push service, Google Translate, MailChimp), and serves until killed.
 using System;

@@ -55,12 +55,34 @@ namespace OBRIVIA.Stubs.WebHost
         // Lives as long as the process: no remoting lease.
         public override object InitializeLifetimeService() => null;
 
+        // IIS lets the requests in flight end before it recycles the application; ASP.NET under Mono unloads
+        // the domain at once (web.config, Global.asax or bin/ changed). So the unloading waits here for the
+        // requests that this domain runs (up to 90 s, IIS's shutdownTimeout), and one that comes meanwhile is
+        // refused as by an unloaded domain, for which the launcher makes a new one.
+        static int running;
+        static readonly System.Reflection.PropertyInfo unloading = typeof(HttpRuntime).GetProperty("DomainUnloading", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static);
+
+        public Host()
+        {
+            AppDomain.CurrentDomain.DomainUnload += (sender, e) => SpinWait.SpinUntil(() => running == 0, 90000);
+        }
+
         public ResponseData ProcessRequest(RequestData request)
         {
-            var worker = new WorkerRequest(request);
-            HttpRuntime.ProcessRequest(worker);
-            worker.Done.WaitOne();
-            return worker.Response;
+            if ((bool)unloading.GetValue(null))
+                throw new AppDomainUnloadedException();
+            Interlocked.Increment(ref running);
+            try
+            {
+                var worker = new WorkerRequest(request);
+                HttpRuntime.ProcessRequest(worker);
+                worker.Done.WaitOne();
+                return worker.Response;
+            }
+            finally
+            {
+                Interlocked.Decrement(ref running);
+            }
         }
     }
 
@@ -137,5 +159,8 @@ namespace OBRIVIA.Stubs.WebHost
         }
 
         public override void EndOfRequest() => Done.Set();
+
+        // A request that ASP.NET answers by itself (an error at the application's start, 503) only closes the connection.
+        public override void CloseConnection() => Done.Set();
     }
 }

@@ -47,7 +47,7 @@ namespace OBRIVIA.Stubs.WebHost
             }
         }
 
-        // ASP.NET unloads the app's domain when Web.config, Global.asax or bin/ change, as IIS
+        // ASP.NET unloads the app's domain when web.config, Global.asax or bin/ change, as IIS
         // recycles it: then a new one is made.
         static ResponseData Process(RequestData request)
         {
