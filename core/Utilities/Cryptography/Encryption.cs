@@ -13,29 +13,20 @@ namespace OBRIVIA.Utilities.Cryptography
     {
         private static readonly byte[] Salt = Encoding.UTF8.GetBytes("OBRIVIA.Encryption");
 
-        private byte[] key;
-
-        /// <summary>The key, derived when first needed: IsEncrypted turns most plain texts away without it.</summary>
-        private byte[] Key
+        /// <summary>The key, derived once, when first needed (IsEncrypted turns most plain texts away without it).</summary>
+        private static readonly Lazy<byte[]> Key = new Lazy<byte[]>(() =>
         {
-            get
+            using (var derive = new Rfc2898DeriveBytes(Config.AppSettings["EncryptionKey"].Value, Salt, 1000))
             {
-                if (key == null)
-                {
-                    using (var derive = new Rfc2898DeriveBytes(Config.AppSettings["EncryptionKey"].Value, Salt, 1000))
-                    {
-                        key = derive.GetBytes(32);
-                    }
-                }
-                return key;
+                return derive.GetBytes(32);
             }
-        }
+        });
 
         public string Encrypt(string text)
         {
             using (var aes = Aes.Create())
             {
-                aes.Key = Key;
+                aes.Key = Key.Value;
                 aes.GenerateIV();
                 using (var output = new MemoryStream())
                 {
@@ -55,7 +46,7 @@ namespace OBRIVIA.Utilities.Cryptography
             byte[] data = Convert.FromBase64String(text);
             using (var aes = Aes.Create())
             {
-                aes.Key = Key;
+                aes.Key = Key.Value;
                 byte[] iv = new byte[16];
                 Array.Copy(data, iv, 16);
                 aes.IV = iv;
