@@ -79,11 +79,28 @@ namespace OBRIVIA
     /// <summary>The settings by name, without case; also readable as ISetting values (Rss.GetVersionInfo reads them so).</summary>
     public class AppSettingCollection : Dictionary<string, KeyValueConfigurationElement>, IDictionary<string, ISetting>
     {
+        /// <summary>The mark kept in MyCache while the settings read are current: MyCache.Clear, as a process clears it after saving configuration, takes it away.</summary>
+        private const string CurrentMark = "OBRIVIA.Config.AppSettings";
+        private bool marked;
+
         public AppSettingCollection() : base(StringComparer.OrdinalIgnoreCase) { }
 
         public new KeyValueConfigurationElement this[string key]
         {
-            get { return TryGetValue(key, out var value) ? value : new KeyValueConfigurationElement(key, null); }
+            get
+            {
+                // Once the cache has been cleared, the Settings rows are read again.
+                if (Caching.MyCache.GetItem(CurrentMark) == null)
+                {
+                    Caching.MyCache.AddItem(CurrentMark, true, -1);
+                    if (marked)
+                    {
+                        Reload();
+                    }
+                    marked = true;
+                }
+                return TryGetValue(key, out var value) ? value : new KeyValueConfigurationElement(key, null);
+            }
             set { base[key] = value; }
         }
 

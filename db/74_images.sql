@@ -110,6 +110,14 @@ returns setof GENIMAGEFLX language sql as $$
     returning *;
 $$;
 
+-- A record keeps one main image: making one main clears the others of its record.
+create function genimageflx_one_main() returns trigger language plpgsql as $$
+begin
+    update GENIMAGEFLX set MainImage = false where ObjectName = new.ObjectName and ObjectId = new.ObjectId and ImageId <> new.ImageId and MainImage;
+    return null;
+end $$;
+create trigger genimageflx_one_main after insert or update of MainImage on GENIMAGEFLX for each row when (new.MainImage) execute function genimageflx_one_main();
+
 create function GetRecordToDeleteSeg(ImageId uuid) returns table (ImageId uuid) language sql as $$
     delete from GENIMAGEFLX i where i.ImageId = $1 returning i.ImageId;
 $$;

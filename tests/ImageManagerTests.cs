@@ -62,6 +62,8 @@ namespace OBRIVIA.Tests
 
             Assert.AreEqual(front.imageId, ImageManager.UpdateImage(plan.imageId, false, 0, "crm_Oportunidad").imageId, "the answer names the main image");
             CollectionAssert.AreEqual(new[] { "plan Fotos False 0", "front Fotos True 1" }, List());
+            Assert.AreEqual(plan.imageId, ImageManager.UpdateImage(plan.imageId, true, 0, "crm_Oportunidad").imageId, "the image made main is the only one");
+            CollectionAssert.AreEqual(new[] { "plan Fotos True 0", "front Fotos False 1" }, List());
 
             string script = ImageManager.DownloadAllImages("crm_Oportunidad", "-21").javacode;
             using (var zip = ZipFile.OpenRead(GlobalVars.ConfToken.MapPath(script.Split('\'')[1])))

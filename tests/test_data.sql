@@ -58,6 +58,8 @@ insert into sysObjectReport (ObjectName, ReportName, ReportDescrip, IconClass, P
 insert into Contactos (IdContacto, Nombre, Cargo, Ciudad, Pais, TelefonoTrabajo, E_Mail) values (-1, 'Ana Office', 'Buyer', 'Madrid', 'Spain', '910000000', 'ana@example.com');
 insert into Seguimiento_Claves (Clave, Descrip) values ('VIS', 'Visit');
 insert into Seguimiento (IdSeguimiento, Clave, Descrip, IdEmpleado, IdContacto, Fecha, Hora, TiempoReal, IdPrioridad) values (-1, 'VIS', 'Demo', 1, -1, '2030-01-15', '10:30', 45, 0);
+-- Office and Google switched on, as 001's App.config has them: the saved settings are read again after MyCache.Clear.
+update Settings set SettingValue = 'True' where SettingName in ('OfficeIntegration', 'GoogleIntegration');
 
 -- Navigation and notices of tests/NavigationTests.cs (db/86_navigation.sql): the Desktop interface's trees.
 insert into config_nodos (codigo_nodo, codigo_nodo_padre, orden, nombre, roleid) values

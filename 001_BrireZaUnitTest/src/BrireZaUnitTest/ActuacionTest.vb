@@ -174,7 +174,7 @@ Namespace BrireZaUnitTest
 
         ''' <summary>Turning Google on switches the setting on, adds its token types, the contacts for this user only, and enables their sync job.</summary>
         <TestMethod()> Public Sub GoogleActivado()
-            _datos.ExecuteSql("insert into QUARTZ_SCHEDULER_JOBS (objidr, objgroup, objProcessName, objUser, objcronexpression, objkey) values ('crm_google_contacts', 'crm', 'crm_google_contacts', 'admin', '0 0/5 * * * ?', false)")
+            _datos.ExecuteSql("insert into QUARTZ_SCHEDULER_JOBS (objidr, objgroup, objProcessName, objUser, objcronexpression, objkey) values ('crm_google_contacts', 'crm', 'crm_google_contacts', 'admin', '0 0/5 * * * ?', false); update Settings set SettingValue = 'False' where SettingName = 'GoogleIntegration'")
             Try
                 Ejecutar("crm_Google_Configuracion", Nothing, New KeyValuePairs("ActiveGoogleCalendar", False), New KeyValuePairs("ActiveGoogleContacts", True), New KeyValuePairs("GoogleCalendarAllUsers", False), New KeyValuePairs("GoogleContactsAllUsers", False))
                 Assert.AreEqual("True", Valor("select SettingValue from Settings where SettingName = 'GoogleIntegration'"))
@@ -182,7 +182,7 @@ Namespace BrireZaUnitTest
                 Assert.AreEqual(Me._conftoken.UserSecurity.UserId, Valor("select string_agg(Id, ',') from AspNetUsers_Integrations where TokenType = 'google-contacts' and Active = 1"))
                 Assert.AreEqual(True, Valor("select objkey from QUARTZ_SCHEDULER_JOBS where objidr = 'crm_google_contacts'"))
             Finally
-                _datos.ExecuteSql("delete from QUARTZ_SCHEDULER_JOBS where objidr = 'crm_google_contacts'; delete from AspNetUsers_Integrations where TokenType like 'google-%'; delete from AspNetUsers_TokenTypes; update Settings set SettingValue = 'False' where SettingName = 'GoogleIntegration'")
+                _datos.ExecuteSql("delete from QUARTZ_SCHEDULER_JOBS where objidr = 'crm_google_contacts'; delete from AspNetUsers_Integrations where TokenType like 'google-%'; delete from AspNetUsers_TokenTypes; update Settings set SettingValue = 'True' where SettingName = 'GoogleIntegration'")
             End Try
         End Sub
 

@@ -99,11 +99,15 @@ Namespace BrireZaUnitTest
 
         ''' <summary>
         ''' Turning Office on registers the application's redirect URI (registering it again only warns), switches the
-        ''' setting on, the calendar for all users and the contacts for this one, and enables the contacts' sync job.
+        ''' setting on, the calendar for all users and the contacts for this one, and enables the contacts' sync job;
+        ''' a contact is then queued without a restart (the setting, off before, is read again after MyCache.Clear).
         ''' </summary>
         <TestMethod()> Public Sub IntegracionActivada()
-            _datos.ExecuteSql("insert into QUARTZ_SCHEDULER_JOBS (objidr, objgroup, objProcessName, objUser, objcronexpression, objkey) values ('crm_office_contactos', 'crm', 'crm_office_contactos', 'admin', '0 0/5 * * * ?', false)")
+            _datos.ExecuteSql("insert into QUARTZ_SCHEDULER_JOBS (objidr, objgroup, objProcessName, objUser, objcronexpression, objkey) values ('crm_office_contactos', 'crm', 'crm_office_contactos', 'admin', '0 0/5 * * * ?', false); update Settings set SettingValue = 'False' where SettingName = 'OfficeIntegration'")
+            OBRIVIA.Caching.MyCache.Clear()
+            Dim lContacto As New OBRIVIA.Objects.EntityObject("crm_Contacto", "IdContacto = -1", Me._conftoken)
             Try
+                StringAssert.StartsWith(New ProcessManager("crm_Office_AnadirContacto", Me._conftoken).run(lContacto).WarningMessage, "Solicita")
                 Dim lRet = New ProcessManager("crm_Office_Configuracion", Me._conftoken).run(Nothing, {New KeyValuePairs("ActiveCalendar", True), New KeyValuePairs("ActiveContacts", True), New KeyValuePairs("CalendarAllUsers", True), New KeyValuePairs("ContactsAllUsers", False)}, False)
                 Assert.IsTrue(lRet.Success, lRet.LastException?.ToString())
                 Assert.AreEqual(ConfGeneral.Office_Url_Already_Exists, New ProcessManager("sysOffice_AddRedirectURIs", Me._conftoken).run(Nothing).WarningMessage)
@@ -111,8 +115,10 @@ Namespace BrireZaUnitTest
                 Assert.AreEqual(CLng(_datos.GetValue("select count(*) from AspNetUsers")), CLng(_datos.GetValue("select sum(Active) from AspNetUsers_Integrations where TokenType = 'office-calendar'")))
                 Assert.AreEqual(Me._conftoken.UserSecurity.UserId, _datos.GetValue("select string_agg(Id, ',') from AspNetUsers_Integrations where TokenType = 'office-contacts' and Active = 1"))
                 Assert.AreEqual(True, _datos.GetValue("select objkey from QUARTZ_SCHEDULER_JOBS where objidr = 'crm_office_contactos'"))
+                Assert.IsNull(New ProcessManager("crm_Office_AnadirContacto", Me._conftoken).run(lContacto).WarningMessage)
+                Assert.AreEqual(-1, CInt(_datos.GetValue("select IdCrmContacto from crm_Office_Contactos where IdUsuario = @Id", Params())))
             Finally
-                _datos.ExecuteSql("delete from QUARTZ_SCHEDULER_JOBS where objidr = 'crm_office_contactos'; delete from AspNetUsers_Integrations where TokenType like 'office-%'; update Settings set SettingValue = 'False' where SettingName = 'OfficeIntegration'")
+                _datos.ExecuteSql("delete from QUARTZ_SCHEDULER_JOBS where objidr = 'crm_office_contactos'; delete from AspNetUsers_Integrations where TokenType like 'office-%'; update Settings set SettingValue = 'True' where SettingName = 'OfficeIntegration'")
             End Try
         End Sub
 
