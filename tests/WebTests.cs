@@ -96,6 +96,43 @@ namespace OBRIVIA.Tests
             Assert.AreEqual("hola", client.GetStringAsync(((string)image["Text"]).TrimStart('~', '/')).Result);
         }
 
+        /// <summary>
+        /// Office's consent sends the user to the Graph stand-in's sign-in page; signing in comes back to the return page with
+        /// a code, which it exchanges once for the user's tokens (sysOffice_CountContacts then runs on them); a code used
+        /// again or none at all saves nothing.
+        /// </summary>
+        [TestMethod]
+        public void OfficesSignInComesBackWithTheUsersTokens()
+        {
+            var data = new Data.DataManager("ConfConnectionString");
+            using (new Stubs.Graph.GraphStandIn("http://127.0.0.1:5081/"))
+            {
+                try
+                {
+                    string consent = (string)JObject.Parse(Post("api/Process/ExecProcessChain", "{\"processName\": \"sysOffice_GetConsent\", \"objectName\": null, \"objectWhere\": null, \"processParams\": [{\"Key\": \"Service\", \"Value\": \"contacts\"}]}"))["JSCode"];
+                    var signIn = new Uri(consent.Split('\'')[1]);
+                    var query = System.Web.HttpUtility.ParseQueryString(signIn.Query);
+                    var form = new FormUrlEncodedContent(new[] { new System.Collections.Generic.KeyValuePair<string, string>("redirect_uri", query["redirect_uri"]), new System.Collections.Generic.KeyValuePair<string, string>("state", query["state"]) });
+                    var back = new HttpClient(new HttpClientHandler { AllowAutoRedirect = false }).PostAsync(signIn.GetLeftPart(UriPartial.Path), form).Result.Headers.Location;
+                    StringAssert.StartsWith(back.ToString(), new Uri(client.BaseAddress, "OfficeReturn.aspx?code=").ToString());
+
+                    Assert.AreEqual(client.BaseAddress, client.GetAsync(back).Result.RequestMessage.RequestUri, "back to the application");
+                    Assert.AreEqual(1, data.GetValue("select count(*) from AspNetUsers_Tokens where Id = '1' and TokenType = 'office-contacts' and ExpiryDate > now()"));
+                    Assert.IsTrue((bool)JObject.Parse(Post("api/Process/ExecProcessChain", "{\"processName\": \"sysOffice_CountContacts\", \"objectName\": null, \"objectWhere\": null, \"processParams\": []}"))["Success"]);
+
+                    data.ExecuteSql("delete from AspNetUsers_Tokens where Id = '1'");
+                    Assert.AreEqual(HttpStatusCode.BadRequest, client.GetAsync(back).Result.StatusCode, "a code is exchanged once");
+                    Assert.AreEqual(HttpStatusCode.BadRequest, client.GetAsync("OfficeReturn.aspx?state=contacts").Result.StatusCode);
+                    Assert.AreEqual(0, data.GetValue("select count(*) from AspNetUsers_Tokens where Id = '1'"));
+                }
+                finally
+                {
+                    data.ExecuteSql("delete from AspNetUsers_Tokens where Id = '1'; delete from Settings where SettingName = 'OfficeRedirectionURI'");
+                    data.Close();
+                }
+            }
+        }
+
         [TestMethod]
         public void AnExportedWorkbookIsRemovedOnceDownloaded()
         {

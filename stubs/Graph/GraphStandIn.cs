@@ -2,8 +2,9 @@
 // an HttpListener on 127.0.0.1 that issues tokens (POST {tenant}/oauth2/v2.0/token), keeps contacts and
 // events in memory for the holders of those tokens (v1.0/me/contacts, with @odata.count for $count=true,
 // v1.0/me/events) and answers v1.0/$batch by running each sub-request (POST, PATCH, DELETE by id). Its sign-in
-// page ({tenant}/oauth2/v2.0/authorize) names the application and the permissions asked; v1.0/applications/{id}
-// reads and updates (PATCH) an application's registration, its web redirect URIs kept in memory.
+// page ({tenant}/oauth2/v2.0/authorize) names the application and the permissions asked; signing in sends the
+// browser back to the redirect URI with a code that the token endpoint exchanges once (grant authorization_code).
+// v1.0/applications/{id} reads and updates (PATCH) an application's registration, its web redirect URIs kept in memory.
 using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
@@ -18,6 +19,7 @@ namespace OBRIVIA.Stubs.Graph
     public class GraphStandIn : ListenerStandIn
     {
         private readonly HashSet<string> tokens = new HashSet<string>();
+        private readonly HashSet<string> codes = new HashSet<string>();
         private readonly Dictionary<string, JObject> applications = new Dictionary<string, JObject>();
         private readonly Dictionary<string, Dictionary<string, JObject>> items = new Dictionary<string, Dictionary<string, JObject>>
         {
@@ -41,6 +43,11 @@ namespace OBRIVIA.Stubs.Graph
             var request = context.Request;
             string body = new StreamReader(request.InputStream, Encoding.UTF8).ReadToEnd();
             string path = request.Url.AbsolutePath;
+            if (path.EndsWith("/oauth2/v2.0/authorize") && request.HttpMethod == "POST")
+            {
+                SignedIn(context.Response, Form(body));
+                return;
+            }
             if (path.EndsWith("/oauth2/v2.0/authorize"))
             {
                 SignIn(context);
@@ -49,7 +56,7 @@ namespace OBRIVIA.Stubs.Graph
             KeyValuePair<int, JToken> answer;
             lock (items)
             {
-                if (path.EndsWith("/oauth2/v2.0/token")) answer = Token(body.Split('&').Select(p => p.Split('=')).ToDictionary(p => WebUtility.UrlDecode(p[0]), p => p.Length > 1 ? WebUtility.UrlDecode(p[1]) : ""));
+                if (path.EndsWith("/oauth2/v2.0/token")) answer = Token(Form(body));
                 else if (!path.StartsWith("/v1.0/")) answer = Error(404, "Not found");
                 else if (!tokens.Contains((request.Headers["Authorization"] ?? "").Replace("Bearer ", ""))) answer = Error(401, "Access token is missing or invalid");
                 else if (path == "/v1.0/$batch" && request.HttpMethod == "POST") answer = Batch(JObject.Parse(body));
@@ -65,9 +72,10 @@ namespace OBRIVIA.Stubs.Graph
             form.TryGetValue("grant_type", out var grant);
             form.TryGetValue("refresh_token", out var refresh);
             form.TryGetValue("scope", out var scope);
-            if (grant != "client_credentials" && !(grant == "refresh_token" && !string.IsNullOrEmpty(refresh)))
+            form.TryGetValue("code", out var code);
+            if (grant != "client_credentials" && !(grant == "refresh_token" && !string.IsNullOrEmpty(refresh)) && !(grant == "authorization_code" && code != null && codes.Remove(code)))
             {
-                return new KeyValuePair<int, JToken>(400, new JObject { ["error"] = "invalid_grant", ["error_description"] = "Unknown grant or refresh token" });
+                return new KeyValuePair<int, JToken>(400, new JObject { ["error"] = "invalid_grant", ["error_description"] = "Unknown grant, code or refresh token" });
             }
             string token = Guid.NewGuid().ToString("N");
             tokens.Add(token);
@@ -78,13 +86,32 @@ namespace OBRIVIA.Stubs.Graph
             });
         }
 
-        /// <summary>The sign-in page: the application and the permissions it asks for, and a form back to its redirect URI with the state.</summary>
+        /// <summary>The sign-in page: the application and the permissions it asks for, and a form that signs in with its redirect URI and state.</summary>
         private static void SignIn(HttpListenerContext context)
         {
             var query = context.Request.QueryString;
             Reply(context.Response, "text/html", "<html><body><h1>Sign in</h1><p>" + WebUtility.HtmlEncode(query["client_id"]) + " asks for: " + WebUtility.HtmlEncode(query["scope"])
-                + "</p><form action=\"" + WebUtility.HtmlEncode(query["redirect_uri"]) + "\"><input name=\"login_hint\"><input type=\"hidden\" name=\"state\" value=\"" + WebUtility.HtmlEncode(query["state"])
-                + "\"><button>Sign in</button></form></body></html>");
+                + "</p><form method=\"post\"><input name=\"login_hint\"><input type=\"hidden\" name=\"redirect_uri\" value=\"" + WebUtility.HtmlEncode(query["redirect_uri"])
+                + "\"><input type=\"hidden\" name=\"state\" value=\"" + WebUtility.HtmlEncode(query["state"]) + "\"><button>Sign in</button></form></body></html>");
+        }
+
+        /// <summary>Signed in: back to the redirect URI with a new code and the state it was given, in the query (response_mode query).</summary>
+        private void SignedIn(HttpListenerResponse response, Dictionary<string, string> form)
+        {
+            string code = Guid.NewGuid().ToString("N");
+            lock (items)
+            {
+                codes.Add(code);
+            }
+            form.TryGetValue("state", out var state);
+            response.Redirect(form["redirect_uri"] + "?code=" + code + "&state=" + WebUtility.UrlEncode(state));
+            response.Close();
+        }
+
+        /// <summary>The fields of a form's body (application/x-www-form-urlencoded).</summary>
+        private static Dictionary<string, string> Form(string body)
+        {
+            return body.Split('&').Select(p => p.Split('=')).ToDictionary(p => WebUtility.UrlDecode(p[0]), p => p.Length > 1 ? WebUtility.UrlDecode(p[1]) : "");
         }
 
         /// <summary>An application's registration, with no redirect URIs until a PATCH gives its web part.</summary>
