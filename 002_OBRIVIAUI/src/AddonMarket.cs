@@ -159,6 +159,8 @@ namespace OBRIVIA.UI
                     // 4) Guardar ZIP
                     string zipDir = GlobalVars.ConfToken.MapPath(System.IO.Path.Combine("App_Data", "Addons"));
                     string fileName = $"{id}-{version}.zip";
+                    if (fileName != System.IO.Path.GetFileName(fileName))
+                        throw new LocalizedException($"Invalid addon '{id}'", LocalizedException.SeverityTypes.Error);
                     string fullPath = System.IO.Path.Combine(zipDir, fileName);
 
                     if (!System.IO.Directory.Exists(zipDir))
