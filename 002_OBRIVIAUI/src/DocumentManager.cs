@@ -28,6 +28,11 @@ namespace OBRIVIA.UI
 
         private static object oLock = new object();
 
+        private static string EscapeSqlLiteral(string sValue)
+        {
+            return sValue == null ? null : sValue.Replace("'", "''");
+        }
+
         /// <summary>The document type and action of a chatter message's attachment: a file stored on disk.</summary>
         public const string TYPE_TELNOVIK_ATTACH = Constants.sBase64;
         public const string BUCKET_FILES = Constants.sDisk;
@@ -134,17 +139,17 @@ namespace OBRIVIA.UI
             {
                 DocumentResult[] aResults = new DocumentResult[0];
                 EntityObject oSettingsEntity = new EntityObject(Constants.sDoc_configuration, OBRIVIA.Web.GlobalVars.ConfToken);
-                EntityObject oConfigEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + ObjectName + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
-                EntityObject targetEntity = new EntityObject(ObjectName, oConfigEntity[Constants.oDocTable].ToString() + Constants.sPoint + ObjectId + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                EntityObject oConfigEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + EscapeSqlLiteral(ObjectName) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                EntityObject targetEntity = new EntityObject(ObjectName, oConfigEntity[Constants.oDocTable].ToString() + Constants.sPoint + EscapeSqlLiteral(ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
 
                 if (oSettingsEntity.CanViewCollection && targetEntity.CanView)
                 {
 
-                    string sTempQuery = Constants.sDoc_object_flx + ObjectId + Constants.sTableName + ObjectName + Constants.sInjectionQuotesClose;
+                    string sTempQuery = Constants.sDoc_object_flx + EscapeSqlLiteral(ObjectId) + Constants.sTableName + EscapeSqlLiteral(ObjectName) + Constants.sInjectionQuotesClose;
 
                     if (!Util.IsNull(DocGuid))
                     {
-                        sTempQuery += Constants.sCondGuid + DocGuid + Constants.sInjectionQuotesClose;
+                        sTempQuery += Constants.sCondGuid + EscapeSqlLiteral(DocGuid) + Constants.sInjectionQuotesClose;
                     }
                     else if (!Util.IsBlank(AdditionalWhere))
                     {
@@ -249,17 +254,17 @@ namespace OBRIVIA.UI
             {
                 DocumentResult[] aResults = new DocumentResult[0];
                 EntityObject oSettingsEntity = new EntityObject(Constants.sFindDocumentExtensions, OBRIVIA.Web.GlobalVars.ConfToken);
-                EntityObject oConfigEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + ObjectName + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
-                EntityObject targetEntity = new EntityObject(ObjectName, oConfigEntity[Constants.oDocTable].ToString() + Constants.sPoint + ObjectId + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                EntityObject oConfigEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + EscapeSqlLiteral(ObjectName) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                EntityObject targetEntity = new EntityObject(ObjectName, oConfigEntity[Constants.oDocTable].ToString() + Constants.sPoint + EscapeSqlLiteral(ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
 
                 if (oSettingsEntity.CanViewCollection && targetEntity.CanView)
                 {
 
-                    string sTempQuery = Constants.sDocumentByERPName + ObjectId + Constants.sErpObjectCondition + oConfigEntity[Constants.sDocID].ToString() + Constants.sInjectionQuotesClose;
+                    string sTempQuery = Constants.sDocumentByERPName + EscapeSqlLiteral(ObjectId) + Constants.sErpObjectCondition + oConfigEntity[Constants.sDocID].ToString() + Constants.sInjectionQuotesClose;
 
                     if (!Util.IsNull(DocGuid))
                     {
-                        sTempQuery += Constants.sCondReference + DocGuid + Constants.sInjectionQuotesClose;
+                        sTempQuery += Constants.sCondReference + EscapeSqlLiteral(DocGuid) + Constants.sInjectionQuotesClose;
                     }
                     else if (!Util.IsBlank(AdditionalWhere))
                     {
@@ -370,6 +375,11 @@ namespace OBRIVIA.UI
                 {
 
                     ConfigResult config = DocumentManager.GetConfig(ObjectName);
+                    EntityObject oWriteEntity = new EntityObject(config.Mode == Constants.oOBRIVIA ? Constants.sDoc_configuration : Constants.sDocumentsERP, OBRIVIA.Web.GlobalVars.ConfToken);
+                    if (!oWriteEntity.CanInsert && !oWriteEntity.CanUpdate)
+                    {
+                        return new DocumentResult { documentError = true, permissionError = true };
+                    }
                     string ofullPath = string.Empty;
                     if (config.Mode == Constants.oOBRIVIA)
                     {
@@ -430,13 +440,13 @@ namespace OBRIVIA.UI
             try
             {
                 EntityObject oSettingsEntity = new EntityObject(Constants.sDoc_configuration, OBRIVIA.Web.GlobalVars.ConfToken);
-                EntityObject oConfigEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + ObjectName + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
-                EntityObject targetEntity = new EntityObject(ObjectName, oConfigEntity[Constants.oDocTable].ToString() + Constants.sPoint + ObjectId + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                EntityObject oConfigEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + EscapeSqlLiteral(ObjectName) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                EntityObject targetEntity = new EntityObject(ObjectName, oConfigEntity[Constants.oDocTable].ToString() + Constants.sPoint + EscapeSqlLiteral(ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
 
                 if (oSettingsEntity.CanViewCollection && targetEntity.CanView)
                 {
-                    string sTempQuery = Constants.sDoc_object_flx_path + ObjectId + Constants.sTableName + ObjectName + Constants.sInjectionQuotes;
-                    sTempQuery += Constants.sAndGuid + DocumentId + Constants.sInjectionQuotes;
+                    string sTempQuery = Constants.sDoc_object_flx_path + EscapeSqlLiteral(ObjectId) + Constants.sTableName + EscapeSqlLiteral(ObjectName) + Constants.sInjectionQuotes;
+                    sTempQuery += Constants.sAndGuid + EscapeSqlLiteral(DocumentId) + Constants.sInjectionQuotes;
 
                     DataTable dv = new EntityCollection(Constants.sDoc_object_references, sTempQuery, OBRIVIA.Web.GlobalVars.ConfToken).GetDataView(Constants.sDocumentAll, 0, 5000, Constants.sEmpty, Constants.sEmpty);
 
@@ -465,13 +475,13 @@ namespace OBRIVIA.UI
             try
             {
                 EntityObject oSettingsEntity = new EntityObject(Constants.sFindDocumentExtensions, OBRIVIA.Web.GlobalVars.ConfToken);
-                EntityObject oConfigEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + ObjectName + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
-                EntityObject targetEntity = new EntityObject(ObjectName, oConfigEntity[Constants.oDocTable].ToString() + Constants.sPoint + ObjectId + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                EntityObject oConfigEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + EscapeSqlLiteral(ObjectName) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                EntityObject targetEntity = new EntityObject(ObjectName, oConfigEntity[Constants.oDocTable].ToString() + Constants.sPoint + EscapeSqlLiteral(ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
 
                 if (oSettingsEntity.CanViewCollection && targetEntity.CanView)
                 {
-                    string sTempQuery = Constants.sDocumentPathByERPName + ObjectId + Constants.sErpObjectCondition + oConfigEntity[Constants.sDocID].ToString() + Constants.sInjectionQuotes;
-                    sTempQuery += Constants.sCondERPGuid + DocumentId + Constants.sInjectionQuotes;
+                    string sTempQuery = Constants.sDocumentPathByERPName + EscapeSqlLiteral(ObjectId) + Constants.sErpObjectCondition + oConfigEntity[Constants.sDocID].ToString() + Constants.sInjectionQuotes;
+                    sTempQuery += Constants.sCondERPGuid + EscapeSqlLiteral(DocumentId) + Constants.sInjectionQuotes;
 
                     DataView dv = new DataView(new EntityCollection(Constants.sDoc_object_erp, sTempQuery, OBRIVIA.Web.GlobalVars.ConfToken).GetDataView(Constants.sDocumentAll, 0, 5000, Constants.sEmpty, Constants.sEmpty));
 
@@ -597,9 +607,9 @@ namespace OBRIVIA.UI
                     //open configuration configurational query
                     EntityObject oUploadDocumentsConfigurationEntity = new EntityObject(Constants.sDoc_configuration, ConfToken);
 
-                    EntityObject oObjectEntityConfigurationEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + (ObjectName) + Constants.sInjectionQuotes, ConfToken);
+                    EntityObject oObjectEntityConfigurationEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + EscapeSqlLiteral(ObjectName) + Constants.sInjectionQuotes, ConfToken);
 
-                    EntityObject targetEntity = new EntityObject(ObjectName, oObjectEntityConfigurationEntity[Constants.oDocTable].ToString() + Constants.sPoint + (ObjectId) + Constants.sInjectionQuotes, ConfToken);
+                    EntityObject targetEntity = new EntityObject(ObjectName, oObjectEntityConfigurationEntity[Constants.oDocTable].ToString() + Constants.sPoint + EscapeSqlLiteral(ObjectId) + Constants.sInjectionQuotes, ConfToken);
 
                     #endregion
                     #region beforeInsert
@@ -645,7 +655,7 @@ namespace OBRIVIA.UI
 
                         if (Util.IsBlank(LastAfterProcessName))
                         {
-                            string oExtensionList = Convert.ToString(oUploadDocumentsConfigurationEntity.DataManager.GetValue(String.Format(Constants.sArrayfromExtensions, ObjectName)));
+                            string oExtensionList = Convert.ToString(oUploadDocumentsConfigurationEntity.DataManager.GetValue(String.Format(Constants.sArrayfromExtensions, EscapeSqlLiteral(ObjectName))));
 
 
                             string[] extensionsOk = oExtensionList.ToLower().Split('|');
@@ -992,7 +1002,7 @@ namespace OBRIVIA.UI
 
                 EntityObject oObjectEntityConfigurationEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + (FLXObjectName) + Constants.sInjectionQuotes, ConfToken);
 
-                EntityObject targetEntity = new EntityObject(FLXObjectName, oObjectEntityConfigurationEntity[Constants.oDocTable].ToString() + Constants.sPoint + (ObjectId) + Constants.sInjectionQuotes, ConfToken);
+                EntityObject targetEntity = new EntityObject(FLXObjectName, oObjectEntityConfigurationEntity[Constants.oDocTable].ToString() + Constants.sPoint + EscapeSqlLiteral(ObjectId) + Constants.sInjectionQuotes, ConfToken);
 
                 oDataManager = oDocumentEntity.DataManager;
 
@@ -1001,7 +1011,7 @@ namespace OBRIVIA.UI
 
                 if (oDocumentEntity.CanInsert && targetEntity.CanView)
                 {
-                    string oExtensionList = Convert.ToString(oObjectEntityConfigurationEntity.DataManager.GetValue(String.Format(Constants.sArrayfromExtensions, FLXObjectName)));
+                    string oExtensionList = Convert.ToString(oObjectEntityConfigurationEntity.DataManager.GetValue(String.Format(Constants.sArrayfromExtensions, EscapeSqlLiteral(FLXObjectName))));
 
 
                     string[] extensionsOk = oExtensionList.ToLower().Split('|');
@@ -1176,7 +1186,7 @@ namespace OBRIVIA.UI
         {
             try
             {
-                return dataManager.GetValue(String.Format(Constants.sFindObjectNameSentenceSql, DocGuid)).ToString();
+                return dataManager.GetValue(String.Format(Constants.sFindObjectNameSentenceSql, EscapeSqlLiteral(DocGuid))).ToString();
             }
             catch (Exception e)
             {
@@ -1236,7 +1246,7 @@ namespace OBRIVIA.UI
                 DocumentResult ders = new DocumentResult();
                 ders = (DocumentResult)oImpersonate.startImpersonation(delegate ()
                 {
-                    EntityObject targetEntity = new EntityObject(Constants.sDoc_configuration, Constants.sWhereReferenceGuid + DocGuid + Constants.sAndObjectName + ObjectName + Constants.sAndObjectId + ObjectId + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                    EntityObject targetEntity = new EntityObject(Constants.sDoc_configuration, Constants.sWhereReferenceGuid + EscapeSqlLiteral(DocGuid) + Constants.sAndObjectName + EscapeSqlLiteral(ObjectName) + Constants.sAndObjectId + EscapeSqlLiteral(ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
                     EntityObject oConfigEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + targetEntity[Constants.sObjectReferencesTableName].ToString() + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
 
                     ObjectSettings settings = targetEntity.Configuration;
@@ -1270,7 +1280,7 @@ namespace OBRIVIA.UI
                     {
                         if (Util.IsBlank(LastAfterProcessName))
                         {
-                            EntityCollection documentReferences = new EntityCollection(Constants.sDoc_object_references, Constants.sWhereReferenceGuid + DocGuid + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                            EntityCollection documentReferences = new EntityCollection(Constants.sDoc_object_references, Constants.sWhereReferenceGuid + EscapeSqlLiteral(DocGuid) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
 
                             if (documentReferences.Count > 1)
                             {
@@ -1284,9 +1294,9 @@ namespace OBRIVIA.UI
                             else
                             {
 
-                                EntityObject documentContentsEntity = new EntityObject(Constants.sDoc_objects, Constants.sWhereDocumentGuid + DocGuid + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                                EntityObject documentContentsEntity = new EntityObject(Constants.sDoc_objects, Constants.sWhereDocumentGuid + EscapeSqlLiteral(DocGuid) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
 
-                                string sPath = Convert.ToString(documentContentsEntity.DataManager.GetValue(String.Format(Constants.sSelectOnlyDocumentpathFromDoc_ObjectsWhereGuidEquals, DocGuid)));
+                                string sPath = Convert.ToString(documentContentsEntity.DataManager.GetValue(String.Format(Constants.sSelectOnlyDocumentpathFromDoc_ObjectsWhereGuidEquals, EscapeSqlLiteral(DocGuid))));
 
                                 if (System.IO.File.Exists(OBRIVIA.Web.GlobalVars.ConfToken.MapDocumentPath(sPath)))
                                 {
@@ -1379,9 +1389,9 @@ namespace OBRIVIA.UI
                 ders = (DocumentResult)oImpersonate.startImpersonation(delegate ()
                 {
 
-                    EntityObject oConfigEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + ObjectName + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
-                    EntityObject oUploadDocumentsConfigurationEntity = new EntityObject(Constants.sFindDocumentExtensions, Constants.sWhereRef + DocGuid + Constants.sAndTablename + oConfigEntity[Constants.sDocID].ToString() + Constants.sAndReferenceId + ObjectId + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
-                    EntityObject targetEntity = new EntityObject(Constants.sDocumentsERP, Constants.sWhereERPDocGuid + DocGuid + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                    EntityObject oConfigEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + EscapeSqlLiteral(ObjectName) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                    EntityObject oUploadDocumentsConfigurationEntity = new EntityObject(Constants.sFindDocumentExtensions, Constants.sWhereRef + EscapeSqlLiteral(DocGuid) + Constants.sAndTablename + oConfigEntity[Constants.sDocID].ToString() + Constants.sAndReferenceId + EscapeSqlLiteral(ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                    EntityObject targetEntity = new EntityObject(Constants.sDocumentsERP, Constants.sWhereERPDocGuid + EscapeSqlLiteral(DocGuid) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
 
                     ObjectSettings settings = targetEntity.Configuration;
 
@@ -1423,7 +1433,7 @@ namespace OBRIVIA.UI
                     {
                         if (Util.IsBlank(LastAfterProcessName))
                         {
-                            DataTable dtFiles = oUploadDocumentsConfigurationEntity.DataManager.DataTable(string.Format(Constants.sSelectDocPatthFromTableColumnEqualsFromObjectDoc, DocGuid), null);
+                            DataTable dtFiles = oUploadDocumentsConfigurationEntity.DataManager.DataTable(string.Format(Constants.sSelectDocPatthFromTableColumnEqualsFromObjectDoc, EscapeSqlLiteral(DocGuid)), null);
 
 
                             if (oUploadDocumentsConfigurationEntity.Delete())
@@ -1608,9 +1618,9 @@ namespace OBRIVIA.UI
             try
             {
                 DocumentResult ders = new DocumentResult();
-                EntityObject oUploadDocumentsConfigurationEntity = new EntityObject(Constants.sDoc_configuration, Constants.sWhereReferenceGuid + DocGuid + Constants.sAndObjectName + ObjectName + Constants.sAndObjectId + ObjectId + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                EntityObject oUploadDocumentsConfigurationEntity = new EntityObject(Constants.sDoc_configuration, Constants.sWhereReferenceGuid + EscapeSqlLiteral(DocGuid) + Constants.sAndObjectName + EscapeSqlLiteral(ObjectName) + Constants.sAndObjectId + EscapeSqlLiteral(ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
                 EntityObject oConfigEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + oUploadDocumentsConfigurationEntity[Constants.sObjectReferencesTableName].ToString() + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
-                EntityObject targetEntity = new EntityObject(oUploadDocumentsConfigurationEntity[Constants.sObjectReferencesTableName].ToString(), oConfigEntity[Constants.oDocTable].ToString() + Constants.sPoint + (ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                EntityObject targetEntity = new EntityObject(oUploadDocumentsConfigurationEntity[Constants.sObjectReferencesTableName].ToString(), oConfigEntity[Constants.oDocTable].ToString() + Constants.sPoint + EscapeSqlLiteral(ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
 
                 ObjectSettings settings = oUploadDocumentsConfigurationEntity.Configuration;
 
@@ -1649,7 +1659,7 @@ namespace OBRIVIA.UI
                     if (oUploadDocumentsConfigurationEntity.CanUpdate && targetEntity.CanView)
                     {
 
-                        EntityObject oDocumentEdit = new EntityObject(Constants.sDoc_objects, Constants.sWhereDocumentGuid + (DocGuid) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken)
+                        EntityObject oDocumentEdit = new EntityObject(Constants.sDoc_objects, Constants.sWhereDocumentGuid + EscapeSqlLiteral(DocGuid) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken)
                         {
                             [Constants.sdocumentname] = Name,
                             [Constants.sdocumentdescription] = Description,
@@ -1732,15 +1742,15 @@ namespace OBRIVIA.UI
             {
                 DocumentResult ders = new DocumentResult();
 
-                EntityObject oConfigEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + ObjectName + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
-                EntityObject oDocumentEdit = new EntityObject(Constants.sDocumentsERP, Constants.sWhereERPDocGuid + (DocGuid) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
-                EntityObject oUploadDocumentsConfigurationEntity = new EntityObject(Constants.sFindDocumentExtensions, Constants.sWhereRef + DocGuid + Constants.sAndTablename + oConfigEntity[Constants.sDocID].ToString() + Constants.sAndReferenceId + ObjectId + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
-                EntityObject oDocumentsEntity = new EntityObject(ObjectName, oConfigEntity[Constants.oDocTable].ToString() + Constants.sPoint + ObjectId + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                EntityObject oConfigEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + EscapeSqlLiteral(ObjectName) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                EntityObject oDocumentEdit = new EntityObject(Constants.sDocumentsERP, Constants.sWhereERPDocGuid + EscapeSqlLiteral(DocGuid) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                EntityObject oUploadDocumentsConfigurationEntity = new EntityObject(Constants.sFindDocumentExtensions, Constants.sWhereRef + EscapeSqlLiteral(DocGuid) + Constants.sAndTablename + oConfigEntity[Constants.sDocID].ToString() + Constants.sAndReferenceId + EscapeSqlLiteral(ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                EntityObject oDocumentsEntity = new EntityObject(ObjectName, oConfigEntity[Constants.oDocTable].ToString() + Constants.sPoint + EscapeSqlLiteral(ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
 
                 if (oUploadDocumentsConfigurationEntity.CanUpdate && oDocumentEdit.CanUpdate && oDocumentsEntity.CanView)
                 {
 
-                    oDocumentEdit = new EntityObject(Constants.sDocumentsERP, Constants.sWhereERPDocGuid + (DocGuid) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                    oDocumentEdit = new EntityObject(Constants.sDocumentsERP, Constants.sWhereERPDocGuid + EscapeSqlLiteral(DocGuid) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
 
                     oDocumentEdit[Constants.sdocument_name] = Name;
                     oDocumentEdit[Constants.sDescription] = Description;
@@ -1887,7 +1897,7 @@ namespace OBRIVIA.UI
             {
                 var dataManager = new DataManager(Constants.sDataManager);
 
-                DataTable dt = dataManager.DataTable(Constants.sSelectStarFrom + ObjectName + Constants.sQueryObjectsConfig);
+                DataTable dt = dataManager.DataTable(Constants.sSelectStarFrom + EscapeSqlLiteral(ObjectName) + Constants.sQueryObjectsConfig);
 
                 if (dt.Rows.Count > 0)
                 {
@@ -1988,10 +1998,10 @@ namespace OBRIVIA.UI
             {
                 ders = (DocumentResult)oImpersonate.startImpersonation(delegate ()
                 {
-                    EntityObject oConfigEntity1 = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + ObjectName + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
-                    EntityObject targetEntity = new EntityObject(ObjectName, oConfigEntity1[Constants.oDocTable].ToString() + Constants.sPoint + (ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                    EntityObject oConfigEntity1 = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + EscapeSqlLiteral(ObjectName) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                    EntityObject targetEntity = new EntityObject(ObjectName, oConfigEntity1[Constants.oDocTable].ToString() + Constants.sPoint + EscapeSqlLiteral(ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
 
-                    string sTempQuery = Constants.sDoc_object_flx_path + ObjectId + Constants.sTableName + ObjectName + Constants.sInjectionQuotes;
+                    string sTempQuery = Constants.sDoc_object_flx_path + EscapeSqlLiteral(ObjectId) + Constants.sTableName + EscapeSqlLiteral(ObjectName) + Constants.sInjectionQuotes;
                     if (!Util.IsBlank(AdditionalWhere))
                     {
                         sTempQuery += Constants.sAnd + AdditionalWhere + Constants.sInjectionQuotesCal;
@@ -2079,10 +2089,10 @@ namespace OBRIVIA.UI
             {
                 ders = (DocumentResult)oImpersonate.startImpersonation(delegate ()
                 {
-                    EntityObject oConfigEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + ObjectName + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
-                    EntityObject targetEntity = new EntityObject(ObjectName, oConfigEntity[Constants.oDocTable].ToString() + Constants.sPoint + (ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                    EntityObject oConfigEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + EscapeSqlLiteral(ObjectName) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                    EntityObject targetEntity = new EntityObject(ObjectName, oConfigEntity[Constants.oDocTable].ToString() + Constants.sPoint + EscapeSqlLiteral(ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
 
-                    string sTempQuery = Constants.sDocumentPathByERPName + ObjectId + Constants.sErpObjectCondition + oConfigEntity[Constants.sDocID].ToString() + Constants.sInjectionQuotes;
+                    string sTempQuery = Constants.sDocumentPathByERPName + EscapeSqlLiteral(ObjectId) + Constants.sErpObjectCondition + oConfigEntity[Constants.sDocID].ToString() + Constants.sInjectionQuotes;
 
                     if (!Util.IsBlank(AdditionalWhere))
                     {
@@ -2190,7 +2200,7 @@ namespace OBRIVIA.UI
                 {
                     foreach (string AttachmentsDocuments in Attachments.Split(','))
                     {
-                        EntityObject documentRef = new EntityObject(Constants.sDoc_configuration, Constants.sWhereReferenceGuid + AttachmentsDocuments + Constants.sAndObjectName + ObjectName + Constants.sAndObjectId + ObjectId + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                        EntityObject documentRef = new EntityObject(Constants.sDoc_configuration, Constants.sWhereReferenceGuid + EscapeSqlLiteral(AttachmentsDocuments) + Constants.sAndObjectName + EscapeSqlLiteral(ObjectName) + Constants.sAndObjectId + EscapeSqlLiteral(ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
 
                         string path = DocumentManager.GetPathFLX(ObjectName, ObjectId, documentRef[Constants.sObjectReferencesGuid].ToString());
 
@@ -2254,8 +2264,8 @@ namespace OBRIVIA.UI
                 {
                     foreach (string AttachmentsDocuments in Attachments.Split(','))
                     {
-                        EntityObject oUploadDocumentsConfigurationEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + ObjectName + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
-                        EntityObject documentRef = new EntityObject(Constants.sFindDocumentExtensions, Constants.sWhereRef + AttachmentsDocuments + Constants.sAndTablename + oUploadDocumentsConfigurationEntity[Constants.sDocID].ToString() + Constants.sAndReferenceId + ObjectId + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                        EntityObject oUploadDocumentsConfigurationEntity = new EntityObject(Constants.sDoc_type, Constants.sWhereGuid + EscapeSqlLiteral(ObjectName) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
+                        EntityObject documentRef = new EntityObject(Constants.sFindDocumentExtensions, Constants.sWhereRef + EscapeSqlLiteral(AttachmentsDocuments) + Constants.sAndTablename + oUploadDocumentsConfigurationEntity[Constants.sDocID].ToString() + Constants.sAndReferenceId + EscapeSqlLiteral(ObjectId) + Constants.sInjectionQuotes, OBRIVIA.Web.GlobalVars.ConfToken);
 
                         string path = DocumentManager.GetPath(ObjectName, ObjectId, documentRef[Constants.sdocument_reference].ToString());
 
