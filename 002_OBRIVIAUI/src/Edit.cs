@@ -1278,7 +1278,7 @@ namespace OBRIVIA.UI
 
                     string valueField = prop_config.SQLValueField;
                     if (Util.IsBlank(prop_config.SQLValueField))
-                        valueField = SQLValueField;
+                        valueField = CheckFieldName(SQLValueField);
 
                     string prefix = Dman.ParameterNamePrefix;
 
@@ -1340,7 +1340,7 @@ namespace OBRIVIA.UI
             {
                 EntityObject entity = new EntityObject(ObjectName, GlobalVars.ConfToken);
 
-                string _AddWhere = ValueField + " = '" + (Value ?? string.Empty).Replace("'", "''") + "'";
+                string _AddWhere = CheckFieldName(ValueField) + " = '" + (Value ?? string.Empty).Replace("'", "''") + "'";
 
                 DataTable Res = entity.GetDataView(ViewName, 0, 5000, _AddWhere, string.Empty, string.Empty);
 
@@ -3232,6 +3232,19 @@ namespace OBRIVIA.UI
         }
 
         /// <summary>
+        /// Checks that a field name only holds identifier characters
+        /// </summary>
+        /// <param name="FieldName">Name of the field</param>
+        /// <returns>The same field name</returns>
+        private static string CheckFieldName(string FieldName)
+        {
+            if (FieldName == null || !Regex.IsMatch(FieldName, @"^[\w\.\[\]]+$"))
+                throw new ArgumentException("Invalid field name", nameof(FieldName));
+
+            return FieldName;
+        }
+
+        /// <summary>
         /// Replaces the default variables and the filter values in a sentence
         /// </summary>
         /// <param name="Sentence">Sentence to parse</param>
@@ -3337,7 +3350,7 @@ namespace OBRIVIA.UI
 
                                     if (!Util.IsBlank(eval))
                                     {
-                                        if ((int)eval == 0 || !(bool)eval)
+                                        if (!Convert.ToBoolean(eval))
                                         {
                                             return false;
                                         }
