@@ -16,6 +16,14 @@ namespace OBRIVIA.UI
 {
     public class File
     {
+        private static readonly string[] BlockedExtensions = new string[]
+        {
+            ".aspx", ".ashx", ".asmx", ".ascx", ".asax", ".asa", ".asp", ".axd", ".svc", ".soap", ".rem",
+            ".xamlx", ".master", ".config", ".cshtml", ".vbhtml", ".shtml", ".shtm", ".stm", ".cer",
+            ".cs", ".vb", ".php", ".phtml", ".jsp", ".pl", ".py", ".cgi",
+            ".exe", ".dll", ".bat", ".cmd"
+        };
+
         #region Public methods
         public static FileResult SaveFile(string Mode, string ObjectName, string PropertyName, string Base64, string Name, KeyValuePairs[] FormValues)
         {
@@ -33,7 +41,9 @@ namespace OBRIVIA.UI
                 string currentExtension = Name.Substring(Name.LastIndexOf(".")).ToLower();
                 if (extensionList.Contains(currentExtension) | vExtension == Resources.UI_Literals.All)
                 {
-                    if (Name.ToLower().EndsWith(".aspx") || Name.ToLower().EndsWith(".ashx"))
+                    string vCheckName = Name.Split(':')[0].TrimEnd('.', ' ').ToLower();
+                    string vCheckExtension = vCheckName.Contains(".") ? vCheckName.Substring(vCheckName.LastIndexOf(".")) : String.Empty;
+                    if (BlockedExtensions.Contains(vCheckExtension))
                     {
                         throw new LocalizedException(Resources.Messages.m219401_ValidExtension, LocalizedException.SeverityTypes.Error);
                     }
