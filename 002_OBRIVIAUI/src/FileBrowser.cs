@@ -397,7 +397,7 @@ namespace OBRIVIA.UI
 
         private static string GetFilePath(string vDirPath, string vRelativePath)
         {
-            string vBasePath = System.IO.Path.GetFullPath(vDirPath);
+            string vBasePath = System.IO.Path.GetFullPath(vDirPath).TrimEnd(System.IO.Path.DirectorySeparatorChar) + System.IO.Path.DirectorySeparatorChar;
             string vFullPath = System.IO.Path.GetFullPath(vDirPath + vRelativePath);
             if (!vFullPath.StartsWith(vBasePath, StringComparison.Ordinal))
             {
