@@ -68,6 +68,10 @@ namespace OBRIVIA.UI
                                     {
                                         if (keyValuePair.Value != null)
                                         {
+                                            if (keyValuePair.Value.ToString().Split('/', '\\').Any(Utils.IsParentSegment))
+                                            {
+                                                throw new LocalizedException("UploadFile_WrongPath", LocalizedException.SeverityTypes.Error);
+                                            }
                                             root = Util.ReplaceStr(root, "{" + keyValuePair.Key + "}", keyValuePair.Value.ToString());
                                         }
                                     }
