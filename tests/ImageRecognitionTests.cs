@@ -87,6 +87,14 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void AnImageSetWithoutATokenIsSetWithTheSessions()
+        {
+            Assert.IsFalse(ImageRecognitionManager.SetImage("DSYS_USERS", "2", "c.png", Png(2, 2, Color.Black)).imageError);
+
+            Assert.AreEqual("c", ImageRecognitionManager.GetImages("2", "DSYS_USERS").Single().name);
+        }
+
+        [TestMethod]
         public void ATypeTheObjectDoesNotAcceptIsRefused()
         {
             var error = Assert.ThrowsException<LocalizedException>(() => Upload("x.gif", "R0lG"));

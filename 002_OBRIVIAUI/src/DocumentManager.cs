@@ -749,6 +749,11 @@ namespace OBRIVIA.UI
 
                                                 if (Convert.ToBoolean((oObjectEntityConfigurationEntity[Constants.sChkObjects])))
                                                 {
+                                                    if (!Util.IsNull(ObjectId) && (ObjectId.IndexOfAny(new[] { '/', '\\' }) != -1 || ObjectId == "." || ObjectId == ".."))
+                                                    {
+                                                        documentResult.documentError = true;
+                                                        return documentResult;
+                                                    }
                                                     if (rootPath.Contains(Constants.sSlash))
                                                     {
                                                         rootPath = rootPath + ObjectId + Constants.sSlash;

@@ -440,6 +440,11 @@ namespace OBRIVIA.UI
 
                                 if (Convert.ToBoolean(TheEntity["limImageDir"]))
                                 {
+                                    if (!Util.IsNull(ObjectId) && (ObjectId.IndexOfAny(new[] { '/', '\\' }) != -1 || ObjectId == "." || ObjectId == ".."))
+                                    {
+                                        Errors.imageError = true;
+                                        return Errors;
+                                    }
                                     if (strId.Contains("/"))
                                     {
                                         strId = strId + ObjectId + "/";

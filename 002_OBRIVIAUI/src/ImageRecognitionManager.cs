@@ -19,6 +19,11 @@ namespace OBRIVIA.UI
     {
         private static object lockObject = new object();
 
+        private static string EscapeQuotes(string value)
+        {
+            return value == null ? null : value.Replace("'", "''");
+        }
+
         // Devuelve las imágenes de un objeto si se pide y existen.
         public static ImageResult[] GetImages(string ObjectId, string ObjectName, string ImageId = null, string AdditionalWhere = null, string imageClassId = "")
         {
@@ -39,15 +44,15 @@ namespace OBRIVIA.UI
                 var entityImages = new EntityObject("DSYS_IMAGES@I", GlobalVars.ConfToken);
 
                 // Verificación de permisos para entidades de imágenes
-                var entityOwnerImages = new EntityObject("DSYS_OBJECTS", ("DSYS_OBJECTS='") + ObjectName + "'", GlobalVars.ConfToken);
-                var entityObject = new EntityObject(ObjectName, (entityOwnerImages["DSYS_CREATEOBJECTS"]) + ".ID='" + ObjectId + "'", GlobalVars.ConfToken);
+                var entityOwnerImages = new EntityObject("DSYS_OBJECTS", ("DSYS_OBJECTS='") + EscapeQuotes(ObjectName) + "'", GlobalVars.ConfToken);
+                var entityObject = new EntityObject(ObjectName, (entityOwnerImages["DSYS_CREATEOBJECTS"]) + ".ID='" + EscapeQuotes(ObjectId) + "'", GlobalVars.ConfToken);
 
                 if (entityImages.CanViewCollection && entityObject.CanView)
                 {
-                    string stringfinder = "V_DSYS_IMAGES_FOR_OBJECT@[ID_OBJECT]='" + ObjectId + "' and [DSYS_OBJECTS]='" + ObjectName + "'";
+                    string stringfinder = "V_DSYS_IMAGES_FOR_OBJECT@[ID_OBJECT]='" + EscapeQuotes(ObjectId) + "' and [DSYS_OBJECTS]='" + EscapeQuotes(ObjectName) + "'";
                     if (!Util.IsNull(ImageId))
                     {
-                        stringfinder = stringfinder + " and V_DSYS_IMAGES_FOR_OBJECT.ID = '" + ImageId + "'";
+                        stringfinder = stringfinder + " and V_DSYS_IMAGES_FOR_OBJECT.ID = '" + EscapeQuotes(ImageId) + "'";
                     }
                     else if (!Util.IsNull(AdditionalWhere))
                     {
@@ -142,7 +147,7 @@ namespace OBRIVIA.UI
         // Establece las imágenes de un objeto
         public static ImageResult SetImage(string ObjectName, string ObjectId, string Name, string Base64, bool IgnoreIfExists = false, Configuration.Tokens.ConfToken ConfToken = null, string imageClassId = "")
         {
-            return SetImageELVAVEL(ObjectName, ObjectId, Name, Base64, IgnoreIfExists, ConfToken, imageClassId);
+            return SetImageELVAVEL(ObjectName, ObjectId, Name, Base64, IgnoreIfExists, ConfToken ?? GlobalVars.ConfToken, imageClassId);
         }
 
         public static ImageResult SetImageELVAVEL(string ObjectName, string ObjectId, string Name, string Base64, bool IgnoreIfExists = false, Configuration.Tokens.ConfToken ConfToken = null, string imageClassId = "")
@@ -164,8 +169,8 @@ namespace OBRIVIA.UI
                 return (ImageResult)impersonate.startImpersonation(() =>
                 {
                     var withBlock = new EntityObject("DSYS_IMAGES@I", ConfToken);
-                    var entityImagesOwner = new EntityObject("DSYS_OBJECTS", ("DSYS_OBJECTS='") + ObjectName + "'", ConfToken);
-                    var entityObject = new EntityObject(ObjectName, (entityImagesOwner["DSYS_CREATEOBJECTS"]) + ".ID='" + ObjectId + "'", ConfToken);
+                    var entityImagesOwner = new EntityObject("DSYS_OBJECTS", ("DSYS_OBJECTS='") + EscapeQuotes(ObjectName) + "'", ConfToken);
+                    var entityObject = new EntityObject(ObjectName, (entityImagesOwner["DSYS_CREATEOBJECTS"]) + ".ID='" + EscapeQuotes(ObjectId) + "'", ConfToken);
 
                     // Verificación de permisos para modificar imágenes
 
@@ -234,6 +239,12 @@ namespace OBRIVIA.UI
                                         {
                                             relativePath = "/" + relativePath;
                                         }
+                                    }
+
+                                    if (!Util.IsNull(ObjectId) && (ObjectId.IndexOfAny(new[] { '/', '\\' }) != -1 || ObjectId == "." || ObjectId == ".."))
+                                    {
+                                        imageResult.imageError = true;
+                                        return imageResult;
                                     }
 
                                     if (relativePath.Contains(@"\"))
@@ -370,7 +381,7 @@ namespace OBRIVIA.UI
 
                 return (ImageResult)impersonate.startImpersonation(() =>
                 {
-                    var delimage = new EntityObject("DSYS_IMAGES@I", string.Format("DSYS_IMAGES@[IDENTIFIER]='{0}'", ImageId), GlobalVars.ConfToken);
+                    var delimage = new EntityObject("DSYS_IMAGES@I", string.Format("DSYS_IMAGES@[IDENTIFIER]='{0}'", EscapeQuotes(ImageId)), GlobalVars.ConfToken);
                     var entityObjectImagesOwner = new EntityObject("DSYS_OBJECTS", ("DSYS_OBJECTS='" + delimage["DSYS_OBJECTS"].ToString() + "'"), GlobalVars.ConfToken);
 
                     // Verificación de permisos para borrar las imágenes existentes
@@ -430,7 +441,7 @@ namespace OBRIVIA.UI
                 var imageResult = new ImageResult();
 
                 // Verificación de permisos para actualizar la imágen
-                var delimage = new EntityObject("DSYS_IMAGES@I", string.Format("DSYS_IMAGES@[IDENTIFIER]='{0}'", ImageId), GlobalVars.ConfToken);
+                var delimage = new EntityObject("DSYS_IMAGES@I", string.Format("DSYS_IMAGES@[IDENTIFIER]='{0}'", EscapeQuotes(ImageId)), GlobalVars.ConfToken);
                 var entityImagesOwner = new EntityObject("DSYS_OBJECTS", string.Format("DSYS_OBJECTS='{0}'", delimage["DSYS_OBJECTS"].ToString()), GlobalVars.ConfToken);
                 var entityObject = new EntityObject(delimage["DSYS_OBJECTS"].ToString(), entityImagesOwner["DSYS_CREATEOBJECTS"].ToString() + ".ID='" + delimage["ID_OBJECT"].ToString() + "'", GlobalVars.ConfToken);
 
@@ -482,7 +493,7 @@ namespace OBRIVIA.UI
             {
                 var imageResult = new ImageResult();
 
-                string tmpWhere = "V_DSYS_IMAGES_FOR_OBJECT@[ID_OBJECT]='" + ObjId + "' and [DSYS_OBJECTS]='" + ObjName + "'";
+                string tmpWhere = "V_DSYS_IMAGES_FOR_OBJECT@[ID_OBJECT]='" + EscapeQuotes(ObjId) + "' and [DSYS_OBJECTS]='" + EscapeQuotes(ObjName) + "'";
                 if (!Util.IsNull(AdditionalWhere))
                 {
                     tmpWhere = tmpWhere + " " + AdditionalWhere + "";
@@ -492,8 +503,8 @@ namespace OBRIVIA.UI
                     var imageCollection = new EntityCollection("V_DSYS_IMAGES_FOR_OBJECT", tmpWhere, GlobalVars.ConfToken);
 
                     // Verificación de permisos para borrar las imágenes existentes
-                    var entityImagesOwner = new EntityObject("DSYS_OBJECTS", string.Format("DSYS_OBJECTS='{0}'", ObjName), GlobalVars.ConfToken);
-                    var entityObject = new EntityObject(ObjName, entityImagesOwner["DSYS_CREATEOBJECTS"] + ".ID='" + ObjId + "'", GlobalVars.ConfToken);
+                    var entityImagesOwner = new EntityObject("DSYS_OBJECTS", string.Format("DSYS_OBJECTS='{0}'", EscapeQuotes(ObjName)), GlobalVars.ConfToken);
+                    var entityObject = new EntityObject(ObjName, entityImagesOwner["DSYS_CREATEOBJECTS"] + ".ID='" + EscapeQuotes(ObjId) + "'", GlobalVars.ConfToken);
 
                     foreach (EntityObject v in imageCollection)
                     {
@@ -554,7 +565,7 @@ namespace OBRIVIA.UI
 
             try
             {
-                string tmpWhere = "V_DSYS_IMAGES_FOR_OBJECT@[ID_OBJECT]='" + ObjId + "' and [DSYS_OBJECTS]='" + ObjName + "'";
+                string tmpWhere = "V_DSYS_IMAGES_FOR_OBJECT@[ID_OBJECT]='" + EscapeQuotes(ObjId) + "' and [DSYS_OBJECTS]='" + EscapeQuotes(ObjName) + "'";
                 if (!Util.IsNull(AdditionalWhere))
                 {
                     tmpWhere = tmpWhere + " " + AdditionalWhere + "";
@@ -565,8 +576,8 @@ namespace OBRIVIA.UI
                     var imageCollection = new EntityCollection("V_DSYS_IMAGES_FOR_OBJECT", tmpWhere, GlobalVars.ConfToken);
 
                     // Verificación de permisos para descargar las imágenes existentes
-                    var entityImagesOwner = new EntityObject("DSYS_OBJECTS", ("DSYS_OBJECTS='") + ObjName + "'", GlobalVars.ConfToken);
-                    var entityObject = new EntityObject(ObjName, (entityImagesOwner["DSYS_CREATEOBJECTS"]) + ".ID='" + ObjId + "'", GlobalVars.ConfToken);
+                    var entityImagesOwner = new EntityObject("DSYS_OBJECTS", ("DSYS_OBJECTS='") + EscapeQuotes(ObjName) + "'", GlobalVars.ConfToken);
+                    var entityObject = new EntityObject(ObjName, (entityImagesOwner["DSYS_CREATEOBJECTS"]) + ".ID='" + EscapeQuotes(ObjId) + "'", GlobalVars.ConfToken);
                     var serverTmpPath = GlobalVars.ConfToken.MapPath("~/tmp/");
                     string zipname = "Folder_" + DateTime.Now.ToString("yyyyMMdd") + "_" + DateTime.Now.ToString("hhmmss") + ".zip";
 
