@@ -122,10 +122,12 @@ namespace OBRIVIA.Tests
 
             var searched = List.GetList("sysTestItems", "", "testList", "", 0, null, null, "", "7e570000-0000-4000-8000-000000000001", filters, "", "", 10);
             var preset = List.GetList("sysTestItems", "", "testList", "", 0, null, null, "", null, null, "", "", 10, "big", null, new[] { new KeyValuePairs("Least", 3) });
+            var both = List.GetList("sysTestItems", "", "testList", "", 0, null, "Quantity < 4", "", null, null, "", "", 10, "big", null, new[] { new KeyValuePairs("Least", 3) });
 
             CollectionAssert.AreEquivalent(new[] { "pie a", "pie c" }, searched.Template.TableData.Select(row => (string)row["Name"]).ToArray());
             CollectionAssert.AreEquivalent(new[] { "pie b", "pie c" }, preset.Template.TableData.Select(row => (string)row["Name"]).ToArray());
             Assert.AreEqual("Big ones", ((PresetSetting)preset.Presets["big"]).Title);
+            Assert.AreEqual("(Quantity >= 3) and (Quantity < 4)", both.ObjectWhere);
         }
 
         [TestMethod]

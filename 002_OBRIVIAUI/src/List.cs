@@ -106,6 +106,7 @@ namespace OBRIVIA.UI
 
                 if (Mode == "editlist")
                 {
+                    if (modCollection == null) throw new LocalizedException("NULLCOL", LocalizedException.SeverityTypes.ERROR);
                     listHelper.Template = modCollection.GetDefaultEditListTemplate(Page, (int)PageSize, AdditionalWhere, OrderInfo, "");
                     foreach (var prop in modCollection.Properties().Values)
                     {
@@ -120,6 +121,7 @@ namespace OBRIVIA.UI
                 {
                     if (Util.IsBlank(TemplateId))
                     {
+                        if (modCollection == null) throw new LocalizedException("NULLCOL", LocalizedException.SeverityTypes.ERROR);
                         if (Util.IsBlank(ViewId))
                         {
                             if (!Util.IsBlank(module.TemplateId))
@@ -250,7 +252,6 @@ namespace OBRIVIA.UI
                 if (!Util.IsBlank(AdditionalWhere) && !Util.IsBlank(objectWhere))
                 {
                     listHelper.ObjectWhere = $"({objectWhere}) and ({AdditionalWhere})";
-                    listHelper.ObjectWhere = objectWhere;
                 }
                 else if (!Util.IsBlank(AdditionalWhere))
                     listHelper.ObjectWhere = AdditionalWhere;
@@ -327,6 +328,7 @@ namespace OBRIVIA.UI
                     listHelper.ViewList = modCollection.GetBasicViewList();
                 }
 
+                if (modCollection == null) throw new LocalizedException("NULLCOL", LocalizedException.SeverityTypes.ERROR);
                 listHelper.Template = modCollection.GetTemplateType("IsErpSearch", Page, PageSize, AdditionalWhere, OrderInfo, "");
                 listHelper.SearchSettings = !Util.IsBlank(objectName) ? LoadFilters(objectName) : new SearchSettingsCollection();
                 listHelper.Pager = module.Pager;
