@@ -82,6 +82,16 @@ namespace OBRIVIA.Tests
         }
 
         [TestMethod]
+        public void EditPageOfANewRecordNeedsTheInsertRightAlone()
+        {
+            Session.LogIn("user");
+
+            var page = UI.Page.GetPageByObject("edit", "sysTestItem", "sysTestItem.ItemId = -99", false);
+
+            Assert.AreEqual("testItemEdit", page.PageName);
+        }
+
+        [TestMethod]
         public void ModuleViewersListEveryoneOnTheRowAndTellThemOfANewcomer()
         {
             var signalR = new InMemorySignalRProvider();

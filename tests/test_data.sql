@@ -241,7 +241,7 @@ insert into sysModule (ModuleName, ObjectName, ObjectFilter, PlannerSettings, To
 -- 003's services (tests/CronProcessesTests.cs, db/95_services.sql): sofUser -> rSES_USERID.
 insert into flxSettingsUsers (UserID, rSES_USERID) values ('admin', 'SES-ADMIN'), ('user', 'SES-USER');
 insert into sysPage (PageName, Descrip, PageType, ObjectName, Script) values
-    ('testPage', 'Items', null, null, 'start();'), ('testItemView', '[[-Empty-]]', 'view', 'sysTestItem', null);
+    ('testPage', 'Items', null, null, 'start();'), ('testItemView', '[[-Empty-]]', 'view', 'sysTestItem', null), ('testItemEdit', 'New item', 'edit', 'sysTestItem', null);
 insert into sysPageModule (PageName, ModuleName, ModuleOrder, TabName, SQLEnabled, ConnStringID, WebComponent, ShowWhenNew) values
     ('testPage', 'testPageGrid', 1, null, null, null, 'flx-grid', true),
     ('testPage', 'testPageOff', 2, null, 'select 0', 'DataConnectionString', 'flx-grid', true),
@@ -250,7 +250,7 @@ insert into sysPageModule (PageName, ModuleName, ModuleOrder, TabName, SQLEnable
     ('testPage', 'testPageTabB', 5, 'testPageTabs', 'select count(*) from sysTestItem where ItemId = -99', 'DataConnectionString', 'flx-grid', false),
     ('testItemView', 'testItemBig', 1, null, 'select count(*) from sysTestItem where ItemId = {ItemId} and Quantity > 2', null, 'flx-form', true),
     ('testItemView', 'testItemNotes', 2, null, null, null, 'flx-form', false);
-insert into sysPageRight values ('testPage', 2);
+insert into sysPageRight values ('testPage', 2), ('testItemEdit', 2);
 
 -- SysProcess.5 (tests/SysProcess5Tests.cs): two tables whose rows carry the date they changed.
 drop table if exists sp5Prices, sp5Stock;

@@ -24,6 +24,7 @@ namespace OBRIVIA.UI
     public class Page
     {
         private static ConcurrentBag<moduleObserver> _observersUsers = new ConcurrentBag<moduleObserver>();
+        private static readonly object _observersLock = new object();
         public static ConcurrentBag<moduleObserver> observersUsers
         {
             get { return _observersUsers; }
@@ -270,34 +271,37 @@ namespace OBRIVIA.UI
                 BaseCollection collectionList = new BaseCollection();
                 ArrayList initCheckList = new ArrayList();
 
-                while (observersUsers.Count > 0)
+                lock (_observersLock)
                 {
-                    if (observersUsers.TryTake(out currentObserver))
+                    while (observersUsers.Count > 0)
                     {
-                        if (!Util.IsBlank(currentObserver))
+                        if (observersUsers.TryTake(out currentObserver))
                         {
-                            if (currentObserver.moduleName != moduleName || currentObserver.objectName != objectName || currentObserver.objectWhere != objectWhere || currentObserver.userId != userId)
+                            if (!Util.IsBlank(currentObserver))
                             {
-                                if (currentObserver.lastView.AddSeconds(removeTimer) >= lastView)
+                                if (currentObserver.moduleName != moduleName || currentObserver.objectName != objectName || currentObserver.objectWhere != objectWhere || currentObserver.userId != userId)
                                 {
-                                    newObserverList.Add(currentObserver);
+                                    if (currentObserver.lastView.AddSeconds(removeTimer) >= lastView)
+                                    {
+                                        newObserverList.Add(currentObserver);
+                                    }
                                 }
-                            }
 
-                            if (currentObserver.moduleName == moduleName && currentObserver.objectName == objectName && currentObserver.objectWhere == objectWhere)
-                            {
-                                if (currentObserver.lastView.AddSeconds(removeTimer) >= lastView && !collectionList.ContainsKey(currentObserver.userName) && !initCheckList.Contains(currentObserver.userName))
+                                if (currentObserver.moduleName == moduleName && currentObserver.objectName == objectName && currentObserver.objectWhere == objectWhere)
                                 {
-                                    collectionList.Add(currentObserver.userName, currentObserver.fullName);
-                                    initCheckList.Add(currentObserver.userName);
+                                    if (currentObserver.lastView.AddSeconds(removeTimer) >= lastView && !collectionList.ContainsKey(currentObserver.userName) && !initCheckList.Contains(currentObserver.userName))
+                                    {
+                                        collectionList.Add(currentObserver.userName, currentObserver.fullName);
+                                        initCheckList.Add(currentObserver.userName);
+                                    }
                                 }
                             }
                         }
                     }
-                }
 
-                observersUsers = newObserverList;
-                observersUsers.Add(newModuleObserver);
+                    observersUsers = newObserverList;
+                    observersUsers.Add(newModuleObserver);
+                }
 
                 if (isNewUserView) 
                 {
@@ -424,7 +428,7 @@ namespace OBRIVIA.UI
                     {
                         throw new LocalizedException("No cuenta con privilegios para insertar en este objeto", LocalizedException.SeverityTypes.Warning, null);
                     }
-                    if ((String.Compare(StrType, "edit", true) == 0) && !IsClone && !objOBRIVIA.CanUpdate && !GlobalVars.ConfToken.UserSecurity.IsAdministrator)
+                    if ((String.Compare(StrType, "edit", true) == 0) && !IsClone && !objOBRIVIA.IsNew && !objOBRIVIA.CanUpdate && !GlobalVars.ConfToken.UserSecurity.IsAdministrator)
                     {
                         throw new LocalizedException("No cuenta con privilegios para editar en este objeto", LocalizedException.SeverityTypes.Warning, null);
                     }
