@@ -144,6 +144,18 @@ namespace OBRIVIA.Tests
                 planner.Items.Items.Select(c => c["title"] + " " + c["resource"] + " " + c["startdate"] + " " + c["classname"]).ToArray());
             CollectionAssert.AreEqual(new[] { "Polish" }, planner.Items.ItemsDraggable.Select(c => c["title"]).ToArray());
             Assert.AreEqual("taskCard", planner.PlannerModes.Single().CardsMode.Single().ModeCardId);
+
+            var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("es-ES");
+            try
+            {
+                planner = Planner.GetPlannerConfig("sysTestTask", null, "testPlanner", null, "ProjectId = -1", "ResourceId <> 'cy'", null, "2030-05-08", null, null, null);
+                CollectionAssert.AreEqual(new[] { "Plan", "Build", "Test" }, planner.Items.Items.Select(c => c["title"]).ToArray(), "cards under a day-month culture");
+            }
+            finally
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+            }
         }
 
         [TestMethod]

@@ -498,7 +498,7 @@ namespace OBRIVIA.UI
 
                     dataManager = new DataManager(cardMode.Configuration.ConnStringId);
                     var cardObjectName = (string)dataManager.GetValue(string.Format(PlannerTypes.ObjectsName, cardMode[PlannerTypes.CardColName]));
-                    string cardWhere = "(" + cardMode[PlannerTypes.CardDate]?.ToString() + " BETWEEN '" + DateStart.ToString() + "' AND '" + DateEnd.ToString() + "')";
+                    string cardWhere = "(" + cardMode[PlannerTypes.CardDate]?.ToString() + " BETWEEN '" + DateStart.ToString(SQLUtilities.DateFormatPostgre) + "' AND '" + DateEnd.ToString(SQLUtilities.DateFormatPostgre) + "')";
                     if (!Util.IsBlank(PlannerFilter))
                     {
                         cardWhere += " AND " + PlannerFilter;
