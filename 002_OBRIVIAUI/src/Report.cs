@@ -302,6 +302,7 @@ namespace OBRIVIA.UI
                 {
                     ExportedFilename = ModuleName;
                 }
+                ExportedFilename += "_" + Guid.NewGuid().ToString("N");
 
                 if (Util.DataSetToExcel(GlobalVars.ConfToken.MapPath(@"~/Maintenance/Output/mnt_repXLS_" + ExportedFilename + ".xlsx"), ds))
                 {
