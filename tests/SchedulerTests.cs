@@ -8,7 +8,7 @@ namespace OBRIVIA.Tests
     public class SchedulerTests
     {
         private static Scheduler.SchedulerResult[] May(string userIdField, string filter, string tokenDefault)
-            => Scheduler.GetSchedulerResult("sysTestEvent", "", "2030-05-31", "2030-05-01", "StartDate", "EndDate", "StartTime", "", "Duration", "[[Event]]",
+            => Scheduler.GetSchedulerResult("sysTestEvent", "", "2030-05-01", "2030-05-31", "StartDate", "EndDate", "StartTime", "", "Duration", "[[Event]]",
                 new[] { "EventId" }, "Color", userIdField, filter, "TextColor", " and EventId < 0", tokenDefault, "AllDay");
 
         [TestMethod]

@@ -243,7 +243,7 @@ namespace OBRIVIA.UI
                 }
                 if (UserIdField == "")
                 {
-                    W = StartDate + " >= '" + EscapeSql(End) + "' and " + EndDate + "<= '" + EscapeSql(Start) + "'";
+                    W = StartDate + " <= '" + EscapeSql(End) + "' and " + EndDate + " >= '" + EscapeSql(Start) + "'";
                 }
                 else
                 {
@@ -251,16 +251,16 @@ namespace OBRIVIA.UI
                     {
                         if (DefaultVar == "")
                         {
-                            W = StartDate + " >= '" + EscapeSql(End) + "' and " + EndDate + "<= '" + EscapeSql(Start) + "'";
+                            W = StartDate + " <= '" + EscapeSql(End) + "' and " + EndDate + " >= '" + EscapeSql(Start) + "'";
                         }
                         else
                         {
-                            W = StartDate + " >= '" + EscapeSql(End) + "' and " + EndDate + "<= '" + EscapeSql(Start) + "' and " + UserIdField + "=" + Convert.ToString(DefaultVar) + " ";
+                            W = StartDate + " <= '" + EscapeSql(End) + "' and " + EndDate + " >= '" + EscapeSql(Start) + "' and " + UserIdField + "=" + Convert.ToString(DefaultVar) + " ";
                         }
                     }
                     else
                     {
-                        W = StartDate + " >= '" + EscapeSql(End) + "' and " + EndDate + "<= '" + EscapeSql(Start) + "' and " + UserIdField + "=" + Filter + " ";
+                        W = StartDate + " <= '" + EscapeSql(End) + "' and " + EndDate + " >= '" + EscapeSql(Start) + "' and " + UserIdField + "=" + Filter + " ";
                     }
                 }
                 if (AdditionalWhere != null)
@@ -381,7 +381,7 @@ namespace OBRIVIA.UI
                         if (Duration != "" & EndTime == "" & EndDate == "" | Duration != "" & EndTime == "" | Duration != "" & EndDate == "")
                         {
                             DateTime StartDate_ = DateTime.Parse(dr[StartDate].ToString());
-                            int TimeStart = ToMin(dr[StartTime].ToString());
+                            int TimeStart = ToMin(Lobject.StartTime);
                             int Duration_;
                             if (dr[Duration].ToString() == "")
                             {
