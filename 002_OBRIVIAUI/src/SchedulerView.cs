@@ -222,8 +222,8 @@ namespace OBRIVIA.UI
 
                 int tot = result.Length;
 
-                string join = Date + nu.oc.KW() + Start
-                        + nu.oc.Kv() + Date + nu.oc.KV() + End + nu.oc.aO();
+                string join = Date + nu.oc.KW() + (Start ?? string.Empty).Replace("'", "''")
+                        + nu.oc.Kv() + Date + nu.oc.KV() + (End ?? string.Empty).Replace("'", "''") + nu.oc.aO();
 
                 string moduleObject = ModuleObjectName;
                 Translator translator = new Translator();
