@@ -54,6 +54,11 @@ namespace OBRIVIA.UI
         }
         #endregion
 
+        private static string SqlText(string value)
+        {
+            return value == null ? null : value.Replace("'", "''");
+        }
+
         public static SchedulerItemHelper[] GetSchedulerHolidays(string ModuleName, string Start, string End)
         {
             try
@@ -72,8 +77,8 @@ namespace OBRIVIA.UI
                 if (!Util.IsBlank(Holidays[nu.oc.kc()]) && !Util.IsBlank(Holidays[nu.oc.kD()]) && !Util.IsBlank(Holidays[nu.oc.kd()]))
                 {
                     #region Show events
-                    string join = Holidays[nu.oc.kc()].ToString() + nu.oc.KW() + Start
-                            + nu.oc.Kv() + Holidays[nu.oc.kc()].ToString() + nu.oc.KV() + End + nu.oc.aO();
+                    string join = Holidays[nu.oc.kc()].ToString() + nu.oc.KW() + SqlText(Start)
+                            + nu.oc.Kv() + Holidays[nu.oc.kc()].ToString() + nu.oc.KV() + SqlText(End) + nu.oc.aO();
 
                     EntityCollection
                           strDates = new EntityCollection(GlobalVars.ConfToken.ObjectsConfiguration[Holidays[nu.oc.kD()].ToString()].ParentName,
@@ -220,8 +225,8 @@ namespace OBRIVIA.UI
                 string defaultValue = nu.oc.A();
                 int tot = result.Length;
 
-                string join = Date + nu.oc.KW() + Start
-                        + nu.oc.Kv() + Date + nu.oc.KV() + End + nu.oc.aO();
+                string join = Date + nu.oc.KW() + SqlText(Start)
+                        + nu.oc.Kv() + Date + nu.oc.KV() + SqlText(End) + nu.oc.aO();
 
                 string moduleObject = ModuleObjectName;
                 Translator translator = new Translator();
@@ -257,7 +262,7 @@ namespace OBRIVIA.UI
                 {
                     if (Filter != nu.oc.A())
                     {
-                        join += nu.oc.bD() + CustomCSSImage + nu.oc.Kw() + Filter + nu.oc.cw();
+                        join += nu.oc.bD() + CustomCSSImage + nu.oc.Kw() + SqlText(Filter) + nu.oc.cw();
                     }
                     else if (defaultValue != nu.oc.A())
                     {
