@@ -125,7 +125,7 @@ namespace OBRIVIA.UI
                     string sysExist = oc.ao() + NewParamCol[oc.am()].ToString().Replace("'", "''") + oc.aO();
                     string recordCount = oc.aP() + NewParamCol[oc.am()].ToString().Replace("'", "''") + oc.aO();
 
-                    if (Convert.ToBoolean(Data.GetValue(tableExist)) && Convert.ToInt16(Data.GetValue(recordCount)) == 0)
+                    if (Convert.ToBoolean(Data.GetValue(tableExist)) && Convert.ToInt64(Data.GetValue(recordCount)) == 0)
                     {
                         throw new LocalizedException(oc.ap(), LocalizedException.SeverityTypes.ERROR);
                     }
@@ -1081,8 +1081,7 @@ namespace OBRIVIA.UI
                                         : db.QuoteName(previusObject.TableName, JoinField.Split('=')[0], previusObject.Schema, previusObject.ConnStringId);
 
                                     string JoinField2 = JoinField.Split('=')[1].StartsWith(oc.aO()) ? JoinField.Split('=')[1]
-                                        : currentObject.Properties[JoinField.Split('=')[1]].TableName;
-                                    JoinField2 = db.QuoteName(currentObject.Properties[JoinField.Split('=')[1]].TableName, JoinField.Split('=')[1], currentObject.Schema, currentObject.ConnStringId);
+                                        : db.QuoteName(currentObject.Properties[JoinField.Split('=')[1]].TableName, JoinField.Split('=')[1], currentObject.Schema, currentObject.ConnStringId);
 
                                     JoinString.Append(oc.Bx() + JoinField1 + oc.BY() + JoinField2);
                                 }
@@ -1313,6 +1312,8 @@ namespace OBRIVIA.UI
 
         public static List<moduleObserver> observersUsers { get; set; } = new List<moduleObserver>();
 
+        private static readonly object observersLock = new object();
+
         public class moduleObserver
         {
             public string userId { get; set; }
@@ -1336,40 +1337,43 @@ namespace OBRIVIA.UI
 
                 String UserName = Data.GetValue(string.Format(oc.bN(), UserId?.Replace("'", "''")), null).ToString();
 
-                if (!observersUsers.Exists(delegate (moduleObserver moduleUsr) { return (moduleUsr.userId == UserId && moduleUsr.moduleName == ModuleName && moduleUsr.objectName == ObjectName && moduleUsr.objectWhere == ObjectWhere); }))
+                lock (observersLock)
                 {
-                    //Insert Observer User
-                    observersUsers.Add(
-                        new moduleObserver()
-                        {
-                            userId = UserId,
-                            userName = UserName,
-                            moduleName = ModuleName,
-                            objectName = ObjectName,
-                            objectWhere = ObjectWhere,
-                            lastView = CurrentTime
-                        });
-                }
-                else
-                {
-                    //Update last view
-                    if (observersUsers.Find(delegate (moduleObserver moduleUsr) { return (moduleUsr.moduleName == ModuleName && moduleUsr.objectName == ObjectName && moduleUsr.objectWhere == ObjectWhere && moduleUsr.userId == UserId); }) != null)
+                    if (!observersUsers.Exists(delegate (moduleObserver moduleUsr) { return (moduleUsr.userId == UserId && moduleUsr.moduleName == ModuleName && moduleUsr.objectName == ObjectName && moduleUsr.objectWhere == ObjectWhere); }))
                     {
-                        (observersUsers.Find(delegate (moduleObserver moduleUsr) { return (moduleUsr.moduleName == ModuleName && moduleUsr.objectName == ObjectName && moduleUsr.objectWhere == ObjectWhere && moduleUsr.userId == UserId); })).lastView = CurrentTime;
+                        //Insert Observer User
+                        observersUsers.Add(
+                            new moduleObserver()
+                            {
+                                userId = UserId,
+                                userName = UserName,
+                                moduleName = ModuleName,
+                                objectName = ObjectName,
+                                objectWhere = ObjectWhere,
+                                lastView = CurrentTime
+                            });
                     }
-
-                    //Clear last views
-                    FoundItems = observersUsers.FindAll(delegate (moduleObserver moduleUsr) { return (moduleUsr.lastView.AddSeconds(4) < CurrentTime); });
-                    if (FoundItems.Count > 0)
+                    else
                     {
-                        foreach (moduleObserver moduleObs in FoundItems)
+                        //Update last view
+                        if (observersUsers.Find(delegate (moduleObserver moduleUsr) { return (moduleUsr.moduleName == ModuleName && moduleUsr.objectName == ObjectName && moduleUsr.objectWhere == ObjectWhere && moduleUsr.userId == UserId); }) != null)
                         {
-                            observersUsers.Remove(moduleObs);
+                            (observersUsers.Find(delegate (moduleObserver moduleUsr) { return (moduleUsr.moduleName == ModuleName && moduleUsr.objectName == ObjectName && moduleUsr.objectWhere == ObjectWhere && moduleUsr.userId == UserId); })).lastView = CurrentTime;
+                        }
+
+                        //Clear last views
+                        FoundItems = observersUsers.FindAll(delegate (moduleObserver moduleUsr) { return (moduleUsr.lastView.AddSeconds(4) < CurrentTime); });
+                        if (FoundItems.Count > 0)
+                        {
+                            foreach (moduleObserver moduleObs in FoundItems)
+                            {
+                                observersUsers.Remove(moduleObs);
+                            }
                         }
                     }
-                }
 
-                return observersUsers;
+                    return new List<moduleObserver>(observersUsers);
+                }
             }
             catch (Exception ex)
             {
