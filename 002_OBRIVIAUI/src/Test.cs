@@ -120,13 +120,20 @@ namespace OBRIVIA.UI
 
                     foreach (var ClassType in arrayTypes)
                     {
+                        bool bolIgnore = false;
                         foreach (var attribute in ClassType.CustomAttributes)
                         {
                             if (attribute.AttributeType.Name == @"IgnoreClassAttribute")
                             {
+                                bolIgnore = true;
                                 break;
                             }
 
+                        }
+
+                        if (bolIgnore)
+                        {
+                            continue;
                         }
 
                         MethodInfo[] arrayMethods = ClassType.GetMethods();
