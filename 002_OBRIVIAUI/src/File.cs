@@ -38,7 +38,7 @@ namespace OBRIVIA.UI
                 vDataMngr = new DataManager(GlobalsUI.ExtConfToken.Connection());
                 string vExtension = Convert.ToString(vDataMngr.GetValue(String.Format(Resources.QueriesCommon.ExtensionGet_1, vPropertyConfig.ExtensionId)));
                 string[] extensionList = vExtension.ToLower().Split('|');
-                string currentExtension = Name.Substring(Name.LastIndexOf(".")).ToLower();
+                string currentExtension = Name.Contains(".") ? Name.Substring(Name.LastIndexOf(".")).ToLower() : String.Empty;
                 if (extensionList.Contains(currentExtension) | vExtension == Resources.UI_Literals.All)
                 {
                     string vCheckName = Name.Split(':')[0].TrimEnd('.', ' ').ToLower();

@@ -34,7 +34,7 @@ namespace OBRIVIA.UI
                 dm = new Data.DataManager(OBRIVIA.Data.DataBase.GetInstalledDataBase(), false, null, null, null);
                 var x = Convert.ToString(dm.GetValue("SELECT VALUE FROM OBRIVIA_Configurations WHERE NAME = @Name", new List<DbParameter> { new SqlParameter("@Name", (object)conf.ExtensionId ?? DBNull.Value) }));
                 string[] e = x.ToLower().Split('|');
-                var xx = Name.Substring(Name.LastIndexOf(".")).ToLower();
+                var xx = Name.Contains(".") ? Name.Substring(Name.LastIndexOf(".")).ToLower() : String.Empty;
                 if (e.Contains(xx) || (x == "*"))
                 {
                     string rootpath = conf.RootPath;

@@ -49,7 +49,7 @@ namespace OBRIVIA.UI
                     d = new DataManager(GlobalVars.ConfToken.ConfConnString, false);
                     var ExtensionsList = Convert.ToString(d.GetValue(string.Format(Objects.BaseValues.SqlStatements.selExtentions, objPropertyRules.ExtensionId)));
                     var splitExtensionsList = ExtensionsList.ToLower().Split('|');
-                    string fileExtension = Name.Substring(Name.LastIndexOf(".")).ToLower();
+                    string fileExtension = Name.Contains(".") ? Name.Substring(Name.LastIndexOf(".")).ToLower() : String.Empty;
                     if (splitExtensionsList.Contains(fileExtension) | ExtensionsList == Objects.BaseValues.Values.strE)
                         AllowedExtension = true;
                     else
@@ -86,7 +86,7 @@ namespace OBRIVIA.UI
                     else
                         ExtensionsList = Convert.ToString(d.GetValue(string.Format(Objects.BaseValues.SqlStatements.selectUploadExtensionsSecurityInd)));
                     var splitExtensionsList = ExtensionsList.ToLower().Split('|');
-                    string fileExtension = Name.Substring(Name.LastIndexOf(".")).ToLower();
+                    string fileExtension = Name.Contains(".") ? Name.Substring(Name.LastIndexOf(".")).ToLower() : String.Empty;
                     if (splitExtensionsList.Contains(fileExtension) | ExtensionsList == Objects.BaseValues.Values.strE)
                         AllowedExtension = true;
                     else

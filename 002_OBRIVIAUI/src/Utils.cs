@@ -177,7 +177,7 @@ namespace OBRIVIA.UI
                     while (System.IO.File.Exists(GlobalVars.ConfToken.MapPath(RootPath + NewName)))
                     {
                         Number++;
-                        NewName = Name.Substring(0, Name.LastIndexOf(".")) + "-" + Number.ToString() + Name.Substring(Name.LastIndexOf(".")).ToLower();
+                        NewName = NumberedName(Name, Number);
                     }
                     file = Convert.FromBase64String(Base64);
                     System.IO.File.WriteAllBytes(GlobalVars.ConfToken.MapPath(RootPath + NewName), file);
@@ -192,7 +192,7 @@ namespace OBRIVIA.UI
                     while (System.IO.File.Exists(GlobalVars.ConfToken.MapDocumentPath(RootPath + NewName)))
                     {
                         Number++;
-                        NewName = Name.Substring(0, Name.LastIndexOf(".")) + "-" + Number.ToString() + Name.Substring(Name.LastIndexOf(".")).ToLower();
+                        NewName = NumberedName(Name, Number);
                     }
                     file = Convert.FromBase64String(Base64);
                     System.IO.File.WriteAllBytes(GlobalVars.ConfToken.MapDocumentPath(RootPath + NewName), file);
@@ -208,7 +208,7 @@ namespace OBRIVIA.UI
                     while (System.IO.File.Exists(GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(RootPath) + NewName))
                     {
                         Number++;
-                        NewName = Name.Substring(0, Name.LastIndexOf(".")) + "-" + Number.ToString() + Name.Substring(Name.LastIndexOf(".")).ToLower();
+                        NewName = NumberedName(Name, Number);
                     }
                     file = Convert.FromBase64String(Base64);
                     System.IO.File.WriteAllBytes(GlobalVars.ConfToken.UserSecurity.ParseDefaultVars(RootPath) + NewName, file);
@@ -220,7 +220,15 @@ namespace OBRIVIA.UI
             return rtn;
         }
 
-        private static bool IsParentSegment(string segment)
+        private static string NumberedName(string Name, int Number)
+        {
+            int dot = Name.LastIndexOf(".");
+            if (dot < 0)
+                dot = Name.Length;
+            return Name.Substring(0, dot) + "-" + Number.ToString() + Name.Substring(dot).ToLower();
+        }
+
+        internal static bool IsParentSegment(string segment)
         {
             return segment.Contains("..") && segment.TrimEnd(' ', '.').Length == 0;
         }

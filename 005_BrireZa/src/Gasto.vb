@@ -648,7 +648,7 @@ Public Class Gasto
             If itemDoc.CanInsert Then
                 Dim exts As String = Convert.ToString(confObjects.DataManager.GetValue($"SELECT Extensions.Extensions FROM Documents_Objects_Config INNER JOIN Extensions ON Documents_Objects_Config.ExtensionId = Extensions.ExtensionId WHERE ObjectName = '{ObjectName}';"))
                 Dim arrExts As String() = exts.ToLower.Split("|")
-                Dim ext As String = DocumentName.Substring(DocumentName.LastIndexOf(".")).ToLower
+                Dim ext As String = If(DocumentName.Contains("."), DocumentName.Substring(DocumentName.LastIndexOf(".")).ToLower, "")
 
                 If arrExts.Contains(ext) Or exts = ".*" Then
                     Dim curExt As String = DocumentName.Substring(DocumentName.LastIndexOf(".") + 1)
