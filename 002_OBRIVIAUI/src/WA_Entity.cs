@@ -172,7 +172,7 @@ namespace OBRIVIA.UI
             }
         }
 
-        public static List<BaseCollection> GetView(string ObjectName, string ViewName, string filter = "", int page = 5000, int pagesize = 0, string orderBy = "")
+        public static List<BaseCollection> GetView(string ObjectName, string ViewName, string filter = "", int page = 0, int pagesize = 5000, string orderBy = "")
         {
             var i = (ICurrent)ServiceProvider.Provider.GetService(typeof(ICurrent));
             if (Convert.ToBoolean(i.LGetValue(OBRIVIA.Globals.eEnvironmentVars.eSessionIsLogged)) == false)
@@ -449,7 +449,7 @@ namespace OBRIVIA.UI
                                 {
                                     columnasSelect.Append(",");
                                 }
-                                columnasSelect.Append(man.QuoteName(fieldVar) + " = " + prefix + "[" + field.FieldName + "'");
+                                columnasSelect.Append(man.QuoteName(fieldVar) + " " + prefix + field.FieldName + "'");
                                 if (columnasInsert.Length > 0)
                                 {
                                     columnasInsert.Append(",");
@@ -959,7 +959,7 @@ namespace OBRIVIA.UI
                 string escapedId = Id.Replace("'", "''");
                 if (keyField.FieldType.ToString().ToLower().Contains("string") || keyField.FieldType.ToString().ToLower().Contains("date"))
                 {
-                    ObjectWhere = man.OpenQuote + keyField.TableName + man.CloseQuote + "." + man.OpenQuote + keyField.FieldName + man.CloseQuote + " LIKE '" + escapedId + "'";
+                    ObjectWhere = man.OpenQuote + keyField.TableName + man.CloseQuote + "." + man.OpenQuote + keyField.FieldName + man.CloseQuote + " = '" + escapedId + "'";
                 }
                 else
                 {
