@@ -855,16 +855,16 @@ namespace OBRIVIA
         /// <returns></returns>
         public static Object GetJsonResponseEvent(string str)
         {
-            int inicio = 0;
-            int fin = 0;
+            int inicio = -1;
+            int fin = -1;
 
             // The body is cut from the first occurrence of the opening character to the last
             // occurrence of the closing one, found by scanning from each end.
             char[] charArray = str.ToArray(); //arra de caracteres                
             var charArrayReverse = str.Reverse().ToArray(); //cadena en reversa                
             // Setting j to the length ends the loop after the first match; if no match exists the
-            // loop reads one past the end and throws.
-            for (int j = 0; j <= str.Length; j++)
+            // index stays at -1.
+            for (int j = 0; j < str.Length; j++)
             {
                 if (charArray[j].ToString() == oa.oi.DJ())
                 {
@@ -873,7 +873,7 @@ namespace OBRIVIA
                 }
             }
 
-            for (int j = 0; j <= str.Length; j++)
+            for (int j = 0; j < str.Length; j++)
             {
                 if (charArrayReverse[j].ToString() == oa.oi.Dj())
                 {
@@ -885,6 +885,10 @@ namespace OBRIVIA
             // The length is the total minus the trailing characters after the closing one, minus
             // the start; e.g. length 20, opening at 5, closing 2 from the end gives Substring(5,
             // 13).
+            if (inicio < 0 || fin < 0)
+            {
+                return null;
+            }
             return JsonConvert.DeserializeObject(str.Substring(inicio, (charArrayReverse.Length - fin) - inicio));
         }
 
