@@ -62,7 +62,7 @@ namespace OBRIVIA
                         FileName = Ret.ConfToken.MapPath(FileName);
                         if (System.IO.File.Exists(FileName))
                         {
-                            using (System.IO.FileStream fs = new System.IO.FileStream(FileName, System.IO.FileMode.Open))
+                            using (System.IO.FileStream fs = new System.IO.FileStream(FileName, System.IO.FileMode.Open, System.IO.FileAccess.Read))
                             {
                                 var br = new System.IO.BinaryReader(fs);
                                 FileB64 = Convert.ToBase64String(br.ReadBytes(Convert.ToInt32(fs.Length)));
@@ -364,9 +364,9 @@ namespace OBRIVIA
                         }
 
                         // Classic form documents insert/updates/deletes
-                        if (Ret.Success == true && DatasData.DataTable("SELECT {SqlFrom(oflDocuments)} WHERE SyncData IS NOT NULL", null).Rows.Count > 0 && !Util.IsBlank(args[2].Value))
+                        if (Ret.Success == true && DatasData.DataTable("SELECT {SqlFrom(oflDocuments)} WHERE SyncData IS NOT NULL", null).Rows.Count > 0 && !Util.IsBlank(args[1].Value))
                         {
-                            foreach (Newtonsoft.Json.Linq.JProperty Doc in ((Newtonsoft.Json.Linq.JToken)(Newtonsoft.Json.Linq.JObject)Newtonsoft.Json.JsonConvert.DeserializeObject<object>((string)args[2].Value)).Children())
+                            foreach (Newtonsoft.Json.Linq.JProperty Doc in ((Newtonsoft.Json.Linq.JToken)(Newtonsoft.Json.Linq.JObject)Newtonsoft.Json.JsonConvert.DeserializeObject<object>((string)args[1].Value)).Children())
                             {
                                 if (Doc.Name == "oflDocuments")
                                 {
@@ -404,9 +404,9 @@ namespace OBRIVIA
                         }
 
                         // Classic form images insert/updates/deletes
-                        if (Ret.Success == true && DatasData.DataTable("SELECT {SqlFrom(oflImages)} WHERE SyncData IS NOT NULL", null).Rows.Count > 0 && !Util.IsBlank(args[1].Value))
+                        if (Ret.Success == true && DatasData.DataTable("SELECT {SqlFrom(oflImages)} WHERE SyncData IS NOT NULL", null).Rows.Count > 0 && !Util.IsBlank(args[2].Value))
                         {
-                            foreach (Newtonsoft.Json.Linq.JProperty Img in ((Newtonsoft.Json.Linq.JToken)(Newtonsoft.Json.Linq.JObject)Newtonsoft.Json.JsonConvert.DeserializeObject<object>((string)args[1].Value)).Children())
+                            foreach (Newtonsoft.Json.Linq.JProperty Img in ((Newtonsoft.Json.Linq.JToken)(Newtonsoft.Json.Linq.JObject)Newtonsoft.Json.JsonConvert.DeserializeObject<object>((string)args[2].Value)).Children())
                             {
                                 if (Img.Name == "oflImages")
                                 {
@@ -445,7 +445,7 @@ namespace OBRIVIA
                     }
                 }
                 Entity["ProcessedDate"] = true;
-                Entity["DataApp"] = Entity.DataManager.GetValue("SELECT '' + CONVERT(NVARCHAR(MAX),(SELECT [DataValue] + ',' FROM ofapp_oflAppData D WHERE (((D.[AppName]=X.AppName) AND (X.PacketType='Data')) AND (D.[UserName]=X.UserName)) FOR XML PATH (''))) + '' AS DataValue FROM [ofapp_oflAppData] X WHERE isnull(ProcessedDate,0)=1 GROUP BY ofapp_oflAppData.[AppName],ofapp_oflAppData.syncId,ofapp_oflAppData.[UserName]", null);
+                Entity["DataApp"] = Entity.DataManager.GetValue("SELECT '' + CONVERT(NVARCHAR(MAX),(SELECT [DataValue] + ',' FROM ofapp_oflAppData D WHERE (((D.[AppName]=X.AppName) AND (D.[PacketType]='Data')) AND (D.[UserName]=X.UserName)) FOR XML PATH (''))) + '' AS DataValue FROM [ofapp_oflAppData] X WHERE isnull(ProcessedDate,0)=1 GROUP BY X.[AppName],X.syncId,X.[UserName]", null);
                 if (!Entity.Update(true, null, null))
                 {
                     Ret.LastException = Entity.LastException;
@@ -717,7 +717,7 @@ namespace OBRIVIA
 
                     if (System.IO.File.Exists(FilePath))
                     {
-                        using (System.IO.FileStream fs = new System.IO.FileStream(FilePath, System.IO.FileMode.Open))
+                        using (System.IO.FileStream fs = new System.IO.FileStream(FilePath, System.IO.FileMode.Open, System.IO.FileAccess.Read))
                         {
                             var br = new System.IO.BinaryReader(fs);
                             FileB64 = Convert.ToBase64String(br.ReadBytes(Convert.ToInt32(fs.Length)));
