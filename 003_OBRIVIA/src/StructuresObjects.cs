@@ -19,8 +19,10 @@ namespace OBRIVIA
                     foreach (DataRow _Row in _Table.Rows)
                     {
                         if (!structuresToInstall.Contains(_Row[oa.oi.Iw()].ToString()))
+                        {
                             structuresToInstall.Add(_Row[oa.oi.Iw()].ToString());
-                        AddStrucutresRelations(_Row[oa.oi.Iw()].ToString(), structuresToInstall);
+                            AddStrucutresRelations(_Row[oa.oi.Iw()].ToString(), structuresToInstall);
+                        }
                     }
                 }
             }
@@ -106,7 +108,7 @@ namespace OBRIVIA
 
                         Ret.Success = false;
                         Ret.LastException = ex;
-                        break;
+                        throw;
                     }
                 }
 
