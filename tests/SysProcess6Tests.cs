@@ -60,6 +60,11 @@ namespace OBRIVIA.Tests
             Assert.AreEqual(false, Value("select Value from SYSTEM_PARAMETER_VALUES where ParameterName = 'APP_WEB_API_ENABLED'"));
             ret = Run("sysWebApiIsEnabled");
             Assert.AreEqual(false, ret.Data["Enable"]);
+
+            Run("sysEnableWebApi", new KeyValuePairs("Enable", true), new KeyValuePairs("RefreshApplication", false));
+            ret = Run("sysWebApiIsEnabled");
+            Assert.IsTrue(ret.Success, "nothing answers the ping");
+            Assert.AreEqual(false, ret.Data["Enable"]);
         }
 
         [TestMethod]

@@ -151,17 +151,16 @@ namespace OBRIVIA
             {
                 try
                 {
-                    // Pings the API endpoint. A successful response leaves Ret.Data unset, so only
-                    // the error path fills in Enable when the flag is on.
+                    // Pings the API endpoint. A successful response means the API is enabled.
                     WebRequest.Create(new Uri(Ret.ConfToken.ResolveUrlFullPath(@"~/WebApiObj/Ping"))).GetResponse();
+                    Ret.Data = new BaseCollection() { { "Enable", true } };
                 }
                 catch (WebException ex)
                 {
                     // Only a 404 means the API route is absent. Any other HTTP error still means
                     // the route answered, so the API counts as enabled. An exception without a
-                    // response, such as a failed connection, makes ex.Response null and this cast
-                    // then throws.
-                    if (((HttpWebResponse)ex.Response).StatusCode != HttpStatusCode.NotFound)
+                    // response, such as a failed connection, counts as not enabled.
+                    if (ex.Response != null && ((HttpWebResponse)ex.Response).StatusCode != HttpStatusCode.NotFound)
                     {
                         Ret.Data = new BaseCollection() { { "Enable", true } };
                     }
