@@ -48,7 +48,7 @@ namespace OBRIVIA
                 if (!Utilities.General.Util.IsBlank(aSender.FormValues[oi.aW()])) 
                 {
                     Conn = new DataManager(aSender.FormValues[oi.aW()].ToString(), false, null, null, null);
-                    if ((aSender.PropertyName == oi.aW()) || (aSender.FormValues[oi.Hf()].ToString() == null) || (aSender.FormValues[oi.Hf()].ToString() == oi.a()))
+                    if ((aSender.PropertyName == oi.aW()) || (aSender.FormValues[oi.Hf()] == null) || (aSender.FormValues[oi.Hf()].ToString() == oi.a()))
                         aData = Conn.DataTable(SqlResources.getDataTables(Conn.Type, Conn.InnerSchema));
                     else
                         aData = Conn.DataTable(SqlResources.getDataTables(Conn.Type, aSender.FormValues[oi.Hf()].ToString()));
@@ -75,7 +75,7 @@ namespace OBRIVIA
                         });
                     }
 
-                    if ((aSender.PropertyName == oi.aW()) || (aSender.FormValues[oi.Hf()].ToString() == null) || (aSender.FormValues[oi.Hf()].ToString() == oi.a()))
+                    if ((aSender.PropertyName == oi.aW()) || (aSender.FormValues[oi.Hf()] == null) || (aSender.FormValues[oi.Hf()].ToString() == oi.a()))
                     {
                         changes.Add(new FormAction
                         {
@@ -357,7 +357,7 @@ namespace OBRIVIA
                         foreach (string file in Directory.GetFiles(Ret.ConfToken.MapPath(Entity[oi.ld()].ToString())))
                             File.Delete(file);
 
-                        Directory.Delete(Ret.ConfToken.MapPath(Entity[oi.le()].ToString()));
+                        Directory.Delete(Ret.ConfToken.MapPath(Entity[oi.ld()].ToString()));
                         return null;
                     });
 
