@@ -39,7 +39,8 @@ namespace OBRIVIA
                 dm.KeepOpen = true;
 
                 // Joins a transaction the caller already opened instead of starting a nested one.
-                if (!dm.InTrans) dm.BeginTrans();
+                bool StartedTrans = !dm.InTrans;
+                if (StartedTrans) dm.BeginTrans();
 
                 List<DbParameter> _pars = new List<DbParameter>()
                 {
@@ -95,15 +96,15 @@ namespace OBRIVIA
                     DelId = DelegationId ?? DelId.GetValueOrDefault();
                     _pars.Find(a => a.ParameterName == sysUUsersCols.SuIdCo.Name).Value = CompanyId;
                     _pars.Find(a => a.ParameterName == sysUEmployeeCols.SeIdDEle.Name).Value = DelId;
-                    if (dm.ExecuteSql($"UPDATE sysUEmployee SET SeDelId = @SeDelId, SeLogin = @SeLogin WHERE SeId = @SeId AND SuIdCo = @Sut1_SuIdCo", _pars.Clone()) == 0)
+                    if (dm.ExecuteSql($"UPDATE sysUEmployee SET SeDelId = @SeDelId, SeLogin = @SeLogin WHERE SeId = @SeId AND SuIdCo = @SuIdCo", _pars.Clone()) == 0)
                         throw dm.LastException ?? new LocalizedException("An error has ocurred trying to update user", LocalizedException.SeverityTypes.Critical);
                 }
 
                 _pars.Find(a => a.ParameterName == sysUEmployeeCols.SeIdDEle.Name).Value = DelId;
 
-                // Commits only when the caller had not asked to keep the connection open.
-                // Otherwise the caller owns the commit.
-                if (!KeepOpen) dm.CommitTrans();
+                // Commits when the caller had not asked to keep the connection open, or when this
+                // method began the transaction. Otherwise the caller owns the commit.
+                if (!KeepOpen || StartedTrans) dm.CommitTrans();
 
                 _ret.Add(sysUEmployeeCols.SeId.Name, UserId);
                 _ret.Add(sysUEmployeeCols.SeDelId.Name, DelId);
