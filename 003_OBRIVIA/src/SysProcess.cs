@@ -44,9 +44,8 @@ namespace OBRIVIA
                     // truncated to whole hours, so half-hour zones lose their fraction. Example:
                     // server 14:00 UTC, client 16:00 gives -2, and a client maintenance time of
                     // 18:00 becomes 20:00 after the subtraction below. The reformatted systemTime
-                    // is used here, but the untruncated client value is used rather than
-                    // clientTime.
-                    hour = (int)(systemTime - currentClientTime.Value).TotalHours;
+                    // and clientTime are both used here.
+                    hour = (int)(systemTime - clientTime).TotalHours;
 
                     oEventHelper.detailIdentity = MaintenanceDate.Value.AddHours(hour * -1).ToString(ProcessTexts.MaintenanceDateFormat());
                 }
