@@ -1,4 +1,4 @@
--- SysProcess.2 to .7 and FormLogic (003, OBRIVIA.Processes): the tables their jobs read and write, their
+-- SysProcess.ObriviaAuth, .Settings, .LoginAndDatabase, .ExportAndMail, .OfflineAndApi, .UsersAndImports and .FormLogic (003, OBRIVIA.Processes): the tables their jobs read and write, their
 -- objects and processes. System parameters (SYSTEM_PARAMETER_VALUES: the Web API flag in Value, the offline
 -- settings in CHAR_VALUE), the progressive web app's offline objects, tile sizes and colours, Power BI report
 -- links, and OfflineClone, which copies an object (and the properties named, or all) under a new name with a
@@ -70,7 +70,7 @@ alter table sysObjectProperty add column if not exists SQLValueField text;
 -- The connection's own schema (SQL Server's schema_name()), which DataManager.InnerSchema reads.
 create or replace function schema_name() returns text language sql as $$ select current_schema()::text $$;
 
--- SysProcess.7: import settings (a folder of files to import) and the users' local storage (a value kept for a user).
+-- SysProcess.UsersAndImports: import settings (a folder of files to import) and the users' local storage (a value kept for a user).
 drop table if exists sysImportSetting, sysLocalStorage;
 create table sysImportSetting (
     ImportSettingId serial primary key,
@@ -141,14 +141,14 @@ insert into sysObjectProperty (ObjectName, PropertyName, SQLValueField)
         'EvaluateeFilterSelect', 'EvaluateeAscColumnSelect', 'EvaluateeDescColumnSelect', 'EvaluateeDefaultColumnSelect', 'EvaluateeLocationColumnSelect',
         'EvaluateeLocationAscColumnSelect', 'EvaluateeLocationDescColumnSelect', 'EvaluateeLocationDefaultColumnSelect']) p;
 
--- SysProcess.5: a table's changes since a date, a plain mail, and the form logic that unlocks a new record's key fields.
+-- SysProcess.ExportAndMail: a table's changes since a date, a plain mail, and the form logic that unlocks a new record's key fields.
 delete from sysProcess where ProcessName in ('sysGetTableChanges', 'sysSendMail', 'sysUnlockKeyFieldsLoadProcess');
 insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
     ('sysGetTableChanges', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'GetTableChanges'),
     ('sysSendMail', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'SendMail'),
     ('sysUnlockKeyFieldsLoadProcess', 'bin/OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'UnlockKeyFieldsLoadProcess');
 
--- SysProcess.4. A user's own variables (UserSecurity.DefaultVars, beside the user's columns): an ERP login's
+-- SysProcess.LoginAndDatabase. A user's own variables (UserSecurity.DefaultVars, beside the user's columns): an ERP login's
 -- USER_ERP, USER_REF and USER_SUBREF. The ERP's users (their tables' prefix: blank or 001, the user's own ERP
 -- database), the statements a session on the ERP's database runs for a project's reference and subreference
 -- (L1 gives them and records the session, L2 ends it), the procedures' texts to edit (Procedure_Protect, with the
@@ -222,7 +222,7 @@ insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
     ('sysAfterLogoffERP', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'AfterLogoffERPAhoraFreeware'),
     ('sysScriptDatabase', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'ScriptDatabase');
 
--- SysProcess.3, on the connection connCustom (the application's own database): quick settings (bUpdateQuickSetting
+-- SysProcess.Settings, on the connection connCustom (the application's own database): quick settings (bUpdateQuickSetting
 -- keeps an object's, process's or report's setting of a property), telemetry (bSetTelemetry: Settings.Telemetry),
 -- an object's clone (bCloneObject: the object, its collection, properties, relations and views as asked), the
 -- users' culture and mode and their groups (group 0: designers), the logins' log, the images' gallery and the
@@ -365,11 +365,11 @@ insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
     ('sysAddStrucutresRelations', 'OBRIVIA.Processes', 'OBRIVIA.StructuresObjects', 'AddStrucutresRelations'),
     ('sysCreateObject', 'OBRIVIA.Processes', 'OBRIVIA.StructuresObjects', 'CreateObject');
 
--- SysProcess.2: an OAuth callback's token stored for a webhook (its names are hidden strings).
+-- SysProcess.ObriviaAuth: an OAuth callback's token stored for a webhook (its names are hidden strings).
 delete from sysProcess where ProcessName = 'sysSaveObriviaAuth';
 insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values ('sysSaveObriviaAuth', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'SaveObriviaAuth');
 
--- SysProcess.7's report import and Visual Studio check (both stop at their hidden strings).
+-- SysProcess.UsersAndImports' report import and Visual Studio check (both stop at their hidden strings).
 delete from sysProcess where ProcessName in ('sysImportDevExpressERP', 'sysIsRunningInVisualStudio');
 insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName) values
     ('sysImportDevExpressERP', 'OBRIVIA.Processes', 'OBRIVIA.SysProcess', 'ImportDevExpressERP'),

@@ -99,7 +99,7 @@ insert into Contactos (IdContacto, Nombre, IdCliente) values (-21, 'Carla Actuac
 insert into Clientes_Datos (IdCliente, Cliente, IdContacto) values ('ACT', 'Actuaciones SL', -21);
 insert into crm_Oportunidades (IdOportunidad, IdCliente, Descrip) values (-21, 'ACT', 'Renovación');
 
--- SysProcess.8.cs's tests (db/92_sysprocess8.sql): an object view.
+-- SysProcess.Employees.cs's tests (db/92_sysprocess_employees.sql): an object view.
 insert into sysObjectView (ViewId, SetName, SetSendTo, ViewSQL) values (-1, 'Weekly', null, 'select 1');
 
 -- Schedulers of tests/SchedulerTests.cs (db/94_scheduler.sql): events of admin and user, a calendar over them, its modules;
@@ -194,7 +194,7 @@ create or replace function systestsaved_log(name text) returns void language sql
     insert into sysTestSavedLog (Name) values (name)
 $$;
 
--- SysProcess.7 and FormLogic (tests/SysProcess7Tests.cs, db/93_sysprocess.sql): a view of the test projects that the
+-- SysProcess.UsersAndImports and FormLogic (tests/SysProcessUsersAndImportsTests.cs, db/93_sysprocess.sql): a view of the test projects that the
 -- auditing plan form lists the columns of; an import setting and a user's stored value.
 delete from Objects_Views where ObjectName = 'sysTestProject';
 insert into Objects_Views values ('sysTestProject', 'ByName', 'select Name, ProjectId from sysTestProject');
@@ -252,7 +252,7 @@ insert into sysPageModule (PageName, ModuleName, ModuleOrder, TabName, SQLEnable
     ('testItemView', 'testItemNotes', 2, null, null, null, 'flx-form', false);
 insert into sysPageRight values ('testPage', 2), ('testItemEdit', 2);
 
--- SysProcess.5 (tests/SysProcess5Tests.cs): two tables whose rows carry the date they changed.
+-- SysProcess.ExportAndMail (tests/SysProcessExportAndMailTests.cs): two tables whose rows carry the date they changed.
 drop table if exists sp5Prices, sp5Stock;
 create table sp5Prices (PriceId int primary key, Item text, ModifiedDate timestamp);
 create table sp5Stock (StockId int primary key, Item text, ModifiedDate timestamp);
@@ -355,7 +355,7 @@ insert into oflPushMessage (messageId, copyNumber, UserName, deviceToken, Platfo
     (1, 2, 'admin', 'device-b', 'ios', 'Visit', 'New visit', 'openVisit(1)', true),
     (2, 1, 'user', '', 'android', 'Order', 'New order', '', false);
 insert into PWA_OFFLINE_OBJECT values ('ofltest', 'oflAppConfiguration', true, true);
--- SysProcess.3 and .4 (tests/SysProcess3Tests.cs, SysProcess4Tests.cs): an object's gallery of three images, the ERP
+-- SysProcess.Settings and .LoginAndDatabase (tests/SysProcessSettingsTests.cs, SysProcessLoginAndDatabaseTests.cs): an object's gallery of three images, the ERP
 -- variables of both users (admin: reference R1/S1, whose tables are in ERP2; user: none), R1/S1's session statements,
 -- a procedure to edit and the stored process it is linked to, and the texts to translate.
 insert into _xSys_ImgImages (IdObject, IdImage, Area, ObjectName, Priority, "default") values

@@ -1,5 +1,5 @@
 // Stand-in for AhoraMind, the chat-assistant library, which no registry here serves (and with it no
-// language model can be reached): an assistant's settings, as Offline and SysProcess.2 use them.
+// language model can be reached): an assistant's settings, as Offline and SysProcess.ObriviaAuth use them.
 namespace AhoraMind.Assistant
 {
     public class ChatGPTAssistant

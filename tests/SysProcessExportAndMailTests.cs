@@ -8,9 +8,9 @@ using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>SysProcess.5.cs's jobs (db/93_sysprocess.sql, tables in tests/test_data.sql).</summary>
+    /// <summary>SysProcess.ExportAndMail.cs's jobs (db/93_sysprocess.sql, tables in tests/test_data.sql).</summary>
     [TestClass]
-    public class SysProcess5Tests
+    public class SysProcessExportAndMailTests
     {
         [ClassInitialize]
         public static void StartSmtp(TestContext context) => MailPickup.Start();

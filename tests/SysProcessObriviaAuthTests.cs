@@ -5,9 +5,9 @@ using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>SysProcess.2.cs's job (db/93_sysprocess.sql): its names are hidden strings, so it stops at them.</summary>
+    /// <summary>SysProcess.ObriviaAuth.cs's job (db/93_sysprocess.sql): its names are hidden strings, so it stops at them.</summary>
     [TestClass]
-    public class SysProcess2Tests
+    public class SysProcessObriviaAuthTests
     {
         private static ProcessManager.ProcessHelper Save(JObject query)
         {

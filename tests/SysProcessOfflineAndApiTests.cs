@@ -7,9 +7,9 @@ using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>SysProcess.6.cs's jobs (db/93_sysprocess.sql), each run by its process row.</summary>
+    /// <summary>SysProcess.OfflineAndApi.cs's jobs (db/93_sysprocess.sql), each run by its process row.</summary>
     [TestClass]
-    public class SysProcess6Tests
+    public class SysProcessOfflineAndApiTests
     {
         private static object Value(string sql) => new DataManager("CORE").GetValue(sql);
 

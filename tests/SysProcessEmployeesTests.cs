@@ -11,9 +11,9 @@ using OBRIVIA.Web;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>SysProcess.8.cs's jobs and 003's ObjectView (db/92_sysprocess8.sql, rows in tests/test_data.sql).</summary>
+    /// <summary>SysProcess.Employees.cs's jobs and 003's ObjectView (db/92_sysprocess_employees.sql, rows in tests/test_data.sql).</summary>
     [TestClass]
-    public class SysProcess8Tests
+    public class SysProcessEmployeesTests
     {
         private InMemorySignalRProvider signalR;
 

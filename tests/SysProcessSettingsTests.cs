@@ -14,9 +14,9 @@ using OBRIVIA.Web;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>SysProcess.3.cs's jobs (db/93_sysprocess.sql, rows in tests/test_data.sql), each run by its process row.</summary>
+    /// <summary>SysProcess.Settings.cs's jobs (db/93_sysprocess.sql, rows in tests/test_data.sql), each run by its process row.</summary>
     [TestClass]
-    public class SysProcess3Tests
+    public class SysProcessSettingsTests
     {
 
         private static TranslateStandIn translate;

@@ -8,11 +8,11 @@ using OBRIVIA.Utilities.General;
 namespace OBRIVIA.Tests
 {
     /// <summary>
-    /// SysProcess.7.cs's and SysProcess.FormLogic.cs's jobs (db/93_sysprocess.sql, rows in tests/test_data.sql): most
-    /// of .7's stop at a hidden string (oa.oi), after what they do before it.
+    /// SysProcess.UsersAndImports.cs's and SysProcess.FormLogic.cs's jobs (db/93_sysprocess.sql, rows in tests/test_data.sql): most
+    /// of .UsersAndImports' stop at a hidden string (oa.oi), after what they do before it.
     /// </summary>
     [TestClass]
-    public class SysProcess7Tests
+    public class SysProcessUsersAndImportsTests
     {
         private static object Value(string sql) => new DataManager("CORE").GetValue(sql);
 

@@ -12,9 +12,9 @@ using OBRIVIA.Web;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>SysProcess.4.cs's jobs (db/93_sysprocess.sql, rows in tests/test_data.sql), each run by its process row.</summary>
+    /// <summary>SysProcess.LoginAndDatabase.cs's jobs (db/93_sysprocess.sql, rows in tests/test_data.sql), each run by its process row.</summary>
     [TestClass]
-    public class SysProcess4Tests
+    public class SysProcessLoginAndDatabaseTests
     {
 
         private static object Value(string sql) => new DataManager("CORE").GetValue(sql);
