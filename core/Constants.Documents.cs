@@ -1,14 +1,14 @@
 namespace OBRIVIA
 {
     /// <summary>
-    /// The names, filters and texts of 002's DocumentManager. Its own storage (mode "obrivia", db/74_documents.sql):
+    /// The names, filters and texts of OBRIVIA.UI's DocumentManager. Its own storage (mode "obrivia", db/74_documents.sql):
     /// sysDocObjectConfig (an object's document settings), sysDocument (a stored file), sysDocReference (a file on a
     /// record) and the view sysDocReferenceView over them; the ERP storage names the ERP's document tables (as
-    /// 005's Gasto.vb does).
+    /// BrireZa's Gasto.vb does).
     /// </summary>
     public static partial class Constants
     {
-        // The storage modes and the document types and actions (DocumentType, DocAction); 003's Offline stores a synced
+        // The storage modes and the document types and actions (DocumentType, DocAction); OBRIVIA.Processes' Offline stores a synced
         // document with DocumentType "I" and DocAction "True".
         public const string oOBRIVIA = "obrivia";
         public const string sFileSystem = "FileSystem";

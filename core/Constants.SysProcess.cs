@@ -1,7 +1,7 @@
 namespace OBRIVIA
 {
     /// <summary>
-    /// The texts, names and SQL of SysProcess's jobs (003): the table changes since a date, the plain mail, and the
+    /// The texts, names and SQL of SysProcess's jobs (OBRIVIA.Processes): the table changes since a date, the plain mail, and the
     /// scripting of procedures and functions (their header lines, folders and file names).
     /// </summary>
     public static partial class Constants

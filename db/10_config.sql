@@ -40,7 +40,7 @@ create table Settings (
     SettingValue text
 );
 
--- The assemblies whose tests the UI's test runner (002 Test.cs) lists and runs.
+-- The assemblies whose tests the UI's test runner (OBRIVIA.UI Test.cs) lists and runs.
 create table sysTestDefinition (
     TestId text primary key,
     Title text,

@@ -1,4 +1,4 @@
--- The Quartz job scheduler (003's QuartzSheduler), on the CORE connection: the job table that
+-- The Quartz job scheduler (OBRIVIA.Processes' QuartzSheduler), on the CORE connection: the job table that
 -- JobScheduler.Start loads, the execution log that ProcessJob writes, the functions they call, and
 -- the tables of Quartz's clustered ADO job store (prefix QRTZ_, SQL Server's shape: flags are 0/1).
 
@@ -178,7 +178,7 @@ create table QRTZ_LOCKS (
     primary key (SCHED_NAME, LOCK_NAME)
 );
 
--- The job object and JobScheduler's processes on it (.NET, OBRIVIA.Processes); sysJobs, the jobs as 005's Office
+-- The job object and JobScheduler's processes on it (.NET, OBRIVIA.Processes); sysJobs, the jobs as BrireZa's Office
 -- and Google configurations switch them: a job's name and whether the scheduler loads it.
 create view Jobs as select objidr as JobName, objgroup as JobGroup, objkey as Enabled from QUARTZ_SCHEDULER_JOBS;
 delete from sysObject where ObjectName in ('QUARTZ_SCHEDULER_JOBS', 'sysJobs');

@@ -1,4 +1,4 @@
--- SysProcess's jobs (003, OBRIVIA.Processes): the Settings object, whose MaintenanceDate row
+-- SysProcess's jobs (OBRIVIA.Processes): the Settings object, whose MaintenanceDate row
 -- ToggleMaintenanceMode sets (null: maintenance off), and the processes.
 
 delete from Settings where SettingName = 'MaintenanceDate';

@@ -1,4 +1,4 @@
--- The UI's modules (OBRIVIA.Environment.ModuleDefinition, read by 002's Utils.GetModuleInfo, Html, EasyPie, ...).
+-- The UI's modules (OBRIVIA.Environment.ModuleDefinition, read by OBRIVIA.UI's Utils.GetModuleInfo, Html, EasyPie, ...).
 -- A module: a sysModule row. ObjectName: the object it shows ('#object#' = the caller's object), ObjectFilter:
 --   a SQL filter on it ('#where#' = the caller's filter), SQLSentence: its data, run on ConnStringID; texts
 --   may hold {Column} (the object's row), {UserName} and the other user variables, and {Name} of the defaults.

@@ -69,7 +69,7 @@ returns table (gridsearchid integer, searchid text, gridsearchname text, gridsea
     order by g.GridSearchName
 $$;
 
--- Pages (OBRIVIA.Environment.Page, 002's Page.cs): a sysPage row (PageType view, edit, search or modal_search for the
+-- Pages (OBRIVIA.Environment.Page, OBRIVIA.UI's Page.cs): a sysPage row (PageType view, edit, search or modal_search for the
 --   pages found by object: ObjectName is the object, or the collection it is a row of; InterfaceName null = every
 --   interface) and its modules in sysPageModule (TabName: the tab module it sits in; SQLEnabled: a query whose value 0
 --   keeps the module off the page; ShowWhenNew false: hidden at first on a new row). Who may open a page: an
@@ -189,7 +189,7 @@ begin
     return next tokens;
 end $$;
 
--- Lists (002's List.cs): a module's template (TemplateId: one of Objects_Templates, in 84_lists.sql; empty or 0: the
+-- Lists (OBRIVIA.UI's List.cs): a module's template (TemplateId: one of Objects_Templates, in 84_lists.sql; empty or 0: the
 --   object's default of the type), its kind (TypeId: Grid, Sql, ...), title (Descrip), search box (Searcher), pager
 --   (PagerType) and the buttons of each row (GridBarId, a toolbar of sysToolbarButton).
 -- flxs_Preset: an object's preset filters (objectwhere; {Name} of the defaults and the user's variables), as its
@@ -219,12 +219,12 @@ returns table (presetname text, title text, objectname text, iconclass text, ico
     where p.objectname = _flx_presets_get_objectname.objectname order by p.ord
 $$;
 
--- Records (002's Entity.cs): the confirmation text a delete shows (DeleteConfirm: {Column} of the row, {Count} of a
+-- Records (OBRIVIA.UI's Entity.cs): the confirmation text a delete shows (DeleteConfirm: {Column} of the row, {Count} of a
 --   collection's rows).
 alter table sysObject add column if not exists DeleteConfirm text;
 insert into sysObjectRight (ObjectName, RoleId, CanInsert, CanUpdate, CanDelete) values ('flxGridSearch', 2, true, true, true);
 
--- The REST calls (002's WA_Entity.cs): properties they neither show nor take (WebApiHidden), defaults a bulk insert keeps
+-- The REST calls (OBRIVIA.UI's WA_Entity.cs): properties they neither show nor take (WebApiHidden), defaults a bulk insert keeps
 --   (PersistDefaultValue), audited objects (Auditable, -1: not audited), related objects they may insert with a row
 --   (sysObjectRelation.WebApiCanInsert, in 72_ui.sql), the black lists of request arguments (sysBlackList: URLParams
 --   refuses a request, URLParams_Metrics only logs it) and the log of their requests (mdm_ex_logs_webapi).

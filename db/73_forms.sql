@@ -1,4 +1,4 @@
--- The UI's forms (002's Edit, View, File, Image, Upload), after 72_ui.sql.
+-- The UI's forms (OBRIVIA.UI's Edit, View, File, Image, Upload), after 72_ui.sql.
 -- An object's form: sysObject.LoadProcessName (a form-logic process run when the form opens: a stored
 --   procedure given the form as <xml objName=""><property name="" value=""/>...</xml> (Xml) and the user's
 --   variables (ContextVars), answering one row per FormAction: PropertyName, changeValue, newValue, ...; or .NET

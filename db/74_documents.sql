@@ -1,4 +1,4 @@
--- A record's documents and chatter (002 FileBrowser, DocumentManager, Chatter, ImageManager, ImageRecognitionManager).
+-- A record's documents and chatter (OBRIVIA.UI FileBrowser, DocumentManager, Chatter, ImageManager, ImageRecognitionManager).
 -- FileBrowser: a module whose Path is the folder it browses, application-relative ('~/...', under the
 -- documents folder ~/Documents), with {Column} values of the module's object ('#object#' and '#where#': the caller's).
 alter table sysModule add column if not exists Path text;
@@ -123,7 +123,7 @@ insert into sysDocCategory (CategoryId, Category) values (1, 'General'), (2, 'Co
 insert into sysDocObjectConfig (ObjectName, KeyField, MaxSizeMB, RootPath, DefaultCategoryId, ExtensionId)
 values ('crm_Oportunidad', 'IdOportunidad', 5, '~/Oportunidades', '1', 'office');
 
--- Chatter (002 Chatter.cs): which objects have messages (SConfiguration_L: the key column, whether users may be
+-- Chatter (OBRIVIA.UI Chatter.cs): which objects have messages (SConfiguration_L: the key column, whether users may be
 -- mentioned and mailed, the mention candidates' object and columns), the messages (the view adds each one's author,
 -- avatar and count of attachments, which DocumentManager keeps under the object TelnovikInternal_Message), the
 -- chatter entries and notifications of mentions, and the mail template ({title}, {description_one}, {msg},

@@ -1,4 +1,4 @@
--- Expenses (005 Gasto.vb): an expense (crm_Gastos) and its lines (crm_Gastos_Lineas, IdDoc numbers each line;
+-- Expenses (BrireZa Gasto.vb): an expense (crm_Gastos) and its lines (crm_Gastos_Lineas, IdDoc numbers each line;
 -- IdEstado: -1 rejected, 0 generated, 1 sent to the ERP, 2 accepted, 3 confirmed), the expense types and the
 -- payment types (ReferenciaExterna: the ERP's direct debit). Each process that Gasto.vb offers has its row.
 drop table if exists crm_Gastos_Lineas, crm_Gastos, crm_Gastos_Tipos, crm_Gastos_Pagos_Tipos;

@@ -1,4 +1,4 @@
--- Recognition images (002 ImageRecognitionManager.cs): which objects keep face images (DSYS_OBJECTS: the owner's
+-- Recognition images (OBRIVIA.UI ImageRecognitionManager.cs): which objects keep face images (DSYS_OBJECTS: the owner's
 -- table, whose key column is ID, and the size limit in MB), each object's image class (DSYS_IMAGES_CLASSES: the
 -- folder under ~/Images, the accepted types '|'-separated or '*.*'), the images with their face encoding and last
 -- error, and the procedures that add and remove one. The encoding is made by the process
@@ -64,7 +64,7 @@ values ('ImageRecognition_GenerateFaceEncodings', 'OBRIVIA.Stubs', 'OBRIVIA.Stub
 insert into DSYS_OBJECTS (DSYS_OBJECTS, DSYS_CREATEOBJECTS, MAX_SIZE) values ('DSYS_USERS', 'DSYS_USERS', 2);
 insert into DSYS_IMAGES_CLASSES (DSYS_IMAGES_CLASSES, IMAGE_CLASS_DEFAULT_PATH, FILE_TYPES) values ('DSYS_USERS', 'Faces', '.png|.jpg');
 
--- A record's image gallery (002 ImageManager.cs), in its own storage (GENENTITY.TypeTable 'entity'): which objects
+-- A record's image gallery (OBRIVIA.UI ImageManager.cs), in its own storage (GENENTITY.TypeTable 'entity'): which objects
 -- have images (TableTy: the object's key column; ImgMainPath: the folder in the images folder, with a sub-folder
 -- per record when limImageDir; imgext: the accepted extensions '|'-separated or '*'; limImagesSize in MB; the
 -- default class; mantenerExtImage: downloads keep the extension), the image classes, the images, and the

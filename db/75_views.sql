@@ -1,4 +1,4 @@
--- The UI's chart, network, Kanban, planner and timeline modules (002 Chart.cs, Network.cs, Kanban.cs, Planner.backend.cs,
+-- The UI's chart, network, Kanban, planner and timeline modules (OBRIVIA.UI Chart.cs, Network.cs, Kanban.cs, Planner.backend.cs,
 -- Timeline.cs), after 72_ui.sql.
 -- sysModule, a chart: ChartSettingName (its FLEXIWEB_CHARTSETTINGS row), ChartTypeId (bar, line, pie, ...), the columns
 --   of its SQLSentence that give each point's label (Labels), value (ChartValues) and series (Series), its colours;
@@ -15,7 +15,7 @@
 --   own card order is kept in flxApp_Kanban; onChangeColumnProcess names the process a card's move runs.
 -- Planner (sysModule.PlannerSettings): flxApp_Planner, its modes (flxApp_PlannerModes: the first column's groups from a
 --   view of GroupingObject) and each mode's cards (flxApp_PlannerModesCards: a view of CardObjectName placed in the group
---   of CardRowId on the day of CardDate; draggable cards from a view of DraggableObjectName), see 002 PlannerTypes.
+--   of CardRowId on the day of CardDate; draggable cards from a view of DraggableObjectName), see OBRIVIA.UI PlannerTypes.
 -- Timeline (sysModule.TimelineSettingName): cgTimelineSetting, read through cgGetTimelineSetting on the common database
 --   (connection "Common"): the object whose rows are the items, their start, end and group properties; an advanced one
 --   reads its items and groups from views of the object (ItemViewName, GroupViewName; {_Where} in the latter takes the

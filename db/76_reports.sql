@@ -1,8 +1,8 @@
--- Reports (002 Report.cs, core flxSysReports): each report's definition for the reporting engine (sysReport.Layout, in
+-- Reports (OBRIVIA.UI Report.cs, core flxSysReports): each report's definition for the reporting engine (sysReport.Layout, in
 -- the reporting stand-in's XML form: <Report Title=".."><Parameter Name=".." Value=".." /><Field Name=".." Caption=".." /></Report>)
 -- and its parameters (sysReportParam); SP_GetReportConfig; the Excel exports (Report.GetReportExcel: an object's data view,
 -- Aux_ObjectsSilverlightMap; Report.GetExcelExport: a grid's rows by module, Rpt_ExcelExport, whose EntityType is Entity
--- (its own SQL), Collection (the collection's list) or else a collection report's SQL, Aux_ObjectsCollectionReports). Payments received (005 Actuaciones.AddSeguimientoCobro):
+-- (its own SQL), Collection (the collection's list) or else a collection report's SQL, Aux_ObjectsCollectionReports). Payments received (BrireZa Actuaciones.AddSeguimientoCobro):
 -- the accounts' bills due (Clientes_Efectos), their CRM classification, the follow-up each payment makes (its columns
 -- Pcrm_Cobro and Pcrm_ImporteCobrado: 89_followups.sql), and the payment's receipt (report crm_JustificanteCobro).
 

@@ -1,4 +1,4 @@
--- 002 Sys's tables. The UI's skins (SetSkinCacheVars, SaveSkinCacheVars): each skin's variables and their values, and the
+-- OBRIVIA.UI Sys's tables. The UI's skins (SetSkinCacheVars, SaveSkinCacheVars): each skin's variables and their values, and the
 -- skin of each interface (config_interfaz.skin, 86_navigation.sql); the application keeps the skins in memory, a save writes
 -- the values back. A list property's extra join conditions (sysObjectProperty.WhereSentence: "ListColumn=TableColumn|...",
 -- getSqlFromProps).

@@ -1,6 +1,6 @@
--- The REST API's definition (002 WA_ApiDefinition.cs): what the Web API offers of each object (insert, view a row,
+-- The REST API's definition (OBRIVIA.UI WA_ApiDefinition.cs): what the Web API offers of each object (insert, view a row,
 -- edit, delete, view the collection) and of each data view; a process's own flag is sysProcess.WebApiCanView. A data view
--- may be the one its object shows when none is named (sysObjectDataView.IsDefault: 002 Sys.GetView).
+-- may be the one its object shows when none is named (sysObjectDataView.IsDefault: OBRIVIA.UI Sys.GetView).
 
 alter table sysObject add column if not exists WebAPICanInsert boolean not null default false,
     add column if not exists WebAPICanView boolean not null default false,

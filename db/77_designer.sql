@@ -1,4 +1,4 @@
--- The form designer's writes (002 Edit: ResizeProperties, InsertSeparator, InsertPlaceHolder, AddNewProperties,
+-- The form designer's writes (OBRIVIA.UI Edit: ResizeProperties, InsertSeparator, InsertPlaceHolder, AddNewProperties,
 -- AddNewDetachedProperty, SaveDependenciesConfig, SaveFilterDependenciesConfig), after the tables they change.
 -- A form is a grid: each property (sysObjectProperty), process parameter (sysProcessParam) or report parameter
 -- (sysReportParam) at PositionX, PositionY, Width columns wide, Height rows high. A separator or a placeholder is a

@@ -1,4 +1,4 @@
--- Office 365 sync (005 Office.vb, 003 Office.cs): users' service tokens and integrations, the CRM rows
+-- Office 365 sync (BrireZa Office.vb, OBRIVIA.Processes Office.cs): users' service tokens and integrations, the CRM rows
 -- queued for Office (crm_Office_Contactos, crm_Office_Eventos) and the CRM tables their queries read.
 
 drop view if exists crm_Clientes_Contactos;

@@ -1,4 +1,4 @@
--- CRM imports of accounts (005 Importacion.vb): the import headers (Crm_importaciones) and their staging
+-- CRM imports of accounts (BrireZa Importacion.vb): the import headers (Crm_importaciones) and their staging
 -- lines (crm_Importaciones_Cuentas, a column per CSV column, as text), the CRM tables the import reads and
 -- writes (client columns, towns and postal codes, sectors, client tags), its objects and processes.
 

@@ -1,4 +1,4 @@
--- The UI's navigation (002's Navigation.cs, core/User/UserInterface.cs) and notices (Notify.cs).
+-- The UI's navigation (OBRIVIA.UI's Navigation.cs, core/User/UserInterface.cs) and notices (Notify.cs).
 -- config_interfaz: an interface's (sysUser.InterfaceName) two trees by their root nodes: the desktop
 --   (codigo_nodo, the client's "osd") and the main bar (codigo_nodo_principal, "msb"), and its skin (76_sys.sql).
 -- config_nodos: a node under its parent, in orden; roleid: only that role's users see it (null: all).

@@ -1,4 +1,4 @@
--- iCalendar and vCard exports (003's Vcalendar and VCard, OBRIVIA.Processes): the calendar events whose
+-- iCalendar and vCard exports (OBRIVIA.Processes' Vcalendar and VCard): the calendar events whose
 -- rows Envia_Vcalendar mails as invitations, and the two mailing processes (parameter email: the attendee).
 
 drop table if exists sysCalendarEvent cascade;

@@ -1,4 +1,4 @@
--- 003's object processes (OBRIVIA.ObjectProcesses, OBRIVIA.Processes): the IP lockout rows that
+-- OBRIVIA.Processes' object processes (OBRIVIA.ObjectProcesses): the IP lockout rows that
 -- IPLockout inserts, updates and deletes (an address, its failed sign-in attempts and the time its
 -- lockout ends), their object and the processes.
 

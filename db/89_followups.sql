@@ -1,4 +1,4 @@
--- Follow-ups (005 Actuaciones.vb) and the Google sync (005 Google.vb): the follow-up columns the jobs set, the
+-- Follow-ups (BrireZa Actuaciones.vb) and the Google sync (BrireZa Google.vb): the follow-up columns the jobs set, the
 -- users the integrations look up by employee (AspNetUsers), the CRM rows queued for Google, the objects and processes.
 
 alter table Seguimiento

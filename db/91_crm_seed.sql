@@ -58,7 +58,7 @@ insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder
     ('crm_Oportunidad', 'ImporteMejor', 'System.Decimal', 6, 'Best amount', null, 'textbox', false, false, false, null, null),
     ('crm_Oportunidad', 'FechaEstamadCierre', 'System.DateTime', 7, 'Estimated close', '@today', 'date', false, false, false, null, null),
     ('crm_Oportunidad', 'AssignadoaId', 'System.Int32', 8, 'Assigned to', '{Reference}', 'dropdown', false, false, false, 'select IdEmpleado as Value, Nombre as Text from Empleados_Datos', 'DataConnectionString');
--- Its files and images (002's File, Image and Upload): a document under the application's uploads folder and a
+-- Its files and images (OBRIVIA.UI's File, Image and Upload): a document under the application's uploads folder and a
 -- photo under the images folder (setting ImagesPath), each in a folder of the opportunity.
 insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder, Label, ControlType, DetachedFromDB, ExtensionId, RootPath, RootPathType) values
     ('crm_Oportunidad', 'Documento', 'System.String', 9, 'Document', 'file', true, 'DocumentExtensions', 'uploads/oportunidades/{IdOportunidad}', 'FisicalServer'),

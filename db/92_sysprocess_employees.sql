@@ -1,4 +1,4 @@
--- SysProcess.Employees.cs and 003's ObjectView (OBRIVIA.Processes): employees that CreateERPEmployee creates or
+-- SysProcess.Employees.cs and OBRIVIA.Processes' ObjectView: employees that CreateERPEmployee creates or
 -- links (sysUEmployee, the id constants iztConstants, the field defaults sysUFields, the login procedure),
 -- the object views with SQL (their template's name and recipient, which the edit notice sends) and the processes.
 

@@ -1,4 +1,4 @@
--- SysProcess.ObriviaAuth, .Settings, .LoginAndDatabase, .ExportAndMail, .OfflineAndApi, .UsersAndImports and .FormLogic (003, OBRIVIA.Processes): the tables their jobs read and write, their
+-- SysProcess.ObriviaAuth, .Settings, .LoginAndDatabase, .ExportAndMail, .OfflineAndApi, .UsersAndImports and .FormLogic (OBRIVIA.Processes): the tables their jobs read and write, their
 -- objects and processes. System parameters (SYSTEM_PARAMETER_VALUES: the Web API flag in Value, the offline
 -- settings in CHAR_VALUE), the progressive web app's offline objects, tile sizes and colours, Power BI report
 -- links, and OfflineClone, which copies an object (and the properties named, or all) under a new name with a
@@ -339,7 +339,7 @@ alter table sysProcess add column if not exists SourceCode text;
 
 -- A record's document and image as SysProcess.RemoveDocument and RemoveImage read them (IdDocument, ObjectName and the
 -- record's id as IdImage; the image's id as Area),
--- 003's skins (ObjectProcesses.Skin: a layout's name and style sheet) and StructuresObjects' installs.
+-- OBRIVIA.Processes' skins (ObjectProcesses.Skin: a layout's name and style sheet) and StructuresObjects' installs.
 drop view if exists sysDocumentLink, sysImageLink;
 create view sysDocumentLink as select DocGuid as IdDocument, ObjectName, ObjectId as IdImage from sysDocReference;
 create view sysImageLink as select ImageId::text as Area, ObjectName, ObjectId as IdObject from GENIMAGEFLX;

@@ -1,4 +1,4 @@
--- The UI's schedulers (002 Scheduler.cs): a module shows the scheduler named in sysModule.SchedulerName.
+-- The UI's schedulers (OBRIVIA.UI Scheduler.cs): a module shows the scheduler named in sysModule.SchedulerName.
 -- CRM_SCHEDULERS_CONFIG: one row per object a scheduler shows (SCHEDULER_NAME_EDIT = the scheduler's name,
 --   FILTER_SCHEDULER = the row's own name), its views and its events' fields (FILTER_OBJECT_EDIT's columns).
 

@@ -1,4 +1,4 @@
--- 003's services. Addons: the installed add-ons, their log and processes (below).
+-- OBRIVIA.Processes' services. Addons: the installed add-ons, their log and processes (below).
 -- SysImports: its processes (the import definitions it reads are hidden strings).
 -- CronProcesses: the queues of mails (flxEmail, with attachments in
 -- sIINotificationsAttachments) and SMS (flxSMS) that SendMails and SendSms send, and that

@@ -1,4 +1,4 @@
--- 003's Offline: the offline (mobile) apps' configuration and resources, the data they send (syncs and
+-- OBRIVIA.Processes' Offline: the offline (mobile) apps' configuration and resources, the data they send (syncs and
 -- their packets), push messages to their devices, device locations, and the processes Offline_* that run
 -- them (through Process.ExecProcessChain). An app's packets are processed by the process its
 -- configuration names (eventAfterSync), which gets them as ReceivedData, REceivedDocs and ReceivedImages.

@@ -1,4 +1,4 @@
--- 003's outside APIs as processes (run through Process.ExecProcessChain): Azure Form Recognizer and Blob
+-- OBRIVIA.Processes' outside APIs as processes (run through Process.ExecProcessChain): Azure Form Recognizer and Blob
 -- Storage (FormRecognizer), the Sendinblue API (SendinBlue). A method's ByRef response comes back in the
 -- result's Data under the parameter's name.
 insert into sysProcess (ProcessName, AssemblyName, ClassName, MethodName)

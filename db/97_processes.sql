@@ -1,4 +1,4 @@
--- The public processes of 005 (BrireZa) and 003 (OBRIVIA) in the build that the files above don't register: a row
+-- The public processes of BrireZa and OBRIVIA.Processes in the build that the files above don't register: a row
 -- each, named after the object or class they work on, so that the UI and the jobs can run them by name.
 
 delete from sysProcess where ProcessName in ('crm_Actuacion_CobrosUpdateClasificacion', 'crm_Actuacion_AddSeguimientoCobro',

@@ -5,7 +5,7 @@ using OBRIVIA.UI;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>The form designer's writes (002 Edit, db/77_designer.sql) on the rows of tests/test_data.sql made for them.</summary>
+    /// <summary>The form designer's writes (OBRIVIA.UI Edit, db/77_designer.sql) on the rows of tests/test_data.sql made for them.</summary>
     [TestClass]
     public class DesignerTests
     {

@@ -9,7 +9,7 @@ using OBRIVIA.Utilities.General;
 namespace OBRIVIA.Tests
 {
     /// <summary>
-    /// 003's iCalendar and vCard exports (db/87_exports.sql) and 005's payment receipts (db/76_reports.sql), mailed through
+    /// OBRIVIA.Processes' iCalendar and vCard exports (db/87_exports.sql) and BrireZa's payment receipts (db/76_reports.sql), mailed through
     /// the SMTP stand-in to the pickup folder of App.config.
     /// </summary>
     [TestClass]
@@ -90,7 +90,7 @@ namespace OBRIVIA.Tests
             Assert.AreEqual("hidden string oi.nb is not part of the project", ret.LastException.Message);
         }
     
-        /// <summary>A payment's follow-up (as 005's Actuaciones.AddSeguimientoCobro makes it) gets its receipt mailed as a PDF that lists the follow-up.</summary>
+        /// <summary>A payment's follow-up (as BrireZa's Actuaciones.AddSeguimientoCobro makes it) gets its receipt mailed as a PDF that lists the follow-up.</summary>
         [TestMethod]
         public void APaymentsReceiptIsMailedAsAPdfListingItsFollowUp()
         {

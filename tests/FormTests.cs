@@ -12,7 +12,7 @@ using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>The opportunity's form (db/91_crm_seed.sql) through 002's Edit, View, File, Image and Upload.</summary>
+    /// <summary>The opportunity's form (db/91_crm_seed.sql) through OBRIVIA.UI's Edit, View, File, Image and Upload.</summary>
     [TestClass]
     public class FormTests
     {

@@ -10,7 +10,7 @@ using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>003's object processes on the IP lockout rows of tests/test_data.sql (db/88_objectprocesses.sql).</summary>
+    /// <summary>OBRIVIA.Processes' object processes on the IP lockout rows of tests/test_data.sql (db/88_objectprocesses.sql).</summary>
     [TestClass]
     public class ObjectProcessTests
     {

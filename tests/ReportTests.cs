@@ -14,7 +14,7 @@ using OBRIVIA.Web;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>002's reports (db/76_reports.sql) on the items -2 to -4 of tests/test_data.sql, through the reporting stand-ins.</summary>
+    /// <summary>OBRIVIA.UI's reports (db/76_reports.sql) on the items -2 to -4 of tests/test_data.sql, through the reporting stand-ins.</summary>
     [TestClass]
     public class ReportTests
     {

@@ -5,7 +5,7 @@ using OBRIVIA.Web;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>Logs a seeded user in as 001's UnitTest does: a mocked context, then the user's token in its session.</summary>
+    /// <summary>Logs a seeded user in as BrireZaUnitTest's UnitTest does: a mocked context, then the user's token in its session.</summary>
     internal static class Session
     {
         public static ConfToken LogIn(string userName)

@@ -7,7 +7,7 @@ using OBRIVIA.Utilities.General;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>003's Skin (ObjectProcesses) and StructuresObjects (db/93_sysprocess.sql), each run by its process row.</summary>
+    /// <summary>OBRIVIA.Processes' Skin (ObjectProcesses) and StructuresObjects (db/93_sysprocess.sql), each run by its process row.</summary>
     [TestClass]
     public class StructuresSkinTests
     {

@@ -11,7 +11,7 @@ using OBRIVIA.Web;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>SysProcess.Employees.cs's jobs and 003's ObjectView (db/92_sysprocess_employees.sql, rows in tests/test_data.sql).</summary>
+    /// <summary>SysProcess.Employees.cs's jobs and OBRIVIA.Processes' ObjectView (db/92_sysprocess_employees.sql, rows in tests/test_data.sql).</summary>
     [TestClass]
     public class SysProcessEmployeesTests
     {

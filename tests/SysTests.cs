@@ -11,7 +11,7 @@ using OBRIVIA.Web;
 
 namespace OBRIVIA.Tests
 {
-    /// <summary>002's administration API: Sys (skins, global search, objects' relations and views) and the REST API's definition (WA_ApiDefinition).</summary>
+    /// <summary>OBRIVIA.UI's administration API: Sys (skins, global search, objects' relations and views) and the REST API's definition (WA_ApiDefinition).</summary>
     [TestClass]
     public class SysTests
     {

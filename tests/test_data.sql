@@ -54,11 +54,11 @@ insert into sysObjectRelation (ObjectName, RelationName, RelatedObject, Descript
 insert into sysObjectProcess (ObjectName, ProcessName, MenuText, IconClass, TargetId, Defaults) values ('sysTestItem', 'sysTestRename', 'Rename', 'fa-pen', 'main', '{"Name": "x"}');
 insert into sysObjectReport (ObjectName, ReportName, ReportDescrip, IconClass, ParamsTargetId) values ('sysTestItem', 'itemSheet', 'Sheet', 'fa-file', 'side');
 
--- Office sync of 001's OfficeTest.vb (db/80_office.sql): a contact and a follow-up that the tests queue for Office.
+-- Office sync of BrireZaUnitTest's OfficeTest.vb (db/80_office.sql): a contact and a follow-up that the tests queue for Office.
 insert into Contactos (IdContacto, Nombre, Cargo, Ciudad, Pais, TelefonoTrabajo, E_Mail) values (-1, 'Ana Office', 'Buyer', 'Madrid', 'Spain', '910000000', 'ana@example.com');
 insert into Seguimiento_Claves (Clave, Descrip) values ('VIS', 'Visit');
 insert into Seguimiento (IdSeguimiento, Clave, Descrip, IdEmpleado, IdContacto, Fecha, Hora, TiempoReal, IdPrioridad) values (-1, 'VIS', 'Demo', 1, -1, '2030-01-15', '10:30', 45, 0);
--- Office and Google switched on, as 001's App.config has them: the saved settings are read again after MyCache.Clear.
+-- Office and Google switched on, as BrireZaUnitTest's App.config has them: the saved settings are read again after MyCache.Clear.
 update Settings set SettingValue = 'True' where SettingName in ('OfficeIntegration', 'GoogleIntegration');
 
 -- Navigation and notices of tests/NavigationTests.cs (db/86_navigation.sql): the Desktop interface's trees.
@@ -77,11 +77,11 @@ insert into config_noticias_usuarios (id_noticia, codigo_usuario)
 select n, (select UserId from sysUser where UserName = 'admin') from unnest(array[-1, -2]) n
 union all select n, (select UserId from sysUser where UserName = 'user') from unnest(array[-1, -3, -4]) n;
 
--- Contact lists of 001's ListaTest.vb (db/84_lists.sql): two contacts, a list and a list that the tests link to MailChimp.
+-- Contact lists of BrireZaUnitTest's ListaTest.vb (db/84_lists.sql): two contacts, a list and a list that the tests link to MailChimp.
 insert into Contactos (IdContacto, Nombre, E_Mail) values (-11, 'Ana Lista', 'ana.lista@example.com'), (-12, 'Blas Lista', 'blas.lista@example.com');
 insert into crm_Listas (IdLista, Descrip) values (-11, 'Clientes'), (-12, 'Boletín');
 
--- 001's ObjetivoTest.vb (db/40_crm.sql): three opportunity types and an employee's objective for the first.
+-- BrireZaUnitTest's ObjetivoTest.vb (db/40_crm.sql): three opportunity types and an employee's objective for the first.
 insert into crm_Oportunidades_Tipos (IdTipo, Descrip) values (-1, 'Nueva'), (-2, 'Renovación'), (-3, 'Ampliación');
 insert into crm_Objetivos_Meses_OpTipos (IdDoc, IdEmpleado, Year, Month, IdTipoOportunidad, CantOpNuevas, ImpOpNuevas) values (-1, 1, 2030, 3, -1, 4, 1000);
 
@@ -93,7 +93,7 @@ insert into sysCalendarEvent (EventId, StartDate, EndDate, Name, Organizer, Orga
     (-1, '2030-03-04 09:30', '2030-03-04 11:00', 'Room 2', 'Ana Org', 'ana@example.com', 'Review, plan; go', 'Quarterly review', 'EVT-1'),
     (-2, null, null, 'Room 3', 'Ana Org', 'ana@example.com', 'Undated', 'Undated', 'EVT-2');
 
--- Follow-ups of 001's ActuacionTest (db/89_followups.sql): an account, its default contact and an opportunity; each
+-- Follow-ups of BrireZaUnitTest's ActuacionTest (db/89_followups.sql): an account, its default contact and an opportunity; each
 -- test makes its own follow-ups for the account 'ACT'.
 insert into Contactos (IdContacto, Nombre, IdCliente) values (-21, 'Carla Actuación', 'ACT');
 insert into Clientes_Datos (IdCliente, Cliente, IdContacto) values ('ACT', 'Actuaciones SL', -21);
@@ -238,7 +238,7 @@ values ('taskCard', 'byResource', 'sysTestTask', 'plannerCards', 'Resource', 'St
 insert into sysModule (ModuleName, ObjectName, ObjectFilter, PlannerSettings, ToolbarId) values ('testPlanner', 'sysTestTask', null, 'testPlanner', 'testBar'),
     ('testPlannerEmpty', 'sysTestTask', null, 'testPlannerEmpty', null);
 
--- 003's services (tests/CronProcessesTests.cs, db/95_services.sql): sofUser -> rSES_USERID.
+-- OBRIVIA.Processes' services (tests/CronProcessesTests.cs, db/95_services.sql): sofUser -> rSES_USERID.
 insert into flxSettingsUsers (UserID, rSES_USERID) values ('admin', 'SES-ADMIN'), ('user', 'SES-USER');
 insert into sysPage (PageName, Descrip, PageType, ObjectName, Script) values
     ('testPage', 'Items', null, null, 'start();'), ('testItemView', '[[-Empty-]]', 'view', 'sysTestItem', null), ('testItemEdit', 'New item', 'edit', 'sysTestItem', null);
@@ -265,7 +265,7 @@ insert into cgTimelineSetting (TimelineSettingName, TimelineSettingDescrip, Obje
 values ('testTimeline', 'Tasks', 'sysTestTask', true, true, 'Title', 'StartDate', 'EndDate', 'Resource', 'Resource', '<b>{Title}</b>', 'moveTask', '{"owner": "{UserName}"}', 60, 100);
 insert into sysModule (ModuleName, ObjectName, ObjectFilter, TimelineSettingName, ToolbarId) values ('testTimeline', '#object#', '#where#', 'testTimeline', 'testBar');
 
--- Expenses (001 GastoTest.vb, db/74_gastos.sql): an employee whose reference is a number, as the expense processes write it.
+-- Expenses (BrireZaUnitTest GastoTest.vb, db/74_gastos.sql): an employee whose reference is a number, as the expense processes write it.
 insert into sysUser (UserName, Email, Reference, RoleId, RoleName) values ('empleado', 'empleado@localhost', '7', 2, 'Users');
 insert into sysObject (ObjectName, TableName, KeyFields, IdentityField, IsCollection, DefaultChild, Description) values ('sysTestItems', 'sysTestItem', 'ItemId', 'ItemId', true, 'sysTestItem', 'All pies');
 insert into sysModule (ModuleName, ObjectName, TemplateId, Descrip, GridBarId, ToolbarId) values ('testList', 'sysTestItems', 'testItemsGrid', 'Items', 'testBar', 'testBar');

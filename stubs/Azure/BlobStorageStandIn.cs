@@ -1,7 +1,7 @@
 // Stand-in for Azure Blob Storage, which can't be reached here: an HttpListener on 127.0.0.1 that keeps, in
 // memory, each account's containers and their blobs (content and type). The code's blob address
 // https://{account}.blob.core.windows.net reaches it as /{account} (stubs/Routing). It serves the calls of
-// 003's FormRecognizer: PUT, HEAD, GET and DELETE of a blob, the list of a container's blobs
+// OBRIVIA.Processes' FormRecognizer: PUT, HEAD, GET and DELETE of a blob, the list of a container's blobs
 // (?restype=container&comp=list) and of the account's containers (?comp=list). A request must carry a
 // SharedKey authorization naming the account; a container is made by the first blob put in it.
 using System;

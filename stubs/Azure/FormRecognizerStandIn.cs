@@ -2,7 +2,7 @@
 // endpoint setting points at it) that analyses the documents it is pointed at in the Blob Storage stand-in:
 // it reads a document's text (a PDF's text strings, else its lines) and takes each "Name: Value" line as a
 // field. Training a model on a container keeps the field names of its documents; a custom model's analysis
-// gives those fields, a prebuilt model's gives every field. It serves the routes 003's FormRecognizer calls,
+// gives those fields, a prebuilt model's gives every field. It serves the routes OBRIVIA.Processes' FormRecognizer calls,
 // v2.1 (custom/train, custom/models, custom/models/{id}/analyze, prebuilt/invoice/analyze, layout/analyze) and
 // documentModels (list, {id}:analyze, :build), each POST answering 202 with an Operation-Location to poll.
 using System;

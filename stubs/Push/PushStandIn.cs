@@ -1,5 +1,5 @@
 // Stand-in for the push service (AhoraPushService, a relay to Firebase Cloud Messaging), which can't be
-// reached here: an HttpListener on 127.0.0.1 that answers the SOAP call SendMessageFCM of 003's
+// reached here: an HttpListener on 127.0.0.1 that answers the SOAP call SendMessageFCM of OBRIVIA.Processes'
 // PushService client. It records each push it is sent (tokens, platform, id, title, message, script,
 // sync flag, application's push token) and numbers the sends; it refuses a push without the application's
 // token or without devices, and does not send to an empty device token.

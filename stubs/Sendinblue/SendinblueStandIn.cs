@@ -1,7 +1,7 @@
 // Stand-in for the Sendinblue API (v3), which can't be reached here: an HttpListener on 127.0.0.1 that keeps,
 // for each api-key, its contacts, lists, contact attributes, e-mail campaigns and the transactional mails it
 // was sent, and the templates made in the account (POST smtp/templates, as a user does), in memory. It serves
-// the routes 003's SendinBlue calls: contacts, contacts/{id or email},
+// the routes OBRIVIA.Processes' SendinBlue calls: contacts, contacts/{id or email},
 // contacts/lists[/{id}[/contacts/add|remove]], contacts/folders/{id}/lists, contacts/attributes[/{category}/{name}],
 // senders (those that sent a mail or campaign), smtp/email, smtp/templates, emailCampaigns[/{id}[/status|sendNow|sendTest]].
 using System;

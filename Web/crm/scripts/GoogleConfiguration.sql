@@ -1,4 +1,4 @@
--- Run on the CRM's data database when Google is turned on (005 Google.GoogleConfiguration; db/89_followups.sql
+-- Run on the CRM's data database when Google is turned on (BrireZa Google.GoogleConfiguration; db/89_followups.sql
 -- loads it too): the queues of the CRM contacts and follow-ups that the sync jobs send to each user's Google.
 create table if not exists crm_Google_Contactos (
     Id serial primary key,

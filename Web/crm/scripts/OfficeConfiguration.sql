@@ -1,4 +1,4 @@
--- Run on the CRM's data database when Office 365 is turned on (005 Office.OfficeConfiguration; db/80_office.sql
+-- Run on the CRM's data database when Office 365 is turned on (BrireZa Office.OfficeConfiguration; db/80_office.sql
 -- loads it too): the queues of the CRM contacts and follow-ups that the sync jobs send to each user's Office.
 create table if not exists crm_Office_Contactos (
     Id serial primary key,

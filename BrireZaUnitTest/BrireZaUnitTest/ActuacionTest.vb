@@ -198,7 +198,7 @@ Namespace BrireZaUnitTest
 
         ''' <summary>
         ''' The Google calendar sync (which reads dates day-first, as a Spanish server does) stops at the first hidden
-        ''' string of 003's Google: the follow-up stays queued.
+        ''' string of OBRIVIA.Processes' Google: the follow-up stays queued.
         ''' </summary>
         <TestMethod()> Public Sub ActuacionParaGoogleSeDetiene()
             Dim lId = Nueva()
