@@ -58,7 +58,9 @@ Namespace BrireZaUnitTest
             End If
         End Sub
         Private Sub LimpiarEscenario()
-            Me.NuevoEmpleado.Delete()
+            If Me.NuevoEmpleado IsNot Nothing Then
+                Me.NuevoEmpleado.Delete()
+            End If
         End Sub
     End Class
 End Namespace
