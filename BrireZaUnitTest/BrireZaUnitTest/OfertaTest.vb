@@ -133,8 +133,8 @@ Namespace BrireZaUnitTest
             ' The subquery finds the quote through the opportunity's link row. The opportunity id
             ' is inserted without quotes, so it must be numeric.
             Me.NuevaOferta = New EntityObject("crm_Oferta", $"Ofertas_Cli_Cabecera.IdOferta=(Select IdOferta from CRM_Ofertas where CRM_IdOportunidad={Me.NuevaOportunidad.Oportunidad.Item("IdOportunidad")})", Me._Conftoken)
-            If Me.NuevaOferta Is Nothing Then
-                Throw Me.NuevaOferta.LastException
+            If Me.NuevaOferta.IsNew Then
+                Throw New Exception("No se ha generado una oferta asociada a la oportunidad")
             End If
         End Sub
         Private Sub LimpiarEscenario()
