@@ -49,7 +49,7 @@ Namespace BrireZaUnitTest
             End If
         End Sub
         Private Sub LimpiarEscenario()
-            Me.NuevaOportunidad.Delete()
+            If Me.NuevaOportunidad IsNot Nothing Then Me.NuevaOportunidad.Delete()
         End Sub
 
     End Class
@@ -98,7 +98,7 @@ Namespace BrireZaUnitTest
             If Util.IsBlank(lOportunidad("FechaCierre")) Then Throw New Exception("La oportunidad no se ha finalizado")
         End Sub
         Private Sub LimpiarEscenario()
-            Me.NuevaOportunidad.Delete()
+            If Me.NuevaOportunidad IsNot Nothing Then Me.NuevaOportunidad.Delete()
         End Sub
     End Class
     ''' <summary>
@@ -147,7 +147,7 @@ Namespace BrireZaUnitTest
             End With
         End Sub
         Private Sub LimpiarEscenario()
-            Me.NuevaOportunidad.Delete()
+            If Me.NuevaOportunidad IsNot Nothing Then Me.NuevaOportunidad.Delete()
         End Sub
     End Class
 End Namespace

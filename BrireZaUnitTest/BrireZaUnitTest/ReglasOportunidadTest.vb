@@ -18,7 +18,7 @@ Namespace BrireZaUnitTest
         End Sub
 
         <TestCleanup()> Public Sub LimpiarEscenario()
-            Me.NuevaOportunidad.Delete()
+            If Me.NuevaOportunidad IsNot Nothing Then Me.NuevaOportunidad.Delete()
         End Sub
 
         Private Function Ejecutar(aProceso As String, ParamArray aParametros() As KeyValuePairs) As ProcessManager.ProcessHelper
