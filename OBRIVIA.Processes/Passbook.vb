@@ -190,8 +190,9 @@ Public Class Passbook
                     Return passGen.Generate(passOptions)
                 End Function), Byte())
         Catch ex As Exception
-            ' Every exception is swallowed here, including the localized ones thrown for missing
-            ' settings, so the cause is lost.
+            ' Every exception is logged here, including the localized ones thrown for missing
+            ' settings, and the caller still gets Nothing.
+            Util.LogEvent(ex.ToString(), EventLogEntryType.Error, "Passbook")
             PassBytes = Nothing
         End Try
 
