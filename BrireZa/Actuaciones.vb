@@ -193,6 +193,9 @@ Public Class Actuaciones
                    Else
                        sqlWhere = sqlWhere.Substring(0, sqlWhere.Length - 1)
                    End If
+               Else
+                   Ret.Success = True
+                   Return True
                End If
                sql = String.Format(sql, Convert.ToInt32(Pendiente), sqlWhere)
                Entity.DataManager.ExecuteSql(sql)
@@ -219,7 +222,7 @@ Public Class Actuaciones
                Dim sqlWhere As String = ""
                If Entity.Count > 0 Then
                    For Each e As EntityObject In Entity
-                       If e.CanUpdate Then
+                       If e.CanDelete Then
                            sqlWhere = sqlWhere & e("IdSeguimiento") & ","
                        End If
                    Next
@@ -230,6 +233,9 @@ Public Class Actuaciones
                    Else
                        sqlWhere = sqlWhere.Substring(0, sqlWhere.Length - 1)
                    End If
+               Else
+                   Ret.Success = True
+                   Return True
                End If
                sql = String.Format(sql, Entity.ConfToken.UserSecurity.Reference, sqlWhere)
                Entity.DataManager.ExecuteSql(sql)
@@ -474,7 +480,7 @@ WHERE Aviso<>0 and SC.IdClasificacion in (-1,1,2,3) and convert(dateTime,convert
            Dim VCalAsociadoAOffice As Boolean = False
            Dim Vcal As Boolean = False
 
-           If Entity.GetData.Tables(0).Rows(0).Item("Clave", DataRowVersion.Current) <> Entity.GetData.Tables(0).Rows(0).Item("Clave", DataRowVersion.Original) _
+           If Entity.GetData.Tables(0).Rows(0).Item("Clave", DataRowVersion.Current).ToString <> Entity.GetData.Tables(0).Rows(0).Item("Clave", DataRowVersion.Original).ToString _
            OrElse Entity.GetData.Tables(0).Rows(0).Item("Descrip", DataRowVersion.Current).ToString <> Entity.GetData.Tables(0).Rows(0).Item("Descrip", DataRowVersion.Original).ToString _
            OrElse Entity.GetData.Tables(0).Rows(0).Item("ClasificacionCRM", DataRowVersion.Current).ToString <> Entity.GetData.Tables(0).Rows(0).Item("ClasificacionCRM", DataRowVersion.Original).ToString _
            OrElse Entity.GetData.Tables(0).Rows(0).Item("IdEmpleado", DataRowVersion.Current).ToString <> Entity.GetData.Tables(0).Rows(0).Item("IdEmpleado", DataRowVersion.Original).ToString _
@@ -604,7 +610,7 @@ WHERE Aviso<>0 and SC.IdClasificacion in (-1,1,2,3) and convert(dateTime,convert
                If dm IsNot Nothing AndAlso dm.InTrans AndAlso Entity.UseTransactions Then dm.RollbackTrans()
                Ret.Success = False
                Ret.WarningMessage = Trans.Translate("No se puede actualizar la actuación", eTranslation_Areas.CRM)
-               Ret.LastException = Entity.LastException
+               Ret.LastException = ex
                Return False
 
            Finally
@@ -751,7 +757,7 @@ WHERE Aviso<>0 and SC.IdClasificacion in (-1,1,2,3) and convert(dateTime,convert
                If dm IsNot Nothing AndAlso dm.InTrans AndAlso Entity.UseTransactions Then dm.RollbackTrans()
                Ret.Success = False
                Ret.WarningMessage = Trans.Translate("No se puede actualizar la actuación", eTranslation_Areas.CRM)
-               Ret.LastException = Entity.LastException
+               Ret.LastException = ex
                Return False
 
            Finally
@@ -788,7 +794,8 @@ WHERE Aviso<>0 and SC.IdClasificacion in (-1,1,2,3) and convert(dateTime,convert
 
                If ret2 Then
                    'Office Integration
-                   If Office.IsIntegrationActive("calendar", LoginId) Then
+                   Dim IdUsuarioOffice As String = _getIdUsuarioCalendario(Entity("IdEmpleado"), "office-calendar")
+                   If Office.IsIntegrationActive("calendar", LoginId) OrElse (Not Util.IsBlank(IdUsuarioOffice) AndAlso Office.IsIntegrationActive("calendar", IdUsuarioOffice)) Then
                        If AppSettings("OfficeIntegration").Value.ToLower = "true" Then
                            IdSeguimiento = Entity("IdSeguimiento")
                            Dim sql = "update crm_Office_Eventos set FechaActualizacion='{1}', ActualizadoOffice=0, BorrarOffice=1 where IdCrmSeguimiento={0}"
@@ -801,7 +808,8 @@ WHERE Aviso<>0 and SC.IdClasificacion in (-1,1,2,3) and convert(dateTime,convert
                        End If
                    End If
                    'Google Integration
-                   If Google.IsIntegrationActive("calendar", LoginId) Then
+                   Dim IdUsuarioGoogle As String = _getIdUsuarioCalendario(Entity("IdEmpleado"), "google-calendar")
+                   If Google.IsIntegrationActive("calendar", LoginId) OrElse (Not Util.IsBlank(IdUsuarioGoogle) AndAlso Google.IsIntegrationActive("calendar", IdUsuarioGoogle)) Then
                        If AppSettings("GoogleIntegration").Value.ToLower = "true" Then
                            IdSeguimiento = Entity("IdSeguimiento")
                            Dim sql = "update crm_Google_Eventos set FechaActualizacion='{1}', ActualizadoGoogle=0, BorrarGoogle=1 where IdCrmSeguimiento={0}"
@@ -871,7 +879,7 @@ WHERE Aviso<>0 and SC.IdClasificacion in (-1,1,2,3) and convert(dateTime,convert
                        End If
                    End If
                    Dim PreBody As String = String.Format("<h1 style=""color: #000080;""> {0}</h1><p>{1}</p>", WebUtility.HtmlEncode(Clasificacion), WebUtility.HtmlEncode(Entity("Descrip")))
-                   Dim Subject As String = Clasificacion & IIf(Not Util.IsBlank(Entity("IdCliente")), " - " & WebUtility.HtmlEncode(tbl.Rows(0)("Cliente")), "")
+                   Dim Subject As String = Clasificacion & If(Not Util.IsBlank(Entity("IdCliente")), " - " & WebUtility.HtmlEncode(tbl.Rows(0)("Cliente").ToString), "")
                    _UID = String.Format("{0}-{1}", Clasificacion, Entity("IdDoc"))
                    If Not Util.IsBlank(Entity("Ubicacion")) Then
                        Ubicacion = Entity("Ubicacion")
@@ -925,6 +933,12 @@ WHERE Aviso<>0 and SC.IdClasificacion in (-1,1,2,3) and convert(dateTime,convert
 
        Private Shared Function TextoSql(ByVal Valor As Object) As String
            Return Convert.ToString(Valor).Replace("'", "''")
+       End Function
+
+       Private Shared Function _getIdUsuarioCalendario(ByVal IdEmpleado As Object, ByVal TokenType As String) As String
+           Dim dmcnf As New DataManager("ConfConnectionString", False)
+           Dim sql = "SELECT COALESCE((select top 1 ATOK.Id from AspNetUsers A inner join AspNetUsers_Tokens ATOK on A.Id = ATOK.Id and TokenType=@TokenType where Reference=@Reference),(select top 1 Id from AspNetUsers where Reference=@Reference))"
+           Return Convert.ToString(dmcnf.GetValue(sql, New BaseCollection From {{"@Reference", Convert.ToString(IdEmpleado)}, {"@TokenType", TokenType}}))
        End Function
 
        Public Shared Function Repetir(ByVal Entity As OBRIVIA.Objects.EntityObject, ByVal Modo As Integer, ByVal Cantidad As Integer, ByVal ExcluirFindes As Boolean, ByRef Ret As ProcessHelper) As Boolean
@@ -1024,11 +1038,11 @@ WHERE Aviso<>0 and SC.IdClasificacion in (-1,1,2,3) and convert(dateTime,convert
 
        Public Shared Function CambiarFechas(ByVal Entity As OBRIVIA.Objects.EntityObject, ByVal IdEmpleado As Integer, ByVal NuevaFecha As Date, ByVal NuevaHora As Date, ByVal Avisar As Boolean, ByVal NuevaFechaAviso As Date, ByVal NuevaHoraAviso As Date, ByVal Copiar As Boolean, ByVal Ret As ProcessHelper) As Boolean
 
-           Dim dif As Long = DateDiff(DateInterval.Day, CType(Entity("Fecha"), Date), CType(Entity("FechaFin"), Date))
            Dim StrInsertSeguimientoObjetos As String = "INSERT INTO Objetos_Seguimientos (Objeto, IdDocObjeto, IdSeguimiento) SELECT Objeto, IdDocObjeto, {0} FROM Objetos_Seguimientos WHERE IdSeguimiento = {1}"
            Dim trans As New Translator
 
            Try
+               Dim dif As Long = DateDiff(DateInterval.Day, CType(Entity("Fecha"), Date), CType(Entity("FechaFin"), Date))
 
                If Not Entity.CanUpdate Then
                    Ret.Success = True

@@ -157,6 +157,21 @@ Namespace BrireZaUnitTest
             Assert.AreEqual("0/1", CStr(Valor("select count(s.IdSeguimiento) || '/' || max(e.BorrarOffice) from crm_Office_Eventos e left join Seguimiento s on s.IdSeguimiento = e.IdCrmSeguimiento where e.IdCrmSeguimiento=" & lId)))
         End Sub
 
+        ''' <summary>Deleted by a user without the integration: the Office event of the owner (employee 7, user empleado) is still marked for deletion.</summary>
+        <TestMethod()> Public Sub ActuacionDeOtroEmpleadoEliminadaSeBorraDeOffice()
+            Dim lId = Nueva()
+            Dim lParams As New BaseCollection From {{"@Id", CStr(Valor("select Id from AspNetUsers where UserName = 'empleado'"))}, {"@Seg", lId}}
+            Assert.IsTrue(_datos.ExecuteSql("update Seguimiento set IdEmpleado = 7 where IdSeguimiento = @Seg;
+                insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, 'office-calendar', 1);
+                insert into crm_Office_Eventos (IdCrmSeguimiento, IdUsuario, ActualizadoOffice) values (@Seg, @Id, 1)", lParams), _datos.LastException?.Message)
+            Try
+                Ejecutar("crm_Actuacion_Delete", New EntityObject("crm_Actuacion", "IdSeguimiento=" & lId, Me._conftoken))
+                Assert.AreEqual(1, CInt(Valor("select BorrarOffice from crm_Office_Eventos where IdCrmSeguimiento=" & lId)))
+            Finally
+                _datos.ExecuteSql("delete from AspNetUsers_Integrations where Id = @Id; delete from crm_Office_Eventos where IdUsuario = @Id", lParams)
+            End Try
+        End Sub
+
         <TestMethod()> Public Sub CuentaGoogleYaConectada()
             _datos.ExecuteSql("insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, 'google-calendar', 1), (@Id, 'google-contacts', 1)", Params())
             Dim lRet = Ejecutar("crm_Google_Conectar", Nothing)
