@@ -72,7 +72,7 @@ Public Class MailChimp
                 End If
             Else
                 Ret.Success = False
-                Ret.LastException = Entity.LastException
+                Ret.LastException = ApiKeySetting.LastException
                 Return False
             End If
         Catch ex As Exception
@@ -87,11 +87,12 @@ Public Class MailChimp
 
     Public Shared Function MailChimpContacts_ConvertToAccounts(ByVal Entity As EntityCollection, ByRef Ret As ProcessManager.ProcessHelper) As Boolean
         Dim NewAccount As EntityObject
-        Dim sql = "select E_Mail from clientes_datos where e_mail in ({0})"
+        Dim sql = "select distinct E_Mail from clientes_datos where e_mail in ({0})"
         Dim contacts = ""
         Dim dm As New DataManager("DataConnectionString")
 
         Dim excludedContacts As New BaseCollection()
+        Dim created As Integer = 0
         Dim CustomerAutoNum As Boolean = True
 
         If _GetGlobalParameter(Entity.DataManager, "CLIAUTONUM") = "OFF" Then
@@ -136,16 +137,18 @@ Public Class MailChimp
                         NewAccount("Provincia") = item("State")
                         NewAccount("Ciudad") = item("City")
                         NewAccount("CodPostal") = item("Zip")
-                        NewAccount.Update()
-                        contacts &= "\'" & item("EmailAddress") & "\'" & ","
+                        If NewAccount.Update() Then
+                            contacts &= "\'" & EscapeFilterValue(item("EmailAddress")) & "\'" & ","
+                            created += 1
+                        End If
                     End If
                 Next
-                If Entity.Count - excludedContacts.Count = 0 Then
+                If created = 0 Then
                     Ret.WarningMessage = tr.Translate("Las información seleccionada no se ha importado debido a que las cuentas ya existen en el sistema", CType(13, eTranslation_Areas))
                 Else
                     contacts = contacts.Substring(0, contacts.Length - 1)
 
-                    Ret.SuccessMessage = tr.Translate(String.Format("Nuevas cuentas de clientes potenciales creadas: {0} de {1}", Entity.Count - excludedContacts.Count, Entity.Count), CType(13, eTranslation_Areas))
+                    Ret.SuccessMessage = tr.Translate(String.Format("Nuevas cuentas de clientes potenciales creadas: {0} de {1}", created, Entity.Count), CType(13, eTranslation_Areas))
                     Dim msgQuestion As String = tr.Translate("¿Desea ver las cuentas generadas?", CType(13, eTranslation_Areas))
                     Ret.JSCode = "obrivia.msg.question('MailChimp','" & msgQuestion & "',(x) => {if(x == 'yes') {obrivia.nav.openPage('list','crm_Clientes','(Clientes_Datos.E_Mail in (" & contacts & "))','null','current',false,null);};});"
                 End If
@@ -170,6 +173,7 @@ Public Class MailChimp
         Dim dm As New DataManager("DataConnectionString")
 
         Dim excludedContacts As New BaseCollection()
+        Dim created As Integer = 0
         Try
             If (Entity.Count > 0) Then
                 For Each element As EntityObject In Entity
@@ -199,19 +203,20 @@ Public Class MailChimp
                         NewContact("Pais") = item("Country")
                         NewContact("Bloqueado") = 0
                         NewContact("EnvioInformacion") = 0
-                        NewContact.Update()
-
-                        contacts &= "\'" & item("EmailAddress") & "\'" & ","
+                        If NewContact.Update() Then
+                            contacts &= "\'" & EscapeFilterValue(item("EmailAddress")) & "\'" & ","
+                            created += 1
+                        End If
 
                     End If
                 Next
 
-                If Entity.Count - excludedContacts.Count = 0 Then
+                If created = 0 Then
                     Ret.WarningMessage = tr.Translate("Las información seleccionada no se ha importado debido a que los contactos ya existen en el sistema", CType(13, eTranslation_Areas))
                 Else
                     contacts = contacts.Substring(0, contacts.Length - 1)
 
-                    Ret.SuccessMessage = tr.Translate(String.Format("Se han creado nuevos contactos: {0} de {1}", Entity.Count - excludedContacts.Count, Entity.Count), CType(13, eTranslation_Areas))
+                    Ret.SuccessMessage = tr.Translate(String.Format("Se han creado nuevos contactos: {0} de {1}", created, Entity.Count), CType(13, eTranslation_Areas))
                     Dim msgQuestion As String = tr.Translate("¿Desea ver los contactos generados?", CType(13, eTranslation_Areas))
                     Ret.JSCode = "obrivia.msg.question('MailChimp','" & msgQuestion & "',(x) => {if(x == 'yes') {obrivia.nav.openPage('list','crm_Contactos','(crm_Clientes_Contactos.E_Mail in (" & contacts & "))','null','current',false,null);};});"
                 End If
@@ -226,6 +231,10 @@ Public Class MailChimp
         Finally
 
         End Try
+    End Function
+
+    Private Shared Function EscapeFilterValue(value As Object) As String
+        Return Convert.ToString(value).Replace("\", "\\").Replace("'", "\'\'")
     End Function
 
     Private Shared Function GetApiKey(dm As DataManager) As String
@@ -245,6 +254,9 @@ Public Class MailChimp
 
             If Not IsBlank(ViewSentence) Then
                 DataToProcess = dm.DataTable(ViewSentence & " " & wherefilter)
+            Else
+                Ret.Success = False
+                Return False
             End If
 
             For Each row In DataToProcess.Rows
@@ -314,6 +326,7 @@ Public Class MailChimp
 
 
         Catch ex As Exception
+            Ret.Success = False
             Ret.LastException = ex
             Return False
         Finally
@@ -355,8 +368,11 @@ Public Class MailChimp
     Private Shared Function GetMailChimpErrorMessage(ex As AggregateException) As String
         Dim msg As New System.Text.StringBuilder()
         If ex.InnerExceptions.Count > 0 Then
-            For Each iex As Global.MailChimp.Net.Core.MailChimpException In ex.InnerExceptions
-                If iex.Errors.Count > 0 Then
+            For Each inner As Exception In ex.InnerExceptions
+                Dim iex = TryCast(inner, Global.MailChimp.Net.Core.MailChimpException)
+                If iex Is Nothing Then
+                    msg.Append(inner.Message)
+                ElseIf iex.Errors.Count > 0 Then
                     For Each e As Global.MailChimp.Net.Models.MailChimpError In iex.Errors
                         msg.Append("Field: " & e.Field & " -- Message: " & e.Message & ". ")
                     Next
