@@ -30,6 +30,9 @@ Public Class Gasto
                     cadena = cadena & Fila("IdDoc") & ","
                 Next
                 cadena = cadena.Substring(0, cadena.Length - 1)
+            Else
+                Ret.Success = True
+                Return True
             End If
             If Convert.ToInt32(IdEstado) = -1 Then
                 sql = "Update crm_Gastos_Lineas set IdEstado = {0}, MotivoRechazo = '{1}' where IdDoc in ({2})"
@@ -98,7 +101,7 @@ Public Class Gasto
             Entity.DataManager.ExecuteSql(strSQL)
             If Not Entity.DataManager.LastException Is Nothing Then Throw New ArgumentException("Error." & vbCrLf & Entity.DataManager.LastException.Message)
             Ret.Success = True
-            Ret.SuccessMessage = trans.Translate("Líneas aceptadas con éxito", eTranslation_Areas.Guicolors)
+            Ret.SuccessMessage = trans.Translate("Líneas aceptadas con éxito", eTranslation_Areas.Gastos)
             Return True
         Catch ex As Exception
             Ret.Success = False
@@ -283,7 +286,7 @@ Public Class Gasto
         Catch ex As Exception
             Ret.Success = False
             Ret.WarningMessage = trans.Translate("No se pudo añadir el gasto")
-            Ret.LastException = Entity.LastException
+            Ret.LastException = ex
             Return False
         Finally
             ObjCliente = Nothing
@@ -301,7 +304,7 @@ Public Class Gasto
         Catch ex As Exception
             Ret.Success = False
             Ret.WarningMessage = trans.Translate("No se pudo añadir el gasto")
-            Ret.LastException = Entity.LastException
+            Ret.LastException = ex
             Return False
         Finally
             ObjCliente = Nothing
@@ -336,10 +339,10 @@ Public Class Gasto
             itemGasto("FechaCreacion") = DateTime.Now
             itemGasto("FechaModificacion") = DateTime.Now
             itemGasto("Descrip") = aDescrip
-            itemGasto("IdGasto") = itemGasto.DataManager.GetValue("Select isnull(max (IdGasto),0) +1 FROM crm_Gastos")
-            IdLinea = CInt(itemGasto.DataManager.GetValue("Select isnull(max (IdGastoLinea),0)+1 FROM crm_Gastos_Lineas"))
             itemGasto.UseTransactions = False
             dm.BeginTrans()
+            itemGasto("IdGasto") = itemGasto.DataManager.GetValue("Select isnull(max (IdGasto),0) +1 FROM crm_Gastos WITH (UPDLOCK, HOLDLOCK)")
+            IdLinea = CInt(itemGasto.DataManager.GetValue("Select isnull(max (IdGastoLinea),0)+1 FROM crm_Gastos_Lineas WITH (UPDLOCK, HOLDLOCK)"))
             If itemGasto.Insert(True) = True Then
 
                 'Linea 1
@@ -375,13 +378,13 @@ Public Class Gasto
                     Else
                         If Not itemGastoLinea.Insert(True) Then
                             Result = False
-                            Throw New InvalidOperationException(trans.Translate("Error al insertar la línea de gasto"), Entity.LastException)
+                            Throw New InvalidOperationException(trans.Translate("Error al insertar la línea de gasto"), itemGastoLinea.LastException)
                         End If
                     End If
                     IdLinea += 1
                 Next
             Else
-                Throw New InvalidOperationException(trans.Translate("No se pudo generar el gasto"), Entity.LastException)
+                Throw New InvalidOperationException(trans.Translate("No se pudo generar el gasto"), itemGasto.LastException)
             End If
 
             If Result = True Then
@@ -399,7 +402,7 @@ Public Class Gasto
 
             Ret.Success = False
             Ret.WarningMessage = trans.Translate("No se pudo añadir el gasto")
-            Ret.LastException = Entity.LastException
+            Ret.LastException = ex
             Return False
         Finally
             itemGasto = Nothing
@@ -541,7 +544,7 @@ Public Class Gasto
 
     Private Shared Function DameSubcuenta(dm As DataManager, IdEmpleado As String, IdTipoGasto As String) As String
         Try
-            Return dm.GetValue($"SELECT  ISNULL(TDD.SubCuenta, TDG.SubCuenta) AS Subcuenta FROM Empleados_Datos ED INNER JOIN Departamentos D ON ED.IdDepartamento = D.IdDepartamento LEFT JOIN TiposGastos_Delegaciones TDG ON TDG.IdDelegacion = -1 LEFT JOIN TiposGastos_Delegaciones TDD ON TDD.IdDelegacion = D.IdDelegacion where ed.IdEmpleado={IdEmpleado} and (IsNULL(TDG.IdTipoGasto, '') ='{IdTipoGasto}' OR IsNULL(TDG.IdTipoGasto, '') ='{IdTipoGasto}')", "Subcuenta").ToString()
+            Return dm.GetValue($"SELECT  ISNULL(TDD.SubCuenta, TDG.SubCuenta) AS Subcuenta FROM Empleados_Datos ED INNER JOIN Departamentos D ON ED.IdDepartamento = D.IdDepartamento LEFT JOIN TiposGastos_Delegaciones TDG ON TDG.IdDelegacion = -1 LEFT JOIN TiposGastos_Delegaciones TDD ON TDD.IdDelegacion = D.IdDelegacion AND TDD.IdTipoGasto = TDG.IdTipoGasto where ed.IdEmpleado={IdEmpleado} and (IsNULL(TDG.IdTipoGasto, '') ='{IdTipoGasto}' OR IsNULL(TDG.IdTipoGasto, '') ='{IdTipoGasto}')", "Subcuenta").ToString()
         Catch ex As Exception
             Return ""
         End Try
@@ -613,10 +616,10 @@ Public Class Gasto
                 Return False
             End If
             Dim cambios As DataTable = Entity.GetData.Tables(0).GetChanges()
-            Dim currentImporte As String = cambios.Rows(0)("ImporteTotal", DataRowVersion.Original)
-            Dim notCurrentImporte As String = cambios.Rows(0)("ImporteTotal", DataRowVersion.Current)
+            Dim currentImporte As String = If(cambios Is Nothing, "", Convert.ToString(cambios.Rows(0)("ImporteTotal", DataRowVersion.Original)))
+            Dim notCurrentImporte As String = If(cambios Is Nothing, "", Convert.ToString(cambios.Rows(0)("ImporteTotal", DataRowVersion.Current)))
             Dim currentSupplyStatus = Entity("IdEstado")
-            If (currentSupplyStatus = 1 OrElse currentSupplyStatus = 2 OrElse currentSupplyStatus = 3) AndAlso CDbl(currentImporte) <> CDbl(notCurrentImporte) Then
+            If (currentSupplyStatus = 1 OrElse currentSupplyStatus = 2 OrElse currentSupplyStatus = 3) AndAlso currentImporte <> notCurrentImporte AndAlso (String.IsNullOrEmpty(currentImporte) OrElse String.IsNullOrEmpty(notCurrentImporte) OrElse CDbl(currentImporte) <> CDbl(notCurrentImporte)) Then
                 Ret.LastException = New LocalizedException(trans.Translate("No puede modificar el importe de una línea aceptada o enviada"), LocalizedException.SeverityTypes.Warning)
                 Return False
             End If
@@ -652,7 +655,7 @@ Public Class Gasto
 
                 If arrExts.Contains(ext) Or exts = ".*" Then
                     Dim curExt As String = DocumentName.Substring(DocumentName.LastIndexOf(".") + 1)
-                    itemDoc("Nombre") = DocumentName.Substring(0, DocumentName.IndexOf("."))
+                    itemDoc("Nombre") = DocumentName.Substring(0, DocumentName.LastIndexOf("."))
                     itemDoc("Origen") = GetTypeFromExtension(dm, curExt)
                     itemDoc("FechaDocumento") = Now()
                     itemDoc("IdClasificacion") = 0

@@ -102,6 +102,8 @@ Namespace BrireZaUnitTest
             lAceptada("ImporteTotal") = 99
             Assert.IsFalse(lAceptada.Update())
             Assert.AreEqual("No puede modificar el importe de una línea aceptada o enviada", lAceptada.LastException.Message)
+            Dim lSinCambios = Linea(lIdGasto, 1)
+            Assert.IsTrue(lSinCambios.Update(), lSinCambios.LastException?.Message)
 
             Dim lGenerada = Linea(lIdGasto, 2)
             lGenerada("ImporteTotal") = 20

@@ -15,7 +15,7 @@
 //    OUTER APPLY (...) alias -> LEFT JOIN LATERAL (...) alias ON true; a SELECT [DISTINCT] expr ... [ORDER BY o]
 //    FOR XML PATH('') -> SELECT string_agg([DISTINCT] (expr)::text, '' [ORDER BY o]) ...; COUNT(...) -> COUNT(...)::int (an
 //    int, as SQL Server's); then the statement-level
-//    forms of SqlServerStandInBatch.cs; the table hint [WITH](NOLOCK) is dropped, CONVERT(UNIQUEIDENTIFIER, 'x') is a cast
+//    forms of SqlServerStandInBatch.cs; the table hints [WITH](NOLOCK), (UPDLOCK, HOLDLOCK) are dropped, CONVERT(UNIQUEIDENTIFIER, 'x') is a cast
 //    to uuid. Comments and literals are left alone.
 using System;
 using System.Collections.Generic;
@@ -216,7 +216,7 @@ namespace OBRIVIA.Stubs.SqlServer
         // ---- T-SQL text forms (string literals are left alone) ----
         static readonly Regex bracketRx = new Regex(@"'(?:[^']|'')*'|\[([^\]]*)\]");
         static readonly Regex identRx = new Regex(@"^[A-Za-z_][A-Za-z0-9_]*$");
-        static readonly Regex nolockRx = new Regex(@"\s+(WITH\s*)?\(\s*NOLOCK\s*\)", RegexOptions.IgnoreCase);
+        static readonly Regex tableHintRx = new Regex(@"\s+(WITH\s*)?\(\s*(?:NOLOCK|UPDLOCK|HOLDLOCK)(?:\s*,\s*(?:NOLOCK|UPDLOCK|HOLDLOCK))*\s*\)", RegexOptions.IgnoreCase);
         static readonly Regex convertRx = new Regex(@"\bCONVERT\s*\(\s*UNIQUEIDENTIFIER\s*,\s*('[^']*')\s*\)", RegexOptions.IgnoreCase);
         static readonly Regex deleteRx = new Regex(@"\bDELETE\s+(?!FROM\b)([\w.""]+)(?=\s+WHERE\b|\s*;|\s*$)", RegexOptions.IgnoreCase);
         static readonly Regex maskRx = new Regex(@"'(?:[^']|'')*'|/\*.*?\*/|--[^\n]*", RegexOptions.Singleline);
@@ -239,7 +239,7 @@ namespace OBRIVIA.Stubs.SqlServer
         {
             sql = Brackets(sql ?? "");
             sql = deleteRx.Replace(sql, "DELETE FROM $1");
-            sql = nolockRx.Replace(sql, "");
+            sql = tableHintRx.Replace(sql, "");
             sql = convertRx.Replace(sql, "CAST($1 AS uuid)");
             sql = Selects(sql);
             var exec = execRx.Match(sql);
