@@ -127,8 +127,7 @@ Public Class Importacion
                             ' name stops the load.
                             eCuentaLin(Col.ColumnName) = row(Col.ColumnName).ToString.Trim()
                         Catch ex As Exception
-                            Ret.LastException = New OBRIVIA.Exceptions.LocalizedException(tr.Translate($"Nombre de columna {Col.ColumnName} no válido. Revise el archivo", 8), OBRIVIA.Exceptions.LocalizedException.SeverityTypes.Exception)
-                            Return False
+                            Throw New OBRIVIA.Exceptions.LocalizedException(tr.Translate($"Nombre de columna {Col.ColumnName} no válido. Revise el archivo", 8), OBRIVIA.Exceptions.LocalizedException.SeverityTypes.Exception)
                         End Try
                     Next
                     ' Estado 0 means "not yet checked". Cuentas_ComprobarDatos moves it to another
@@ -148,9 +147,7 @@ Public Class Importacion
                     If Util.IsBlank(eCuentaLin("RazonSocial")) Then eCuentaLin("RazonSocial") = eCuentaLin("Nombre")
 
                     If Not eCuentaLin.Insert Then
-                        Ret.Success = False
-                        Ret.LastException = eCuentaLin.LastException
-                        Return False
+                        Throw If(eCuentaLin.LastException, New Exception(tr.Translate("Error al guardar los datos de importación", 8)))
                     End If
                 Next
             Else
@@ -322,6 +319,8 @@ Public Class Importacion
 
                 Ids = Ids.Substring(0, Ids.Length - 1)
                 sql = String.Format(sql, Ids)
+            Else
+                sql = String.Format(sql, "NULL")
             End If
 
             ' The filter sits inside single quotes in the script, so it must not contain a single
@@ -356,6 +355,7 @@ Public Class Importacion
 
             If Errores = 0 And Entity.Count > 0 Then
                 For Each ent As EntityObject In Entity
+                    ent("Estado") = Entity.DataManager.GetValue("Select Estado from crm_Importaciones_Cuentas where IdLinea=@IdLinea", New List(Of DbParameter) From {New SqlParameter("@IdLinea", ent("IdLinea"))})
                     If ent("Estado") = 1 Then
                         Dim Campos As New List(Of String)
                         Dim CamposSuperados As Integer = 0
@@ -501,8 +501,8 @@ Public Class Importacion
                             set Estado = case when rs.cant>1 OR nif.cant>1 then 3 else 0 end, 
                             LastError = case when rs.cant>1 OR nif.cant>1 then 'Existen registros con el mismo nif o la misma razón social' else NULL end
                             from crm_Importaciones_Cuentas c
-                            outer apply (Select count(1) As cant from crm_Importaciones_Cuentas where IdLinea=c.IdLinea and RazonSocial is not null and RazonSocial=c.RazonSocial) rs
-                            outer apply (Select count(1) As cant from crm_Importaciones_Cuentas where IdLinea=c.IdLinea and NIF is not null AND NIF=c.NIF) nif
+                            outer apply (Select count(1) As cant from crm_Importaciones_Cuentas where IdImportacion=c.IdImportacion and RazonSocial is not null and RazonSocial=c.RazonSocial) rs
+                            outer apply (Select count(1) As cant from crm_Importaciones_Cuentas where IdImportacion=c.IdImportacion and NIF is not null AND NIF=c.NIF) nif
                             Where c.Estado='0' AND c.IdLinea in ({0})"
         ' Matches existing customers by RazonSocial or NIF. MatchCuentas receives their quoted ids
         ' in order, such as '12','40'. STUFF removes the leading comma.
@@ -534,7 +534,7 @@ Public Class Importacion
                                 where Estado ='0' AND IdLinea in ({0}) and valor='On'"
         ' With CLIAUTONUM OFF, the id comes from the file, so a blank IdCliente gets Estado 6 and
         ' an IdCliente already in clientes_Datos gets Estado 4.
-        Dim CheckID As String = "Update crm_importaciones_Cuentas set Estado=6, LastError='Debe informar el identificador de cliente' from crm_Importaciones_Cuentas where Estado ='0' AND ltrim(rtrim(isnull(IdCliente,'')))=0 AND IdLinea in ({0})"
+        Dim CheckID As String = "Update crm_importaciones_Cuentas set Estado=6, LastError='Debe informar el identificador de cliente' from crm_Importaciones_Cuentas where Estado ='0' AND ltrim(rtrim(isnull(IdCliente,'')))='' AND IdLinea in ({0})"
         Dim CheckIDCliente As String = "Update i set i.Estado=4, i.LastError='Ya existe un cliente con Identificador = ' + i.IdCliente from crm_Importaciones_Cuentas i inner join clientes_Datos cd on cd.idcliente=i.idcliente where i.Estado='0' and i.IdLinea IN ({0})"
         ' Whatever passed every check becomes ready to import.
         Dim OK As String = "Update crm_Importaciones_Cuentas set Estado='1' where Estado=0 AND IdLinea in ({0})"

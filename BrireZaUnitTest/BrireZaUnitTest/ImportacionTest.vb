@@ -100,6 +100,14 @@ Namespace BrireZaUnitTest
             Assert.IsFalse(lRet.Success)
             Assert.AreEqual("Nombre de columna Apodo no válido. Revise el archivo", lRet.LastException.Message)
             Assert.AreEqual(0, Lineas().Count)
+            ' The saved header goes too.
+            Assert.IsTrue(New EntityObject("crm_Importacion_Cuenta", $"Descrip = '{Descripcion}'", Me._conftoken).IsNew)
+        End Sub
+
+        ''' <summary>A line without a customer id (CLIAUTONUM is OFF) and two lines of one import that share a NIF are not ready.</summary>
+        <TestMethod()> Public Sub LasLineasSinIdentificadorORepetidasNoQuedanListas()
+            Assert.IsTrue(Cargar("IdCliente;Nombre;NIF", ";Diez;B10", "IMP-11;Once;B11", "IMP-12;Doce;B11").Success)
+            Assert.AreEqual("6,3,3", String.Join(",", Lineas().Cast(Of EntityObject)().Select(Function(x) CInt(x("Estado")))))
         End Sub
 
         ''' <summary>Through the web application (the IIS stand-in): each template's link serves its header row.</summary>
