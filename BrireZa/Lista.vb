@@ -30,7 +30,7 @@ Public Class Lista
             End If
 
             Obj = New EntityObject("crm_Lista", String.Format("(crm_Listas.IdLista={0})", Convert.ToString(IdLista)), Entity.ConfToken)
-            If Obj Is Nothing Then
+            If Obj Is Nothing OrElse Obj.IsNew Then
                 Ret.LastException = New OBRIVIA.Exceptions.LocalizedException(Translator.Translate("La lista seleccionada ya no existe", OBRIVIA.Localization.eTranslation_Areas.B_CRM_Listas), OBRIVIA.Exceptions.LocalizedException.SeverityTypes.Warning)
                 Return False
             End If
@@ -74,7 +74,7 @@ Public Class Lista
                 Ret.Success = True
                 Return True
             Else
-                Ret.LastException = Entity.LastException
+                Ret.LastException = LC.LastException
                 Ret.Success = False
                 Return False
             End If
@@ -137,6 +137,9 @@ Public Class Lista
                 Next
                 'QUitamos la comma para evitar el error
                 Contacts = Contacts.Substring(0, Contacts.Length - 1)
+            Else
+                Ret.Success = True
+                Return True
             End If
             Sql = String.Format(Sql, Convert.ToString(IdLista), Convert.ToString(IdLista), Contacts)
             Entity.DataManager.ExecuteSql(Sql)
@@ -202,7 +205,11 @@ Public Class Lista
                 Ret.LastException = New OBRIVIA.Exceptions.LocalizedException("You do Not have enough credentials to delete this Object.", OBRIVIA.Exceptions.LocalizedException.SeverityTypes.Warning)
                 Return False
             End If
-            Entity.DeleteProcess(Entity.TableName)
+            If Not Entity.DeleteProcess(Entity.TableName) Then
+                Ret.Success = False
+                Ret.LastException = Entity.LastException
+                Return False
+            End If
 
             If Entity.DataManager.LastException Is Nothing Then
 
@@ -267,6 +274,9 @@ Public Class Lista
                     Contacts = Contacts & SqlQuoted(Obj.Item(Entity.ChildConfiguration.UniqueIdentifier)) & ","
                 Next
                 Contacts = Contacts.Substring(0, Contacts.Length - 1)
+            Else
+                Ret.Success = True
+                Return True
             End If
 
             Sql = String.Format(Sql, Contacts)
@@ -315,6 +325,9 @@ Public Class Lista
                     Contacts = Contacts & SqlQuoted(Obj.Item(Entity.ChildConfiguration.UniqueIdentifier)) & ","
                 Next
                 Contacts = Contacts.Substring(0, Contacts.Length - 1)
+            Else
+                Ret.Success = True
+                Return True
             End If
 
             Sql = String.Format(Sql, Convert.ToString(IdMotivo), Ret.ConfToken.UserSecurity.Reference, Contacts)
@@ -349,6 +362,9 @@ Public Class Lista
                     Contacts = Contacts & SqlQuoted(Obj.Item(Entity.ChildConfiguration.UniqueIdentifier)) & ","
                 Next
                 Contacts = Contacts.Substring(0, Contacts.Length - 1)
+            Else
+                Ret.Success = True
+                Return True
             End If
 
             Sql = String.Format(Sql, Contacts)
@@ -516,10 +532,10 @@ Public Class Lista
                 End If
                 DM = Entity.DataManager
 
-                Sql = String.Format("DELETE from Mails_Outbox where ObjectName = 'crm_Mail_Envio' and ObjectWhere = 'crm_Mails_Envios.IdEnvio={0}' and Status = '2'", Entity.Item("IdEnvio"))
+                Sql = String.Format("DELETE from Mails_Outbox where ObjectName = 'crm_Mail_Envio' and ObjectWhere = 'crm_Mails_Envios.IdEnvio={0}' and Status = '1'", Entity.Item("IdEnvio"))
                 DmCheck.ExecuteSql(Sql)
                 If DmCheck.LastException IsNot Nothing Then
-                    Throw New ArgumentException(Translator.Translate("Error eliminando. ", OBRIVIA.Localization.eTranslation_Areas.B_CRM_Listas) + vbCrLf + Entity.DataManager.LastException.Message)
+                    Throw New ArgumentException(Translator.Translate("Error eliminando. ", OBRIVIA.Localization.eTranslation_Areas.B_CRM_Listas) + vbCrLf + DmCheck.LastException.Message)
                 End If
 
                 If Entity.DeleteProcess(Entity.Configuration.TableName) Then

@@ -61,6 +61,7 @@ Namespace BrireZaUnitTest
             Dim lRet = Anadir(-11, -11)
             Assert.IsTrue(lRet.Success, If(lRet.LastException?.Message, lRet.WarningMessage))
             Assert.AreEqual(1, CInt(_datos.GetValue("select count(*) from crm_Listas_Contactos where IdLista = -11 and IdContacto = -11")))
+            Assert.AreEqual("La lista seleccionada ya no existe", Anadir(-11, -99).LastException.Message)
         End Sub
 
         <TestMethod()> Public Sub ContactosAnadidosALista()
