@@ -52,7 +52,7 @@ Public Class Oferta
             ' Rollback happens only when the entity runs its own transaction and one is open.
             If Not DM Is Nothing AndAlso DM.InTrans AndAlso Entity.UseTransactions Then DM.RollbackTrans()
             Ret.Success = False
-            Ret.LastException = Entity.LastException
+            Ret.LastException = ex
             Return False
         End Try
     End Function
@@ -145,6 +145,9 @@ Public Class Oferta
                             Ret.Success = False
                             Throw New Exception(DM.LastException.ToString)
                         End If
+                    Else
+                        Ret.Success = False
+                        Throw New Exception(DM.LastException.ToString)
                     End If
 
                     ' This is an upsert on crm_Ofertas for the new quote. It is always left
@@ -194,7 +197,7 @@ Public Class Oferta
 
                     If DM.ExecuteStored("PCRM_Oportunidad_GenerarOferta", Collection) = False Then
                         Ret.Success = False
-                        Throw New Exception(Entity.DataManager.LastException.ToString)
+                        Throw New Exception(DM.LastException.ToString)
                     End If
 
                     Ret.Success = True
@@ -414,9 +417,9 @@ Public Class Oferta
             ' Fun_crm_DamePrecio_Articulo instead. Both branches fill the same variables.
             If DM.GetValue("select count(1) from sys.procedures where name = 'PDamePrecio_Articulo'") = 0 Then
 
-                ' The quantity is formatted into SQL text for a server culture with a comma
-                ' decimal separator. In that culture 2.5 prints as "2,5" and is sent as 2.5.
-                dtOferta = DM.DataTable(String.Format("select * from dbo.Fun_crm_DamePrecio_Articulo (@IdArticulo,{0},0,null,null,'Oferta',@IdOferta)", Cantidad.ToString.Replace(".", "").Replace(",", ".")),
+                ' The quantity is formatted into SQL text with the invariant culture, so 2.5 is
+                ' sent as 2.5 whatever the server culture is.
+                dtOferta = DM.DataTable(String.Format("select * from dbo.Fun_crm_DamePrecio_Articulo (@IdArticulo,{0},0,null,null,'Oferta',@IdOferta)", Cantidad.ToString(Globalization.CultureInfo.InvariantCulture)),
                                         New List(Of DbParameter) From {New SqlParameter("@IdArticulo", Util.ObjectToStr(aSender.FormValues("IdArticulo"))),
                                                                        New SqlParameter("@IdOferta", Util.ObjectToStr(aSender.FormValues("IdOferta")))})
 
@@ -698,9 +701,9 @@ Public Class Oferta
 
             If DM.GetValue("select count(1) from sys.procedures where name = 'PDamePrecio_Articulo'") = 0 Then
 
-                ' Same culture rule as in ArticuloLoadProcess: the text sent to SQL is built for a
-                ' comma decimal separator.
-                dtOferta = DM.DataTable(String.Format("select * from dbo.Fun_crm_DamePrecio_Articulo (@IdArticulo,{0},0,null,null,'Oferta',@IdOferta)", Cantidad.ToString.Replace(".", "").Replace(",", ".")),
+                ' Same culture rule as in ArticuloLoadProcess: the text sent to SQL is built with
+                ' the invariant culture.
+                dtOferta = DM.DataTable(String.Format("select * from dbo.Fun_crm_DamePrecio_Articulo (@IdArticulo,{0},0,null,null,'Oferta',@IdOferta)", Cantidad.ToString(Globalization.CultureInfo.InvariantCulture)),
                                         New List(Of DbParameter) From {New SqlParameter("@IdArticulo", Util.ObjectToStr(aSender.FormValues("IdArticulo"))),
                                                                        New SqlParameter("@IdOferta", Util.ObjectToStr(aSender.FormValues("IdOferta")))})
 
@@ -872,8 +875,8 @@ Public Class Oferta
         Dim Collection As OBRIVIA.Utilities.General.BaseCollection
         ' The opportunity is loaded from the quote's CRM_IdOportunidad before permissions are
         ' checked. It is only saved when the quote is synchronised.
-        Dim Entity_Oportunidad As New EntityObject("CRM_Oportunidad", String.Format("IdOportunidad = {0}", Entity("CRM_IdOportunidad")), Ret.ConfToken)
         Dim DM As New DataManager(Ret.ConfToken.UserSecurity.ConnectionStrings.Item("DataConnectionString"))
+        Dim Entity_Oportunidad As New EntityObject("CRM_Oportunidad", String.Format("IdOportunidad = {0}", Entity("CRM_IdOportunidad")), Ret.ConfToken, DM)
         Dim Entity_Oferta As Object
 
         Try
@@ -899,9 +902,11 @@ Public Class Oferta
             Collection.Add("Revision", Entity("Revision"))
             Collection.Add("NuevoIdEstadoCRM", NuevoIdEstadoCRM)
             Collection.Add("IdMotivoRechazo", Util.ObjectToStr(IdMotivoRechazo))
-            ' The quote state is changed on its own, before the opportunity is touched, and no
-            ' transaction is opened on DM. If the opportunity or quote update below fails, the new
-            ' quote state remains.
+            ' The quote state is changed first, before the opportunity is touched, inside a
+            ' transaction on DM. If the opportunity or quote update below fails, the new quote
+            ' state is rolled back with it.
+            DM.BeginTrans()
+            Entity_Oportunidad.UseTransactions = False
             If DM.ExecuteStored("PCRM_Ofertas_CambiaEstado", Collection) = False Then
                 Throw New Exception(DM.LastException.ToString())
             End If
@@ -949,10 +954,11 @@ Public Class Oferta
                 ' UpdateProcess runs even when no branch above matched, for example state 1 with
                 ' NuevoEstadoOportunidad False. In that case it saves the opportunity unchanged.
                 If Entity_Oportunidad.UpdateProcess(ObjectSettings.eUpdateType.ERPStoredProcedure, Nothing) = True Then
-                    Entity_Oferta = New EntityObject("crm_Oferta", Entity.Where, Ret.ConfToken)
+                    Entity_Oferta = New EntityObject("crm_Oferta", Entity.Where, Ret.ConfToken, DM)
+                    Entity_Oferta.UseTransactions = False
                     ' ObservacionRechazo.ToString is called with no null check. If the optional
                     ' argument is left at Nothing, this line throws and the process ends with
-                    ' Success False, after the quote state has already changed. All shown callers
+                    ' Success False, and the quote state change is rolled back. All shown callers
                     ' pass "". A DBNull field reads as "", so DBNull and "" compare equal and no
                     ' update is made.
                     If Entity_Oferta("ObservRechazo").ToString <> ObservacionRechazo.ToString Then
@@ -963,6 +969,7 @@ Public Class Oferta
                         End If
 
                         If Entity_Oferta.Update Then
+                            DM.CommitTrans()
                             Ret.Success = True
                             Ret.SuccessMessage = Translator.Translate("El proceso se ha ejecutado con éxito", eTranslation_Areas.ERPTools)
                             Return True
@@ -972,6 +979,7 @@ Public Class Oferta
                             Return False
                         End If
                     Else
+                        DM.CommitTrans()
                         Ret.Success = True
                         Ret.SuccessMessage = Translator.Translate("El proceso se ha ejecutado con éxito", eTranslation_Areas.ERPTools)
                         Return True
@@ -984,6 +992,7 @@ Public Class Oferta
                 End If
 
             Else
+                DM.CommitTrans()
                 Ret.Success = True
                 Ret.SuccessMessage = Translator.Translate("El proceso se ha ejecutado con éxito", eTranslation_Areas.ERPTools)
                 Return True
@@ -995,6 +1004,8 @@ Public Class Oferta
             Ret.Success = False
             Ret.LastException = ex
             Return False
+        Finally
+            DM.Close()
         End Try
 
     End Function
@@ -1057,7 +1068,7 @@ Public Class Oferta
         Catch ex As Exception
             If Not DM Is Nothing AndAlso DM.InTrans AndAlso Entity.UseTransactions Then DM.RollbackTrans()
             Ret.Success = False
-            Ret.LastException = Entity.LastException
+            Ret.LastException = ex
             Return False
         End Try
 
@@ -1105,7 +1116,7 @@ Public Class Oferta
         Catch ex As Exception
             If Not DM Is Nothing AndAlso DM.InTrans AndAlso Entity.UseTransactions Then DM.RollbackTrans()
             Ret.Success = False
-            Ret.LastException = Entity.LastException
+            Ret.LastException = ex
             Return False
         End Try
 
@@ -1139,7 +1150,7 @@ Public Class Oferta
 
             If Not NewEntity.CanInsert Then
                 Ret.Success = False
-                Throw New ArgumentException(Translator.Translate("No se puede crear la oportunidad. Usted no tiene permisos.", eTranslation_Areas.ERPTools) & vbNewLine & Ret.LastException.Message)
+                Throw New ArgumentException(Translator.Translate("No se puede crear la oportunidad. Usted no tiene permisos.", eTranslation_Areas.ERPTools) & vbNewLine & If(Ret.LastException Is Nothing, "", Ret.LastException.Message))
             End If
             ' The entity's own transactions are turned off, so the one begun on the next line
             ' covers both the opportunity insert and the quote creation.
@@ -1154,13 +1165,13 @@ Public Class Oferta
                     If NewEntity.DataManager.InTrans Then
                         NewEntity.DataManager.RollbackTrans()
                     End If
-                    Throw New ArgumentException(Translator.Translate("Se ha producido un error al intentar crear la oferta.", eTranslation_Areas.ERPTools) & vbNewLine & Ret.LastException.Message)
+                    Throw New ArgumentException(Translator.Translate("Se ha producido un error al intentar crear la oferta.", eTranslation_Areas.ERPTools) & vbNewLine & If(Ret.LastException Is Nothing, "", Ret.LastException.Message))
                 End If
             Else
                 If NewEntity.DataManager.InTrans Then
                     NewEntity.DataManager.RollbackTrans()
                 End If
-                Throw New ArgumentException(Translator.Translate("Se ha producido un error al intentar crear la oportunidad.", eTranslation_Areas.ERPTools) & vbNewLine & Ret.LastException.Message)
+                Throw New ArgumentException(Translator.Translate("Se ha producido un error al intentar crear la oportunidad.", eTranslation_Areas.ERPTools) & vbNewLine & If(Ret.LastException Is Nothing, "", Ret.LastException.Message))
             End If
 
 
@@ -1195,7 +1206,7 @@ Public Class Oferta
 
             If Entity.CanUpdate = False Then
                 Ret.Success = False
-                Throw New ArgumentException(Translator.Translate("No se puede modificar la oferta. Usted no tiene permisos.", eTranslation_Areas.ERPTools) & vbNewLine & Ret.LastException.Message)
+                Throw New ArgumentException(Translator.Translate("No se puede modificar la oferta. Usted no tiene permisos.", eTranslation_Areas.ERPTools) & vbNewLine & If(Ret.LastException Is Nothing, "", Ret.LastException.Message))
             End If
 
             'Inicio transaccion:
@@ -1208,10 +1219,10 @@ Public Class Oferta
             ' IsNew means no opportunity matched CRM_IdOportunidad.
             If eOpor.IsNew Then
                 Ret.Success = False
-                Throw New ArgumentException(Translator.Translate("La oferta no está asignada a una oportunidad. Se cancela el proceso.", eTranslation_Areas.ERPTools) & vbNewLine & Ret.LastException.Message)
+                Throw New ArgumentException(Translator.Translate("La oferta no está asignada a una oportunidad. Se cancela el proceso.", eTranslation_Areas.ERPTools) & vbNewLine & If(Ret.LastException Is Nothing, "", Ret.LastException.Message))
             ElseIf eOpor.CanUpdate = False Then
                 Ret.Success = False
-                Throw New ArgumentException(Translator.Translate("No se puede modificar la oportunidad. Usted no tiene permisos.", eTranslation_Areas.ERPTools) & vbNewLine & Ret.LastException.Message)
+                Throw New ArgumentException(Translator.Translate("No se puede modificar la oportunidad. Usted no tiene permisos.", eTranslation_Areas.ERPTools) & vbNewLine & If(Ret.LastException Is Nothing, "", Ret.LastException.Message))
             Else
                 'Si la oportunidad es actualizable:
                 'Debemos desmarcar las restantes ofertas en el CRM:
@@ -1232,7 +1243,7 @@ Public Class Oferta
                     If Entity.DataManager.InTrans Then
                         Entity.DataManager.RollbackTrans()
                     End If
-                    Throw New ArgumentException(Translator.Translate("Se ha producido un error al intentar guardar la oportunidad.", eTranslation_Areas.ERPTools) & vbNewLine & Ret.LastException.Message)
+                    Throw New ArgumentException(Translator.Translate("Se ha producido un error al intentar guardar la oportunidad.", eTranslation_Areas.ERPTools) & vbNewLine & If(Ret.LastException Is Nothing, "", Ret.LastException.Message))
                 End If
 
             End If
