@@ -69,8 +69,9 @@ Public Class Office
                 Return False
             End If
             Dim sScript As New StringBuilder()
-            Dim fic As New StreamReader(Ret.ConfToken.MapPath("~/crm/scripts/OfficeConfiguration.sql"))
-            sScript.Append(fic.ReadToEnd)
+            Using fic As New StreamReader(Ret.ConfToken.MapPath("~/crm/scripts/OfficeConfiguration.sql"))
+                sScript.Append(fic.ReadToEnd)
+            End Using
             oDataCrm.ExecuteSql(sScript.ToString)
             If oDataCrm.LastException Is Nothing Then
                 oData.ExecuteSql("update [Settings] set SettingValue = 'True' where SettingName = 'OfficeIntegration'")
@@ -168,7 +169,7 @@ Public Class Office
             If bOfficeIntegration.ToLower = "true" Then
                 If IsIntegrationActive("contacts", UserId) Then
                     If Not AddContactsToOffice(oContactos, Ret) Then
-                        Ret.LastException = Entity.DataManager.LastException
+                        If Ret.LastException Is Nothing Then Ret.LastException = Entity.DataManager.LastException
                         Ret.Success = False
                         Return False
                     End If
@@ -236,6 +237,8 @@ Public Class Office
         Try
             Dim oOfficeContactListNew As New List(Of Contact)
             Dim oOfficeContactListDel As New List(Of Contact)
+            Dim oOfficeContactIdsNew As New List(Of Object)
+            Dim oOfficeContactIdsDel As New List(Of Object)
             Dim oOfficeUsers As DataTable = oCrmData.DataTable("select distinct IdUsuario from crm_Office_Contactos where ActualizadoOffice=0")
             Dim bOfficeIntegration As String = AppSettings("OfficeIntegration").Value
             Dim oOfficeContact As Contact
@@ -263,6 +266,7 @@ Public Class Office
                                             .id = oOfficeContactRecord("IdOfficeContacto").ToString()
                                         }
                                         oOfficeContactListDel.Add(oOfficeContactDel)
+                                        oOfficeContactIdsDel.Add(oOfficeContactRecord("Id"))
                                     End If
                                 Else
                                     oOfficeContact = New Contact() With {
@@ -286,6 +290,7 @@ Public Class Office
                                     }
                                 }
                                     oOfficeContactListNew.Add(oOfficeContact)
+                                    oOfficeContactIdsNew.Add(oOfficeContactRecord("Id"))
                                 End If
                                 If oOfficeContactListNew.Count > 0 Then
                                     If oOfficeContactListNew.Count >= 4 OrElse oOfficeContactView.Count = i Then
@@ -296,13 +301,14 @@ Public Class Office
                                                 If response("status").ToString() = "201" OrElse response("status").ToString() = "200" Then
                                                     Dim osResp = response("body")
                                                     Dim sIdOfficeContact As String = osResp("id").ToString()
-                                                    oCrmData.ExecuteSql($"update crm_Office_Contactos set ActualizadoOffice=1, IdOfficeContacto='{sIdOfficeContact}', FechaActualizacion=GETDATE() where Id='{oOfficeContactRecord("Id")}'")
+                                                    oCrmData.ExecuteSql($"update crm_Office_Contactos set ActualizadoOffice=1, IdOfficeContacto='{sIdOfficeContact}', FechaActualizacion=GETDATE() where Id='{oOfficeContactIdsNew(CInt(response("id")) - 1)}'")
                                                 End If
                                             Next
                                         Else
                                             Ret.WarningMessage = Ret.LastException.ToString()
                                         End If
                                         oOfficeContactListNew.Clear()
+                                        oOfficeContactIdsNew.Clear()
                                         Ret.Data.Clear()
                                     End If
                                 End If
@@ -313,13 +319,14 @@ Public Class Office
                                             oJResp = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(oResp.Content)("responses")
                                             For Each response In oJResp
                                                 If response("status").ToString() = "204" Then
-                                                    oCrmData.ExecuteSql($"delete crm_Office_Contactos  where Id='{oOfficeContactRecord("Id")}' ")
+                                                    oCrmData.ExecuteSql($"delete crm_Office_Contactos  where Id='{oOfficeContactIdsDel(CInt(response("id")) - 1)}' ")
                                                 End If
                                             Next
                                         Else
                                             Ret.WarningMessage = Ret.LastException.ToString()
                                         End If
                                         oOfficeContactListDel.Clear()
+                                        oOfficeContactIdsDel.Clear()
                                         Ret.Data.Clear()
                                     End If
                                 End If
@@ -351,7 +358,7 @@ Public Class Office
             If bOfficeIntegration.ToLower = "true" Then
                 If IsIntegrationActive("calendar", UserId) Then
                     If Not AddEventsToOffice(oEventos, Ret, DateTime.MinValue) Then
-                        Ret.LastException = Entity.DataManager.LastException
+                        If Ret.LastException Is Nothing Then Ret.LastException = Entity.DataManager.LastException
                         Ret.Success = False
                         Return False
                     End If
@@ -422,6 +429,8 @@ Public Class Office
         Try
             Dim oOfficeEventListNew As New List(Of OfficeEvent)
             Dim oOfficeEventListDel As New List(Of OfficeEvent)
+            Dim oOfficeEventIdsNew As New List(Of Object)
+            Dim oOfficeEventIdsDel As New List(Of Object)
             Dim oOfficeUsers As DataTable = oCrmData.DataTable("select distinct IdUsuario from crm_Office_Eventos where ActualizadoOffice=0")
             Dim bOfficeIntegration As String = AppSettings("OfficeIntegration").Value
             Dim oOfficeEvent As OfficeEvent
@@ -454,6 +463,7 @@ Public Class Office
                                             .id = oOfficeEventRecord("IdOfficeEvento").ToString()
                                         }
                                         oOfficeEventListDel.Add(oOfficeEventDel)
+                                        oOfficeEventIdsDel.Add(oOfficeEventRecord("Id"))
                                     End If
                                 Else
                                     Dim body As String = ""
@@ -503,6 +513,7 @@ Public Class Office
                                         oOfficeEvent.isReminderOn = True
                                     End If
                                     oOfficeEventListNew.Add(oOfficeEvent)
+                                    oOfficeEventIdsNew.Add(oOfficeEventRecord("IdCrmSeguimiento"))
                                 End If
                                 If oOfficeEventListNew.Count > 0 Then
                                     If oOfficeEventListNew.Count >= 4 OrElse oOfficeEventView.Count = i Then
@@ -513,13 +524,14 @@ Public Class Office
                                                 If response("status").ToString() = "201" OrElse response("status").ToString() = "200" Then
                                                     Dim osResp = response("body")
                                                     Dim sIdOfficeEvent As String = osResp("id").ToString()
-                                                    oCrmData.ExecuteSql($"update crm_Office_Eventos set ActualizadoOffice=1, IdOfficeEvento='{sIdOfficeEvent}', FechaActualizacion=GETDATE() where IdCrmSeguimiento='{oOfficeEventView(i - oJResp.Count + CInt(response("id")) - 1)("IdCrmSeguimiento")}'")
+                                                    oCrmData.ExecuteSql($"update crm_Office_Eventos set ActualizadoOffice=1, IdOfficeEvento='{sIdOfficeEvent}', FechaActualizacion=GETDATE() where IdCrmSeguimiento='{oOfficeEventIdsNew(CInt(response("id")) - 1)}'")
                                                 End If
                                             Next
                                         Else
                                             Ret.WarningMessage = Ret.LastException.ToString()
                                         End If
                                         oOfficeEventListNew.Clear()
+                                        oOfficeEventIdsNew.Clear()
                                         Ret.Data.Clear()
                                     End If
                                 End If
@@ -530,13 +542,14 @@ Public Class Office
                                             oJResp = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(oResp.Content)("responses")
                                             For Each response In oJResp
                                                 If response("status").ToString() = "204" Then
-                                                    oCrmData.ExecuteSql($"delete crm_Office_Eventos  where Id='{oOfficeEventRecord("Id")}' ")
+                                                    oCrmData.ExecuteSql($"delete crm_Office_Eventos  where Id='{oOfficeEventIdsDel(CInt(response("id")) - 1)}' ")
                                                 End If
                                             Next
                                         Else
                                             Ret.WarningMessage = Ret.LastException.ToString()
                                         End If
                                         oOfficeEventListDel.Clear()
+                                        oOfficeEventIdsDel.Clear()
                                         Ret.Data.Clear()
                                     End If
                                 End If

@@ -37,6 +37,21 @@ Namespace BrireZaUnitTest
             Assert.AreEqual("CRM Visit: Demo", CStr(Graph.Item("events", lRow("IdOfficeEvento"))("subject")))
         End Sub
 
+        ''' <summary>Two contacts sent in one batch: each queue row gets the id that Office gave its own contact.</summary>
+        <TestMethod()> Public Sub DosContactosLleganAOfficeEnUnLote()
+            _datos.ExecuteSql("insert into crm_Office_Contactos (IdCrmContacto, IdUsuario) values (-1, @Id), (-11, @Id);
+                insert into AspNetUsers_Integrations (Id, TokenType, Active) values (@Id, 'office-contacts', 1);
+                insert into AspNetUsers_Tokens (Id, TokenType, AccessToken, RefreshToken, ExpiryDate) values (@Id, 'office-contacts', 'not-issued', 'refresh', now() - interval '1 hour')", Params())
+            Dim lRet = New ProcessManager("crm_office_contactos", Me._conftoken).run(Nothing)
+            Assert.IsTrue(lRet.Success, lRet.LastException?.ToString())
+            Dim lFilas = _datos.DataTable("select q.ActualizadoOffice, q.IdOfficeContacto, c.Nombre from crm_Office_Contactos q join Contactos c on c.IdContacto = q.IdCrmContacto where q.IdUsuario = @Id", Params()).Rows
+            Assert.AreEqual(2, lFilas.Count)
+            For Each lFila As DataRow In lFilas
+                Assert.AreEqual(1, CInt(lFila("ActualizadoOffice")))
+                Assert.AreEqual(lFila("Nombre"), CStr(Graph.Item("contacts", lFila("IdOfficeContacto"))("givenName")))
+            Next
+        End Sub
+
         ''' <summary>A token that the service refuses: the job fails and the contact stays queued.</summary>
         <TestMethod()> Public Sub TokenRechazadoNoSincroniza()
             Dim lRow = Sync("contacts", "crm_Office_Contactos", "IdCrmContacto", DateTime.Now.AddHours(1), "crm_office_contactos", False)
