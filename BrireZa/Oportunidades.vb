@@ -21,6 +21,9 @@ Public Class Oportunidades
                 cIn = cIn.Substring(0, cIn.Length - 1)
 
 
+            Else
+                Ret.Success = True
+                Return True
             End If
 
             strCommand = String.Format(strCommand, Convert.ToInt32(IdEmpleado), Entity.ConfToken.UserSecurity.Reference, cIn)
@@ -215,7 +218,7 @@ Public Class Oportunidades
             End If
 
 
-            Dim estadoInicial As Integer = Entity.GetData.Tables(0).GetChanges.Rows(0)("IdEstado", DataRowVersion.Original)
+            Dim estadoInicial As Integer = Entity.GetData.Tables(0).Rows(0)("IdEstado", DataRowVersion.Original)
 
             If estadoInicial >= 4 OrElse estadoInicial = -1 Then
 
@@ -236,7 +239,7 @@ Public Class Oportunidades
         Catch Generated_Exception As Exception
             Ret.Success = False
             Ret.WarningMessage = trans.Translate("No se puede actualizar la oportunidad", OBRIVIA.Localization.eTranslation_Areas.CRM)
-            Ret.LastException = Entity.LastException
+            Ret.LastException = Generated_Exception
             Return False
         End Try
 
@@ -297,7 +300,7 @@ Public Class Oportunidades
             If dm IsNot Nothing AndAlso dm.InTrans AndAlso Entity.UseTransactions Then dm.RollbackTrans()
             Ret.Success = False
             Ret.WarningMessage = trans.Translate("No se puede borrar la oportunidad", OBRIVIA.Localization.eTranslation_Areas.CRM)
-            Ret.LastException = Entity.LastException
+            Ret.LastException = Generated_Exception
             Return False
         End Try
 
@@ -437,7 +440,7 @@ Public Class Oportunidades
 
             oferta("Descrip") = Entity("Descrip") & " #" & oferta("NumOferta").ToString
             If Not oferta.Update() Then
-                Throw New ArgumentException(trans.Translate("Se ha producido un error al cambiar la descripción de la oportunidad.", OBRIVIA.Localization.eTranslation_Areas.CRM) & Entity.LastException.ToString())
+                Throw New ArgumentException(trans.Translate("Se ha producido un error al cambiar la descripción de la oportunidad.", OBRIVIA.Localization.eTranslation_Areas.CRM) & If(oferta.LastException IsNot Nothing, oferta.LastException.ToString(), ""))
             End If
 
             Ret.Success = True
