@@ -794,8 +794,7 @@ WHERE Aviso<>0 and SC.IdClasificacion in (-1,1,2,3) and convert(dateTime,convert
 
                If ret2 Then
                    'Office Integration
-                   Dim IdUsuarioOffice As String = _getIdUsuarioCalendario(Entity("IdEmpleado"), "office-calendar")
-                   If Office.IsIntegrationActive("calendar", LoginId) OrElse (Not Util.IsBlank(IdUsuarioOffice) AndAlso Office.IsIntegrationActive("calendar", IdUsuarioOffice)) Then
+                   If Office.IsIntegrationActive("calendar", LoginId) OrElse Office.IsIntegrationActive("calendar", _getIdUsuarioCalendario(Entity("IdEmpleado"), "office-calendar")) Then
                        If AppSettings("OfficeIntegration").Value.ToLower = "true" Then
                            IdSeguimiento = Entity("IdSeguimiento")
                            Dim sql = "update crm_Office_Eventos set FechaActualizacion='{1}', ActualizadoOffice=0, BorrarOffice=1 where IdCrmSeguimiento={0}"
@@ -808,8 +807,7 @@ WHERE Aviso<>0 and SC.IdClasificacion in (-1,1,2,3) and convert(dateTime,convert
                        End If
                    End If
                    'Google Integration
-                   Dim IdUsuarioGoogle As String = _getIdUsuarioCalendario(Entity("IdEmpleado"), "google-calendar")
-                   If Google.IsIntegrationActive("calendar", LoginId) OrElse (Not Util.IsBlank(IdUsuarioGoogle) AndAlso Google.IsIntegrationActive("calendar", IdUsuarioGoogle)) Then
+                   If Google.IsIntegrationActive("calendar", LoginId) OrElse Google.IsIntegrationActive("calendar", _getIdUsuarioCalendario(Entity("IdEmpleado"), "google-calendar")) Then
                        If AppSettings("GoogleIntegration").Value.ToLower = "true" Then
                            IdSeguimiento = Entity("IdSeguimiento")
                            Dim sql = "update crm_Google_Eventos set FechaActualizacion='{1}', ActualizadoGoogle=0, BorrarGoogle=1 where IdCrmSeguimiento={0}"
