@@ -615,9 +615,9 @@ Public Class Gasto
                 Ret.LastException = New LocalizedException(trans.Translate("Usted no tiene suficientes permisos para editar la línea"), LocalizedException.SeverityTypes.Warning)
                 Return False
             End If
-            Dim cambios As DataTable = Entity.GetData.Tables(0).GetChanges()
-            Dim currentImporte As String = If(cambios Is Nothing, "", Convert.ToString(cambios.Rows(0)("ImporteTotal", DataRowVersion.Original)))
-            Dim notCurrentImporte As String = If(cambios Is Nothing, "", Convert.ToString(cambios.Rows(0)("ImporteTotal", DataRowVersion.Current)))
+            Dim cambios As DataTable = Entity.GetData.Tables(0)
+            Dim currentImporte As String = Convert.ToString(cambios.Rows(0)("ImporteTotal", DataRowVersion.Original))
+            Dim notCurrentImporte As String = Convert.ToString(cambios.Rows(0)("ImporteTotal", DataRowVersion.Current))
             Dim currentSupplyStatus = Entity("IdEstado")
             If (currentSupplyStatus = 1 OrElse currentSupplyStatus = 2 OrElse currentSupplyStatus = 3) AndAlso currentImporte <> notCurrentImporte AndAlso (String.IsNullOrEmpty(currentImporte) OrElse String.IsNullOrEmpty(notCurrentImporte) OrElse CDbl(currentImporte) <> CDbl(notCurrentImporte)) Then
                 Ret.LastException = New LocalizedException(trans.Translate("No puede modificar el importe de una línea aceptada o enviada"), LocalizedException.SeverityTypes.Warning)
