@@ -140,12 +140,7 @@ Public Class Oferta
 
                     Dim dtOfertaCrear As DataTable = DM.DataTable("Select IdOferta, Revision, NumOferta from Ofertas_Cli_Cabecera where IdDoc=" & Collection("IdDocObjeto"))
 
-                    If Not dtOfertaCrear Is Nothing Then
-                        If dtOfertaCrear.Rows.Count = 0 Then
-                            Ret.Success = False
-                            Throw New Exception(DM.LastException.ToString)
-                        End If
-                    Else
+                    If dtOfertaCrear Is Nothing OrElse dtOfertaCrear.Rows.Count = 0 Then
                         Ret.Success = False
                         Throw New Exception(DM.LastException.ToString)
                     End If
@@ -1150,7 +1145,7 @@ Public Class Oferta
 
             If Not NewEntity.CanInsert Then
                 Ret.Success = False
-                Throw New ArgumentException(Translator.Translate("No se puede crear la oportunidad. Usted no tiene permisos.", eTranslation_Areas.ERPTools) & vbNewLine & If(Ret.LastException Is Nothing, "", Ret.LastException.Message))
+                Throw New ArgumentException(Translator.Translate("No se puede crear la oportunidad. Usted no tiene permisos.", eTranslation_Areas.ERPTools) & vbNewLine & Ret.LastException?.Message)
             End If
             ' The entity's own transactions are turned off, so the one begun on the next line
             ' covers both the opportunity insert and the quote creation.
@@ -1165,13 +1160,13 @@ Public Class Oferta
                     If NewEntity.DataManager.InTrans Then
                         NewEntity.DataManager.RollbackTrans()
                     End If
-                    Throw New ArgumentException(Translator.Translate("Se ha producido un error al intentar crear la oferta.", eTranslation_Areas.ERPTools) & vbNewLine & If(Ret.LastException Is Nothing, "", Ret.LastException.Message))
+                    Throw New ArgumentException(Translator.Translate("Se ha producido un error al intentar crear la oferta.", eTranslation_Areas.ERPTools) & vbNewLine & Ret.LastException?.Message)
                 End If
             Else
                 If NewEntity.DataManager.InTrans Then
                     NewEntity.DataManager.RollbackTrans()
                 End If
-                Throw New ArgumentException(Translator.Translate("Se ha producido un error al intentar crear la oportunidad.", eTranslation_Areas.ERPTools) & vbNewLine & If(Ret.LastException Is Nothing, "", Ret.LastException.Message))
+                Throw New ArgumentException(Translator.Translate("Se ha producido un error al intentar crear la oportunidad.", eTranslation_Areas.ERPTools) & vbNewLine & Ret.LastException?.Message)
             End If
 
 
@@ -1206,7 +1201,7 @@ Public Class Oferta
 
             If Entity.CanUpdate = False Then
                 Ret.Success = False
-                Throw New ArgumentException(Translator.Translate("No se puede modificar la oferta. Usted no tiene permisos.", eTranslation_Areas.ERPTools) & vbNewLine & If(Ret.LastException Is Nothing, "", Ret.LastException.Message))
+                Throw New ArgumentException(Translator.Translate("No se puede modificar la oferta. Usted no tiene permisos.", eTranslation_Areas.ERPTools) & vbNewLine & Ret.LastException?.Message)
             End If
 
             'Inicio transaccion:
@@ -1219,10 +1214,10 @@ Public Class Oferta
             ' IsNew means no opportunity matched CRM_IdOportunidad.
             If eOpor.IsNew Then
                 Ret.Success = False
-                Throw New ArgumentException(Translator.Translate("La oferta no está asignada a una oportunidad. Se cancela el proceso.", eTranslation_Areas.ERPTools) & vbNewLine & If(Ret.LastException Is Nothing, "", Ret.LastException.Message))
+                Throw New ArgumentException(Translator.Translate("La oferta no está asignada a una oportunidad. Se cancela el proceso.", eTranslation_Areas.ERPTools) & vbNewLine & Ret.LastException?.Message)
             ElseIf eOpor.CanUpdate = False Then
                 Ret.Success = False
-                Throw New ArgumentException(Translator.Translate("No se puede modificar la oportunidad. Usted no tiene permisos.", eTranslation_Areas.ERPTools) & vbNewLine & If(Ret.LastException Is Nothing, "", Ret.LastException.Message))
+                Throw New ArgumentException(Translator.Translate("No se puede modificar la oportunidad. Usted no tiene permisos.", eTranslation_Areas.ERPTools) & vbNewLine & Ret.LastException?.Message)
             Else
                 'Si la oportunidad es actualizable:
                 'Debemos desmarcar las restantes ofertas en el CRM:
@@ -1243,7 +1238,7 @@ Public Class Oferta
                     If Entity.DataManager.InTrans Then
                         Entity.DataManager.RollbackTrans()
                     End If
-                    Throw New ArgumentException(Translator.Translate("Se ha producido un error al intentar guardar la oportunidad.", eTranslation_Areas.ERPTools) & vbNewLine & If(Ret.LastException Is Nothing, "", Ret.LastException.Message))
+                    Throw New ArgumentException(Translator.Translate("Se ha producido un error al intentar guardar la oportunidad.", eTranslation_Areas.ERPTools) & vbNewLine & Ret.LastException?.Message)
                 End If
 
             End If

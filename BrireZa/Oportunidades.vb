@@ -440,7 +440,7 @@ Public Class Oportunidades
 
             oferta("Descrip") = Entity("Descrip") & " #" & oferta("NumOferta").ToString
             If Not oferta.Update() Then
-                Throw New ArgumentException(trans.Translate("Se ha producido un error al cambiar la descripción de la oportunidad.", OBRIVIA.Localization.eTranslation_Areas.CRM) & If(oferta.LastException IsNot Nothing, oferta.LastException.ToString(), ""))
+                Throw New ArgumentException(trans.Translate("Se ha producido un error al cambiar la descripción de la oportunidad.", OBRIVIA.Localization.eTranslation_Areas.CRM) & oferta.LastException?.ToString())
             End If
 
             Ret.Success = True
