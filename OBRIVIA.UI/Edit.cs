@@ -1133,7 +1133,7 @@ namespace OBRIVIA.UI
         /// <param name="CryptedFilter">Filter crypted</param>
         /// <param name="Value">Value of filter</param>
         /// <param name="Page">Actual page</param>
-        /// <param name="AdditionalWhere">Additional filter for query</param>
+        /// <param name="AdditionalWhere">Additional filter for query, encrypted as the server hands it out (a plain one is not applied)</param>
         /// <returns>List of results</returns>
         public static List<BaseCollection> GetComboData(string Mode, string ObjectName, string PropertyName, string CryptedSql, string CryptedFilter, string Value, int Page, string AdditionalWhere)
         {
@@ -1206,7 +1206,7 @@ namespace OBRIVIA.UI
                     }
                 }
 
-                if (!Util.IsBlank(AdditionalWhere))
+                if (!Util.IsBlank(AdditionalWhere) && Enc.IsEncrypted(AdditionalWhere))
                 {
                     SQLSentence = SQLUtilities.AddWhere(SQLSentence, AdditionalWhere);
                 }
@@ -1238,7 +1238,7 @@ namespace OBRIVIA.UI
         /// <param name="CryptedFilter">Filter crypted</param>
         /// <param name="Value">Value of filter</param>
         /// <param name="Page">Actual page</param>
-        /// <param name="AdditionalWhere">Additional filter for query</param>
+        /// <param name="AdditionalWhere">Additional filter for query, encrypted as the server hands it out (a plain one is not applied)</param>
         /// <param name="SQLValueField">Value field used when the property has none configured</param>
         /// <returns>Result with value field and display field</returns>
         public static object GetComboText(string Mode, string ObjectName, string PropertyName, string CryptedSql, string CryptedFilter, string Value, int Page, string AdditionalWhere, string SQLValueField)
@@ -1291,7 +1291,7 @@ namespace OBRIVIA.UI
 
                     SQLSentence = SQLUtilities.AddWhere(SQLSentence, filter);
 
-                    if (!Util.IsBlank(AdditionalWhere))
+                    if (!Util.IsBlank(AdditionalWhere) && Enc.IsEncrypted(AdditionalWhere))
                     {
                         SQLSentence = SQLUtilities.AddWhere(SQLSentence, AdditionalWhere);
                     }

@@ -74,10 +74,11 @@ namespace OBRIVIA.Tests
             Session.LogIn("admin");
             string sql = Edit.GetEditTemplate("crm_Oportunidad", null, null, null, null, false).Properties["IdCliente"].SQLSentence;
 
-            string two = "IdCliente in ('ACT', 'CBR')";
+            string two = new Utilities.Cryptography.Encryption().Encrypt("IdCliente in ('ACT', 'CBR')");
             CollectionAssert.AreEqual(new[] { "ACT", "CBR" }, Edit.GetComboData("eo", "crm_Oportunidad", "IdCliente", sql, null, null, 1, two).Select(row => row["value"]).ToArray());
             Assert.AreEqual(0, Edit.GetComboData("eo", "crm_Oportunidad", "IdCliente", sql, null, null, 2, two).Count, "20 rows a page");
-            var text = (System.Collections.Generic.List<BaseCollection>)Edit.GetComboText("eo", "crm_Oportunidad", "IdCliente", sql, null, "CBR", 1, null, "IdCliente");
+            Assert.AreNotEqual(0, Edit.GetComboData("eo", "crm_Oportunidad", "IdCliente", sql, null, null, 1, "1 = 0").Count, "a plain filter from the browser is not applied");
+            var text = (System.Collections.Generic.List<BaseCollection>)Edit.GetComboText("eo", "crm_Oportunidad", "IdCliente", sql, null, "CBR", 1, "1 = 0", "IdCliente");
             Assert.AreEqual("Cobros Otro SL", text.Single()["text"]);
             Assert.AreEqual(DBNull.Value, Edit.GetComboText("eo", "crm_Oportunidad", "IdCliente", sql, null, "NOPE", 1, null, "IdCliente"));
         }
