@@ -131,6 +131,10 @@ namespace OBRIVIA.UI
                         }
                         else
                         {
+                            if (CurrentValue.Split('/', '\\').Any(Utils.IsParentSegment))
+                            {
+                                throw new LocalizedException("UploadFile_WrongPath", LocalizedException.SeverityTypes.Error);
+                            }
                             ret.Value = CurrentValue;
                         }
 
