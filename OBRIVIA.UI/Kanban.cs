@@ -250,8 +250,6 @@ namespace OBRIVIA.UI
 
                     sWhere = Search.GetSearchWhere(searchId.ToString(), search["flxFilter_Searches_AppliesTo"].ToString(), filterValues, EntityCollection.Name, GlobalVars.ConfToken.UserSecurity.UserId);
 
-                    TripCardsWhere = "(" + EntityCollection.Where + ") AND (" + sWhere + ")";
-
                     if (!Util.IsBlank(sWhere))
                     {
                         if (Util.IsBlank(TripCardsWhere))
@@ -433,7 +431,9 @@ namespace OBRIVIA.UI
                 {
                     EntityObject search = new EntityObject("flxFilter_Searches", "flxFilter_Searches_Id = " + SQLUtilities.FormatField(typeof(System.String), searchId, eDBType.SQLServer, true, true, ""), GlobalVars.ConfToken);
 
-                    sWhere = Util.IsBlank(sWhere) ? Search.GetSearchWhere(searchId.ToString(), search["flxFilter_Searches_AppliesTo"].ToString(), filterValues, EntityCollection.Name, GlobalVars.ConfToken.UserSecurity.UserId) : sWhere + " AND (" + Search.GetSearchWhere(searchId.ToString(), search["flxFilter_Searches_AppliesTo"].ToString(), filterValues, EntityCollection.Name, GlobalVars.ConfToken.UserSecurity.UserId) + ")";
+                    string searchWhere = Search.GetSearchWhere(searchId.ToString(), search["flxFilter_Searches_AppliesTo"].ToString(), filterValues, EntityCollection.Name, GlobalVars.ConfToken.UserSecurity.UserId);
+
+                    sWhere = Util.IsBlank(searchWhere) ? sWhere : Util.IsBlank(sWhere) ? searchWhere : sWhere + " AND (" + searchWhere + ")";
                 }
 
                 if (!Util.IsBlank(AdditionalWhere))

@@ -114,6 +114,9 @@ namespace OBRIVIA.Tests
             var board = Kanban.GetKanban("sysTestProject", "ProjectId = -1", "testKanban", null, "7e570000-0000-4000-8000-000000000002", new[] { new filterHelper { PropertyName = "Status", Value = "todo" } });
 
             CollectionAssert.AreEqual(new[] { "BUILD", "PLAN" }, board.Cards.Select(c => c["Caption"]).ToArray());
+            var all = Kanban.GetKanban("sysTestProject", "ProjectId = -1", "testKanban", null, "7e570000-0000-4000-8000-000000000004", new filterHelper[0]);
+            Assert.AreEqual("(ProjectId = -1) AND ((sysTestTask.Position < 3) and sysTestTask.Status = 'todo') | ProjectId = -1", board.FilterObjectWhere + " | " + all.FilterObjectWhere,
+                "the filter handed on takes the search's clause once, and none when the search gives none");
         }
 
         [TestMethod]
@@ -123,10 +126,12 @@ namespace OBRIVIA.Tests
 
             var moved = Process.ExecProcessChain("sysTestTaskMove", "sysTestTask", "TaskId = -4", new[] { new KeyValuePairs("Status", "done") });
             var done = Kanban.GetKanbanColumn("sysTestProject", "ProjectId = -2", "testKanban", null, "done", null, null);
+            var searched = Kanban.GetKanbanColumn("sysTestProject", "ProjectId = -2", "testKanban", null, "done", "7e570000-0000-4000-8000-000000000004", new filterHelper[0]);
             Process.ExecProcessChain("sysTestTaskMove", "sysTestTask", "TaskId = -4", new[] { new KeyValuePairs("Status", "todo") });
 
             Assert.IsTrue(moved.Success);
             CollectionAssert.AreEqual(new[] { "SHIP" }, done.Cards.Select(c => c["Caption"]).ToArray());
+            CollectionAssert.AreEqual(new[] { "SHIP" }, searched.Cards.Select(c => c["Caption"]).ToArray(), "a search that gives no clause keeps the column's cards");
             var error = Assert.ThrowsException<LocalizedException>(() => Kanban.GetKanban("sysTestProject", "ProjectId = -1", "testKanbanNone", null, null, null));
             Assert.AreEqual("KanbanViewError", error.Message);
         }

@@ -211,7 +211,8 @@ insert into flxApp_KanbanSettings (flxApp_KanbanSettings_Name, flxApp_KanbanSett
 values ('testBoard', 'Board {Name}', 'Project {ProjectId}', 'statusColumns', 'Descrip', 'ColumnId', 'sysTestTask', 'taskCards', 'TaskId', 'Status', 'Caption', '<b>{Caption}</b>', 'sysTestTaskMove', 'Done');
 insert into flxApp_KanbanSettingsOrders values ('testBoard', 'Position', 1, 'asc'), ('testBoard', 'TaskId', 2, 'desc');
 insert into flxApp_Kanban values ('testBoard', '-1', '-2,-1,-3');
-insert into flxFilter_Searches values ('7e570000-0000-4000-8000-000000000002', 'Tasks', 'sysTestTask', 'sysTestTask.Position < 3');
+insert into flxFilter_Searches values ('7e570000-0000-4000-8000-000000000002', 'Tasks', 'sysTestTask', 'sysTestTask.Position < 3'),
+    ('7e570000-0000-4000-8000-000000000004', 'All tasks', 'sysTestTask', null);
 insert into flxFilter_SearchProperties (SearchId, ObjectName, PropertyName, Operator, PropertyOrder) values ('7e570000-0000-4000-8000-000000000002', 'sysTestTask', 'Status', '=', 1);
 insert into sysObjectProperty (ObjectName, PropertyName, DataType, PropertyOrder) values ('sysTestTask', 'Status', 'System.String', 2);
 insert into sysModule (ModuleName, ObjectName, ObjectFilter, KanbanSettingsName, ToolbarId) values ('testKanban', '$self', '$record', 'testBoard', 'testBar'), ('testKanbanNone', '$self', '$record', null, null);
