@@ -135,20 +135,20 @@ namespace OBRIVIA.OfficeResourceTypes
     public class OnlineMeetingInfo
     {
         /// <summary>
-        /// The field and property are spelled "onferenceId"; a by-name serializer maps only a
-        /// remote field with exactly this spelling, so renaming changes the wire format.
+        /// The property is named as the calendar service's field, "conferenceId", since a by-name
+        /// serializer maps only a remote field with exactly this spelling.
         /// </summary>
-        string _onferenceId;
+        string _conferenceId;
         string _joinUrl;
         List<Phone> _phones;
         string _quickDial;
         string _tollFreeNumbers;
         string _tollNumber;
 
-        public string onferenceId
+        public string conferenceId
         {
-            get { return _onferenceId; }
-            set { _onferenceId = value; }
+            get { return _conferenceId; }
+            set { _conferenceId = value; }
         }
 
         public string joinUrl
