@@ -43,11 +43,11 @@ namespace OBRIVIA
                     // The offset is the server's current UTC time minus the client's clock,
                     // truncated to whole hours, so half-hour zones lose their fraction. Example:
                     // server 14:00 UTC, client 16:00 gives -2, and a client maintenance time of
-                    // 18:00 becomes 20:00 after the subtraction below. The reformatted systemTime
-                    // and clientTime are both used here.
+                    // 18:00 becomes 16:00 UTC once the offset is added below. The reformatted
+                    // systemTime and clientTime are both used here.
                     hour = (int)(systemTime - clientTime).TotalHours;
 
-                    oEventHelper.detailIdentity = MaintenanceDate.Value.AddHours(hour * -1).ToString(ProcessTexts.MaintenanceDateFormat());
+                    oEventHelper.detailIdentity = MaintenanceDate.Value.AddHours(hour).ToString(ProcessTexts.MaintenanceDateFormat());
                 }
 
                 // The settings row is rewritten with the shifted date, or with null when no date

@@ -33,11 +33,11 @@ namespace OBRIVIA.Tests
             var ret = new ProcessManager("sysToggleMaintenanceMode", confToken).run(null, ref values);
 
             Assert.IsTrue(ret.Success, ret.LastException?.Message);
-            Assert.AreEqual("2030-01-01T20:00:00", MaintenanceDate(confToken), "client 2.5 h ahead of UTC: shifted by 2 whole hours");
-            Assert.AreEqual("obrivia.maintenance.setDate('2030-01-01T20:00:00');", ret.JSCode);
+            Assert.AreEqual("2030-01-01T16:00:00", MaintenanceDate(confToken), "client 2.5 h ahead of UTC: shifted by 2 whole hours toward UTC");
+            Assert.AreEqual("obrivia.maintenance.setDate('2030-01-01T16:00:00');", ret.JSCode);
             EventHelper fired = signalR.Events("user")[0];
             Assert.AreEqual("MaintenanceMode", fired.masterIdentity);
-            Assert.AreEqual("2030-01-01T20:00:00", fired.detailIdentity);
+            Assert.AreEqual("2030-01-01T16:00:00", fired.detailIdentity);
 
             ret = new ProcessManager("sysToggleMaintenanceMode", confToken).run(null);
 
