@@ -84,7 +84,7 @@ namespace OBRIVIA
 
                 ContentType txtMimeType = new System.Net.Mime.ContentType("text/plain");
                 ContentType htmlMimeType = new System.Net.Mime.ContentType("text/html");
-                ContentType ICSAttachment = new System.Net.Mime.ContentType("Attachment/invite.ics");
+                ContentType ICSAttachment = new System.Net.Mime.ContentType("text/calendar");
 
                 // A blank organizer takes the user's account, which is itself empty when no
                 // account settings were found.
@@ -248,10 +248,10 @@ namespace OBRIVIA
             string adjustHour = "";
             int ZoneHour = 0;
 
-            // Only the minutes component of the span (0–59) is used, as an absolute value.
-            // Example: a reminder 15 minutes before the start gives "-P15M".
-            ZoneHour = Math.Abs(reminderDate.Subtract(startDate).Minutes);
-            adjustHour ="-P" + Math.Abs(ZoneHour) + "M";
+            // The whole span in minutes, as an absolute value. Example: a reminder 15 minutes
+            // before the start gives "-PT15M", one an hour before "-PT60M".
+            ZoneHour = Math.Abs((int)reminderDate.Subtract(startDate).TotalMinutes);
+            adjustHour ="-PT" + Math.Abs(ZoneHour) + "M";
 
             // A blank guid is generated once and stored in the field. Later calls on the same
             // instance then reuse the same UID.
@@ -364,7 +364,7 @@ namespace OBRIVIA
             // long.
             weeks = (int)(checked((long)Math.Round(Math.Floor(ReminderDate.Subtract(calcDate).TotalDays))) / 7L);
 
-            calcDate = calcDate.AddDays(weeks);
+            calcDate = calcDate.AddDays(weeks * 7);
             // Each step subtracts what was already counted, so days, hours and minutes are each
             // measured from the advanced calcDate.
             days = ReminderDate.Subtract(calcDate).Days;
@@ -375,7 +375,7 @@ namespace OBRIVIA
             calcDate = calcDate.AddHours(hour);
             minutes = ReminderDate.Subtract(calcDate).Minutes;
 
-            return "P" + Math.Abs(days).ToString() + "DT" + Math.Abs(hour).ToString() + "H" + Math.Abs(minutes).ToString() + "M";
+            return "P" + Math.Abs(weeks * 7 + days).ToString() + "DT" + Math.Abs(hour).ToString() + "H" + Math.Abs(minutes).ToString() + "M";
         }
     }
 

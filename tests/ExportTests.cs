@@ -47,6 +47,7 @@ namespace OBRIVIA.Tests
             Assert.AreEqual(@"Room 2", ics["LOCATION"].Single());
             Assert.AreEqual("MAILTO:guest@example.com", ics["ATTENDEE;RSVP=FALSE"].Single());
             Assert.AreEqual("040000008200E00074C5B7101A82E00800000000EVT-110", ics["UID"].Single());
+            StringAssert.Contains(mail.ToLower(), "content-type: text/calendar; method=request", "the calendar view is a meeting request");
         }
 
         [TestMethod]
@@ -79,6 +80,9 @@ namespace OBRIVIA.Tests
             var start = new DateTime(2030, 3, 4, 10, 0, 0);
 
             Assert.AreEqual("P1DT2H30M", Vcalendar.CalcReminderDate(start, start.AddDays(1).AddHours(2).AddMinutes(30)));
+            Assert.AreEqual("P8DT0H0M", Vcalendar.CalcReminderDate(start, start.AddDays(8)), "a week counts as seven days");
+            string invitation = MailPickup.WithAppConfig(() => new Vcalendar(start, start.AddHours(1), "Room 2", "Ana", "ana@example.com", "Review", "Review", "guest@example.com", "EVT-1", "", true, true, start.AddHours(-1)).VCalendarBody());
+            StringAssert.Contains(invitation, "TRIGGER;RELATED=START:-PT60M", "a reminder an hour before the start");
         }
 
         [TestMethod]
