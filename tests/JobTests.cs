@@ -79,14 +79,21 @@ namespace OBRIVIA.Tests
 
             UI.Entity.InsertEntity("QUARTZ_SCHEDULER_JOBS", new[] { new KeyValuePairs("objidr", "testSaved"), new KeyValuePairs("objgroup", "tests"), new KeyValuePairs("objProcessName", "sysTestRename"),
                 new KeyValuePairs("objprocessparams", "[{\"param\": \"Name\", \"value\": \"scheduled\"}]"), new KeyValuePairs("objObjectName", "sysTestItem"), new KeyValuePairs("objObjectWhere", "ItemId = -1"),
-                new KeyValuePairs("objUser", "admin"), new KeyValuePairs("objcronexpression", "0 0 0 1 1 ? 2099") });
+                new KeyValuePairs("objUser", "admin"), new KeyValuePairs("objcronexpression", "0 0 0 1 1 ? 2099"), new KeyValuePairs("objDateTimeStart", "2098-06-01") });
             WaitFor("0 0 0 1 1 ? 2099");
+            Assert.AreEqual(2098, scheduler.GetTriggersOfJob(key).Result.Single().StartTimeUtc.Year, "the row's start");
+            Assert.AreEqual(1, scheduler.GetTriggersOfJob(new JobKey("testRename", "tests")).Result.Count, "a reload keeps one trigger a job");
             scheduler.TriggerJob(key).Wait();
             Assert.IsFalse((bool)EndedRun("testSaved")["HasError"]);
             UI.Entity.UpdateEntity("QUARTZ_SCHEDULER_JOBS", "objidr = 'testSaved' and objgroup = 'tests'", new[] { new KeyValuePairs("objcronexpression", "0 0 0 2 2 ? 2099") });
             WaitFor("0 0 0 2 2 ? 2099");
             UI.Entity.DeleteEntity("QUARTZ_SCHEDULER_JOBS", "objidr = 'testSaved' and objgroup = 'tests'");
             WaitFor(null);
+
+            var bad = new[] { new KeyValuePairs("objidr", "testBad"), new KeyValuePairs("objgroup", "tests"), new KeyValuePairs("objProcessName", "sysTestRename"),
+                new KeyValuePairs("objUser", "admin"), new KeyValuePairs("objcronexpression", "every minute") };
+            Assert.ThrowsException<Exceptions.LocalizedException>(() => UI.Entity.InsertEntity("QUARTZ_SCHEDULER_JOBS", bad), "a row the scheduler can't load fails its save");
+            UI.Entity.DeleteEntity("QUARTZ_SCHEDULER_JOBS", "objidr = 'testBad' and objgroup = 'tests'");
         }
 
         [TestMethod]

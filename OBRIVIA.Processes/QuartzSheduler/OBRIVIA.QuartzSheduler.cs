@@ -42,8 +42,9 @@ namespace OBRIVIA.QuartzSheduler
 				// new row is included.
 				if (Entity.InsertProcess(Entity.TableName, eUpdateType.Standard, Entity.ConnectionKey))
 				{
-					// Job initialization after a successful Job insert
-					AsyncHelper.Sync(() => Start(Entity.DataManager));
+					// Job initialization after a successful Job insert, waited for so that a failure
+					// reaches the catch below
+					Task.Run(() => Start(Entity.DataManager)).GetAwaiter().GetResult();
 
 					Ret.Success = true;
 					return true;
@@ -85,12 +86,12 @@ namespace OBRIVIA.QuartzSheduler
 
 				if (Entity.UpdateProcess(eUpdateType.Standard, Entity.ConnectionKey))
 				{
-					// The lock only spans starting the task, since Sync does not wait for it to
-					// finish.
+					// The lock spans the whole clear and reload, which is waited for so that a
+					// failure reaches the catch below.
 					lock (_lockObj)
 					{
 						// Job initialization after a successful Job Update
-						AsyncHelper.Sync(async () => { await ClearJob(sJobID, sJobGroup, true).ConfigureAwait(false); });
+						Task.Run(() => ClearJob(sJobID, sJobGroup, true)).GetAwaiter().GetResult();
 					}
 
 					Ret.Success = true;
@@ -134,9 +135,9 @@ namespace OBRIVIA.QuartzSheduler
 				// Job removal after a successful Job deletion
 				if (Entity.DeleteProcess(Entity.TableName, eUpdateType.Standard, Entity.ConnectionKey))
 				{
-					// Runs in the background after the delete; isUpdate false removes the job
-					// without reloading it.
-					AsyncHelper.Sync(async () => { await ClearJob(sJobID, sJobGroup, false).ConfigureAwait(false); });
+					// Waited for after the delete; isUpdate false removes the job without
+					// reloading it.
+					Task.Run(() => ClearJob(sJobID, sJobGroup, false)).GetAwaiter().GetResult();
 
 					Ret.Success = true;
 					return true;
@@ -313,7 +314,7 @@ namespace OBRIVIA.QuartzSheduler
 		/// </summary>
 		public static ITrigger CreateTrigger(string TriggerName, string TriggerGroup, string CronExpression, DateTime startDate, object? endDate, bool ExecuteInmediatlyAfterMisfire)
 		{
-			TriggerBuilder actualTrigger = TriggerBuilder.Create();
+			TriggerBuilder actualTrigger = TriggerBuilder.Create().WithIdentity(TriggerName, TriggerGroup);
 
 			// Fire-and-proceed runs once at once after a missed fire time; do-nothing skips to the
 			// next scheduled time.
@@ -323,6 +324,11 @@ namespace OBRIVIA.QuartzSheduler
 			else
 				// else standard process (do nothing after misfire)
 				actualTrigger.WithCronSchedule(CronExpression, x => x.WithMisfireHandlingInstructionDoNothing());
+
+			// A start still to come holds the first fire back; one already passed leaves the
+			// trigger starting now, so a reload does not count the fire times since as misfired.
+			if (startDate > DateTime.Now)
+				actualTrigger = actualTrigger.StartAt(startDate);
 
 			if (endDate != null && endDate is not DBNull)
 				actualTrigger = actualTrigger.EndAt(Convert.ToDateTime(endDate));
