@@ -112,10 +112,6 @@ namespace OBRIVIA
                                 // otherwise the indexer returns null and ToString throws. That
                                 // exception is caught below and turned into a false result.
                                 FileNameExtFinal = FilesObject[i]["FileName"].ToString() + FilesObject[i]["FileExtension"].ToString();
-                                // The name is re-encoded before it is validated, so the check
-                                // applies to the re-encoded name that is used as the blob name.
-                                byte[] bytes = Encoding.GetEncoding("ISO-8859-8").GetBytes(FileNameExtFinal);
-                                FileNameExtFinal = Encoding.UTF8.GetString(bytes);
                                 if (!IsPlainBlobName(FileNameExtFinal))
                                     throw new LocalizedException("Nombre de archivo no válido: " + FileNameExtFinal, LocalizedException.SeverityTypes.Error);
                                 // Invalid Base64 throws a FormatException here, which ends up as a
@@ -172,6 +168,7 @@ namespace OBRIVIA
             }
             catch (Exception e)
             {
+                Ret.LastException = e;
                 return false;
             }
 
@@ -307,14 +304,13 @@ namespace OBRIVIA
             // api-version query value.
             if (Util.IsBlank(apiVersion) || apiVersion == AppSettingsData.TAG.key_FORMRECOGNIZER_APIVERSION_DEFAULT)
             {
-                // '&' in the SAS URL is written as %26 inside the JSON body.
-                parameter = new ParamApi { Name = "application/json", Value = "{\"source\":\"" + Regex.Replace(SasUrl, "&", "%26") + "\"}" };
+                parameter = new ParamApi { Name = "application/json", Value = "{\"source\":\"" + SasUrl + "\"}" };
                 parameters.Add(parameter);
                 Response = APIActions(EndPoint + "/formrecognizer/v2.1/layout/analyze", headers, parameters, "POST");
             }
             else
             {
-                parameter = new ParamApi { Name = "application/json", Value = "{\"urlSource\":\"" + Regex.Replace(SasUrl, "&", "%26") + "\"}" };
+                parameter = new ParamApi { Name = "application/json", Value = "{\"urlSource\":\"" + SasUrl + "\"}" };
                 parameters.Add(parameter);
                 Response = APIActions(EndPoint + "/formrecognizer/documentModels/prebuilt-layout:analyze?api-version=2022-08-31", headers, parameters, "POST");
             }
@@ -372,13 +368,13 @@ namespace OBRIVIA
                 headers.Add(header);
                 if (Util.IsBlank(apiVersion) || apiVersion == AppSettingsData.TAG.key_FORMRECOGNIZER_APIVERSION_DEFAULT)
                 {
-                    parameter = new ParamApi { Name = "application/json", Value = "{\"source\":\"" + Regex.Replace(SasUrl, "&", "%26") + "\"}" };
+                    parameter = new ParamApi { Name = "application/json", Value = "{\"source\":\"" + SasUrl + "\"}" };
                     parameters.Add(parameter);
                     Response = APIActions(EndPoint + "/formrecognizer/v2.1/prebuilt/invoice/analyze", headers, parameters, "POST");
                 }
                 else
                 {
-                    parameter = new ParamApi { Name = "application/json", Value = "{\"urlSource\":\"" + Regex.Replace(SasUrl, "&", "%26") + "\"}" };
+                    parameter = new ParamApi { Name = "application/json", Value = "{\"urlSource\":\"" + SasUrl + "\"}" };
                     parameters.Add(parameter);
                     Response = APIActions(EndPoint + "/formrecognizer/documentModels/prebuilt-invoice:analyze?api-version=2022-08-31", headers, parameters, "POST");
                 }
@@ -439,13 +435,13 @@ namespace OBRIVIA
             headers.Add(header);
             if (Util.IsBlank(apiVersion) || apiVersion == AppSettingsData.TAG.key_FORMRECOGNIZER_APIVERSION_DEFAULT)
             {
-                parameter = new ParamApi { Name = "application/json", Value = "{\"source\":\"" + Regex.Replace(SasUrl, "&", "%26") + "\"}" };
+                parameter = new ParamApi { Name = "application/json", Value = "{\"source\":\"" + SasUrl + "\"}" };
                 parameters.Add(parameter);
                 Response = APIActions(EndPoint + string.Format("/formrecognizer/v2.1/custom/models/{0}/analyze", ModelId), headers, parameters, "POST");
             }
             else
             {
-                parameter = new ParamApi { Name = "application/json", Value = "{\"urlSource\":\"" + Regex.Replace(SasUrl, "&", "%26") + "\"}" };
+                parameter = new ParamApi { Name = "application/json", Value = "{\"urlSource\":\"" + SasUrl + "\"}" };
                 parameters.Add(parameter);
                 Response = APIActions(EndPoint + string.Format("/formrecognizer/documentModels/{0}:analyze?api-version=2022-08-31", ModelId), headers, parameters, "POST");
             }
@@ -499,11 +495,11 @@ namespace OBRIVIA
                     // including subfolders.
                     if (UseLabelFile)
                     {
-                        parameter = new ParamApi { Name = "application/json", Value = "{\"source\":\"" + Regex.Replace(SasUrl, "&", "%26") + "\",\"sourceFilter\":{\"prefix\":\"formA\",\"includeSubFolders\":true},\"useLabelFile\":true}" };
+                        parameter = new ParamApi { Name = "application/json", Value = "{\"source\":\"" + SasUrl + "\",\"sourceFilter\":{\"prefix\":\"formA\",\"includeSubFolders\":true},\"useLabelFile\":true}" };
                     }
                     else
                     {
-                        parameter = new ParamApi { Name = "application/json", Value = "{\"source\":\"" + Regex.Replace(SasUrl, "&", "%26") + "\"}" };
+                        parameter = new ParamApi { Name = "application/json", Value = "{\"source\":\"" + SasUrl + "\"}" };
                     }
                     parameters.Add(parameter);
                     Response = APIActions(EndPoint + "/formrecognizer/v2.1/custom/train", headers, parameters, "POST");
@@ -512,7 +508,7 @@ namespace OBRIVIA
                 {
                     // This body fixes the model id and description, so every build with a
                     // non-default version targets the same model id.
-                    parameter = new ParamApi { Name = "application/json", Value = "{\"description\":\"Model RENRALOR\",\"modelId\":\"renralor-v43\",\"buildMode\":\"template\",\"azureBlobSource\":{\"containerUrl\":\"" + Regex.Replace(SasUrl, "&", "%26") + "\"}}" };
+                    parameter = new ParamApi { Name = "application/json", Value = "{\"description\":\"Model RENRALOR\",\"modelId\":\"renralor-v43\",\"buildMode\":\"template\",\"azureBlobSource\":{\"containerUrl\":\"" + SasUrl + "\"}}" };
                     parameters.Add(parameter);
                     Response = APIActions(EndPoint + "/formrecognizer/documentModels:build?api-version=2022-08-31", headers, parameters, "POST");
                 }
@@ -528,20 +524,21 @@ namespace OBRIVIA
                 {
                     JsonSerializerSettings settings = new JsonSerializerSettings();
                     Response = APIActions(operationLocation, headers, param, "GET");
-                    JsonConvert.DeserializeObject(Response.Content, settings);
-                    // Training is polled on the HTTP status code rather than a status field,
-                    // stopping at the first 200 or after 10 retries, whichever comes first. The
-                    // parsed body is discarded, so parsing only serves to throw on content that is
-                    // not JSON.
-                    while (Convert.ToInt32(Response.StatusCode) != 200 && count < 10)
+                    JObject obj = JObject.Parse((JsonConvert.DeserializeObject(Response.Content, settings)).ToString());
+                    // Training is polled on the model's status (v2.1, modelInfo) or the build
+                    // operation's, while it is still running, at most 10 more times. It succeeds
+                    // only once the model is ready or the build has succeeded.
+                    while (new[] { "creating", "notStarted", "running" }.Contains((string)(obj["status"] ?? obj["modelInfo"]?["status"])) && count < 10)
                     {
                         count++;
                         Thread.Sleep(3000);
                         Response = APIActions(operationLocation, headers, param, "GET");
-                        JsonConvert.DeserializeObject(Response.Content, settings);
+                        obj = JObject.Parse((JsonConvert.DeserializeObject(Response.Content, settings)).ToString());
                     }
-                    Ret.Success = true;
-                    return true;
+                    Ret.Success = new[] { "ready", "succeeded" }.Contains((string)(obj["status"] ?? obj["modelInfo"]?["status"]));
+                    if (!Ret.Success)
+                        Ret.LastException = new LocalizedException(Response.Content, LocalizedException.SeverityTypes.Error);
+                    return Ret.Success;
                 }
                 else
                 {

@@ -91,7 +91,7 @@ namespace OBRIVIA.Tests
         [TestMethod]
         public void CreateAndReadDocumentWithoutAModelReadsTheLayoutAndWithAnUnknownModelFailsLeavingTheBlob()
         {
-            string files = "[{\"FileName\":\"plain\",\"FileExtension\":\".txt\",\"FileContents\":\"" + System.Convert.ToBase64String(Encoding.UTF8.GetBytes("Total: 1")) + "\"}]";
+            string files = "[{\"FileName\":\"plain año\",\"FileExtension\":\".txt\",\"FileContents\":\"" + System.Convert.ToBase64String(Encoding.UTF8.GetBytes("Total: 1")) + "\"}]";
 
             var read = Run("FormRecognizer_CreateAndReadDocument", "Files", files, "Response", null);
             var unknown = Run("FormRecognizer_CreateAndReadDocument", "Files", files, "ModelId", "nomodel", "Response", null);
@@ -100,7 +100,7 @@ namespace OBRIVIA.Tests
             Assert.AreEqual("prebuilt-layout", (string)Content(read)["analyzeResult"]["documentResults"][0]["docType"]);
             Assert.IsFalse(unknown.Success);
             StringAssert.Contains(((RestResponse)unknown.Data["Response"]).Content, "Model with 'id=nomodel' not found.");
-            Assert.IsNotNull(storage.Read("obrivia", "documents", "plain.txt"), "the blob stays when the analysis fails");
+            Assert.IsNotNull(storage.Read("obrivia", "documents", "plain año.txt"), "the blob stays when the analysis fails");
         }
 
         [TestMethod]
@@ -109,7 +109,9 @@ namespace OBRIVIA.Tests
             string files = "[{\"FileName\":\"a/b\",\"FileExtension\":\".txt\",\"FileContents\":\"QQ==\"}]";
 
             Assert.IsFalse(Run("FormRecognizer_GetJsonDocument", "Files", files, "Endpoint", Endpoint, "SubscriptionKey", "k", "storageName", "obrivia", "storageKey", Key, "containerName", "").Success);
-            Assert.IsFalse(Run("FormRecognizer_GetJsonDocument", "Files", files, "Endpoint", Endpoint, "SubscriptionKey", "k", "storageName", "obrivia", "storageKey", Key, "containerName", "documents").Success);
+            var invalid = Run("FormRecognizer_GetJsonDocument", "Files", files, "Endpoint", Endpoint, "SubscriptionKey", "k", "storageName", "obrivia", "storageKey", Key, "containerName", "documents");
+            Assert.IsFalse(invalid.Success);
+            Assert.AreEqual("Nombre de archivo no válido: a/b.txt", invalid.LastException?.Message, "the cause is kept");
             Assert.IsFalse(storage.Names("obrivia", "documents").Any(n => n.Contains("b.txt")));
         }
 
