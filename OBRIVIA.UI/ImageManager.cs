@@ -308,11 +308,11 @@ namespace OBRIVIA.UI
             var stu = GetTableType(ObjectName);
             if (stu.Typetable == "entity")
             {
-                return SetImageFLX(ObjectName, ObjectId, Name, Base64, IgnoreIfExists, ConfToken, imageClassId, creationDate, null, LastProcessName, LastAfterProcessName);
+                return SetImageFLX(ObjectName, ObjectId, Name, Base64, IgnoreIfExists, ConfToken ?? GlobalVars.ConfToken, imageClassId, creationDate, null, LastProcessName, LastAfterProcessName);
             }
             else
             {
-                return SetImageENT(ObjectName, stu.Entity, ObjectId, Name, Base64, IgnoreIfExists, ConfToken, imageClassId, LastProcessName, LastAfterProcessName);
+                return SetImageENT(ObjectName, stu.Entity, ObjectId, Name, Base64, IgnoreIfExists, ConfToken ?? GlobalVars.ConfToken, imageClassId, LastProcessName, LastAfterProcessName);
             }
 
         }
@@ -1526,7 +1526,7 @@ namespace OBRIVIA.UI
                 EntityObject TheTableTy = new EntityObject(ObjectName, entity["TableTy"].ToString() + "='" + SqlValue(ObjectId) + "'", GlobalVars.ConfToken);
 
                 string ImagePath = GlobalVars.ConfToken.MapPath("~/App_Data/SYSImages/");
-                string ZipFile = "ExportImages_" + DateTime.Now.ToString("yyMMdd") + "_" + DateTime.Now.ToString("(hhmm)") + ".zip";
+                string ZipFile = "ExportImages_" + DateTime.Now.ToString("yyMMdd") + "_" + DateTime.Now.ToString("(hhmm)") + "_" + Guid.NewGuid().ToString("N") + ".zip";
 
                 TheDataManager = SEGImage.DataManager;
                 string ImageConfPath = TheDataManager.GetValue("SELECT ImgMainPath FROM SEGENTITY").ToString();
@@ -1634,7 +1634,7 @@ namespace OBRIVIA.UI
                 EntityObject TheTableTy = new EntityObject(ObjectName, entity["TableTy"].ToString() + "='" + SqlValue(ObjectId) + "'", GlobalVars.ConfToken);
 
                 string ImagePath = GlobalVars.ConfToken.MapPath("~/App_Data/SYSImages/");
-                string ZipFile = "ExportImages_" + DateTime.Now.ToString("yyMMdd") + "_" + DateTime.Now.ToString("(hhmm)") + ".zip";
+                string ZipFile = "ExportImages_" + DateTime.Now.ToString("yyMMdd") + "_" + DateTime.Now.ToString("(hhmm)") + "_" + Guid.NewGuid().ToString("N") + ".zip";
 
                 using (var memoryStream = new MemoryStream())
                 {

@@ -454,7 +454,7 @@ namespace OBRIVIA.UI
 
                     if (delimage.Update())
                     {
-                        imageResult.imageId = Convert.ToString(delimage.DataManager.GetValue("SELECT IDENTIFIER FROM dbo.V_DSYS_IMAGES_FOR_OBJECT WHERE  DSYS_OBJECTS = @ObjectName AND ID_OBJECT = @ObjectId", new List<DbParameter> { new SqlParameter("@ObjectName", objName), new SqlParameter("@ObjectId", objId) }));
+                        imageResult.imageId = Convert.ToString(delimage.DataManager.GetValue("SELECT IDENTIFIER FROM dbo.V_DSYS_IMAGES_FOR_OBJECT WHERE  DSYS_OBJECTS = @ObjectName AND ID_OBJECT = @ObjectId ORDER BY NUMBER_ORDER", new List<DbParameter> { new SqlParameter("@ObjectName", objName), new SqlParameter("@ObjectId", objId) }));
                         return imageResult;
                     }
                     else
@@ -579,7 +579,7 @@ namespace OBRIVIA.UI
                     var entityImagesOwner = new EntityObject("DSYS_OBJECTS", ("DSYS_OBJECTS='") + EscapeQuotes(ObjName) + "'", GlobalVars.ConfToken);
                     var entityObject = new EntityObject(ObjName, (entityImagesOwner["DSYS_CREATEOBJECTS"]) + ".ID='" + EscapeQuotes(ObjId) + "'", GlobalVars.ConfToken);
                     var serverTmpPath = GlobalVars.ConfToken.MapPath("~/tmp/");
-                    string zipname = "Folder_" + DateTime.Now.ToString("yyyyMMdd") + "_" + DateTime.Now.ToString("hhmmss") + ".zip";
+                    string zipname = "Folder_" + DateTime.Now.ToString("yyyyMMdd") + "_" + DateTime.Now.ToString("hhmmss") + "_" + Guid.NewGuid().ToString("N") + ".zip";
 
                     using (var memoryStream = new MemoryStream())
                     {

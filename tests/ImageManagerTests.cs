@@ -37,7 +37,7 @@ namespace OBRIVIA.Tests
                     graphics.Clear(color);
                 }
                 bitmap.Save(stream, ImageFormat.Png);
-                return ImageManager.SetImage("crm_Oportunidad", "-21", name, Convert.ToBase64String(stream.ToArray()), false, GlobalVars.ConfToken, classId);
+                return ImageManager.SetImage("crm_Oportunidad", "-21", name, Convert.ToBase64String(stream.ToArray()), imageClassId: classId);
             }
         }
 
@@ -70,6 +70,7 @@ namespace OBRIVIA.Tests
             {
                 CollectionAssert.AreEquivalent(new[] { "front.png", "plan.png" }, zip.Entries.Select(e => e.Name).ToArray());
             }
+            Assert.AreNotEqual(script, ImageManager.DownloadAllImages("crm_Oportunidad", "-21").javacode, "each download has its own file");
 
             Assert.IsFalse(ImageManager.RemoveImage(plan.imageId, "crm_Oportunidad").imageError);
             Assert.IsFalse(System.IO.File.Exists(GlobalVars.ConfToken.MapImagePath("Oportunidades/-21/plan.png")));

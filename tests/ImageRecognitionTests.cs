@@ -70,7 +70,7 @@ namespace OBRIVIA.Tests
             var first = Upload("a.png", Png(2, 2, Color.Black));
             var second = Upload("b.png", Png(2, 2, Color.Gray));
 
-            ImageRecognitionManager.UpdateImage(second.imageId, true, 0, "DSYS_USERS");
+            Assert.AreEqual(second.imageId, ImageRecognitionManager.UpdateImage(second.imageId, true, 0, "DSYS_USERS").imageId, "the answer names the first image");
             Assert.AreEqual("b a", string.Join(" ", ImageRecognitionManager.GetImages("2", "DSYS_USERS").OrderBy(i => i.orderNumber).Select(i => i.name)));
 
             string html = ImageRecognitionManager.DownloadAllImages("DSYS_USERS", "2").javacode;
