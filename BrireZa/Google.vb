@@ -650,14 +650,14 @@ Public Class Google
                                             ' updateResult is an object keyed by resourceName.
                                             ' Iterating it yields properties, and .first is each
                                             ' property's value. Rows are matched to
-                                            ' registerIdToUpdateMany by position, so the
-                                            ' response keys must come back in the order the
-                                            ' dictionary was sent.
+                                            ' registerIdToUpdateMany by the position of that
+                                            ' key in the dictionary sent, whatever the order of
+                                            ' the response.
                                             updatedContactsetag = JsonConvert.DeserializeObject(updatedContactsetag("updateResult").ToString)
 
                                             For Each contact As Object In updatedContactsetag
 
-                                                positionCont += 1
+                                                positionCont = googleUpdateManyContactObj.Keys.ToList().IndexOf(contact.Name)
 
                                                 If contact.first("httpStatusCode").ToString = "201" OrElse contact.first("httpStatusCode").ToString = "200" Then
 
